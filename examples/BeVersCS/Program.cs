@@ -1,0 +1,52 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading;
+using BeVersCS;
+
+// The caller's part for BeVersCS: backup/restore with BeZip, upload/download with BeFtp.
+//   zip <folder|file> <archive.zip|.gz> [async]      unzip <archive> <folder|file> [async]
+//   upload <ftp-url> <user> <password> <file>... [--async]
+//   download <ftp-url> <user> <password> <local-folder> <name>... [--async]
+static class Program
+{
+    static int Main(string[] args)
+    {
+        bool async = args.Contains("async") || args.Contains("--async");
+        var a = args.Where(x => x != "async" && x != "--async").ToArray();
+        var done = new ManualResetEvent(false);
+        bool result = false;
+        Action<bool> finished = ok => { result = ok; done.Set(); };
+        bool started;
+        switch (a.Length > 0 ? a[0] : "")
+        {
+            case "zip":
+                var zip = new BeZip { OnCompressionFinished = ok => finished(ok) };
+                started = zip.ZipCompression(a[1], a[2], 0, false, async);
+                break;
+            case "unzip":
+                var unzip = new BeZip { OnDecompressionFinished = ok => finished(ok) };
+                started = unzip.ZipDecompression(a[1], a[2], async);
+                break;
+            case "upload":
+                var up = new BeFtp { OnUploadFinished = ok => finished(ok) };
+                started = up.FtpUpload(new List<string>(a.Skip(4)), a[1], a[2], a[3], true, async, true);
+                break;
+            case "download":
+                var down = new BeFtp { OnDownloadFinished = ok => finished(ok) };
+                started = down.FtpDownload(a[4], new List<string>(a.Skip(5)), a[1], a[2], a[3], true, async);
+                break;
+            default:
+                Console.Error.WriteLine("usage: zip|unzip|upload|download ... (see Program.cs)");
+                return 2;
+        }
+        if (async && started)
+        {
+            done.WaitOne();
+            Console.WriteLine("callback: " + result);
+            return result ? 0 : 1;
+        }
+        Console.WriteLine("result: " + started);
+        return started ? 0 : 1;
+    }
+}

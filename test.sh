@@ -1,0 +1,14 @@
+#!/usr/bin/env bash
+# Installs what this machine lacks (Debian packages), builds every project and runs every test under Mono.
+set -euo pipefail
+cd "$(dirname "$0")"
+pkgs="mono-complete libgdiplus xvfb xauth fonts-ipafont-gothic python3-pyftpdlib"
+missing=$(for p in $pkgs; do dpkg -s "$p" >/dev/null 2>&1 || echo "$p"; done)
+if [ -n "$missing" ]; then
+  sudo=; [ "$(id -u)" = 0 ] || sudo=sudo
+  $sudo apt-get update -q
+  DEBIAN_FRONTEND=noninteractive $sudo apt-get install -y -q $missing
+fi
+export MONO_IOMAP=all
+dotnet build All.sln
+xvfb-run -a dotnet test All.sln --no-build
