@@ -1497,7 +1497,7 @@ namespace JalvoRia.Xls
                     }
                     else
                     {
-                        sheetName[i] = Encoding.Default.GetString(xlsBookData.xlsSheetData[i].sheetName.rgb);
+                        sheetName[i] = XlsShared.Latin1.GetString(xlsBookData.xlsSheetData[i].sheetName.rgb);
                     }
                 }
             }

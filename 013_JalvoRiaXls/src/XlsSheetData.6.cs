@@ -954,7 +954,7 @@ namespace JalvoRia.Xls
                         if (mem[0] == 0)
                         {
                             textBoxInfo.textData.s +=
-                                Encoding.Default.GetString(mem, 1, rety - 1);
+                                XlsShared.Latin1.GetString(mem, 1, rety - 1);
                         }
                         else
                         {

@@ -768,6 +768,11 @@ namespace JalvoRia.Xls
 
 #region Internal numeric data writing
 
+        private int RecordWrite(int x, int y, int id, int len, byte[] bytes, int isOr)
+        {
+            return RecordWrite(x, y, id, len, bytes, isOr, 0);
+        }
+
         private int RecordWrite(int x, int y, int id, int len, byte[] bytes, int isOr, int dlen)
         {
 

@@ -626,15 +626,15 @@ namespace JalvoRia.Xls
 		/// </summary>
 		internal string GetSheetName()
 		{
-			// grbit 1 means the name bytes are UTF-16; any other value decodes them with the
-			// system ANSI code page.
+			// grbit 1 means the name bytes are UTF-16; any other value decodes them as Latin-1,
+			// the 8-bit form of BIFF8 text.
 			if (sheetName.grbit == 1)
 			{
 				return Encoding.Unicode.GetString(sheetName.rgb);
 			}
 			else
 			{
-				return Encoding.Default.GetString(sheetName.rgb);
+				return XlsShared.Latin1.GetString(sheetName.rgb);
 			}
 		}
 

@@ -216,7 +216,7 @@ namespace JalvoRia.Xls {
 					XLBOUNDSHEET xlbs = new XLBOUNDSHEET();
 					xlbs.lbPlyPos = bs.lbPlyPos;
 					xlbs.grbit = bs.grbit;
-					xlbs.len = (int)bs.cch;
+					xlbs.len = bs.cch;
 					xlbs.next = null;
 					xlbs.isValidData = false;
 
@@ -224,7 +224,7 @@ namespace JalvoRia.Xls {
 						xlbs.sheetName = System.Text.Encoding.Unicode.GetString(bs.rgch);
 					}
 					else {
-					xlbs.sheetName = System.Text.Encoding.Default.GetString(bs.rgch);
+					xlbs.sheetName = XlsShared.Latin1.GetString(bs.rgch);
 					}
 					if (top != null) {
 						top.next = xlbs;

@@ -1,0 +1,30 @@
+namespace JalvoRia.Xls
+{
+    /// <summary>
+    /// BLIP の種類 ([MS-ODRAW] MSOBLIPTYPE)
+    /// </summary>
+    internal enum MSOBLIPTYPE : byte
+    {
+        msoblipEMF = 0x02,
+        msoblipJPEG = 0x05,
+        msoblipPNG = 0x06,
+    }
+
+    /// <summary>
+    /// BLIP レコードの inst (画像形式ごとの識別値、[MS-ODRAW] 2.2.23 以降)
+    /// </summary>
+    internal enum MSOBI : ushort
+    {
+        msobiEMF = 0x03D4,
+        msobiJPEG = 0x046A,
+        msobiPNG = 0x06E0,
+    }
+
+    /// <summary>
+    /// FBSE.btWin32 の画像形式
+    /// </summary>
+    internal enum ePICTUREFILETYPE : byte
+    {
+        PICT_WMF = 0x03,
+    }
+}
