@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 
 namespace JalvoRia.Xls
 {
@@ -7,30 +8,39 @@ namespace JalvoRia.Xls
     /// </summary>
     internal class TemporaryFile
     {
+        private string fileName;
+        private FileStream stream;
+        private bool isDeleteOnClose;
+
         /// <summary>一時ファイルを作成します</summary>
         internal void Create(bool isDeleteOnClose)
         {
-            throw new NotImplementedException();
+            this.isDeleteOnClose = isDeleteOnClose;
+            fileName = Path.GetTempFileName();
+            stream = new FileStream(fileName, FileMode.Create, FileAccess.Write);
         }
 
         internal void Write(byte[] buffer, int count)
         {
-            throw new NotImplementedException();
+            Write(buffer, 0, count);
         }
 
         internal void Write(byte[] buffer, int offset, int count)
         {
-            throw new NotImplementedException();
+            stream.Write(buffer, offset, count);
         }
 
         internal void Close()
         {
-            throw new NotImplementedException();
+            if (stream == null) return;
+            stream.Dispose();
+            stream = null;
+            if (isDeleteOnClose) File.Delete(fileName);
         }
 
         internal string GetFileName()
         {
-            throw new NotImplementedException();
+            return fileName;
         }
     }
 }
