@@ -2,7 +2,7 @@
 # Installs what this machine lacks (Debian packages), builds every project and runs every test under Mono.
 set -euo pipefail
 cd "$(dirname "$0")"
-pkgs="mono-complete libgdiplus xvfb xauth fonts-ipafont-gothic python3-pyftpdlib"
+pkgs="mono-complete libgdiplus xvfb xauth fonts-ipafont-gothic python3-pyftpdlib postgresql python3-psycopg2"
 missing=$(for p in $pkgs; do dpkg -s "$p" >/dev/null 2>&1 || echo "$p"; done)
 if [ -n "$missing" ]; then
   sudo=; [ "$(id -u)" = 0 ] || sudo=sudo
@@ -11,4 +11,5 @@ if [ -n "$missing" ]; then
 fi
 export MONO_IOMAP=all
 dotnet build All.sln
+stubs/SqlServer/start.sh  # the SQL Server stand-in on 127.0.0.1:1433
 xvfb-run -a dotnet test All.sln --no-build
