@@ -17,6 +17,7 @@ fi
 if (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then exit 0; fi
 mkdir -p "$dir"
 [ "$(id -u)" != 0 ] || chown postgres "$dir"
+cd "$dir"  # the postgres user may not enter the caller's folder
 [ -f "$dir/pg/PG_VERSION" ] || as_pg "$bin/initdb" -D "$dir/pg" -U postgres --auth-local=trust --auth-host=scram-sha-256 >/dev/null
 as_pg "$bin/pg_ctl" -D "$dir/pg" status >/dev/null 2>&1 ||
   as_pg "$bin/pg_ctl" -D "$dir/pg" -l "$dir/pg/log" -w -o "-p $pgport -k $dir -c listen_addresses=127.0.0.1" start >/dev/null

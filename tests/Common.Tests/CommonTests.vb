@@ -18,12 +18,13 @@ Public Class CommonTests
 
     <Fact>
     Public Sub SqlRunsInTransactionsProceduresAndFailsOnABadStatement()
+        Dim output As String = RunExample(binDir, "sql", "Alice", "O'Brien")
         Assert.Equal(
             "committed: 2" & vbLf & "deleted in transaction: 2" & vbLf & "left in transaction: 0" & vbLf & "after rollback: 2" & vbLf &
             "filled: 3" & vbLf & "  1 Alice" & vbLf & "  2 O'Brien" & vbLf & "  3 procedure" & vbLf & "read: procedure" & vbLf &
             "has_member(Alice): True" & vbLf & "has_member(nobody): False" & vbLf,
-            RunExample(binDir, "sql", "Alice", "O'Brien").Split({"error "}, StringSplitOptions.None)(0))
-        Assert.Contains("error 208: relation ""no_such_table"" does not exist", RunExample(binDir, "sql"))
+            output.Substring(0, output.IndexOf("error ")))
+        Assert.Contains("error 208: relation ""no_such_table"" does not exist", output)
     End Sub
 
     <Fact>
