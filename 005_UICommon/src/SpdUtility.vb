@@ -273,7 +273,7 @@ Public Module SpdUtility
         e = spdSheet.RowCount - 1
         str_search = "*" & StrConv(str, VbStrConv.Uppercase) & "*"
 
-        If s >= e Then
+        If s > e Then
             s = 0
         End If
         For i = 0 To e

@@ -463,6 +463,7 @@ Public Class UcCalendar
             ' Re-derives the arrow button fonts from the title font, replacing the arrow fonts set
             ' in the designer.
             SetYearMonthFont(lblYM.Font)
+            ShowDays()
         Catch ex As Exception
             Throw ex
         Finally

@@ -123,7 +123,7 @@ Public Class UcCsv
             If dirNm.Length = 0 Then
                 ' 指定がなければマイドキュメント
                 dirNm = Utilitys.GetMyDocumenttFolderPath()
-            ElseIf InStrRev(dirNm, "\") <= 0 Then
+            ElseIf InStrRev(dirNm, Path.DirectorySeparatorChar) <= 0 Then
                 ' ディレクトリが保存されていない場合
                 dirNm = Utilitys.GetMyDocumenttFolderPath() & "\" & dirNm
             Else
@@ -139,7 +139,7 @@ Public Class UcCsv
         End Try
 
         savePath = String.Empty
-        searchIndex = InStrRev(dirNm, "\")
+        searchIndex = InStrRev(dirNm, Path.DirectorySeparatorChar)
         svDialog.InitialDirectory = dirNm.Substring(0, searchIndex)
         svDialog.FileName = dirNm.Substring(searchIndex)
         If svDialog.FileName.Length = 0 Then

@@ -132,7 +132,7 @@ Public Class UcExcel
             If dirNm.Length = 0 Then
                 ' 指定がなければマイドキュメント
                 dirNm = Utilitys.GetMyDocumenttFolderPath()
-            ElseIf InStrRev(dirNm, "\") <= 0 Then
+            ElseIf InStrRev(dirNm, Path.DirectorySeparatorChar) <= 0 Then
                 ' ディレクトリが保存されていない場合
                 dirNm = Utilitys.GetMyDocumenttFolderPath() & "\" & dirNm
             Else
@@ -152,7 +152,7 @@ Public Class UcExcel
         ' InStrRev gives a 1-based position, so the folder part keeps its trailing backslash and
         ' the rest is the file name. For example, "C:\Out\list.xlsx" gives 7, so the folder is
         ' "C:\Out\" and the name is "list.xlsx".
-        searchIndex = InStrRev(dirNm, "\")
+        searchIndex = InStrRev(dirNm, Path.DirectorySeparatorChar)
         svDialog.InitialDirectory = dirNm.Substring(0, searchIndex)
         svDialog.FileName = dirNm.Substring(searchIndex)
         If svDialog.FileName.Length = 0 Then

@@ -20,7 +20,7 @@ Public Module Utilitys
         pth = System.Environment.GetFolderPath(
     System.Environment.SpecialFolder.Personal)
         'パス文字列の最後に"\"を付ける
-        pth &= "\"
+        pth &= IO.Path.DirectorySeparatorChar
         Return pth
     End Function
 
