@@ -70,7 +70,8 @@ Public Class MainForm
         cmbKind.Add("09", "旧会員", 1)
         cmbKind.SelectedCode = "02"
 
-        ' The list: a locked code column, a date column, an amount column, a hidden memo column and a hidden row.
+        ' The list: a locked code column, a date column, an amount column, a hidden memo column and a hidden row; the CSV
+        ' leaves the hidden ones out, the Excel file keeps them.
         sheet.ColumnCount = 5
         sheet.RowCount = 7
         Dim labels = {"コード", "氏名", "生年月日", "金額", "メモ"}
@@ -96,6 +97,7 @@ Public Class MainForm
         ListSheetInit(spread)
         SetAndShowActiveRow(spread, 0)
 
+        csv.HiddenExport = False
         Dim x As Integer = 320
         csv.Location = New Point(x, 10)
         excel.Location = New Point(x + 35, 10)
@@ -131,7 +133,7 @@ Public Class MainForm
     End Sub
 
     Private Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
-        Text = "会員一覧 検索: " & Jump(spread, 1, sheet.ActiveRowIndex, txtSearch.Text).ToString()
+        Text = "会員一覧 検索: " & Jump(spread, sheet.ActiveColumnIndex, sheet.ActiveRowIndex, txtSearch.Text).ToString()
     End Sub
 
     Private Sub btnPrev_Click(sender As Object, e As EventArgs) Handles btnPrev.Click
