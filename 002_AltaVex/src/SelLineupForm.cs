@@ -198,10 +198,10 @@ namespace AltaVex
                     listView1.Columns[2].Width = -1;
                     listView1.ResumeLayout();
                     listView1.EndUpdate();
-                    int nUserWidth = listView1.Columns[2].Width;
+                    int nUserWidth = listView1.Columns[1].Width + listView1.Columns[2].Width;
                     // The first column takes the leftover client width, for example 405 wide with
-                    // a 120 wide user column gives 285. If nothing is left, it keeps its designer
-                    // width of 320.
+                    // an 80 wide status column and a 120 wide user column gives 205. If nothing is
+                    // left, it keeps its designer width of 320.
                     if (nRemainWidth - nUserWidth > 0)
                     {
                         listView1.BeginUpdate();
