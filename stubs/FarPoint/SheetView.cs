@@ -84,15 +84,12 @@ namespace FarPoint.Win.Spread
         }
     }
 
-    public class RowCollection : IEnumerable<Row>
+    public class RowCollection
     {
         private readonly SheetView s;
         internal RowCollection(SheetView s) { this.s = s; }
         public Row this[int i] => s.rows[i];
-        public int Count => s.rows.Count;
         public Row Default { get; } = new Row();
-        public IEnumerator<Row> GetEnumerator() => s.rows.GetEnumerator();
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class ColumnCollection : IEnumerable<Column>
