@@ -12,4 +12,6 @@ fi
 export MONO_IOMAP=all
 dotnet build All.sln
 stubs/SqlServer/start.sh  # the SQL Server stand-in on 127.0.0.1:1433
-xvfb-run -a dotnet test All.sln --no-build
+# -noreset: Xvfb would otherwise reset (refusing connections) whenever one test host closes the last window
+# while another is about to open one.
+xvfb-run -a -s "-noreset -screen 0 1280x1024x24" dotnet test All.sln --no-build
