@@ -236,6 +236,7 @@ namespace MdbConvertAssister
             connection.ConnectionString = GetConnectionString();
 
             m_OutputArray = new System.Collections.ArrayList();
+            m_MdbFieldHeadders = new System.Collections.ArrayList();
 
             try
             {
@@ -286,6 +287,7 @@ namespace MdbConvertAssister
                 string localStr_2 = dataReader.GetName(i);
                 field.m_name = localStr_2;
                 fields.m_datas.Add(field);
+                m_MdbFieldHeadders.Add(localStr_2);
             }
 
             dataReader.Close();
