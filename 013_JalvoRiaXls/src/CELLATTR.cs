@@ -35,6 +35,11 @@ namespace JalvoRia.Xls
         internal short fLocked;
         internal short fHidden;
 
+        internal CELLATTR Clone()
+        {
+            return (CELLATTR)MemberwiseClone();
+        }
+
         /// <summary>
         /// すべての項目を「変更しない」(-1) にします
         /// </summary>

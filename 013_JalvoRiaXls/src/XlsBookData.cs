@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.IO;
 using JalvoRia.VBReport8;
 
 namespace JalvoRia.Xls
@@ -8,14 +9,20 @@ namespace JalvoRia.Xls
     /// <summary>
     /// ブック (Workbook ストリームのグローバル部分と各シート)
     /// </summary>
+    /// <remarks>
+    /// The globals are kept as record lists in file order (init: BOF to BOOKBOOL, then font,
+    /// fmt, xf, style, palette, ...); each sheet is an XlsSheetData. XlsBookData.Read.cs fills
+    /// them from a file, XlsBookData.Write.cs writes them back as one BIFF8 Workbook stream.
+    /// </remarks>
     internal partial class XlsBookData : XlsDisposable
     {
         internal const string DEFAULTFONTNAME = "ＭＳ Ｐゴシック";
 
         internal XlsStorage baseXlsStorage;
         internal List<XlsSheetData> xlsSheetData = new List<XlsSheetData>();
-        internal NameInfo nameInfo;
+        internal NameInfo nameInfo = new NameInfo();
         internal List<CELLATTR> cellAttrs = new List<CELLATTR>();
+        /// <summary>FONT レコードを読み取った内容 (font と同じ順)</summary>
         internal List<FontInfo> fontInfos = new List<FontInfo>();
 
         internal XlsList init = new XlsList();
@@ -41,7 +48,8 @@ namespace JalvoRia.Xls
         internal SHAPEGROUP shapeGroup = new SHAPEGROUP();
         internal PATTERNINFO msoDrawingGroup = new PATTERNINFO();
         internal OverlayInfo overlayInfo = new OverlayInfo();
-        internal byte[] buffer = new byte[0x2020];
+        /// <summary>数式の組み立てやレコードの読込みに使う作業領域</summary>
+        internal byte[] buffer = new byte[0x2040];
         internal byte[] externSheet = new byte[1538];
 
         internal bool isReadMode;
@@ -69,16 +77,23 @@ namespace JalvoRia.Xls
         internal int rowCount;
         internal int rowMax;
         internal short groupSheetNo;
+        /// <summary>アクティブシート (WINDOW1 の itabCur)</summary>
         internal ushort selectSheetNo;
         internal uint macro;
         internal int version;
         internal string fileName;
+        /// <summary>追加したシートの名前の番号</summary>
         internal int sheetNameCounter;
+
+        /// <summary>読込み時の、シートの行ブロック (DBCELL で区切られた範囲) ごとの位置</summary>
+        private List<List<RowBlock>> rowBlocks = new List<List<RowBlock>>();
+        /// <summary>書込み先 (OpenBook の出力先。null なら読込み元へ上書き)</summary>
+        private string outputName;
 
         internal StreamMode StreamMode { get; set; }
 
         /// <summary>
-        /// 読み込んだフォント (FONT レコード) の内容
+        /// FONT レコードの内容
         /// </summary>
         internal class FontInfo
         {
@@ -89,51 +104,245 @@ namespace JalvoRia.Xls
             internal int uline;
         }
 
-        internal int CreateBook(string fileName, int sheetMax, int version) { throw new NotImplementedException(); }
-        internal int OpenBook(string srcName, string dstName, string password, string temporaryPath) { throw new NotImplementedException(); }
-        internal int ReadBook(string fileName) { throw new NotImplementedException(); }
-        internal int CloseBook() { throw new NotImplementedException(); }
-        internal int CancelClose() { throw new NotImplementedException(); }
-        internal int ReadClose() { throw new NotImplementedException(); }
-        internal int OpenClose(bool closeMode) { throw new NotImplementedException(); }
-        internal void CopyTo(ref XlsBookData destination) { throw new NotImplementedException(); }
-
-        internal XlsSheetData SelectSheet(int sheetNo) { throw new NotImplementedException(); }
-        internal int AddSheet(int count, int position) { throw new NotImplementedException(); }
-        internal int DeleteSheet(int sheetNo, int count) { throw new NotImplementedException(); }
-        internal int CopySheet(int sheetNo, int position, string sheetName) { throw new NotImplementedException(); }
-        internal int GetSheetCount() { throw new NotImplementedException(); }
-        internal string GetSheetName(int sheetNo) { throw new NotImplementedException(); }
-        internal string GetSheetNameFromIndex(int index) { throw new NotImplementedException(); }
-        internal int GetActiveSheet() { throw new NotImplementedException(); }
-        internal int SetActiveSheet(int sheetNo) { throw new NotImplementedException(); }
-
-        internal CELLATTR GetXfPtr(int xfno) { throw new NotImplementedException(); }
-        internal int GetXfor(ref CELLATTR baseAttr, ref CELLATTR cellAttr, bool isOr) { throw new NotImplementedException(); }
-        internal int GetFontNo(string fontName, double fontPoint, int fontColor, int fontStyle, int fontULine) { throw new NotImplementedException(); }
-        internal int GetFont(int fontNo, ref string fontName, ref double fontPoint, ref int fontColor, ref int fontStyle, ref int fontULine) { throw new NotImplementedException(); }
-        internal int GetCellFont(int fontNo, ref string fontName, ref double fontPoint, ref int fontColor, ref int fontStyle, ref int fontULine) { throw new NotImplementedException(); }
-        internal int GetCellFntNo(short xfno) { throw new NotImplementedException(); }
-        internal void GetDefaultFont(ref string fontName, ref double fontPoint) { throw new NotImplementedException(); }
-        internal void SetDefaultFont(string fontName, double fontPoint) { throw new NotImplementedException(); }
-        internal string GetFmt(int fmtNo) { throw new NotImplementedException(); }
-        internal int GetFmtNo(string format) { throw new NotImplementedException(); }
-        internal int GetAttrDetails(int xfno, AttrType attrType, ref int detail) { throw new NotImplementedException(); }
-        internal void GetAttrCount(ref int attr, ref int format, ref int font) { throw new NotImplementedException(); }
-        internal Color[] GetPalette() { throw new NotImplementedException(); }
-
-        internal int GetStartPos(int sheetNo) { throw new NotImplementedException(); }
-        internal void StartSheet(int sheetNo) { throw new NotImplementedException(); }
-        internal int GetRowOffset(int y) { throw new NotImplementedException(); }
-        internal int RefTableAccess(int sheetNo) { throw new NotImplementedException(); }
-        internal int GetPatternCount(ref int count) { throw new NotImplementedException(); }
-        internal string GetName(int nameNo) { throw new NotImplementedException(); }
-        internal void SetKeyword(string keyword) { throw new NotImplementedException(); }
-        internal int GetVersion() { throw new NotImplementedException(); }
+        /// <summary>
+        /// 読み込んだシートの行ブロック
+        /// </summary>
+        private class RowBlock
+        {
+            internal int firstRow;
+            internal int lastRow;
+            internal int position;
+        }
 
         /// <summary>
-        /// 描画グループのデータ内の OfficeArtFDGG の位置を返します (なければ -1)
+        /// 新しいブックを作成します
         /// </summary>
-        internal static int GetFDGG(byte[] bytes, short length) { throw new NotImplementedException(); }
+        /// <param name="fileName">作成するファイル</param>
+        /// <param name="sheetMax">シート数</param>
+        /// <param name="version">Excel のバージョン (xlsVersion の値。0 以下は既定)</param>
+        internal int CreateBook(string fileName, int sheetMax, int version)
+        {
+            baseXlsStorage = new XlsStorage();
+            if (version > 0) baseXlsStorage.excelVersion = version;
+            if (!baseXlsStorage.CreateStorage(fileName))
+            {
+                return -(int)ErrorNo.OpenFailed;
+            }
+            this.fileName = fileName;
+            isReadMode = false;
+            CreateGlobals();
+            for (int i = 0; i < sheetMax; i++)
+            {
+                xlsSheetData.Add(NewSheet(NextSheetName()));
+            }
+            maxSheet = sheetMax;
+            baseXlsStorage.sheetCount = sheetMax;
+            nameInfo.Attach(name, nameXTI);
+            return 0;
+        }
+
+        /// <summary>
+        /// テンプレートを読み込んで編集できるようにします
+        /// </summary>
+        /// <param name="srcName">読み込むファイル</param>
+        /// <param name="dstName">保存先 (null なら srcName に上書き)</param>
+        /// <param name="password">読込みパスワード</param>
+        /// <param name="temporaryPath">一時ファイルの場所</param>
+        internal int OpenBook(string srcName, string dstName, string password, string temporaryPath)
+        {
+            int result = Load(srcName, password, false);
+            if (result != 0) return result;
+            outputName = dstName;
+            fileName = string.IsNullOrEmpty(dstName) ? srcName : dstName;
+            overlayInfo.templateFileName = srcName;
+            overlayInfo.fileName = fileName;
+            overlayInfo.isOverWrite = string.IsNullOrEmpty(dstName);
+            isOverWrite = overlayInfo.isOverWrite;
+            return 0;
+        }
+
+        /// <summary>
+        /// ブックを読込み専用で開きます
+        /// </summary>
+        internal int ReadBook(string fileName)
+        {
+            int result = Load(fileName, null, true);
+            if (result != 0) return result;
+            this.fileName = fileName;
+            return 0;
+        }
+
+        /// <summary>
+        /// 作成したブックを保存して閉じます
+        /// </summary>
+        internal int CloseBook()
+        {
+            if (baseXlsStorage == null) return -(int)ErrorNo.NotOpened;
+            byte[] stream = BuildStream();
+            baseXlsStorage.WriteStream(stream, stream.Length);
+            baseXlsStorage.CloseStorage();
+            isNormalEnd = true;
+            return 0;
+        }
+
+        /// <summary>
+        /// 作成したブックを保存せずに閉じます (作成したファイルは削除します)
+        /// </summary>
+        internal int CancelClose()
+        {
+            if (baseXlsStorage == null) return -(int)ErrorNo.NotOpened;
+            baseXlsStorage.CloseStream();
+            baseXlsStorage.CloseStorage(false);
+            if (!string.IsNullOrEmpty(fileName) && File.Exists(fileName))
+            {
+                File.Delete(fileName);
+            }
+            return 0;
+        }
+
+        /// <summary>
+        /// 読込み専用のブックを閉じます
+        /// </summary>
+        internal int ReadClose()
+        {
+            if (baseXlsStorage == null) return -(int)ErrorNo.NotOpened;
+            baseXlsStorage.CloseStorage();
+            return 0;
+        }
+
+        /// <summary>
+        /// 開いたブックを閉じます
+        /// </summary>
+        /// <param name="closeMode">true: 保存先に書き込みます。false: 書き込みません。</param>
+        internal int OpenClose(bool closeMode)
+        {
+            if (baseXlsStorage == null) return -(int)ErrorNo.NotOpened;
+            string srcName = overlayInfo.templateFileName;
+            byte[] stream = closeMode ? BuildStream() : null;
+            baseXlsStorage.CloseStorage();
+            if (!closeMode) return 0;
+
+            string dstName = string.IsNullOrEmpty(outputName) ? srcName : outputName;
+            try
+            {
+                if (string.Compare(Path.GetFullPath(srcName), Path.GetFullPath(dstName), StringComparison.OrdinalIgnoreCase) != 0)
+                {
+                    File.Copy(srcName, dstName, true);
+                    File.SetAttributes(dstName, FileAttributes.Normal);
+                }
+            }
+            catch (Exception)
+            {
+                return -(int)ErrorNo.WriteFailed;
+            }
+            XlsStorage output = new XlsStorage();
+            if (!output.CopyStream(dstName, baseXlsStorage.excelVersion))
+            {
+                return -(int)ErrorNo.WriteFailed;
+            }
+            output.WriteStream(stream, stream.Length);
+            output.CloseStorage();
+            isNormalEnd = true;
+            return 0;
+        }
+
+        protected override void Dispose(bool disposing)
+        {
+            if (!disposed && disposing)
+            {
+                foreach (XlsSheetData sheetData in xlsSheetData)
+                {
+                    if (sheetData != null) sheetData.Dispose();
+                }
+                xlsSheetData.Clear();
+                foreach (XlsList list in GlobalLists())
+                {
+                    list.Dispose();
+                }
+            }
+            base.Dispose(disposing);
+        }
+
+        private XlsList[] GlobalLists()
+        {
+            return new XlsList[] { init, font, fmt, xf, xfu, style, palette, sheet, name, image97, sharedString, frts, end, extsst, useselfs, country, nameEx, nameXTI, nameWork };
+        }
+
+        /// <summary>
+        /// ブック全体を複写します (シートも複写します)
+        /// </summary>
+        internal void CopyTo(ref XlsBookData destination)
+        {
+            if (destination == null) destination = new XlsBookData();
+            XlsList[] src = GlobalLists();
+            XlsList[] dst = destination.GlobalLists();
+            for (int i = 0; i < src.Length; i++)
+            {
+                dst[i].Copy(src[i], false, false);
+            }
+            if (baseXlsStorage != null)
+            {
+                if (destination.baseXlsStorage == null) destination.baseXlsStorage = new XlsStorage();
+                baseXlsStorage.CopyTo(ref destination.baseXlsStorage);
+                destination.baseXlsStorage.sheetList = baseXlsStorage.sheetList;
+            }
+            destination.xlsSheetData.Clear();
+            foreach (XlsSheetData sheetData in xlsSheetData)
+            {
+                XlsSheetData copy = new XlsSheetData();
+                copy.xlsBookData = destination;
+                sheetData.CopyTo(ref copy);
+                copy.isTabSelected = sheetData.isTabSelected;
+                destination.xlsSheetData.Add(copy);
+            }
+            destination.cellAttrs.Clear();
+            destination.fontInfos.Clear();
+            Array.Copy(externSheet, destination.externSheet, externSheet.Length);
+            destination.isReadMode = isReadMode;
+            destination.isOverlay = isOverlay;
+            destination.isProtect = isProtect;
+            destination.isNormalEnd = isNormalEnd;
+            destination.isContinue = isContinue;
+            destination.isOverWrite = isOverWrite;
+            destination.maxSheet = maxSheet;
+            destination.currentSheetNo = currentSheetNo;
+            destination.baseFmtNo = baseFmtNo;
+            destination.xtiCount = xtiCount;
+            destination.defaultFontPoint = defaultFontPoint;
+            destination.defaultFontName = defaultFontName;
+            destination.defaultColWidth = defaultColWidth;
+            destination.selectSheetNo = selectSheetNo;
+            destination.macro = macro;
+            destination.version = version;
+            destination.fileName = fileName;
+            destination.sheetNameCounter = sheetNameCounter;
+            destination.outputName = outputName;
+            destination.overlayInfo.fileName = overlayInfo.fileName;
+            destination.overlayInfo.templateFileName = overlayInfo.templateFileName;
+            destination.overlayInfo.isOverWrite = overlayInfo.isOverWrite;
+            destination.rowBlocks = rowBlocks;
+            destination.StreamMode = StreamMode;
+            destination.nameInfo.Attach(destination.name, destination.nameXTI);
+        }
+
+        /// <summary>
+        /// 変数名のキーワードを設定します
+        /// </summary>
+        internal void SetKeyword(string keyword)
+        {
+            XlsVarName.keyword = keyword;
+        }
+
+        /// <summary>
+        /// ファイルのバージョン (読み込んだ RECALCID の値、なければ作成時の Excel のバージョン)
+        /// </summary>
+        internal int GetVersion()
+        {
+            if (baseXlsStorage != null && baseXlsStorage.version != null && baseXlsStorage.version.Length >= 8)
+            {
+                return XlsBitConverter.ToInt32(baseXlsStorage.version, 4);
+            }
+            return baseXlsStorage != null ? baseXlsStorage.excelVersion : version;
+        }
     }
 }

@@ -684,7 +684,7 @@ namespace JalvoRia.Xls
 #region Assistant function
 
         // XF node and acquires attributes
-        private CELLATTR SetXfToAttr(byte[] bytes)
+        internal static CELLATTR SetXfToAttr(byte[] bytes)
         {
             short work;
             int work2;
