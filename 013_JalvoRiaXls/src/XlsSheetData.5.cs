@@ -1483,9 +1483,10 @@ namespace JalvoRia.Xls
             int[] sheet = new int[(xlsBookData.maxSheet + 1 + refSheetLen)];
             int[] links = new int[(xlsBookData.maxSheet + 1 + refSheetLen)];
             string[] sheetName = null;
-            // Sheet names are decoded only when refSheets is null. grbit 1 marks UTF-16 names; any
-            // other value decodes with the system ANSI code page.
-            if (refSheets == null)
+            // Sheet names are decoded when reference sheets are set (RefSheet), because a sheet
+            // reference must name a sheet of the book that is also a reference sheet. grbit 1
+            // marks UTF-16 names; any other value decodes as Latin-1.
+            if (refSheets != null)
             {
                 sheetName = new string[xlsBookData.maxSheet];
 
