@@ -375,6 +375,11 @@ namespace JalvoRia.Xls {
 			// 新しい物を入れる
 			serchList.dataSize += recordLength;
 
+			// The tail of the list moves to the replacement too, so later appends stay linked.
+			if( (Object)serchList.appendNode == (Object)this.nowNode ) {
+				serchList.appendNode = newNode;
+			} // if
+
 			// From here on the name points at the replacement node, so the next update searches
 			// for this one.
 			this.nowNode = newNode; // あたらしー

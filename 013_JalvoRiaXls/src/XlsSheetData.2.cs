@@ -694,7 +694,7 @@ namespace JalvoRia.Xls
             try
             {
                 // GetHdevmode returns a global memory handle that this method must unlock and
-                // free. Every exit after this point therefore calls GlobalUnlock and GlobalFree.
+                // free. Every exit that holds one therefore calls GlobalUnlock and GlobalFree.
                 unmanagedDevMode = prtDoc.PrinterSettings.GetHdevmode();
                 dm = GlobalLock(unmanagedDevMode);
                 devMode = (DEVMODE)Marshal.PtrToStructure(dm, typeof(DEVMODE));
@@ -802,16 +802,23 @@ namespace JalvoRia.Xls
             }
             else
             {
-                // Without a printer DEVMODE, an existing printerEnv of at least 168 bytes is
-                // patched in place. The name field ends at 104 + 64.
-                if(printerEnv == null || printerEnv.Length < 104+64)
+                // Without a printer DEVMODE (as under Mono, where GetHdevmode is not
+                // implemented), the printerEnv is patched in place; a book without one starts
+                // from a blank 220-byte DEVMODE. The name field ends at 104 + 64.
+                if (printerEnv == null)
                 {
-                    GlobalUnlock(unmanagedDevMode);
-                    GlobalFree(unmanagedDevMode);
+                    printerEnv = new byte[2 + 220];
+                    printerEnv[70] = 220;
+                }
+                if(printerEnv.Length < 104+64)
+                {
                     return -34;
                 }
 
-                paperSize = 32767;
+                // A named paper takes the printer's number for that name.
+                paperSize = string.IsNullOrEmpty(paperName) ? -1 : GetPaperNumber(paperName, prtDoc.PrinterSettings.PrinterName);
+                if (paperSize == -1)
+                    paperSize = 32767;
 
                 // This always yields 0, so all earlier dmFields bits are replaced by the four size
                 // bits plus the optional form-name bit.
@@ -844,8 +851,11 @@ namespace JalvoRia.Xls
             if ((SETUP.grbit & 0x04) != 0)
                 SETUP.grbit ^= 0x04;
 
-            GlobalUnlock(unmanagedDevMode);
-            GlobalFree(unmanagedDevMode);
+            if (unmanagedDevMode != IntPtr.Zero)
+            {
+                GlobalUnlock(unmanagedDevMode);
+                GlobalFree(unmanagedDevMode);
+            }
 
             return 0;
         }
@@ -1068,11 +1078,11 @@ namespace JalvoRia.Xls
                     if (recordSize == 0)
                         continue;
 
-                    header = XlsShared.GetUniString(xlsStorage.buffer, 0, (byte)1);
+                    header = XlsShared.GetUniString(xlsStorage.buffer, 2, (byte)1, recordSize - 3);
                 }
 
                 if (recordID == 0x15 && recordSize != 0)
-                    footer = XlsShared.GetUniString(xlsStorage.buffer, 0, (byte)1);
+                    footer = XlsShared.GetUniString(xlsStorage.buffer, 2, (byte)1, recordSize - 3);
             }
 
             return 0;
