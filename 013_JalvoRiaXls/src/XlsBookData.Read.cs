@@ -21,7 +21,7 @@ namespace JalvoRia.Xls
                 return -(int)(readMode ? ErrorNo.FileNotFound : ErrorNo.TemplateNotFound);
             }
             baseXlsStorage = new XlsStorage();
-            baseXlsStorage.crypt.SetPassword(password);
+            if (password != null) baseXlsStorage.crypt.SetPassword(password);
             if (!baseXlsStorage.OpenStorage(file))
             {
                 return -(int)ErrorNo.OpenFailed;
