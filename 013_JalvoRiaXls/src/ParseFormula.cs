@@ -432,14 +432,14 @@ namespace JalvoRia.Xls
 
 							xyw = new FormulateXYW(bytes, index + i);
 							// Rows 0 through 0xffff mean whole columns and are written as "A:C".
-							// Columns 0 through 0xff mean whole rows.
+							// Columns 0 through 0xff mean whole rows, written 1-based as "1:3".
 							if (xyw.y1 == 0 && xyw.y2 == 0xffff)
 							{
 								workString = string.Format("{0}:{1}", XlsShared.GetColumnName(xyw.x1), XlsShared.GetColumnName(xyw.x2));
 							}
 							else if (xyw.x1 == 0 && xyw.x2 == 0xff)
 							{
-								workString = string.Format("{0}:{1}", xyw.y1.ToString(), xyw.y2.ToString());
+								workString = string.Format("{0}:{1}", xyw.y1 + 1, xyw.y2 + 1);
 							}
 							else
 							{
@@ -468,7 +468,7 @@ namespace JalvoRia.Xls
 								}
 								else if (wx1 == 0x00 && wx2 == 0xff)
 								{
-									workString = string.Format("{0}:{1}", (wy1 + dy).ToString(), (wy2 + dy).ToString());
+									workString = string.Format("{0}:{1}", wy1 + dy + 1, wy2 + dy + 1);
 								}
 								else
 								{
@@ -541,11 +541,18 @@ namespace JalvoRia.Xls
 							{
 								outString = "(" + stack.Pop() + ")";
 							}
+							else if (etoken == ptgUplus || etoken == ptgUminus)
+							{
+								// A unary sign takes only its operand, so B1*-A1 reads back as such.
+								outString = XlsListEx.FormulaParam[etoken].s + stack.Pop();
+							}
+							else if (etoken == ptgPercent)
+							{
+								outString = stack.Pop() + XlsListEx.FormulaParam[etoken].s;
+							}
 							else
 							{
 								string right = stack.Pop();
-								// A unary operator has only its operand on the stack. A missing
-								// left side becomes "", so ptgUminus over A1 gives "-A1".
 								outString = (stack.Count > 0 ? stack.Pop() : "") + XlsListEx.FormulaParam[etoken].s + right;
 							}
 
@@ -3250,7 +3257,7 @@ namespace JalvoRia.Xls
 
 		static private ERRORLIST[] errorList = new ERRORLIST[7]
 		{
-			new ERRORLIST("#DIV/IO!",	0x07),
+			new ERRORLIST("#DIV/0!",	0x07),
 			new ERRORLIST("#N/A",		0x2a),
 			new ERRORLIST("#NAME?",		0x1d),
 			new ERRORLIST("#NULL!",		0x00),
