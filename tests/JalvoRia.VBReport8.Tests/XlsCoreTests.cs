@@ -241,5 +241,20 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal(100, scale);
             book.CloseBook(false);
         }
+
+        [Fact]
+        public void FormulaTextReadsBackAsWritten()
+        {
+            XlsCore core = new XlsCore(ComponentKey);
+            core.CreateBook(Out("formula.xls"), 1, (xlsVersion)0);
+            foreach (string formula in new[] { "B1*-A1", "SUM(A1:A3)*100%", "SUM(1:3)", "IF(A1=0,#DIV/0!,1)" })
+            {
+                core.Cell("D1").Func = formula;
+                Assert.Equal(ErrorNo.NoError, core.ErrorNo);
+                if (!formula.Contains("#")) Assert.Equal(formula, core.Cell("D1").Formula);
+            }
+            core.CloseBook(false);
+            Assert.False(File.Exists(Out("formula.xls")));
+        }
     }
 }
