@@ -49,18 +49,6 @@ namespace JalvoRia.Xls
         }
 
         /// <summary>
-        /// 読み込んだレコードの暗号を解除します
-        /// </summary>
-        private void Decrypt(short id, short len)
-        {
-            XlsStorage st = baseXlsStorage;
-            if (len > 0 && st.crypt.IsDecryptDone())
-            {
-                st.crypt.BiffRecDecrypt((uint)(st.Seek(0, 1) - len), (ushort)id, (ushort)len, st.buffer);
-            }
-        }
-
-        /// <summary>
         /// ワークブックのグローバル部分を読み込みます
         /// </summary>
         private void LoadGlobals()
@@ -74,7 +62,6 @@ namespace JalvoRia.Xls
             st.Seek();
             while (st.ReadRecord(ref id, ref len) == 0)
             {
-                Decrypt(id, len);
                 XlsList target;
                 switch ((ushort)id)
                 {
@@ -137,14 +124,12 @@ namespace JalvoRia.Xls
             if (st.Seek(pos) < 0) return;
             short id = -1, len = -1;
             if (st.ReadRecord(ref id, ref len) != 0 || id != 0x0809) return;
-            Decrypt(id, len);
             // A sheet that is not a worksheet (chart, macro sheet) is kept as it is.
             if (XlsBitConverter.ToUInt16(st.buffer, 2) != 0x0010)
             {
                 sd.init.Append(id, len, st.buffer);
                 while (st.ReadRecord(ref id, ref len) == 0)
                 {
-                    Decrypt(id, len);
                     sd.init.Append(id, len, st.buffer);
                     if (id == 0x0A) break;
                 }
@@ -161,7 +146,6 @@ namespace JalvoRia.Xls
             {
                 long recPos = st.Seek(0, 1);
                 if (st.ReadRecord(ref id, ref len) != 0) break;
-                Decrypt(id, len);
                 ushort rid = (ushort)id;
                 byte[] b = st.buffer;
 

@@ -58,7 +58,10 @@ namespace JalvoRia.Xls
 				fileName = bookData.fileName;
 			}
 
-			//	ファイル再オープン
+			//	ファイル再オープン (テンプレートから作ったブックは保存先をテンプレートの複写にしてから)
+			if( !bookData.overlayInfo.isOverWrite ){
+				System.IO.File.Copy(bookData.overlayInfo.templateFileName, fileName, true);
+			}
 			if( !bookData.baseXlsStorage.ReOpen(fileName) ){
 				return -3;
 			}
@@ -311,8 +314,7 @@ namespace JalvoRia.Xls
 				sheetListRecord.len         = xlBoundSheet.len;					// シート名長
 				sheetListRecord.isValidData = xlBoundSheet.isValidData;			// データ書込みフラグ
 				sheetListRecord.offsetPos   = xlBoundSheet.offsetPos;				// 書込み位置
-				sheetListRecord.sheetName   = new byte[xlBoundSheet.len];			// シート名
-				System.Array.Copy(Encoding.Unicode.GetBytes(xlBoundSheet.sheetName), sheetListRecord.sheetName, xlBoundSheet.len);
+				System.Array.Copy(Encoding.Unicode.GetBytes(xlBoundSheet.sheetName), sheetListRecord.sheetName, xlBoundSheet.len * 2);	// シート名
 				System.Array.Copy(sheetListRecord.GetBytes(), 0, record.data, posi, 76);
 				xlBoundSheet = xlBoundSheet.next;
 			}

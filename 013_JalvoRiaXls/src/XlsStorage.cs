@@ -250,9 +250,7 @@ namespace JalvoRia.Xls {
 				if (Seek(top.lbPlyPos) >= 0) {
 					DIMENSIONS dims = new DIMENSIONS();
 
-					while (ReadHeader(ref id, ref len) == 4) {
-						if (len < 0 || len > 8224) break;
-						if (ReadStream(buffer, len) != len) break;
+					while (ReadRecord(ref id, ref len) == 0) {
 						if (id == 0x0A) break;
 						if (id == 0x200) {
 							dims.SetBytes(buffer);
@@ -328,6 +326,9 @@ namespace JalvoRia.Xls {
 			int biffSize = len;
 			if (ReadStream(buffer, biffSize) != biffSize) {
 				return (-1);
+			}
+			if (crypt.IsDecryptDone()) {
+				crypt.BiffRecDecrypt((uint)(Seek(0, 1) - len), (ushort)id, (ushort)len, buffer);
 			}
 			return (0);
 		}

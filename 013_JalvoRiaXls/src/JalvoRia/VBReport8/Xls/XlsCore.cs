@@ -3699,6 +3699,7 @@ namespace JalvoRia.VBReport8.Xls
 			// restored separately.
 			sourceXls.RestoreBookData(ref xlsBookInfo.xlsBookData);
 			xlsBookInfo.xlsBookData.nameInfo.Attach(xlsBookInfo.xlsBookData.name, xlsBookInfo.xlsBookData.nameXTI);
+			xlsBookInfo.xlsSheetData = xlsBookInfo.xlsBookData.SelectSheet(xlsBookInfo.xlsBookData.currentSheetNo);
 			// The return value is the end offset of the stream, which is where SaveReport will
 			// append next.
 			return serializeStream.Seek(0, SeekOrigin.End);
