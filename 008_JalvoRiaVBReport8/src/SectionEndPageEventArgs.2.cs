@@ -5,7 +5,7 @@ namespace JalvoRia.VBReport8
     /// <summary>
     /// SectionEndPage イベントのデータを格納します。
     /// </summary>
-    public class SectionEndPageEventArgs : System.EventArgs 
+    public partial class SectionEndPageEventArgs : System.EventArgs 
     {
     }
 

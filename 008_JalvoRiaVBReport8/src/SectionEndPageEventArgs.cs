@@ -5,7 +5,7 @@ namespace JalvoRia.VBReport8
 	/// <summary>
 	/// SectionEndPageイベントの引数
 	/// </summary>
-	public class SectionEndPageEventArgs : EventArgs
+	public partial class SectionEndPageEventArgs : EventArgs
 	{
 		/// <summary>
 		/// ページ番号

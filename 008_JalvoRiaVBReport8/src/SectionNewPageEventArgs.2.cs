@@ -5,7 +5,7 @@ namespace JalvoRia.VBReport8
     /// <summary>
     /// SectionNewPage イベントのデータを格納します。
     /// </summary>
-    public class SectionNewPageEventArgs : System.EventArgs 
+    public partial class SectionNewPageEventArgs : System.EventArgs 
     {
     }
 

@@ -5,7 +5,7 @@ namespace JalvoRia.VBReport8
 	/// <summary>
 	/// SectionNewPageイベントの引数
 	/// </summary>
-	public class SectionNewPageEventArgs : EventArgs
+	public partial class SectionNewPageEventArgs : EventArgs
 	{
 		/// <summary>
 		/// ページ番号
