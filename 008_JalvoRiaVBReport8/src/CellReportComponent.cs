@@ -43,6 +43,8 @@ namespace JalvoRia.VBReport8
 		/// <summary>作成したページのテンプレートのシート番号と名前</summary>
 		private List<KeyValuePair<int, string>> pages = new List<KeyValuePair<int, string>>();
 		private bool isPageStart;
+		/// <summary>新しいブックで Page.Start に渡したページの名前</summary>
+		private string startName;
 		private int totalPage;
 
 		private int repeatRows;
@@ -530,7 +532,8 @@ namespace JalvoRia.VBReport8
 				this.SetError(ErrorNo.SheetNotFound);
 				return;
 			}
-			this.NewPage(Math.Max(templateNo, 0), templateNo < 0 ? sheetName : null);
+			this.startName = templateNo < 0 ? sheetName : null;
+			this.NewPage(Math.Max(templateNo, 0), this.startName);
 		}
 
 		private void NewPage(int templateNo, string name)
@@ -563,7 +566,7 @@ namespace JalvoRia.VBReport8
 			if (this.repeatRows <= 0 || (this.repeatCount >= 0 && this.repeatIndex + 1 >= this.repeatCount))
 			{
 				this.PageEnd();
-				this.NewPage(templateNo, null);
+				this.NewPage(templateNo, this.startName);
 				return;
 			}
 			this.FlushRepeat();
@@ -840,7 +843,7 @@ namespace JalvoRia.VBReport8
 		private void NewSectionPage()
 		{
 			this.PageEnd();
-			this.NewPage(this.pages[this.pages.Count - 1].Key, null);
+			this.NewPage(this.pages[this.pages.Count - 1].Key, this.startName);
 			this.isSectionPageFull = false;
 			this.sectionPageNo++;
 			this.detailCount = 0;

@@ -1,0 +1,204 @@
+using System;
+using System.Drawing;
+using System.Drawing.Printing;
+using JalvoRia.VBReport8;
+
+// The caller's part for the report API (CellReport): each command fills a template .xls (sheets
+// Invoice, Label and List, as in tests/JalvoRia.VBReport8.Tests/Templates/report.xls) and saves the report.
+//   template <template.xls> <out.xls>              two invoices: **names, values, formulas, attributes
+//   create <out.xls>                               a new book with two pages
+//   drawing <template.xls> <image> <out.xls>       page setup, an image, a line, a shape and a text box
+//   section <template.xls> <out.xls> <rows> [max]  a list with header, details (max per page) and footer
+//   repeat <template.xls> <out.xls> <labels>       labels stacked three to a sheet
+//   errors <template.xls>                          a missing template, a missing sheet, a bad cell
+static class Program
+{
+    static CellReport report = new CellReport();
+
+    static int Main(string[] a)
+    {
+        switch (a.Length > 0 ? a[0] : "")
+        {
+            case "template": Template(a[1]); break;
+            case "create": Create(); break;
+            case "drawing": Drawing(a[1], a[2]); break;
+            case "section": Section(a[1], int.Parse(a[3]), a.Length > 4 ? int.Parse(a[4]) : 10); break;
+            case "repeat": Repeat(a[1], int.Parse(a[3])); break;
+            case "errors": Errors(a[1]); return 0;
+            default:
+                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors ... (see Program.cs)");
+                return 2;
+        }
+        report.Report.End();
+        Check("Report.End");
+        report.Report.SaveAs(a[a[0] == "create" ? 1 : a[0] == "drawing" ? 3 : 2], ExcelVersion.Ver2003);
+        Check("Report.SaveAs");
+        Console.WriteLine("pages: " + report.Page.TotalCount);
+        return report.ErrorNo == ErrorNo.OK ? 0 : 1;
+    }
+
+    static void Check(string step)
+    {
+        Console.WriteLine("{0}: {1} ({2}) {3}", step, report.ErrorNo, (int)report.ErrorNo, report.ErrorMessage);
+    }
+
+    static void Open(string template)
+    {
+        report.FileName = template;
+        report.Report.Start("example");
+        report.Report.File();
+        Check("Report.File");
+    }
+
+    static void Template(string template)
+    {
+        Open(template);
+        string[] customers = { "山田商店", "Smith & Co." };
+        report.Page.Start("Invoice", "1");
+        Check("Page.Start");
+        for (int i = 0; i < customers.Length; i++)
+        {
+            if (i > 0) { report.Page.Next(); }
+            report.Page.Name = customers[i];
+            report.Cell("**customer").Value = customers[i];
+            report.Cell("**date").Value = new DateTime(2024, 4, 1 + i);
+            report.Cell("**date").Attr.Format = "yyyy/mm/dd";
+            for (int row = 0; row < 3; row++)
+            {
+                report.Cell("A7", 0, row).Value = "品目" + (row + 1);
+                report.Cell("B7", 0, row).Value = row + 1 + i;
+                report.Cell("C7", 0, row).Value = 100.5 * (row + 1);
+                report.Cell("D7", 0, row).Func("B" + (7 + row) + "*C" + (7 + row), null);
+            }
+            report.Cell("D10").Func("SUM(D7:D9)", null);
+            report.Cell("D7:D10").Attr.Format = "#,##0.00";
+            report.Cell("A1").Attr.FontColor2 = xlColor.xlColorIndexAutomatic + 10;
+            report.Cell("A1").Attr.FontPoint = 20;
+            report.Cell("D10").Attr.Box(BoxType.Ltc, BorderStyle.Double, xlColor.xlColorIndexAutomatic + 12);
+            Check("page " + (i + 1));
+        }
+        report.Page.End();
+    }
+
+    static void Create()
+    {
+        report.Report.Start("new");
+        report.Report.Create(ExcelVersion.Ver2003);
+        Check("Report.Create");
+        report.Page.Start("売上", "1");
+        report.Cell("A1").Value = "月";
+        report.Cell("B1").Value = "売上";
+        for (int m = 1; m <= 3; m++)
+        {
+            report.Pos(0, m).Value = m + "月";
+            report.Pos(1, m).Value = m * 1000;
+        }
+        report.Cell("B5").Func("SUM(B2:B4)", null);
+        report.Cell("A1:B1").Attr.FontStyle = FontStyle.Bold;
+        report.Cell("A1").ColWidth = 12;
+        report.Page.Next();
+        report.Page.Name = "Notes";
+        report.Cell("A1").Value = "2 ページ目";
+        Check("pages");
+        report.Page.End();
+    }
+
+    static void Drawing(string template, string image)
+    {
+        Open(template);
+        report.Page.Start("Invoice", "1");
+        report.Page.Attr.Size(PageOrientation.Landscape, 90, PaperKind.A4);
+        report.Page.Attr.Margin(15, 15, 20, 20, 8, 8);
+        report.Page.Attr.Header("", "&A", "");
+        report.Page.Attr.Footer("", "&P / &N", "作成: 例");
+        report.Page.Attr.Center = PageCenter.Horz;
+        Check("Page.Attr");
+        report.Cell("**customer").Value = "図形のテスト";
+        report.ScaleMode = ScaleMode.Millimeter;
+        report.Cell("A12").Drawing.AddImage(image, 30, 20);
+        Check("AddImage");
+        Drawing drawing = report.Cell("C12").Drawing;
+        drawing.LineColor2 = xlColor.xlColorIndexAutomatic + 10;
+        drawing.LineWeight = 2;
+        drawing.ArrowTypeE = ArrowType.Triangle;
+        drawing.AddLine(ShapeType.Line, 40, 20);
+        Check("AddLine");
+        drawing.Init();
+        drawing.FillColor2 = xlColor.xlColorIndexAutomatic + 13;
+        report.Cell("A20").Drawing.AddShape(ShapeType.Ellipse, 30, 15);
+        Check("AddShape");
+        drawing.Init();
+        drawing.FontName = "IPAGothic";
+        drawing.FontPoint = 14;
+        drawing.TextAnchor = TextAnchor.MiddleAndCenter;
+        report.Cell("C20").Drawing.AddTextBox(ShapeType.TextBox, "テキストボックス", 50, 15);
+        Check("AddTextBox");
+        report.Page.End();
+    }
+
+    static void Section(string template, int rows, int max)
+    {
+        Open(template);
+        report.SectionNewPage += (s, e) =>
+        {
+            Console.WriteLine("SectionNewPage: {0} page {1}", e.SheetName, e.PageNo);
+            e.Header.Cell("B2").Value = e.PageNo;
+        };
+        double subtotal = 0;
+        report.SectionEndPage += (s, e) =>
+        {
+            Console.WriteLine("SectionEndPage: {0} page {1}", e.SheetName, e.PageNo);
+            e.Footer.Cell("C5").Value = subtotal;
+            subtotal = 0;
+        };
+        report.Section.Start("List", true);
+        report.Section.MaxDetailCount = max;
+        report.Section.Header("A1:C3");
+        report.Section.Footer("A5:C5");
+        report.Cell("B2").Value = 1;
+        for (int i = 1; i <= rows; i++)
+        {
+            SectionDetail detail = report.Section.Detail("A4:C4");
+            detail.Start();
+            detail.Cell("A4").Value = i;
+            detail.Cell("B4").Value = "品目 " + i;
+            detail.Cell("C4").Value = i * 10.0;
+            subtotal += i * 10.0;
+            detail.Next();
+        }
+        report.Section.End();
+        Check("Section.End");
+    }
+
+    static void Repeat(string template, int labels)
+    {
+        Open(template);
+        report.Page.Start("Label", "1");
+        foreach (CellPosition position in report.Page.VarNames)
+        {
+            Console.WriteLine("VarName {0} at column {1} row {2}", position.VarName, position.sx, position.sy);
+        }
+        report.Page.Repeat(4, 3);
+        for (int i = 1; i <= labels; i++)
+        {
+            if (i > 1) { report.Page.Next(false); }
+            report.Cell("**name").Value = "宛名 " + i;
+            report.Cell("**address").Value = "東京都千代田区 " + i;
+            report.Cell("**zip").Value = string.Format("100-{0:D4}", i);
+        }
+        Check("labels");
+        report.Page.End();
+    }
+
+    static void Errors(string template)
+    {
+        Open(template + ".missing");
+        Open(template);
+        report.Page.Start("NoSuchSheet", "1");
+        Check("Page.Start(NoSuchSheet)");
+        report.Page.Start("Invoice", "1");
+        report.Cell("ZZZ0").Value = 1;
+        Check("Cell(ZZZ0)");
+        report.Report.End();
+    }
+}
