@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 
 namespace JalvoRia.Xls
 {
@@ -26,14 +27,29 @@ namespace JalvoRia.Xls
         internal FDGG fdgg = new FDGG();
         internal FIDCL fidcl = new FIDCL();
 
+        internal const int RECORD_SIZE = 24;
+
         internal override byte[] GetBytes()
         {
-            throw new NotImplementedException();
+            MemoryStream ms = new MemoryStream(RECORD_SIZE);
+            BinaryWriter w = new BinaryWriter(ms);
+            w.Write(fdgg.spidMax); w.Write(fdgg.cidcl); w.Write(fdgg.cspSaved); w.Write(fdgg.cdgSaved);
+            w.Write(fidcl.dgid); w.Write(fidcl.cspidCur);
+            return ms.ToArray();
         }
 
         internal override bool SetBytes(byte[] bytes, int index)
         {
-            throw new NotImplementedException();
+            base.SetBytes(bytes, index);
+            if (bytes == null || index < 0 || bytes.Length - index < RECORD_SIZE)
+                return false;
+            fdgg.spidMax = XlsBitConverter.ToUInt32(bytes, index);
+            fdgg.cidcl = XlsBitConverter.ToUInt32(bytes, index + 4);
+            fdgg.cspSaved = XlsBitConverter.ToUInt32(bytes, index + 8);
+            fdgg.cdgSaved = XlsBitConverter.ToUInt32(bytes, index + 12);
+            fidcl.dgid = XlsBitConverter.ToUInt32(bytes, index + 16);
+            fidcl.cspidCur = XlsBitConverter.ToUInt32(bytes, index + 20);
+            return true;
         }
     }
 
@@ -45,28 +61,38 @@ namespace JalvoRia.Xls
         internal uint csp;
         internal uint spidCur;
 
+        internal const int RECORD_SIZE = 8;
+
         public FDG()
         {
         }
 
         public FDG(byte[] bytes, int index)
         {
-            throw new NotImplementedException();
+            SetBytes(bytes, index);
         }
 
         internal override byte[] GetBytes()
         {
-            throw new NotImplementedException();
+            byte[] bytes = new byte[RECORD_SIZE];
+            Array.Copy(BitConverter.GetBytes(csp), 0, bytes, 0, 4);
+            Array.Copy(BitConverter.GetBytes(spidCur), 0, bytes, 4, 4);
+            return bytes;
         }
 
         internal override bool SetBytes(byte[] bytes, int index)
         {
-            throw new NotImplementedException();
+            base.SetBytes(bytes, index);
+            if (bytes == null || index < 0 || bytes.Length - index < RECORD_SIZE)
+                return false;
+            csp = XlsBitConverter.ToUInt32(bytes, index);
+            spidCur = XlsBitConverter.ToUInt32(bytes, index + 4);
+            return true;
         }
 
         internal void Update()
         {
-            throw new NotImplementedException();
+            WriteBack();
         }
     }
 
@@ -78,19 +104,29 @@ namespace JalvoRia.Xls
         internal uint spid;
         internal uint grfPersistent;
 
+        internal const int RECORD_SIZE = 8;
+
         internal override byte[] GetBytes()
         {
-            throw new NotImplementedException();
+            byte[] bytes = new byte[RECORD_SIZE];
+            Array.Copy(BitConverter.GetBytes(spid), 0, bytes, 0, 4);
+            Array.Copy(BitConverter.GetBytes(grfPersistent), 0, bytes, 4, 4);
+            return bytes;
         }
 
         internal override bool SetBytes(byte[] bytes, int index)
         {
-            throw new NotImplementedException();
+            base.SetBytes(bytes, index);
+            if (bytes == null || index < 0 || bytes.Length - index < RECORD_SIZE)
+                return false;
+            spid = XlsBitConverter.ToUInt32(bytes, index);
+            grfPersistent = XlsBitConverter.ToUInt32(bytes, index + 4);
+            return true;
         }
 
         internal void Update()
         {
-            throw new NotImplementedException();
+            WriteBack();
         }
     }
 
@@ -106,7 +142,12 @@ namespace JalvoRia.Xls
 
         internal override byte[] GetBytes()
         {
-            throw new NotImplementedException();
+            byte[] bytes = new byte[16];
+            Array.Copy(BitConverter.GetBytes(xLeft), 0, bytes, 0, 4);
+            Array.Copy(BitConverter.GetBytes(yTop), 0, bytes, 4, 4);
+            Array.Copy(BitConverter.GetBytes(xRight), 0, bytes, 8, 4);
+            Array.Copy(BitConverter.GetBytes(yBottom), 0, bytes, 12, 4);
+            return bytes;
         }
     }
 }

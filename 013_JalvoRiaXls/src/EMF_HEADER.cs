@@ -1,5 +1,6 @@
 using System;
 using System.Drawing;
+using System.IO;
 
 namespace JalvoRia.Xls
 {
@@ -19,9 +20,20 @@ namespace JalvoRia.Xls
         /// <summary>圧縮データ</summary>
         internal byte[] pvBits;
 
+        internal const int RECORD_SIZE = 34;
+
+        /// <summary>
+        /// 34 バイトのヘッダー (rcBounds は left, top, right, bottom) を返します。pvBits は含みません
+        /// </summary>
         internal byte[] GetBytes()
         {
-            throw new NotImplementedException();
+            MemoryStream ms = new MemoryStream(RECORD_SIZE);
+            BinaryWriter w = new BinaryWriter(ms);
+            w.Write(cb);
+            w.Write(rcBounds.Left); w.Write(rcBounds.Top); w.Write(rcBounds.Right); w.Write(rcBounds.Bottom);
+            w.Write(ptSize.X); w.Write(ptSize.Y);
+            w.Write(cbSave); w.Write(fCompression); w.Write(fFilter);
+            return ms.ToArray();
         }
     }
 }

@@ -8,6 +8,7 @@ namespace JalvoRia.Xls
         msoblipEMF = 0x02,
         msoblipJPEG = 0x05,
         msoblipPNG = 0x06,
+        msoblipDIB = 0x07,
     }
 
     /// <summary>
@@ -18,13 +19,18 @@ namespace JalvoRia.Xls
         msobiEMF = 0x03D4,
         msobiJPEG = 0x046A,
         msobiPNG = 0x06E0,
+        msobiDIB = 0x07A8,
     }
 
     /// <summary>
     /// FBSE.btWin32 の画像形式
     /// </summary>
+    /// <remarks>
+    /// PICT_WMF is the metafile blip as XlsListImageEx writes it for .wmf and .emf files alike
+    /// (msoblipEMF, zlib data behind the OfficeArtMetafileHeader), which GetImageBinary unpacks.
+    /// </remarks>
     internal enum ePICTUREFILETYPE : byte
     {
-        PICT_WMF = 0x03,
+        PICT_WMF = MSOBLIPTYPE.msoblipEMF,
     }
 }

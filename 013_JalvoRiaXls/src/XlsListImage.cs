@@ -35,6 +35,11 @@ namespace JalvoRia.Xls
         internal byte[] blockBuffer;
         /// <summary>BLIP ストアの各 BSE レコード (ヘッダーから)</summary>
         internal List<byte[]> blip = new List<byte[]>();
+        /// <summary>blockBuffer が現在のノードと一致しているか (書き込みで false)</summary>
+        private bool isBlockValid;
+
+        private const ushort FBT_BSTORECONTAINER = 0xF001;
+        private const ushort FBT_BSE = 0xF007;
 
         /// <summary>
         /// レコードを書き込みます
@@ -46,7 +51,7 @@ namespace JalvoRia.Xls
         /// <param name="isInsert">true: 現在位置の前に挿入します</param>
         internal void DrawFmtWrite(ushort fbt, ushort verInst, uint cbLength, byte[] bytes, bool isInsert)
         {
-            throw new NotImplementedException();
+            DrawRecordWrite(fbt, verInst, cbLength, bytes, 0, isInsert);
         }
 
         /// <summary>
@@ -58,7 +63,7 @@ namespace JalvoRia.Xls
         /// <param name="isInsert">true: 現在位置の前に挿入します</param>
         internal void DrawFmtWrite(MSOFBH msofbh, byte[] buffer, int index, bool isInsert)
         {
-            throw new NotImplementedException();
+            DrawRecordWrite((ushort)msofbh.fbt, (ushort)((msofbh.ver & 0x000F) | (msofbh.inst << 4)), msofbh.cbLength, buffer, index, isInsert);
         }
 
         /// <summary>
@@ -66,7 +71,10 @@ namespace JalvoRia.Xls
         /// </summary>
         internal void DrawShapeFmtWrite(ushort pid, bool fBid, bool fComplex, uint op)
         {
-            throw new NotImplementedException();
+            byte[] bytes = new byte[6];
+            Array.Copy(BitConverter.GetBytes((ushort)(pid | (fBid ? 0x4000 : 0) | (fComplex ? 0x8000 : 0))), 0, bytes, 0, 2);
+            Array.Copy(BitConverter.GetBytes(op), 0, bytes, 2, 4);
+            AddNode((short)pid, bytes, appendNode);
         }
 
         /// <summary>
@@ -74,7 +82,10 @@ namespace JalvoRia.Xls
         /// </summary>
         internal void DrawBlockWrite(uint length, byte[] bytes)
         {
-            throw new NotImplementedException();
+            byte[] block = new byte[length];
+            if (bytes != null)
+                Array.Copy(bytes, block, Math.Min(bytes.Length, block.Length));
+            AddNode(0, block, appendNode);
         }
 
         /// <summary>
@@ -82,7 +93,17 @@ namespace JalvoRia.Xls
         /// </summary>
         internal byte[] GetBlockData()
         {
-            throw new NotImplementedException();
+            if (blockBuffer != null && isBlockValid)
+                return blockBuffer;
+            blockBuffer = new byte[blockSize];
+            int pos = 0;
+            for (XlsListNode node = firstNode; node != null; node = node.nextNode)
+            {
+                Array.Copy(node.data, 0, blockBuffer, pos, node.data.Length);
+                pos += node.data.Length;
+            }
+            isBlockValid = true;
+            return blockBuffer;
         }
 
         /// <summary>
@@ -90,12 +111,83 @@ namespace JalvoRia.Xls
         /// </summary>
         internal int GetDataLength()
         {
-            throw new NotImplementedException();
+            return blockSize;
+        }
+
+        /// <summary>
+        /// ヘッダー (8 バイト) とアトムの本体をひとつのノードとして書き込みます
+        /// </summary>
+        /// <remarks>
+        /// A BSE goes to the end of the BLIP store (after its container and the BSEs already in
+        /// it) when one exists, else to the end; isInsert puts the record before the node just read.
+        /// </remarks>
+        private void DrawRecordWrite(ushort fbt, ushort verInst, uint cbLength, byte[] body, int bodyIndex, bool isInsert)
+        {
+            bool isContainer = (verInst & 0x000F) == 0x000F;
+            byte[] bytes = new byte[8 + (isContainer ? 0 : cbLength)];
+            Array.Copy(BitConverter.GetBytes(verInst), 0, bytes, 0, 2);
+            Array.Copy(BitConverter.GetBytes(fbt), 0, bytes, 2, 2);
+            Array.Copy(BitConverter.GetBytes(cbLength), 0, bytes, 4, 4);
+            if (!isContainer && body != null && bodyIndex < body.Length)
+                Array.Copy(body, bodyIndex, bytes, 8, Math.Min(cbLength, body.Length - bodyIndex));
+
+            XlsListNode prev = appendNode;
+            if (isInsert)
+            {
+                prev = PreviousNode(nowNode);
+            }
+            else if (fbt == FBT_BSE)
+            {
+                for (XlsListNode node = firstNode; node != null; node = node.nextNode)
+                {
+                    if ((ushort)node.id == FBT_BSTORECONTAINER)
+                    {
+                        prev = node;
+                        while (prev.nextNode != null && (ushort)prev.nextNode.id == FBT_BSE)
+                            prev = prev.nextNode;
+                        break;
+                    }
+                }
+            }
+            AddNode((short)fbt, bytes, prev);
+            if (fbt == FBT_BSE)
+                blip.Add(bytes);
+        }
+
+        /// <summary>
+        /// target の直前のノード (先頭なら null) を返します
+        /// </summary>
+        private XlsListNode PreviousNode(XlsListNode target)
+        {
+            XlsListNode prev = null;
+            for (XlsListNode node = firstNode; node != null && node != target; node = node.nextNode)
+                prev = node;
+            return prev;
+        }
+
+        /// <summary>
+        /// prev の後 (null なら先頭) にノードを加えます。len は short に収まる範囲で持ちます
+        /// </summary>
+        private void AddNode(short id, byte[] bytes, XlsListNode prev)
+        {
+            XlsListNode node = new XlsListNode();
+            node.id = id;
+            node.len = (short)Math.Min(bytes.Length, short.MaxValue);
+            node.data = bytes;
+            if (firstNode == null)
+                nextNode = node;
+            AddRecord(prev, node);
+            blockSize += bytes.Length;
+            isBlockValid = false;
         }
 
         internal override void Clear()
         {
-            throw new NotImplementedException();
+            base.Clear();
+            blockSize = 0;
+            blockBuffer = null;
+            isBlockValid = false;
+            blip.Clear();
         }
     }
 }

@@ -475,6 +475,16 @@ namespace JalvoRia.Xls
                 return;
             }
 
+            // A BMP file is stored as a DIB blip, whose data leaves out the 14-byte file header.
+            bool isDib = prop.wmfMode != 1 && image.img.Length > 14 && image.img[0] == 0x42 && image.img[1] == 0x4D;
+            if (isDib)
+            {
+                byte[] dib = new byte[image.img.Length - 14];
+                Array.Copy(image.img, 14, dib, 0, dib.Length);
+                image.img = dib;
+                imageDataFileSize = dib.Length;
+            }
+
             //WMFの場合はmetを付加しているので、その分長さを削る
             //これをやっておかないと、zlibが使われているとデータが欠損する
             int imgLength = imageDataFileSize + 36 + 17 + 8;
@@ -506,7 +516,7 @@ namespace JalvoRia.Xls
 
                     if (msofbh.fbt == 0xf00bU) /* OPTの直前 */
                     {
-                        DrawFmtWrite((UInt16)0xF001, (UInt16)((Int16)1 << 4 | (Int16)0x0f), 0, null, true); /* BSTORECONTAINER */
+                        DrawFmtWrite((UInt16)0xF001, (UInt16)((Int16)0 << 4 | (Int16)0x0f), 0, null, true); /* BSTORECONTAINER */
                         break;
                     }
                 }
@@ -528,6 +538,8 @@ namespace JalvoRia.Xls
                         break;
                     case 0xf001: /* BSTORECONTAINER */
                         {
+                            // The instance counts the BSE records in the store.
+                            msofbh.inst++;
                             msofbh.cbLength += (UInt32)(imgLength + 8); /* 画像サイズ分+8（fbtとcbLength相当分）を付け加える */
                             msofbh.Update(); /* 値を格納する */
                         }
@@ -589,8 +601,8 @@ namespace JalvoRia.Xls
             }
             else
             {
-                // PNG is recognised by its signature bytes; any other content is labelled JPEG
-                // without further checking.
+                // PNG is recognised by its signature bytes and a BMP file became a DIB above;
+                // other content is labelled JPEG.
                 if (image.img[0] == 0x89 &&
                     image.img[1] == 0x50 &&
                     image.img[2] == 0x4E &&
@@ -599,6 +611,12 @@ namespace JalvoRia.Xls
                     msoblip = MSOBLIPTYPE.msoblipPNG;
                     msobi = MSOBI.msobiPNG;
                     fbt = 0xF01E;
+                }
+                else if (isDib)
+                {
+                    msoblip = MSOBLIPTYPE.msoblipDIB;
+                    msobi = MSOBI.msobiDIB;
+                    fbt = 0xF01F;
                 }
 
                 /* BSEの処理 */
