@@ -74,7 +74,20 @@ namespace JalvoRia.Xls
             byte[] bytes = new byte[6];
             Array.Copy(BitConverter.GetBytes((ushort)(pid | (fBid ? 0x4000 : 0) | (fComplex ? 0x8000 : 0))), 0, bytes, 0, 2);
             Array.Copy(BitConverter.GetBytes(op), 0, bytes, 2, 4);
-            AddNode((short)pid, bytes, appendNode);
+            // The property table is kept in pid order, and a pid written again replaces its
+            // earlier value (GetShapeData reads the table up to the first pid out of order).
+            XlsListNode prev = null;
+            for (XlsListNode node = firstNode; node != null && node.id > 0 && node.id <= pid; node = node.nextNode)
+            {
+                if (node.id == pid)
+                {
+                    node.data = bytes;
+                    isBlockValid = false;
+                    return;
+                }
+                prev = node;
+            }
+            AddNode((short)pid, bytes, prev);
         }
 
         /// <summary>
