@@ -969,8 +969,8 @@ namespace JalvoRia.Xls
                 }
             }
             // The last drawing record is removed here and appended again at the end, so that the
-            // new shape records come before it.
-            if (rt == 0x00ec || isBTRecord)
+            // new shape records come before it; a record that opens the drawing container stays first.
+            if ((rt == 0x00ec || isBTRecord) && !(rd >= 4 && (XlsBitConverter.ToUInt32(rb, 0) & 0xFFFF000F) == 0xF002000F))
             {
                 temp = new byte[rd];
                 Array.Copy(rb, temp, rd);
