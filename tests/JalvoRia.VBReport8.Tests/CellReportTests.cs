@@ -6,6 +6,7 @@ using System.IO;
 using System.Linq;
 using JalvoRia.VBReport8;
 using JalvoRia.VBReport8.Xls;
+using JalvoRia.Xls;
 using Xunit;
 
 namespace JalvoRia.VBReport8.Tests
@@ -139,10 +140,19 @@ namespace JalvoRia.VBReport8.Tests
             book.GetMargin(ref margin, ref header, ref footer);
             string headerText = null, footerText = null;
             book.GetHeaderFooter(ref headerText, ref footerText);
-            int count = 0, pos = 0;
-            book.GetShapeCount(ref count, ref pos);
-            Assert.Equal(new object[] { (int)PaperKind.A4, 90, 0, new Rectangle(15, 20, 15, 20), "&C&A", 4 },
-                new object[] { paperSize, scale, orientation, margin, headerText, count });
+            Assert.Equal(new object[] { (int)PaperKind.A4, 90, 0, new Rectangle(15, 20, 15, 20), "&C&A" },
+                new object[] { paperSize, scale, orientation, margin, headerText });
+            List<string> shapes = new List<string>();
+            for (int i = 0; i < 4; i++)
+            {
+                int type = 0;
+                SHAPEDATA shape = new SHAPEDATA();
+                SHAPEPOSITION position = new SHAPEPOSITION();
+                TEXTBOXINFO text = new TEXTBOXINFO();
+                book.GetShapeInfo(ref type, ref shape, ref position, ref text, i == 0);
+                shapes.Add(string.Format("{0} {1} {2:X6} {3},{4} {5}", shape.figureNo >> 4, shape.blipNo, shape.lineColor, position.sx, position.sy, text.textData == null ? "" : text.textData.s));
+            }
+            Assert.Equal(new[] { "75 1 000000 0,11 ", "20 0 0000FF 1,11 ", "3 0 0000FF 0,19 ", "202 0 0000FF 2,19 テキスト" }, shapes);
             book.CloseBook(false);
         }
 
