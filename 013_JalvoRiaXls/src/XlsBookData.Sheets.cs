@@ -199,6 +199,27 @@ namespace JalvoRia.Xls
             copy.SetSheetName(sheetName);
             copy.sheetState = 0;
             InsertSheet(position, copy);
+            // The source sheet's own names (print area, print titles) go with the copy, their
+            // references to the source pointing to the copy, as a sheet copied in Excel keeps them.
+            int sourceNo = sheetNo < position ? sheetNo : sheetNo + 1;
+            for (XlsListNode node = name.firstNode, last = name.appendNode; node != null; node = node == last ? null : node.nextNode)
+            {
+                if (XlsBitConverter.ToUInt16(node.data, 8) != sourceNo + 1) continue;
+                byte[] data = (byte[])node.data.Clone();
+                Array.Copy(BitConverter.GetBytes((ushort)(position + 1)), 0, data, 8, 2);
+                int p = 15 + ((data[14] & 0x01) != 0 ? data[3] * 2 : data[3]);
+                for (int end = p + XlsBitConverter.ToUInt16(data, 4); p < end; p += data[p] == 0x10 ? 1 : data[p] == 0x29 ? 3 : (data[p] & 0x01) == 0 ? 7 : 11)
+                {
+                    if (data[p] == 0x10 || data[p] == 0x29) continue;
+                    if (data[p] < 0x3A || data[p] > 0x3D) break;
+                    if (nameInfo.IndexToSheetNo(XlsBitConverter.ToUInt16(data, p + 1)) == sourceNo)
+                    {
+                        Array.Copy(BitConverter.GetBytes((ushort)RefTableAccess(position)), 0, data, p + 1, 2);
+                    }
+                }
+                name.Append(node.id, node.len, data);
+            }
+            nameInfo.Attach(name, nameXTI);
             return 0;
         }
 

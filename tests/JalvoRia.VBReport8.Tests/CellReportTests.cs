@@ -94,6 +94,34 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
+        public void PagesKeepTheTemplatesPrintAreaAndTitles()
+        {
+            string template = Path.Combine(dir, "print-template.xls");
+            XlsCore core = new XlsCore(800912677);
+            Assert.Equal(0, core.CreateBook(template, 1, (xlsVersion)0));
+            core.Cell("A10").Str = "outside";
+            core.PrintArea(0, 0, 3, 5);
+            core.PrintTitle(0, 0, -1, -1);
+            core.CloseBook(true);
+            report.FileName = template;
+            report.Report.Start("print");
+            report.Report.File();
+            report.Page.Start("Sheet1", "1");
+            report.Page.Next();
+            report.Page.End();
+            XlsCore book = Read(Save("print.xls"));
+
+            Assert.Equal(2, book.SheetCount);
+            for (int i = 0; i < 2; i++)
+            {
+                book.SheetNo = i;
+                Assert.Equal(new[] { new Rectangle(0, 0, 3, 5) }, book.GetPrintArea());
+                Assert.Equal(new[] { "Print_Area", "Print_Titles" }, book.RangeNames());
+            }
+            book.CloseBook(false);
+        }
+
+        [Fact]
         public void NewBookGetsThePagesNamedAtStart()
         {
             report.Report.Start("new");
