@@ -683,6 +683,7 @@ namespace JalvoRia.Xls
             int tempSize;
             IntPtr unmanagedDevMode = IntPtr.Zero;
             IntPtr dm = IntPtr.Zero;
+            bool noDevMode = false;
             DEVMODE devMode = new DEVMODE();
 
             PrintDocument prtDoc = new PrintDocument();
@@ -699,8 +700,10 @@ namespace JalvoRia.Xls
                 dm = GlobalLock(unmanagedDevMode);
                 devMode = (DEVMODE)Marshal.PtrToStructure(dm, typeof(DEVMODE));
             }
-            catch
+            catch (Exception e)
             {
+                // Mono implements no GetHdevmode: the platform has no printer DEVMODE at all.
+                noDevMode = e is NotImplementedException;
                 if (unmanagedDevMode != IntPtr.Zero)
                 {
                     GlobalUnlock(unmanagedDevMode);
@@ -802,23 +805,24 @@ namespace JalvoRia.Xls
             }
             else
             {
-                // Without a printer DEVMODE (as under Mono, where GetHdevmode is not
-                // implemented), the printerEnv is patched in place; a book without one starts
-                // from a blank 220-byte DEVMODE. The name field ends at 104 + 64.
-                if (printerEnv == null)
+                // Without a printer DEVMODE, an existing printerEnv of at least 168 bytes is
+                // patched in place. The name field ends at 104 + 64. Where the platform has none
+                // (Mono), a book without one starts from a blank 220-byte DEVMODE.
+                if (printerEnv == null && noDevMode)
                 {
                     printerEnv = new byte[2 + 220];
                     printerEnv[70] = 220;
                 }
-                if(printerEnv.Length < 104+64)
+                if(printerEnv == null || printerEnv.Length < 104+64)
                 {
                     return -34;
                 }
 
-                // A named paper takes the printer's number for that name.
-                paperSize = string.IsNullOrEmpty(paperName) ? -1 : GetPaperNumber(paperName, prtDoc.PrinterSettings.PrinterName);
-                if (paperSize == -1)
-                    paperSize = 32767;
+                paperSize = 32767;
+                // Where the platform has no DEVMODE, a named paper takes the number for that name.
+                int namedPaper = noDevMode && !string.IsNullOrEmpty(paperName) ? GetPaperNumber(paperName, prtDoc.PrinterSettings.PrinterName) : -1;
+                if (namedPaper != -1)
+                    paperSize = namedPaper;
 
                 // This always yields 0, so all earlier dmFields bits are replaced by the four size
                 // bits plus the optional form-name bit.

@@ -215,25 +215,60 @@ namespace JalvoRia.Xls {
 			}
 		}
 		private int GetPaperNumber(string paperName, string printerName) {
-			// The printer's papers are matched on the first paperName.Length characters,
-			// case-sensitive, so the first name starting with paperName wins. A printer without
-			// that paper falls back to the standard paper of that name (PaperKind, whose numbers
-			// are the DEVMODE paper numbers). Returns -1 when neither matches.
-			PrinterSettings settings = new PrinterSettings();
-			if (!string.IsNullOrEmpty(printerName))
-				settings.PrinterName = printerName;
+			int paperKind = -1;
+			int capabilityCount;
+			// The first call passes a null buffer to get the paper count; each paper name takes a
+			// 64-byte slot.
 			try {
-				foreach (PaperSize paper in settings.PaperSizes) {
-					if (String.Compare(paper.PaperName, 0, paperName, 0, paperName.Length, false) == 0)
-						return paper.RawKind;
+				capabilityCount = DeviceCapabilities(printerName, "", DC_PAPERNAMES, IntPtr.Zero, IntPtr.Zero);
+			}
+			catch (Exception e) when (e is EntryPointNotFoundException || e is DllNotFoundException) {
+				capabilityCount = 0;
+			}
+			if (capabilityCount > 0) {
+				IntPtr buf = Marshal.AllocHGlobal(capabilityCount * 64);
+				DeviceCapabilities(printerName, "", DC_PAPERNAMES, buf, IntPtr.Zero);
+				long bufVal = buf.ToInt64();
+				int i;
+				for (i = 0; i < capabilityCount; i++) {
+					string nm = Marshal.PtrToStringAnsi(new IntPtr(bufVal + (i * 64)));
+					// Matches only on the first paperName.Length characters, case-sensitive, so
+					// the first name starting with paperName wins.
+					if (String.Compare(nm, 0, paperName, 0, paperName.Length, false) == 0)
+						break;
+				}
+				Marshal.FreeHGlobal(buf);
+				// The paper numbers come back as 16-bit values in the same order as the names, so
+				// index i picks the match. Returns -1 when no printer papers are reported or
+				// nothing matches.
+				if (i != capabilityCount) {
+					buf = Marshal.AllocHGlobal(capabilityCount * 2);
+					DeviceCapabilities(printerName, "", 2, buf, IntPtr.Zero);
+					bufVal = buf.ToInt64();
+					paperKind = Marshal.ReadInt16(new IntPtr(bufVal + (i * 2)));
+					Marshal.FreeHGlobal(buf);
 				}
 			}
-			catch (Exception) {
+			// Where that call can't run here (no winspool) or finds no paper, the platform's printer papers
+			// with a paper number are matched the same way (Mono gives CUPS's A sizes none), then the
+			// standard paper of that name (PaperKind, whose numbers are the DEVMODE paper numbers).
+			if (paperKind == -1) {
+				PrinterSettings settings = new PrinterSettings();
+				if (!string.IsNullOrEmpty(printerName))
+					settings.PrinterName = printerName;
+				try {
+					foreach (PaperSize paper in settings.PaperSizes) {
+						if (paper.Kind != PaperKind.Custom && String.Compare(paper.PaperName, 0, paperName, 0, paperName.Length, false) == 0)
+							return paper.RawKind;
+					}
+				}
+				catch (Exception) {
+				}
+				PaperKind kind;
+				if (Enum.TryParse(paperName, true, out kind) && kind != PaperKind.Custom)
+					return (int)kind;
 			}
-			PaperKind kind;
-			if (Enum.TryParse(paperName, true, out kind) && kind != PaperKind.Custom)
-				return (int)kind;
-			return -1;
+			return paperKind;
 		}
 		private int IsBitOn(byte[] bytes, int index) {
 			// Bit index counts from the low bit of bytes[0]; returns the masked value, not 0/1.
