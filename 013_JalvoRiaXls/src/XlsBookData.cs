@@ -158,6 +158,11 @@ namespace JalvoRia.Xls
             overlayInfo.fileName = fileName;
             overlayInfo.isOverWrite = string.IsNullOrEmpty(dstName);
             isOverWrite = overlayInfo.isOverWrite;
+            // The output starts as a copy of the template, which a saved report (SaveReportFile) reopens.
+            if (!isOverWrite && string.Compare(Path.GetFullPath(srcName), Path.GetFullPath(dstName), StringComparison.OrdinalIgnoreCase) != 0)
+            {
+                File.Copy(srcName, dstName, true);
+            }
             return 0;
         }
 

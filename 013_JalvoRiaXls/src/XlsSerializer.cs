@@ -58,10 +58,7 @@ namespace JalvoRia.Xls
 				fileName = bookData.fileName;
 			}
 
-			//	ファイル再オープン (テンプレートから作ったブックは保存先をテンプレートの複写にしてから)
-			if( !bookData.overlayInfo.isOverWrite ){
-				System.IO.File.Copy(bookData.overlayInfo.templateFileName, fileName, true);
-			}
+			//	ファイル再オープン
 			if( !bookData.baseXlsStorage.ReOpen(fileName) ){
 				return -3;
 			}
