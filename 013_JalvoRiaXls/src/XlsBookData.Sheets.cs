@@ -29,7 +29,7 @@ namespace JalvoRia.Xls
             init.Append(0x00E2, 0, null);
             byte[] writeAccess = new byte[112];
             for (int i = 0; i < writeAccess.Length; i++) writeAccess[i] = 0x20;
-            byte[] user = XlsShared.Latin1.GetBytes("VBReport");
+            byte[] user = XlsShared.Latin1.GetBytes("JalvoRia.Xls");
             writeAccess[0] = (byte)user.Length;
             writeAccess[1] = 0;
             writeAccess[2] = 0;
