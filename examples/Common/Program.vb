@@ -45,7 +45,11 @@ Module Program
         Dim tran As SqlTransaction = SqlAccess.CreateTransaction()
         Dim connection As SqlConnection = tran.Connection
         For i As Integer = 0 To names.Length - 1
-            SqlAccess.ExecuteNonQuery("INSERT INTO members (id, name) VALUES (" & (i + 1) & ", " & SqlAccess.SqlChar(names(i)) & ")", tran)
+            Using command As New SqlCommand("INSERT INTO members (id, name) VALUES (@id, @name)", connection, tran)
+                command.Parameters.AddWithValue("@id", i + 1)
+                command.Parameters.AddWithValue("@name", names(i))
+                command.ExecuteNonQuery()
+            End Using
         Next
         tran.Commit()
         connection.Close()

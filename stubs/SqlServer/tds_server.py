@@ -1,10 +1,11 @@
 #!/usr/bin/python3
-"""SQL Server stand-in: a TDS 7.4 listener on 127.0.0.1 (port TDS_PORT, default 1433; no encryption) that hands
-every SQL batch and every stored-procedure call (RPC) on to PostgreSQL through psycopg2, and sends back rows, row
-counts, RETURN values and errors as TDS tokens. The login's user name and password are PostgreSQL's; PGHOST and PGPORT
-say where PostgreSQL runs, Initial Catalog names the database (default master). A stored procedure is a PostgreSQL
-function: an integer result is its RETURN value, a set or row result comes back as rows. T-SQL session options
-(SET <option> ON|OFF) are kept by the stand-in itself; other SET statements go to PostgreSQL. start.sh starts it."""
+"""SQL Server stand-in: a TDS 7.4 listener on 127.0.0.1 (port TDS_PORT, default 1433; no encryption) that hands every
+SQL batch, parameterized statement (sp_executesql) and stored-procedure call (RPC) on to PostgreSQL through psycopg2,
+and sends back rows, row counts, RETURN values and errors as TDS tokens. The login's user name and password are
+PostgreSQL's; PGHOST and PGPORT say where PostgreSQL runs, Initial Catalog names the database (default master). A
+stored procedure is a PostgreSQL function: an integer result is its RETURN value, a set or row result comes back as
+rows. T-SQL session options (SET <option> ON|OFF) are kept by the stand-in itself; other SET statements go to
+PostgreSQL. start.sh starts it."""
 import datetime, os, re, socketserver, struct, sys
 import psycopg2
 from psycopg2.extensions import quote_ident
@@ -229,13 +230,21 @@ class Session(socketserver.StreamRequestHandler):
     def rpc(self, body):
         try:
             n = struct.unpack_from('<H', body)[0]
-            if n == 0xFFFF:
+            if n == 0xFFFF and body[2] != 10:
                 raise ValueError('system procedure %d is not handled by the SQL Server stand-in' % body[2])
-            name, pos, params = body[2:2 + 2 * n].decode('utf-16-le'), 4 + 2 * n, []
+            name, pos, params = (body[2:2 + 2 * n].decode('utf-16-le'), 4 + 2 * n, []) if n != 0xFFFF else ('sp_executesql', 6, [])
             while pos < len(body) and body[pos] not in (0x80, 0xFE, 0xFF):
                 pname = body[pos + 1:pos + 1 + 2 * body[pos]].decode('utf-16-le')
                 value, pos = read_value(body, pos + 2 + 2 * body[pos])
                 params.append((pname.lstrip('@').lower(), value))
+            if name == 'sp_executesql':  # the statement, its parameter list, then the values by @name
+                values = dict(params[2:])
+                sql = re.sub(r'@(\w+)', lambda m: '%%(%s)s' % m.group(1).lower() if m.group(1).lower() in values else m.group(0),
+                             params[0][1].replace('%', '%%'))
+                description, rows, count = self.execute(sql, values)
+                counted = 0 if self.options.get('NOCOUNT') or count < 0 else DONE_COUNT
+                out = (result_set(description, rows) if description else b'') + done(DONEINPROC, counted, 0xC1 if description else 0xC3, max(count, 0))
+                return out + b'\x79' + struct.pack('<i', 0) + done(DONEPROC)
             found = self.execute('SELECT p.oid::regproc::text, p.proretset, format_type(p.prorettype, NULL) '
                                  'FROM pg_proc p WHERE p.oid = to_regproc(%s)', (name,))[1]
             if not found:
