@@ -17,6 +17,15 @@ static class Program
 
     static int Main(string[] a)
     {
+        // Disposing the report deletes its work book in the temporary folder.
+        using (report)
+        {
+            return Run(a);
+        }
+    }
+
+    static int Run(string[] a)
+    {
         switch (a.Length > 0 ? a[0] : "")
         {
             case "template": Template(a[1]); break;
