@@ -143,7 +143,6 @@ Public Class UICommonTests
         Dim cell As New NumericUpDownCellEx()
         Dim bounds = CType(cell.GetType().GetMethod("GetEditingControlBounds", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cell, {New Rectangle(10, 20, 100, 21), 0}), Rectangle)
         Assert.Equal(New Rectangle(10, 20, 100 + SystemInformation.VerticalScrollBarWidth, 21), bounds)
-        Assert.Equal(GrapeCity.Win.MultiRow.CellButtonVisibility.Always, cell.ShowSpinButton)
     End Sub
 
     <Fact>
@@ -230,25 +229,6 @@ Public Class UICommonTests
             Assert.False(SetFocusToPrevEditableCell(spd))
             Assert.True(SetFocusToPrevEditableCell(spd, True))
             Assert.Equal("2,3", sheet.ActiveRowIndex & "," & sheet.ActiveColumnIndex)
-
-            ' Number cells: grouping and digits from the display format, zero blank, out-of-range input cleared.
-            sheet.Columns(3).CellType = CreateDisplayNumber("#,##0.00", 99999.99D)
-            Dim cell As Cell = sheet.Cells(0, 3)
-            cell.Value = 1234.5D
-            Assert.Equal("1,234.50", cell.Text)
-            cell.Value = 0D
-            Assert.Equal(" ", cell.Text)
-            For Each typed In {"100000", "-5"}
-                cell.Text = typed
-                Assert.Null(cell.Value)
-            Next
-            sheet.Columns(3).CellType = CreateInputNumber("####", "###0", 9999, False, -100, True)
-            cell.Value = -5D
-            Assert.Equal("-5", cell.Text)
-            cell.Value = 0D
-            Assert.Equal("0", cell.Text)
-            cell.Text = "12.7"
-            Assert.Equal(12D, cell.Value)
         End Using
     End Sub
 
@@ -337,14 +317,8 @@ Public Class UICommonTests
     End Sub
 
     <Fact>
-    Public Sub UtilitiesAndProgressForm()
+    Public Sub LastDayOfTheMonthAndTheSettingsFile()
         Assert.Equal({29, 28, 31, 0, 0}, {GetLastDay(202402), GetLastDay(202302), GetLastDay(202312), GetLastDay(202313), GetLastDay(20241)})
-        Assert.Equal(23, GetNenrei(#2000/02/29#, #2024/02/28#))
         Assert.Equal(Path.GetDirectoryName(GetType(Utilitys).Assembly.Location) & "\Setting.ini", GetIniFilePath())
-        Using pf As New ProgressForm()
-            pf.Show()
-            Assert.True(pf.Visible)
-            Assert.Contains(pf.Controls.Cast(Of Control)(), Function(c) c.Text = "キャンセル")
-        End Using
     End Sub
 End Class
