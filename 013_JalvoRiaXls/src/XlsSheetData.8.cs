@@ -239,7 +239,7 @@ namespace JalvoRia.Xls {
 				}
 				Marshal.FreeHGlobal(buf);
 				// The paper numbers come back as 16-bit values in the same order as the names, so
-				// index i picks the match. Returns -1 when no printer papers are reported or
+				// index i picks the match. paperKind stays -1 when no printer papers are reported or
 				// nothing matches.
 				if (i != capabilityCount) {
 					buf = Marshal.AllocHGlobal(capabilityCount * 2);
