@@ -46,6 +46,8 @@ namespace JalvoRia.VBReport8
 		/// <summary>新しいブックで Page.Start に渡したページの名前</summary>
 		private string startName;
 		private int totalPage;
+		/// <summary>作成した帳票 (Report.Start の名前ごと)</summary>
+		private Documents documents = new Documents();
 
 		private int repeatRows;
 		private int repeatCount = -1;
@@ -358,6 +360,12 @@ namespace JalvoRia.VBReport8
 			this.pages.Clear();
 			this.templateNames.Clear();
 			this.SetError(ErrorNo.OK);
+		}
+
+		/// <summary>Report.Start の名前の帳票 (無い時は null)</summary>
+		public Document GetDocument(string name)
+		{
+			return this.documents[name ?? ""];
 		}
 
 		/// <summary>FileName のテンプレートを開きます</summary>

@@ -401,6 +401,10 @@ namespace JalvoRia.VBReport8
         public Rectangle[] printAreas;
         public ConditionalFormatting[] conditionalFormattings;
         public Hyperlink[] hyperlinks;
+        /// <summary>
+        /// The book's palette: colour numbers of attrInfo and fontInfo index it.
+        /// </summary>
+        public Color[] palette;
         public List<string> nameArray;
         public List<SerializeText> cellTextInfoList;
         public List<SerializeText> shapeTextInfoList;
