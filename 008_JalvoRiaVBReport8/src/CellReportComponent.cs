@@ -48,6 +48,8 @@ namespace JalvoRia.VBReport8
 		private int totalPage;
 		/// <summary>作成した帳票 (Report.Start の名前ごと)</summary>
 		private Documents documents = new Documents();
+		/// <summary>作成中の帳票のドキュメント</summary>
+		private Document document;
 
 		private int repeatRows;
 		private int repeatCount = -1;
@@ -359,6 +361,12 @@ namespace JalvoRia.VBReport8
 			this.totalPage = 0;
 			this.pages.Clear();
 			this.templateNames.Clear();
+			this.document = this.documents[name ?? ""];
+			if (this.document == null)
+			{
+				this.document = new Document(name);
+				this.documents.Add(this.document);
+			}
 			this.SetError(ErrorNo.OK);
 		}
 
@@ -373,6 +381,7 @@ namespace JalvoRia.VBReport8
 		{
 			this.ExcelFileType = string.Compare(Path.GetExtension(this.FileName), ".xlsx", true) == 0 ? ExcelFileType.xlsx : ExcelFileType.xls;
 			this.isCreate = false;
+			this.SetDocument(ReportType.File, this.FileName);
 			this.Open(this.coreComponent.OpenBook(this.NewWorkFile(), this.FileName ?? ""));
 		}
 
@@ -380,12 +389,14 @@ namespace JalvoRia.VBReport8
 		internal void ReportStream(byte[] bytes)
 		{
 			this.ReportEmbed(bytes);
+			this.SetDocument(ReportType.Stream, "");
 		}
 
 		/// <summary>埋め込みのテンプレートを開きます</summary>
 		internal void ReportEmbed(byte[] bytes)
 		{
 			this.isCreate = false;
+			this.SetDocument(ReportType.Embed, "");
 			this.Open(this.coreComponent.OpenBookEmbed(this.NewWorkFile(), bytes));
 		}
 
@@ -400,7 +411,19 @@ namespace JalvoRia.VBReport8
 			}
 			this.ExcelFileType = ExcelFileType.xls;
 			this.isCreate = true;
+			this.SetDocument(ReportType.Create, "");
 			this.Open(this.coreComponent.CreateBook(this.NewWorkFile(), 1, (xlsVersion)0));
+		}
+
+		private void SetDocument(ReportType reportType, string fileName)
+		{
+			if (this.document == null)
+			{
+				this.ReportStart("");
+			}
+			this.document.ReportType = reportType;
+			this.document.FileName = fileName ?? "";
+			this.document.ExcelFileType = this.ExcelFileType;
 		}
 
 		private void Open(int result)
@@ -457,9 +480,17 @@ namespace JalvoRia.VBReport8
 				}
 				this.coreComponent.ActiveSheet = 0;
 			}
+			int first = this.document.ReportInfo.Count;
+			ErrorNo errorNo = this.coreComponent.ErrorNo;
+			this.document.Read(this.coreComponent, 0, this.pages.Count);
+			this.coreComponent.SetError(errorNo);
 			this.coreComponent.CloseBook(true);
 			this.isOpened = false;
 			this.SetError(this.coreComponent.ErrorNo);
+			if (this.errorNo == ErrorNo.OK && this.pages.Count > 0)
+			{
+				this.document.SetBook(first, File.ReadAllBytes(this.workFiles[this.workFiles.Count - 1]));
+			}
 		}
 
 		/// <summary>作成した帳票をファイルに保存します</summary>
