@@ -521,10 +521,28 @@ namespace JalvoRia.VBReport8
 			}
 		}
 
-		/// <summary>印刷 (印刷の機能で実装します)</summary>
+		/// <summary>帳票を印刷します (ViewerControl と同じ印刷。空のプリンタ名は通常使うプリンタ)</summary>
 		internal void ReportPrintOut(string printerName, string printPageInfo, int copies)
 		{
-			throw new NotImplementedException();
+			if (this.isOpened)
+			{
+				this.ReportEnd();
+			}
+			if (this.document == null)
+			{
+				this.SetError(ErrorNo.NotOpened);
+				return;
+			}
+			using (ViewerControl viewer = new ViewerControl())
+			{
+				viewer.ShowProgressDialog = false;
+				viewer.Document = this.document;
+				if (viewer.SetPrinter(false, printerName))
+				{
+					viewer.Print(this.document.DocumentName, printPageInfo, (short)copies);
+				}
+				this.SetError(viewer.ErrorNo == ExceptionErrorCode.Success ? ErrorNo.OK : ErrorNo.PrintFailed);
+			}
 		}
 
 		/// <summary>PDF の保存 (PDF の機能で実装します)</summary>

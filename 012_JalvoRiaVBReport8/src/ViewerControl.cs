@@ -653,8 +653,46 @@ namespace JalvoRia.VBReport8 {
       }
     }
 
-    /// <summary>帳票の全ページを 1 つのブックのシートにして保存します (xls のみ)</summary>
+    /// <summary>
+    /// 帳票の全ページを 1 つのブックのシートにして保存します (xls のみ)。帳票のブックを xls エンジンで
+    /// 開き、DefaultSheet を選んで書きます。
+    /// </summary>
     public void SaveAs(string fileName, ExcelVersion version) {
+      this.Save(delegate (ProgressDialog progress) {
+        List<ReportInfo> infos = this.document == null ? new List<ReportInfo>() : this.document.ReportInfo;
+        if (infos.Count == 0 || version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010) {
+          this.SetError(ExceptionErrorCode.SaveAbort, "xls で保存する帳票がありません");
+          return;
+        }
+        // シートごとの ReportInfo は帳票のブックを持つ。エンジンはブックをまたいでシートを写せない
+        // ので、1 つの帳票 (同じブック) のシートだけを保存できる。
+        byte[] book = null;
+        for (int i = 0; i < infos.Count; i++) {
+          if (infos[i].fileName.Length == 0) {
+            this.document.Save(i);
+          }
+          byte[] next = File.ReadAllBytes(infos[i].fileName);
+          if (book != null && !((System.Collections.IStructuralEquatable)book).Equals(next, EqualityComparer<byte>.Default)) {
+            this.SetError(ExceptionErrorCode.SaveAbort, "複数の帳票のブックは 1 つのブックにできません");
+            return;
+          }
+          book = next;
+          if (!this.Step(progress, infos.Count + 1, i + 1)) {
+            return;
+          }
+        }
+        CoreComponent core = new CoreComponent();
+        if (core.OpenBook(fileName, infos[0].fileName) < 0) {
+          this.SetError(ExceptionErrorCode.SaveAbort, core.ErrorNo.ToString() + ": " + fileName);
+          return;
+        }
+        core.ActiveSheet = this.document.DefaultSheet;
+        core.CloseBook(true);
+        if (core.ErrorNo != VBReport8.ErrorNo.OK) {
+          this.SetError(ExceptionErrorCode.SaveAbort, core.ErrorNo.ToString() + ": " + fileName);
+        }
+        this.Step(progress, infos.Count + 1, infos.Count + 1);
+      });
     }
 
     /// <summary>PDF に保存します</summary>
@@ -677,7 +715,7 @@ namespace JalvoRia.VBReport8 {
             }
             bitmap.Save(this.formatFileName.GetFileName(fileName, fileName, i + 1, ".bmp"), ImageFormat.Bmp);
           }
-          if (!this.Step(progress, i + 1)) {
+          if (!this.Step(progress, this.PageCount, i + 1)) {
             return;
           }
         }
@@ -700,11 +738,11 @@ namespace JalvoRia.VBReport8 {
     }
 
     /// <summary>進行状況を出し、中止された時は SaveAbort にして false を返します</summary>
-    private bool Step(ProgressDialog progress, int done) {
+    private bool Step(ProgressDialog progress, int total, int done) {
       if (progress == null) {
         return true;
       }
-      progress.SetPage(this.PageCount, done);
+      progress.SetPage(total, done);
       Application.DoEvents();
       if (progress.State) {
         this.SetError(ExceptionErrorCode.SaveAbort, "保存を中止しました");

@@ -1,6 +1,9 @@
 using System;
 using System.Drawing;
 using System.Drawing.Printing;
+using Form = System.Windows.Forms.Form;
+using Application = System.Windows.Forms.Application;
+using DockStyle = System.Windows.Forms.DockStyle;
 using JalvoRia.VBReport8;
 
 // The caller's part for the report API (CellReport): each command fills a template .xls (sheets
@@ -11,12 +14,22 @@ using JalvoRia.VBReport8;
 //   section <template.xls> <out.xls> <rows> [max]  a list with header, details (max per page) and footer
 //   repeat <template.xls> <out.xls> <labels>       labels stacked three to a sheet
 //   errors <template.xls>                          a missing template, a missing sheet, a bad cell
+//   preview <template.xls> <image> [Small|Medium|Large] [Excel|PDF|BMP] [save-name]
+//                                                  the two invoices and the drawing page (one report) in a window
+//                                                  with the ViewerControl; its save button saves in that kind
+//   print <template.xls> <image> <printer> <pages> <copies> [viewer]
+//                                                  print them with Report.PrintOut, or with the viewer's
+//                                                  SetPrinter(false, printer) and PrintOut("example", pages)
 static class Program
 {
     static CellReport report = new CellReport();
 
     static int Main(string[] a)
     {
+        if (a.Length > 0 && (a[0] == "preview" || a[0] == "print"))
+        {
+            return Output(a);
+        }
         switch (a.Length > 0 ? a[0] : "")
         {
             case "template": Template(a[1]); break;
@@ -26,7 +39,7 @@ static class Program
             case "repeat": Repeat(a[1], int.Parse(a[3])); break;
             case "errors": Errors(a[1]); return 0;
             default:
-                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors ... (see Program.cs)");
+                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors|preview|print ... (see Program.cs)");
                 return 2;
         }
         report.Report.End();
@@ -35,6 +48,40 @@ static class Program
         Check("Report.SaveAs");
         Console.WriteLine("pages: " + report.Page.TotalCount);
         return report.ErrorNo == ErrorNo.OK ? 0 : 1;
+    }
+
+    static int Output(string[] a)
+    {
+        Template(a[1]);
+        DrawingPage(a[2]);
+        report.Report.End();
+        Check("Report.End");
+        Document document = report.GetDocument("example");
+        Console.WriteLine("pages: " + document.AllPage);
+        if (a[0] == "print" && a.Length < 7)
+        {
+            report.Report.PrintOut(a[3], a[4], int.Parse(a[5]));
+            Check("Report.PrintOut");
+            return report.ErrorNo == ErrorNo.OK ? 0 : 1;
+        }
+        Form form = new Form { Text = "preview", Size = new Size(900, 760) };
+        ViewerControl viewer = new ViewerControl { Dock = DockStyle.Fill };
+        form.Controls.Add(viewer);
+        viewer.Document = document;
+        if (a[0] == "print")
+        {
+            viewer.Copies = short.Parse(a[5]);
+            Console.WriteLine("SetPrinter: {0} {1} {2}", viewer.SetPrinter(false, a[3]), viewer.ErrorNo, viewer.ErrorMessage);
+            viewer.PrintOut("example", a[4]);
+            Console.WriteLine("PrintOut: {0} {1}", viewer.ErrorNo, viewer.ErrorMessage);
+            return viewer.ErrorNo == ExceptionErrorCode.Success ? 0 : 1;
+        }
+        if (a.Length > 3) { viewer.ToolBarIcon = (ToolBarIcon)Enum.Parse(typeof(ToolBarIcon), a[3]); }
+        if (a.Length > 4) { viewer.SaveKind = (SaveKind)Enum.Parse(typeof(SaveKind), a[4]); }
+        if (a.Length > 5) { viewer.SaveFileName = a[5]; }
+        Application.Run(form);
+        Console.WriteLine("viewer: {0} {1}", viewer.ErrorNo, viewer.ErrorMessage);
+        return 0;
     }
 
     static void Check(string step)
@@ -106,6 +153,11 @@ static class Program
     static void Drawing(string template, string image)
     {
         Open(template);
+        DrawingPage(image);
+    }
+
+    static void DrawingPage(string image)
+    {
         report.Page.Start("Invoice", "1");
         report.Page.Attr.Size(PageOrientation.Landscape, 90, PaperKind.A4);
         report.Page.Attr.Margin(15, 15, 20, 20, 8, 8);
