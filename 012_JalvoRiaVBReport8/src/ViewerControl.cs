@@ -147,8 +147,9 @@ namespace JalvoRia.VBReport8 {
           this.SetFit(1);
           return;
         }
+        this.fit = 0;
         this.zoom = Math.Max(10, Math.Min(value, 400));
-        this.SetFit(0);
+        this.UpdateView();
       }
     }
 
