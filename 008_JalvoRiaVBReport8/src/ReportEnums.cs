@@ -97,6 +97,9 @@ namespace JalvoRia.VBReport8
 	public enum PDFEncryptionType
 	{
 		None = 0,
+		RC4_40 = 1,
+		RC4_128 = 2,
+		AES = 3,
 	}
 
 	/// <summary>
@@ -106,6 +109,13 @@ namespace JalvoRia.VBReport8
 	public enum PDFPermit
 	{
 		None = 0,
+		Print = 1,
+		Modify = 2,
+		Copy = 4,
+		Annotate = 8,
+		FillForms = 16,
+		Assemble = 32,
+		HighQualityPrint = 64,
 	}
 
 	/// <summary>

@@ -49,7 +49,8 @@ namespace JalvoRia.VBReport8 {
                   private void Release() {
                 // A zero handle means there is nothing to delete, as in the parameterless
                 // constructor.
-                if(metafile!=IntPtr.Zero) {
+                // Only Windows' gdi32 owns the handle; Mono's libgdiplus lacks DeleteEnhMetaFile.
+                if(metafile!=IntPtr.Zero && Environment.OSVersion.Platform == PlatformID.Win32NT) {
                           DeleteEnhMetaFile(metafile);
                 }
                 metafile = IntPtr.Zero;

@@ -90,6 +90,14 @@ namespace JalvoRia.VBReport8 {
 
 
         /// <summary>
+        /// Whether a string goes through TextOut: its first code carries a variation selector and
+        /// gdi32 is there (Windows). An empty string, or Mono, draws with DrawString.
+        /// </summary>
+        private static bool UsesTextOut(string s) {
+            return s.Length > 0 && Environment.OSVersion.Platform == PlatformID.Win32NT && UVSString.IsCodeWithUVS(new UVSString(s)[0]);
+        }
+
+        /// <summary>
         /// Without a Graphics object, every drawing call in Graphics or Calc mode dereferences null
         /// until the Graphics property is set.
         /// </summary>
@@ -599,7 +607,7 @@ namespace JalvoRia.VBReport8 {
                     // Strings whose first code carries a variation selector are drawn with GDI
                     // TextOut. GDI+ DrawString is used otherwise. Only the first code is tested,
                     // so a selector later in the string does not switch paths.
-                    if (UVSString.IsCodeWithUVS(new UVSString(s)[0])) {
+                    if (UsesTextOut(s)) {
                         // While the HDC is held, no GDI+ call may be made on viewGraphics.
                         // ReleaseHdc must follow before any further drawing.
                         var hdc = viewGraphics.GetHdc();
@@ -650,7 +658,7 @@ namespace JalvoRia.VBReport8 {
             GraphicsMode mode = graphicsMode;
             switch (mode) {
                 case GraphicsMode.Graphics:
-                    if (UVSString.IsCodeWithUVS(new UVSString(s)[0])) {
+                    if (UsesTextOut(s)) {
                         var hdc = viewGraphics.GetHdc();
                         var hFont = SelectObject(hdc, font.ToHfont());
 
@@ -699,7 +707,7 @@ namespace JalvoRia.VBReport8 {
             switch (mode) {
                 case GraphicsMode.Graphics:
 
-                    if (UVSString.IsCodeWithUVS(new UVSString(s)[0])) {
+                    if (UsesTextOut(s)) {
                         var hdc = viewGraphics.GetHdc();
                         var hFont = SelectObject(hdc, font.ToHfont());
 
@@ -743,7 +751,7 @@ namespace JalvoRia.VBReport8 {
             switch (mode) {
                 case GraphicsMode.Graphics:
 
-                    if (UVSString.IsCodeWithUVS(new UVSString(s)[0])) {
+                    if (UsesTextOut(s)) {
                         var hdc = viewGraphics.GetHdc();
                         var hFont = SelectObject(hdc, font.ToHfont());
 
@@ -788,7 +796,7 @@ namespace JalvoRia.VBReport8 {
             switch (mode) {
                 case GraphicsMode.Graphics:
 
-                    if (UVSString.IsCodeWithUVS(new UVSString(s)[0])) {
+                    if (UsesTextOut(s)) {
                         var hdc = viewGraphics.GetHdc();
                         var hFont = SelectObject(hdc, font.ToHfont());
 
@@ -832,7 +840,7 @@ namespace JalvoRia.VBReport8 {
             switch (mode) {
                 case GraphicsMode.Graphics:
 
-                    if (UVSString.IsCodeWithUVS(new UVSString(s)[0])) {
+                    if (UsesTextOut(s)) {
                         var hdc = viewGraphics.GetHdc();
                         var hFont = SelectObject(hdc, font.ToHfont());
 

@@ -1,0 +1,146 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using JalvoRia.PDF.Objects;
+using JalvoRia.VBReport8;
+using PdfSharp.Drawing;
+using PdfSharp.Fonts;
+using PdfSharp.Pdf;
+
+namespace JalvoRia.PDF {
+	/// <summary>
+	/// A PDF file being made, handing on to PDFsharp: its pages, metadata, fonts, pictures and
+	/// encryption.
+	/// </summary>
+	public class Document : IDisposable {
+		private PdfDocument pdf = new PdfDocument();
+		private Resources resources = new Resources();
+		private List<XGraphics> pages = new List<XGraphics>();
+
+		static Document() {
+			if (GlobalFontSettings.FontResolver == null) { GlobalFontSettings.FontResolver = new FontResolver(); }
+		}
+
+		public Resources Resources { get { return resources; } }
+
+		public string Title { set { pdf.Info.Title = value ?? ""; } }
+		public string Author { set { pdf.Info.Author = value ?? ""; } }
+		public string Subject { set { pdf.Info.Subject = value ?? ""; } }
+		public string Creator { set { pdf.Info.Creator = value ?? ""; } }
+		public string Producer { set { pdf.Info.Elements.SetString("/Producer", value ?? ""); } }
+
+		public int PageCount { get { return pdf.PageCount; } }
+
+		/// <summary>
+		/// Adds a page of the given size in points (1/72 inch) and returns its Graphics, whose
+		/// units are points from the top left corner.
+		/// </summary>
+		public Drawing.Graphics AddPage(double width, double height) {
+			PdfPage page = pdf.AddPage();
+			page.Width = XUnit.FromPoint(width);
+			page.Height = XUnit.FromPoint(height);
+			XGraphics xg = XGraphics.FromPdfPage(page);
+			pages.Add(xg);
+			return new Drawing.Graphics(xg, this);
+		}
+
+		/// <summary>
+		/// Encrypts the file with the passwords (RC4 40 or 128 bits, or AES 128 bits) and allows
+		/// what the permit names. With PDFEncryptionType.None nothing is encrypted.
+		/// </summary>
+		public void Encrypt(PDFEncryptionType type, string ownerPassword, string userPassword, PDFPermit permit) {
+			if (type == PDFEncryptionType.None) { return; }
+			var settings = pdf.SecuritySettings;
+			settings.OwnerPassword = string.IsNullOrEmpty(ownerPassword) ? Guid.NewGuid().ToString("N") : ownerPassword;
+			settings.UserPassword = userPassword ?? "";
+			switch (type) {
+				case PDFEncryptionType.RC4_40: pdf.SecurityHandler.SetEncryptionToV1(); break;
+				case PDFEncryptionType.RC4_128: pdf.SecurityHandler.SetEncryptionToV2With128Bits(); break;
+				default: pdf.SecurityHandler.SetEncryptionToV4UsingAES(false); break;
+			}
+			settings.PermitPrint = (permit & PDFPermit.Print) != 0;
+			settings.PermitModifyDocument = (permit & PDFPermit.Modify) != 0;
+			settings.PermitExtractContent = (permit & PDFPermit.Copy) != 0;
+			settings.PermitAnnotations = (permit & PDFPermit.Annotate) != 0;
+			settings.PermitFormsFill = (permit & PDFPermit.FillForms) != 0;
+			settings.PermitAssembleDocument = (permit & PDFPermit.Assemble) != 0;
+			settings.PermitFullQualityPrint = (permit & PDFPermit.HighQualityPrint) != 0;
+		}
+
+		public void Save(Stream stream) {
+			foreach (XGraphics xg in pages) { xg.Dispose(); }
+			pages.Clear();
+			pdf.Save(stream, false);
+		}
+
+		public void Dispose() {
+			foreach (XGraphics xg in pages) { xg.Dispose(); }
+			pages.Clear();
+			pdf.Dispose();
+		}
+
+		/// <summary>
+		/// A PDFsharp font of the System.Drawing font: its size in points where the font gives
+		/// points, else in the page's units; fonts named in EmbedFonts embedded whole, others as
+		/// subsets.
+		/// </summary>
+		internal XFont GetFont(System.Drawing.Font font) {
+			double size = font.Unit == System.Drawing.GraphicsUnit.Pixel || font.Unit == System.Drawing.GraphicsUnit.World ? font.Size : font.SizeInPoints;
+			bool embed = resources.EmbedFonts != null && Array.Exists(resources.EmbedFonts, name => string.Equals(name, font.Name, StringComparison.OrdinalIgnoreCase));
+			return new XFont(font.Name, size, (XFontStyleEx)(int)font.Style,
+				new XPdfFontOptions(PdfFontEncoding.Unicode, embed ? PdfFontEmbedding.EmbedCompleteFontFile : PdfFontEmbedding.TryComputeSubset));
+		}
+
+		/// <summary>
+		/// The picture as PDFsharp reads it: a JPEG kept as it is unless another type is asked
+		/// for, any other picture turned to PNG, or to JPEG when JPEG is asked for.
+		/// </summary>
+		internal XImage GetImage(ImageBinary image) {
+			bool jpeg = resources.ImageType == ImageObject.ImageType.JPEG;
+			byte[] data = image.Data;
+			if (image.IsJpeg ? !(jpeg || resources.ImageType == ImageObject.ImageType.Default) : (jpeg || !image.IsPng || resources.DisableTransparent)) {
+				data = image.Convert(jpeg, resources.Quality, resources.DisableTransparent);
+			}
+			return XImage.FromStream(new MemoryStream(data));
+		}
+	}
+
+	/// <summary>
+	/// The settings for what goes into the PDF: pictures, fonts and patterns.
+	/// </summary>
+	public class Resources {
+		public ImageObject.ImageType ImageType = ImageObject.ImageType.Default;
+		public bool DisableTransparent;
+		/// <summary>JPEG quality, 0 to 100.</summary>
+		public int Quality = 75;
+		/// <summary>Fineness of hatch patterns, which are drawn as pictures: 0 to 100.</summary>
+		public int PatternQuality = 75;
+		public string[] EmbedFonts;
+		/// <summary>Backslashes are written as yen signs, as a Japanese font shows them.</summary>
+		public bool ReplaceYenSign;
+	}
+
+	/// <summary>
+	/// PDFsharp's font resolver: every font name maps to Debian's IPA Gothic (fonts-ipafont-gothic),
+	/// fixed-pitch names (ＭＳ ゴシック, ＭＳ 明朝, Courier) to IPAGothic and the others to the
+	/// proportional IPAPGothic; bold and italic are simulated.
+	/// </summary>
+	internal class FontResolver : IFontResolver {
+		private static readonly string[] folders = { "/usr/share/fonts/opentype/ipafont-gothic/", "/usr/share/fonts/truetype/ipafont-gothic/", "/usr/share/fonts/truetype/" };
+
+		public FontResolverInfo ResolveTypeface(string familyName, bool isBold, bool isItalic) {
+			string name = familyName.Replace("ＭＳ", "MS").Replace("　", " ").Replace("Ｐ", "P");
+			bool fixedPitch = name == "MS ゴシック" || name == "MS 明朝" || name == "MS Gothic" || name == "MS Mincho" || name.StartsWith("Courier");
+			return new FontResolverInfo(fixedPitch ? "ipag" : "ipagp", isBold, isItalic);
+		}
+
+		public byte[] GetFont(string faceName) {
+			foreach (string folder in folders) {
+				if (File.Exists(folder + faceName + ".ttf")) { return File.ReadAllBytes(folder + faceName + ".ttf"); }
+			}
+			string gothic = "/usr/share/fonts/truetype/fonts-japanese-gothic.ttf";
+			if (File.Exists(gothic)) { return File.ReadAllBytes(gothic); }
+			throw new FileNotFoundException("IPA Gothic (Debian fonts-ipafont-gothic) is not installed.", faceName + ".ttf");
+		}
+	}
+}
