@@ -46,6 +46,10 @@ namespace JalvoRia.VBReport8
 		/// <summary>新しいブックで Page.Start に渡したページの名前</summary>
 		private string startName;
 		private int totalPage;
+		/// <summary>作成した帳票 (Report.Start の名前ごと)</summary>
+		private Documents documents = new Documents();
+		/// <summary>作成中の帳票のドキュメント</summary>
+		private Document document;
 
 		private int repeatRows;
 		private int repeatCount = -1;
@@ -357,7 +361,19 @@ namespace JalvoRia.VBReport8
 			this.totalPage = 0;
 			this.pages.Clear();
 			this.templateNames.Clear();
+			this.document = this.documents[name ?? ""];
+			if (this.document == null)
+			{
+				this.document = new Document(name);
+				this.documents.Add(this.document);
+			}
 			this.SetError(ErrorNo.OK);
+		}
+
+		/// <summary>Report.Start の名前の帳票 (無い時は null)</summary>
+		public Document GetDocument(string name)
+		{
+			return this.documents[name ?? ""];
 		}
 
 		/// <summary>FileName のテンプレートを開きます</summary>
@@ -365,6 +381,7 @@ namespace JalvoRia.VBReport8
 		{
 			this.ExcelFileType = string.Compare(Path.GetExtension(this.FileName), ".xlsx", true) == 0 ? ExcelFileType.xlsx : ExcelFileType.xls;
 			this.isCreate = false;
+			this.SetDocument(ReportType.File, this.FileName);
 			this.Open(this.coreComponent.OpenBook(this.NewWorkFile(), this.FileName ?? ""));
 		}
 
@@ -372,12 +389,14 @@ namespace JalvoRia.VBReport8
 		internal void ReportStream(byte[] bytes)
 		{
 			this.ReportEmbed(bytes);
+			this.SetDocument(ReportType.Stream, "");
 		}
 
 		/// <summary>埋め込みのテンプレートを開きます</summary>
 		internal void ReportEmbed(byte[] bytes)
 		{
 			this.isCreate = false;
+			this.SetDocument(ReportType.Embed, "");
 			this.Open(this.coreComponent.OpenBookEmbed(this.NewWorkFile(), bytes));
 		}
 
@@ -392,7 +411,19 @@ namespace JalvoRia.VBReport8
 			}
 			this.ExcelFileType = ExcelFileType.xls;
 			this.isCreate = true;
+			this.SetDocument(ReportType.Create, "");
 			this.Open(this.coreComponent.CreateBook(this.NewWorkFile(), 1, (xlsVersion)0));
+		}
+
+		private void SetDocument(ReportType reportType, string fileName)
+		{
+			if (this.document == null)
+			{
+				this.ReportStart("");
+			}
+			this.document.ReportType = reportType;
+			this.document.FileName = fileName ?? "";
+			this.document.ExcelFileType = this.ExcelFileType;
 		}
 
 		private void Open(int result)
@@ -449,9 +480,17 @@ namespace JalvoRia.VBReport8
 				}
 				this.coreComponent.ActiveSheet = 0;
 			}
+			int first = this.document.ReportInfo.Count;
+			ErrorNo errorNo = this.coreComponent.ErrorNo;
+			this.document.Read(this.coreComponent, 0, this.pages.Count);
+			this.coreComponent.SetError(errorNo);
 			this.coreComponent.CloseBook(true);
 			this.isOpened = false;
 			this.SetError(this.coreComponent.ErrorNo);
+			if (this.errorNo == ErrorNo.OK && this.pages.Count > 0)
+			{
+				this.document.SetBook(first, File.ReadAllBytes(this.workFiles[this.workFiles.Count - 1]));
+			}
 		}
 
 		/// <summary>作成した帳票をファイルに保存します</summary>
