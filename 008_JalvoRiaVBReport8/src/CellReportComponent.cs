@@ -118,6 +118,9 @@ namespace JalvoRia.VBReport8
 		/// <summary>セクションのページが終わる時 (フッターを繰り返す時)</summary>
 		public event SectionEndPageEventHandler SectionEndPage;
 
+		/// <summary>PDF の 1 ページを保存した時 (Stop で保存を止めます)</summary>
+		public event PDFPageSavedEventHandler PDFPageSaved;
+
 		internal void OnRunReportStart()
 		{
 			if (this.RunReportStart != null) { this.RunReportStart(this, EventArgs.Empty); }
@@ -527,16 +530,73 @@ namespace JalvoRia.VBReport8
 			throw new NotImplementedException();
 		}
 
-		/// <summary>PDF の保存 (PDF の機能で実装します)</summary>
+		/// <summary>
+		/// 作成した帳票を PDF にします (PDF のオプションを使い、ページごとに PDFPageSaved を起こします)
+		/// </summary>
 		internal void ReportSavePDF(Stream stream)
 		{
-			throw new NotImplementedException();
+			if (this.isOpened)
+			{
+				this.ReportEnd();
+			}
+			if (this.document == null || this.document.AllPage == 0)
+			{
+				this.SetError(ErrorNo.NotOpened);
+				return;
+			}
+			using (JalvoRia.PDF.Document pdf = new JalvoRia.PDF.Document())
+			{
+				pdf.Title = this.PDFTitle;
+				pdf.Author = this.PDFAuthor;
+				pdf.Subject = this.PDFSubject;
+				pdf.Creator = this.PDFApplication;
+				pdf.Producer = this.PDFProducer;
+				pdf.Resources.Quality = this.PDFQuality > 0 ? this.PDFQuality : 75;
+				pdf.Resources.PatternQuality = this.PDFPatternQuality > 0 ? this.PDFPatternQuality : 75;
+				pdf.Resources.EmbedFonts = this.PDFEmbedFonts;
+				pdf.Resources.ReplaceYenSign = this.PDFIsReplaceYenSign;
+				pdf.Encrypt(this.PDFEncryptionType, this.PDFOwnerPassword, this.PDFUserPassword, this.PDFPermit);
+				bool saved = Draw.DrawPdf(this.document, pdf, (JalvoRia.PDF.Objects.ImageObject.ImageType)((int)this.PDFImageType + 1), (pageNo, totalPage) =>
+				{
+					PDFPageSavedEventArgs e = new PDFPageSavedEventArgs(pageNo, totalPage);
+					if (this.PDFPageSaved != null) { this.PDFPageSaved(this, e); }
+					return e.Stop;
+				});
+				if (!saved)
+				{
+					this.SetError(ErrorNo.UserStopped);
+					return;
+				}
+				try
+				{
+					pdf.Save(stream);
+				}
+				catch (Exception)
+				{
+					this.SetError(ErrorNo.StreamWrite);
+					return;
+				}
+			}
+			this.SetError(ErrorNo.OK);
 		}
 
-		/// <summary>PDF の保存 (PDF の機能で実装します)</summary>
+		/// <summary>作成した帳票を PDF ファイルに保存します</summary>
 		internal void ReportSavePDF(string fileName)
 		{
-			throw new NotImplementedException();
+			MemoryStream stream = new MemoryStream();
+			this.ReportSavePDF(stream);
+			if (this.errorNo != ErrorNo.OK)
+			{
+				return;
+			}
+			try
+			{
+				File.WriteAllBytes(fileName, stream.ToArray());
+			}
+			catch (Exception)
+			{
+				this.SetError(ErrorNo.WriteFailed);
+			}
 		}
 
 		#endregion

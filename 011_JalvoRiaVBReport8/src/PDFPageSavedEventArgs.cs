@@ -37,4 +37,9 @@ namespace JalvoRia.VBReport8
     }
 
 	}
+
+  /// <summary>
+  /// CellReport.PDFPageSaved: raised after each page of a PDF is drawn.
+  /// </summary>
+  public delegate void PDFPageSavedEventHandler(object sender, PDFPageSavedEventArgs e);
 }

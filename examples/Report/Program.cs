@@ -10,7 +10,11 @@ using JalvoRia.VBReport8;
 //   drawing <template.xls> <image> <out.xls>       page setup, an image, a line, a shape and a text box
 //   section <template.xls> <out.xls> <rows> [max]  a list with header, details (max per page) and footer
 //   repeat <template.xls> <out.xls> <labels>       labels stacked three to a sheet
-//   errors <template.xls>                          a missing template, a missing sheet, a bad cell
+//   errors <template.xls>                          a missing template, a missing sheet, a bad cell, a bad PDF path
+// An output ending in .pdf is saved as PDF (Report.SavePDF(file)), one PDF page a report page.
+//   pdf <template.xls> <out.pdf> <user password> [stop]
+//                                                  invoices as PDF through SavePDF(stream), with every PDF option;
+//                                                  stop ends the save from the first page's event
 static class Program
 {
     static CellReport report = new CellReport();
@@ -25,14 +29,25 @@ static class Program
             case "section": Section(a[1], int.Parse(a[3]), a.Length > 4 ? int.Parse(a[4]) : 10); break;
             case "repeat": Repeat(a[1], int.Parse(a[3])); break;
             case "errors": Errors(a[1]); return 0;
+            case "pdf": return Pdf(a[1], a[2], a[3], a.Length > 4 && a[4] == "stop");
             default:
                 Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors ... (see Program.cs)");
                 return 2;
         }
         report.Report.End();
         Check("Report.End");
-        report.Report.SaveAs(a[a[0] == "create" ? 1 : a[0] == "drawing" ? 3 : 2], ExcelVersion.Ver2003);
-        Check("Report.SaveAs");
+        string output = a[a[0] == "create" ? 1 : a[0] == "drawing" ? 3 : 2];
+        if (output.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase))
+        {
+            report.PDFPageSaved += (s, e) => Console.WriteLine("PDFPageSaved: {0}/{1}", e.PageNumber, e.TotalPage);
+            report.Report.SavePDF(output);
+            Check("Report.SavePDF");
+        }
+        else
+        {
+            report.Report.SaveAs(output, ExcelVersion.Ver2003);
+            Check("Report.SaveAs");
+        }
         Console.WriteLine("pages: " + report.Page.TotalCount);
         return report.ErrorNo == ErrorNo.OK ? 0 : 1;
     }
@@ -190,6 +205,34 @@ static class Program
         report.Page.End();
     }
 
+    static int Pdf(string template, string output, string userPassword, bool stop)
+    {
+        Template(template);
+        report.PDF.Title = "請求書";
+        report.PDF.Author = "Report example";
+        report.PDF.Subject = "Invoices";
+        report.PDF.Application = "Report.Example";
+        report.PDF.Producer = "JalvoRia.VBReport8";
+        report.PDF.ImageType = ImageType.PNG;
+        report.PDF.Quality = 90;
+        report.PDF.EmbedFonts = new[] { "ＭＳ Ｐゴシック" };
+        report.PDF.EncryptionType = PDFEncryptionType.AES;
+        report.PDF.UserPassword = userPassword;
+        report.PDF.OwnerPassword = "owner-" + userPassword;
+        report.PDF.Permit = PDFPermit.Print | PDFPermit.Copy;
+        report.PDFPageSaved += (s, e) =>
+        {
+            Console.WriteLine("PDFPageSaved: {0}/{1}", e.PageNumber, e.TotalPage);
+            e.Stop = stop;
+        };
+        using (System.IO.FileStream stream = System.IO.File.Create(output))
+        {
+            report.Report.SavePDF(stream);
+        }
+        Check("Report.SavePDF(stream)");
+        return report.ErrorNo == ErrorNo.OK ? 0 : 1;
+    }
+
     static void Errors(string template)
     {
         Open(template + ".missing");
@@ -200,5 +243,7 @@ static class Program
         report.Cell("ZZZ0").Value = 1;
         Check("Cell(ZZZ0)");
         report.Report.End();
+        report.Report.SavePDF("/no/such/folder/report.pdf");
+        Check("SavePDF(/no/such/folder)");
     }
 }
