@@ -114,15 +114,14 @@ namespace JalvoRia.VBReport8 {
 		};
 
 		/// <summary>
-		/// The cell's fill: solid in the pattern colour, or one of Excel's 17 patterns in the
-		/// pattern colour over the background colour.
+		/// The cell's fill: solid (the engine reads its colour into icvBack), or one of Excel's 17
+		/// patterns in the pattern colour over the background colour.
 		/// </summary>
 		private void DrawFill(CellData cell) {
 			CellAttrInfo attr = AttrOf(XfOf(cell));
 			if (attr.fls <= 0) { return; }
-			Color fore = PaletteColor(attr.icvFore, attr.fls == 1 && attr.icvFore == 64);
-			Brush brush = attr.fls == 1 || attr.fls - 2 >= patterns.Length ? (Brush)new SolidBrush(fore)
-				: new HatchBrush(patterns[attr.fls - 2], fore, PaletteColor(attr.icvBack, true));
+			Brush brush = attr.fls == 1 || attr.fls - 2 >= patterns.Length ? (Brush)new SolidBrush(PaletteColor(attr.icvBack, true))
+				: new HatchBrush(patterns[attr.fls - 2], PaletteColor(attr.icvFore, false), PaletteColor(attr.icvBack, true));
 			g.FillRectangle(brush, cell.end);
 			brush.Dispose();
 		}
