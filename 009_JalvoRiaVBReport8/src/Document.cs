@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
@@ -178,6 +179,7 @@ namespace JalvoRia.VBReport8
 				maxY = Math.Max(maxY, y);
 				text = formula = null;
 			}
+			Calc calc = new Calc(cells);
 			Rectangle[] merges = core.GetMergeCellScope() ?? new Rectangle[0];
 			foreach (Rectangle merge in merges)
 			{
@@ -300,7 +302,7 @@ namespace JalvoRia.VBReport8
 					Size content = new Size(Sum(cellWidth, column.X, column.Y + 1), Sum(cellHeight, row.X, row.Y + 1));
 					view.offset = new Point(view.marginArea.X + ((center & 1) != 0 ? Math.Max(0, (printable.Width - content.Width) / 2) : 0),
 						view.marginArea.Y + ((center & 2) != 0 ? Math.Max(0, (printable.Height - content.Height) / 2) : 0));
-					this.ReadCells(core, view, cells, merges);
+					this.ReadCells(core, view, cells, merges, calc);
 					this.ReadShapes(core, view, shapes);
 					view.isComplete = true;
 					this.pages.Add(view);
@@ -335,7 +337,7 @@ namespace JalvoRia.VBReport8
 		}
 
 		/// <summary>ページのセル (値は表示形式で整形した文字列)</summary>
-		private void ReadCells(XlsCore core, ViewData view, List<object[]> cells, Rectangle[] merges)
+		private void ReadCells(XlsCore core, ViewData view, List<object[]> cells, Rectangle[] merges, Calc calc)
 		{
 			Rectangle page = view.pageRect[0];
 			view.cellTextInfoList = new List<SerializeText>();
@@ -359,6 +361,10 @@ namespace JalvoRia.VBReport8
 				CellAttrInfo attr = xfno < view.attrInfo.Count ? view.attrInfo[xfno] : new CellAttrInfo();
 				data.fmt = core.GetFormat(attr.ifmt);
 				double value = (double)cell[5];
+				object result = data.isValidFormula ? calc.Value(x, y) : null;
+				if (result is string) { type = 1; cell[3] = result; }
+				if (result is double) { type = 2; value = (double)result; }
+				data.type = type;
 				if (type == 1 || type == 2)
 				{
 					int color = -1;
@@ -512,6 +518,261 @@ namespace JalvoRia.VBReport8
 		public void Dispose()
 		{
 			this.Clear();
+		}
+
+		/// <summary>
+		/// シートの数式の値 (書き込んだ数式には結果が無いので、表示する前に計算します)
+		/// </summary>
+		/// <remarks>
+		/// Numbers, strings, cells and ranges of the same sheet, + - * / ^ &amp; % and comparisons,
+		/// SUM AVERAGE MIN MAX COUNT IF ROUND ROUNDUP ROUNDDOWN ABS INT. Anything else (another
+		/// sheet, a name, another function) gives null and the book's cached value is shown.
+		/// </remarks>
+		private class Calc
+		{
+			private Dictionary<Point, object[]> cells = new Dictionary<Point, object[]>();
+			private Dictionary<Point, object> values = new Dictionary<Point, object>();
+			private string text;
+			private int at;
+
+			public Calc(List<object[]> cells)
+			{
+				foreach (object[] cell in cells) { this.cells[new Point((int)cell[0], (int)cell[1])] = cell; }
+			}
+
+			/// <summary>セルの値 (double か string、計算できない時は null)</summary>
+			public object Value(int x, int y)
+			{
+				Point key = new Point(x, y);
+				object value;
+				if (this.values.TryGetValue(key, out value)) { return value; }
+				object[] cell;
+				if (!this.cells.TryGetValue(key, out cell)) { return 0.0; }
+				if (string.IsNullOrEmpty((string)cell[6])) { return (int)cell[4] == 2 ? cell[5] : (object)((string)cell[3] ?? ""); }
+				this.values[key] = null;
+				string saveText = this.text;
+				int saveAt = this.at;
+				this.text = (string)cell[6];
+				this.at = 0;
+				try
+				{
+					value = this.Compare();
+					if (this.at < this.text.Length) { value = null; }
+				}
+				catch (Exception)
+				{
+					value = null;
+				}
+				this.text = saveText;
+				this.at = saveAt;
+				this.values[key] = value;
+				return value;
+			}
+
+			private bool Take(string token)
+			{
+				while (this.at < this.text.Length && this.text[this.at] == ' ') { this.at++; }
+				if (string.Compare(this.text, this.at, token, 0, token.Length, true) != 0) { return false; }
+				this.at += token.Length;
+				return true;
+			}
+
+			private object Compare()
+			{
+				object left = this.Join();
+				foreach (string op in new[] { "<>", "<=", ">=", "=", "<", ">" })
+				{
+					if (!this.Take(op)) { continue; }
+					object right = this.Join();
+					int c = left is string || right is string ? string.Compare(Text(left), Text(right), true) : Number(left).CompareTo(Number(right));
+					bool result = op == "=" ? c == 0 : op == "<>" ? c != 0 : op == "<" ? c < 0 : op == ">" ? c > 0 : op == "<=" ? c <= 0 : c >= 0;
+					return result ? 1.0 : 0.0;
+				}
+				return left;
+			}
+
+			private object Join()
+			{
+				object left = this.Sum();
+				while (this.Take("&")) { left = Text(left) + Text(this.Sum()); }
+				return left;
+			}
+
+			private object Sum()
+			{
+				object left = this.Product();
+				while (true)
+				{
+					if (this.Take("+")) { left = Number(left) + Number(this.Product()); }
+					else if (this.Take("-")) { left = Number(left) - Number(this.Product()); }
+					else { return left; }
+				}
+			}
+
+			private object Product()
+			{
+				object left = this.Power();
+				while (true)
+				{
+					if (this.Take("*")) { left = Number(left) * Number(this.Power()); }
+					else if (this.Take("/")) { left = Number(left) / Number(this.Power()); }
+					else { return left; }
+				}
+			}
+
+			private object Power()
+			{
+				object left = this.Unary();
+				while (this.Take("^")) { left = Math.Pow(Number(left), Number(this.Unary())); }
+				return left;
+			}
+
+			private object Unary()
+			{
+				if (this.Take("-")) { return -Number(this.Unary()); }
+				if (this.Take("+")) { return this.Unary(); }
+				object value = this.Term();
+				while (this.Take("%")) { value = Number(value) / 100; }
+				return value;
+			}
+
+			private object Term()
+			{
+				if (this.Take("("))
+				{
+					object value = this.Compare();
+					this.Expect(")");
+					return value;
+				}
+				if (this.Take("\""))
+				{
+					int end = this.text.IndexOf('"', this.at);
+					string value = this.text.Substring(this.at, end - this.at);
+					this.at = end + 1;
+					return value;
+				}
+				int start = this.at;
+				while (this.at < this.text.Length && (char.IsLetterOrDigit(this.text[this.at]) || this.text[this.at] == '.' || this.text[this.at] == '$')) { this.at++; }
+				string word = this.text.Substring(start, this.at - start).Replace("$", "").ToUpperInvariant();
+				double number;
+				if (double.TryParse(word, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number)) { return number; }
+				if (this.Take("(")) { return this.Function(word); }
+				Point cell = Cell(word);
+				if (this.Take(":")) { throw new FormatException(); }
+				return this.Value(cell.X, cell.Y);
+			}
+
+			private void Expect(string token)
+			{
+				if (!this.Take(token)) { throw new FormatException(); }
+			}
+
+			/// <summary>"B7" を (列, 行) に (0 から)</summary>
+			private static Point Cell(string word)
+			{
+				int i = 0, x = 0;
+				for (; i < word.Length && word[i] >= 'A' && word[i] <= 'Z'; i++) { x = x * 26 + word[i] - 'A' + 1; }
+				int y;
+				if (i == 0 || i > 3 || !int.TryParse(word.Substring(i), out y) || y < 1) { throw new FormatException(); }
+				return new Point(x - 1, y - 1);
+			}
+
+			/// <summary>引数 (範囲はその数値のセルを一つずつ)</summary>
+			private List<object> Arguments()
+			{
+				List<object> values = new List<object>();
+				if (this.Take(")")) { return values; }
+				do
+				{
+					int start = this.at;
+					Point from;
+					try
+					{
+						while (this.at < this.text.Length && char.IsWhiteSpace(this.text[this.at])) { this.at++; }
+						int begin = this.at;
+						while (this.at < this.text.Length && (char.IsLetterOrDigit(this.text[this.at]) || this.text[this.at] == '$')) { this.at++; }
+						from = Cell(this.text.Substring(begin, this.at - begin).Replace("$", "").ToUpperInvariant());
+					}
+					catch (FormatException)
+					{
+						from = new Point(-1, -1);
+					}
+					if (from.X >= 0 && this.Take(":"))
+					{
+						int begin = this.at;
+						while (this.at < this.text.Length && (char.IsLetterOrDigit(this.text[this.at]) || this.text[this.at] == '$')) { this.at++; }
+						Point to = Cell(this.text.Substring(begin, this.at - begin).Replace("$", "").ToUpperInvariant());
+						foreach (KeyValuePair<Point, object[]> cell in this.cells)
+						{
+							Point p = cell.Key;
+							if (p.X >= Math.Min(from.X, to.X) && p.X <= Math.Max(from.X, to.X) && p.Y >= Math.Min(from.Y, to.Y) && p.Y <= Math.Max(from.Y, to.Y))
+							{
+								object value = this.Value(p.X, p.Y);
+								if (value is double) { values.Add(value); }
+								if (value == null) { throw new FormatException(); }
+							}
+						}
+						continue;
+					}
+					this.at = start;
+					values.Add(this.Compare());
+				}
+				while (this.Take(","));
+				this.Expect(")");
+				return values;
+			}
+
+			private object Function(string name)
+			{
+				if (name == "IF")
+				{
+					List<object> args = this.Arguments();
+					return Number(args[0]) != 0 ? args[1] : args.Count > 2 ? args[2] : 0.0;
+				}
+				List<double> numbers = this.Arguments().ConvertAll(Number);
+				switch (name)
+				{
+					case "SUM": return numbers.Count == 0 ? 0.0 : Sum(numbers);
+					case "AVERAGE": return Sum(numbers) / numbers.Count;
+					case "MIN": return numbers.Count == 0 ? 0.0 : numbers.Min();
+					case "MAX": return numbers.Count == 0 ? 0.0 : numbers.Max();
+					case "COUNT": return (double)numbers.Count;
+					case "ABS": return Math.Abs(numbers[0]);
+					case "INT": return Math.Floor(numbers[0]);
+					case "ROUND": return Round(numbers[0], numbers[1], 0.5);
+					case "ROUNDUP": return Round(numbers[0], numbers[1], 1 - 1e-9);
+					case "ROUNDDOWN": return Round(numbers[0], numbers[1], 0);
+				}
+				throw new FormatException();
+			}
+
+			private static double Sum(List<double> numbers)
+			{
+				double sum = 0;
+				foreach (double number in numbers) { sum += number; }
+				return sum;
+			}
+
+			/// <summary>桁数 digits で 0 から離れる方へ add を足して切り捨て</summary>
+			private static double Round(double value, double digits, double add)
+			{
+				double scale = Math.Pow(10, (int)digits);
+				return Math.Sign(value) * Math.Floor(Math.Abs(value) * scale + add) / scale;
+			}
+
+			private static double Number(object value)
+			{
+				if (value is double) { return (double)value; }
+				double number;
+				if (string.IsNullOrEmpty((string)value)) { return 0; }
+				if (double.TryParse((string)value, out number)) { return number; }
+				throw new FormatException();
+			}
+
+			private static string Text(object value)
+			{
+				return value is double ? ((double)value).ToString(System.Globalization.CultureInfo.InvariantCulture) : (string)value ?? "";
+			}
 		}
 	}
 }
