@@ -1,0 +1,109 @@
+using System;
+using System.IO;
+using System.Linq;
+using JalvoRia.VBReport8;
+using JalvoRia.VBReport8.Xls;
+using Xunit;
+
+namespace JalvoRia.VBReport8.Tests
+{
+    /// <summary>
+    /// The report's pages (Document) made when a report from Templates/report.xls ends, and the
+    /// page ranges (FromTo) the print and Excel jobs select pages with.
+    /// </summary>
+    public class DocumentTests : IDisposable
+    {
+        private static readonly string Template = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", "report.xls");
+        private readonly CellReport report = new CellReport();
+
+        public void Dispose()
+        {
+            report.Dispose();
+        }
+
+        private static string Text(ViewData page, int x, int y)
+        {
+            CellData cell = page.cellData.Single(c => c.start.X == x && c.start.Y == y);
+            return cell.pos < 0 ? "" : page.cellTextInfoList[(int)cell.pos].textInfoList[0].text;
+        }
+
+        [Fact]
+        public void ReportEndMakesOnePagePerPrintedPage()
+        {
+            report.FileName = Template;
+            report.Report.Start("doc");
+            report.Report.File();
+            report.Page.Start("List", "1");
+            for (int i = 0; i < 120; i++)
+            {
+                report.Pos(0, i).Value = "行" + i;
+                report.Pos(1, i).Value = i * 1.5;
+            }
+            report.Cell("C1").Func("SUM(B1:B120)", null);
+            report.Cell("C1").Attr.Format = "#,##0.00";
+            report.Page.End();
+            report.Report.End();
+            Assert.Equal(ErrorNo.OK, report.ErrorNo);
+
+            Document document = report.GetDocument("doc");
+            // 120 rows of 4.52 mm on A4 with 27 mm margins: 53 rows a page, as LibreOffice prints it.
+            Assert.Equal(3, document.AllPage);
+            Assert.Equal(new[] { 0, 53, 106 }, document.Pages.Select(p => p.pageRect[0].Y).ToArray());
+            ViewData second = document.Pages[1];
+            Assert.Equal(new object[] { "行53", "79.5", "10,710.00" },
+                new object[] { Text(second, 0, 53), Text(second, 1, 53), Text(document.Pages[0], 2, 0) });
+            // Column B is 23 characters of Arial 10 (7 px): 161 px = 42.57 mm; the first row of a
+            // page sits at the top margin.
+            Assert.Equal(4257, second.cellWidth[1]);
+            Assert.Equal(new System.Drawing.Rectangle(2000 + second.cellWidth[0], 2700, 4257, second.cellHeight[53]),
+                second.cellData.Single(c => c.start.X == 1 && c.start.Y == 53).end);
+
+            ReportInfo info = document.ReportInfo.Single();
+            Assert.Equal(new object[] { "List", 3, "" }, new object[] { info.sheetName, info.realPageCount, info.fileName });
+            document.Save(0);
+            XlsCore book = new XlsCore(800912677);
+            Assert.Equal(0, book.ReadBook(info.fileName));
+            Assert.Equal("List", book.SheetName2(0));
+            book.CloseBook(false);
+            document.Dispose();
+            Assert.False(File.Exists(info.fileName));
+        }
+
+        [Fact]
+        public void PageBreakAndLandscapeScaleSplitThePages()
+        {
+            report.FileName = Template;
+            report.Report.Start("doc");
+            report.Report.File();
+            report.Page.Start("List", "1");
+            report.Page.Attr.Size(PageOrientation.Landscape, 50, System.Drawing.Printing.PaperKind.A4);
+            for (int i = 0; i < 60; i++)
+            {
+                report.Pos(0, i).Value = i;
+            }
+            report.Cell("A21").Break = true;
+            report.Page.End();
+            report.Report.End();
+
+            // A break before row 21, then 40 rows that fit one half-scale landscape page.
+            Document document = report.GetDocument("doc");
+            Assert.Equal(new[] { 0, 20 }, document.Pages.Select(p => p.pageRect[0].Y).ToArray());
+            Assert.Equal(new[] { 29700, 21000, 0 }, new[] { document.Pages[0].paperWidth, document.Pages[0].paperHeight, document.Pages[0].orientation });
+            Assert.Equal(document.Pages[0].widthOrg[1] / 2, document.Pages[0].cellWidth[1]);
+        }
+
+        [Fact]
+        public void FromToSelectsListedPagesAndOpenRanges()
+        {
+            FromTo range = new FromTo("1,3,5, 15-");
+            Assert.Equal(new[] { 1, 3, 5, 15, 16, 17 }, Enumerable.Range(1, 17).Where(range.Check).ToArray());
+            Assert.True(range.Check(99999999));
+            Assert.Equal(new[] { 1, 2, 3 }, Enumerable.Range(1, 10).Where(new FromTo("-3").Check).ToArray());
+            // Empty means every page; a part that is no number selects nothing and leaves the rest.
+            Assert.True(new FromTo(null).Check(12345));
+            Assert.True(new FromTo("").Check(1));
+            Assert.Equal(new[] { 2, 7, 8 }, Enumerable.Range(1, 10).Where(new FromTo("x,2,a-b,7-8").Check).ToArray());
+            Assert.False(new FromTo("1-2-3").Check(1));
+        }
+    }
+}
