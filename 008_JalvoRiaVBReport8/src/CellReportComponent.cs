@@ -487,7 +487,7 @@ namespace JalvoRia.VBReport8
 			this.coreComponent.CloseBook(true);
 			this.isOpened = false;
 			this.SetError(this.coreComponent.ErrorNo);
-			if (this.errorNo == ErrorNo.OK && this.pages.Count > 0)
+			if (this.pages.Count > 0 && File.Exists(this.workFiles[this.workFiles.Count - 1]))
 			{
 				this.document.SetBook(first, File.ReadAllBytes(this.workFiles[this.workFiles.Count - 1]));
 			}
