@@ -278,9 +278,9 @@ namespace JalvoRia.VBReport8
 					view.order = order;
 					view.center = center;
 					view.area = info.sheetName;
-					view.attrInfo = attrs;
+					view.attrInfo = new List<CellAttrInfo>(attrs);
 					view.attrCount = attrs.Count;
-					view.fontInfo = fonts;
+					view.fontInfo = new List<FontInfo>(fonts);
 					view.fontCount = fonts.Count;
 					view.palette = palette;
 					view.defFontName = fonts[0].fontName;
