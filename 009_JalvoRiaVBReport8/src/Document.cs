@@ -277,7 +277,6 @@ namespace JalvoRia.VBReport8
 					view.footerString = footerString;
 					view.order = order;
 					view.center = center;
-					view.area = info.sheetName;
 					view.attrInfo = new List<CellAttrInfo>(attrs);
 					view.attrCount = attrs.Count;
 					view.fontInfo = new List<FontInfo>(fonts);
