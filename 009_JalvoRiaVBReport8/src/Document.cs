@@ -364,6 +364,11 @@ namespace JalvoRia.VBReport8
 				if (result is string) { type = 1; cell[3] = result; }
 				if (result is double) { type = 2; value = (double)result; }
 				data.type = type;
+				// Every cell has its attribute (xfno) there; a blank cell has no text.
+				SerializeText serialize = new SerializeText();
+				serialize.xfno = xfno;
+				data.pos = view.cellTextInfoList.Count;
+				view.cellTextInfoList.Add(serialize);
 				if (type == 1 || type == 2)
 				{
 					int color = -1;
@@ -374,11 +379,7 @@ namespace JalvoRia.VBReport8
 					textInfo.text = text;
 					textInfo.fontNo = attr.ifnt;
 					if (color >= 0 && view.palette != null && color < view.palette.Length) { textInfo.color = view.palette[color]; }
-					SerializeText serialize = new SerializeText();
-					serialize.xfno = xfno;
 					serialize.textInfoList.Add(textInfo);
-					data.pos = view.cellTextInfoList.Count;
-					view.cellTextInfoList.Add(serialize);
 				}
 				view.cellData.Add(data);
 			}

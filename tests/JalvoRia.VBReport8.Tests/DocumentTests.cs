@@ -24,7 +24,7 @@ namespace JalvoRia.VBReport8.Tests
         private static string Text(ViewData page, int x, int y)
         {
             CellData cell = page.cellData.Single(c => c.start.X == x && c.start.Y == y);
-            return cell.pos < 0 ? "" : page.cellTextInfoList[(int)cell.pos].textInfoList[0].text;
+            return page.cellTextInfoList[(int)cell.pos].textInfoList.Select(t => t.text).SingleOrDefault() ?? "";
         }
 
         [Fact]
