@@ -19,8 +19,19 @@ namespace BeXlsReport8
         /// The parameters are declared as int, so wParam and lParam carry 32-bit values only; this
         /// form always passes 0.
         /// </summary>
-        [DllImport("User32.dll")]
-        public static extern int SendMessage(IntPtr hWnd, int Msg, int wParam, int lParam);
+        [DllImport("User32.dll", EntryPoint = "SendMessage")]
+        private static extern int User32SendMessage(IntPtr hWnd, int Msg, int wParam, int lParam);
+
+        // On Mono user32 delivers nothing, so a window of this process gets the message through its
+        // own WndProc, as Windows Forms dispatches it; other windows still go through user32.
+        public static int SendMessage(IntPtr hWnd, int Msg, int wParam, int lParam)
+        {
+            Control target = Control.FromHandle(hWnd);
+            if (target == null) return User32SendMessage(hWnd, Msg, wParam, lParam);
+            object[] message = { Message.Create(hWnd, Msg, (IntPtr)wParam, (IntPtr)lParam) };
+            typeof(Control).GetMethod("WndProc", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(target, message);
+            return (int)((Message)message[0]).Result;
+        }
 
         private System.ComponentModel.IContainer components;
         private JalvoRia.VBReport8.CellReport cellReport1;
