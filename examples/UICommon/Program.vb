@@ -3,10 +3,17 @@ Imports GrapeCity.Win.Spread.InputMan.CellType
 Imports UICommon
 
 ' The caller's part for UICommon: one window with its input controls, a list sheet with the CSV and Excel buttons,
-' and the calendar. Start it with: mono UICommon.Example.exe (under Xvfb: xvfb-run -a).
+' the calendar, and the report buttons. Start it with: mono UICommon.Example.exe [members.xls [card sheet]] (under Xvfb:
+' xvfb-run -a). The report buttons fill the template (sheets List and Card, as tests/UICommon.Tests/Templates/members.xls)
+' through VBRepUtility and preview, print or save it; a card sheet the template lacks shows VBRepUtility's exception.
 Public Module Program
+    Friend Template As String = ""
+    Friend CardSheet As String = "Card"
+
     <STAThread>
-    Public Sub Main()
+    Public Sub Main(args As String())
+        If args.Length > 0 Then Template = args(0)
+        If args.Length > 1 Then CardSheet = args(1)
         Application.Run(New MainForm())
     End Sub
 End Module
@@ -32,11 +39,19 @@ Public Class MainForm
     Private WithEvents btnProgress As New Button With {.Text = "処理中…", .Width = 70}
     Private WithEvents calendar As New UcCalendar With {.Size = New Size(240, 230)}
     Private ReadOnly lblCalendar As New Label With {.AutoSize = False, .Size = New Size(240, 40)}
+    Private WithEvents btnPreview As New Button With {.Text = "帳票", .Width = 60}
+    Private WithEvents btnPrint As New Button With {.Text = "印刷", .Width = 60}
+    Private ReadOnly txtPrinter As New TextBox With {.Text = "PDF", .Width = 80}
+    Private WithEvents btnPrintTo As New Button With {.Text = "プリンタへ印刷", .Width = 110}
+    Private WithEvents btnSaveExcel As New Button With {.Text = "Excel保存", .Width = 80}
+    Private WithEvents btnPrintExcel As New Button With {.Text = "Excel保存(画面)", .Width = 120}
+    Private ReadOnly lblReport As New Label With {.AutoSize = True}
+    Private report As JalvoRia.VBReport8.CellReport
 
     Public Sub New()
         Name = "FrmExample"
         Text = "会員一覧"
-        ClientSize = New Size(1000, 360)
+        ClientSize = New Size(1000, 400)
         Font = New Font("IPAGothic", 9)
 
         Dim y As Integer = 10
@@ -115,7 +130,73 @@ Public Class MainForm
         lblCalendar.Location = New Point(740, 250)
         Controls.AddRange({calendar, lblCalendar})
         Controls.Add(New Label With {.Text = "設定: " & GetIniFilePath(), .Location = New Point(10, 330), .AutoSize = True})
+        Dim bx As Integer = 10
+        For Each c As Control In {btnPreview, btnPrint, txtPrinter, btnPrintTo, btnSaveExcel, btnPrintExcel, lblReport}
+            c.Location = New Point(bx, 362)
+            bx += c.Width + 8
+        Next
+        Controls.AddRange({btnPreview, btnPrint, txtPrinter, btnPrintTo, btnSaveExcel, btnPrintExcel, lblReport})
         ShowValues(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>Fills the template through VBRepUtility: the list page, then the active row's card page.</summary>
+    Private Function MakeReport() As JalvoRia.VBReport8.Document
+        If report IsNot Nothing Then report.Dispose()
+        report = New JalvoRia.VBReport8.CellReport()
+        ReportStart(report, Template, "members")
+        PageStart(report, "List", "1", "会員一覧")
+        For r As Integer = 0 To sheet.RowCount - 1
+            report.Cell("A4", 0, r).Value = CStr(sheet.Cells(r, 0).Value)
+            report.Cell("B4", 0, r).Value = CStr(sheet.Cells(r, 1).Value)
+            report.Cell("C4", 0, r).Value = CDate(sheet.Cells(r, 2).Value)
+            report.Cell("C4", 0, r).Attr.Format = "yyyy/mm/dd"
+            report.Cell("D4", 0, r).Value = CDbl(sheet.Cells(r, 3).Value)
+            report.Cell("D4", 0, r).Attr.Format = "#,##0"
+        Next
+        Dim row As Integer = sheet.ActiveRowIndex
+        PageNext(report, CardSheet, "1", CStr(sheet.Cells(row, 1).Value))
+        report.Cell("**code").Value = CStr(sheet.Cells(row, 0).Value)
+        report.Cell("**name").Value = CStr(sheet.Cells(row, 1).Value)
+        report.Cell("**birth").Value = CDate(sheet.Cells(row, 2).Value).ToString("yyyy/MM/dd")
+        report.Cell("**amount").Value = CDbl(sheet.Cells(row, 3).Value)
+        ReportEnd(report)
+        Return report.GetDocument("members")
+    End Function
+
+    ''' <summary>Runs one report button: a failure (such as a missing sheet) is shown, not thrown.</summary>
+    Private Sub RunReport(action As Action(Of JalvoRia.VBReport8.Document))
+        Try
+            action(MakeReport())
+        Catch ex As Exception
+            lblReport.Text = "エラー: " & ex.Message
+            MessageBox.Show(ex.Message, "帳票")
+        End Try
+    End Sub
+
+    Private Sub btnPreview_Click(sender As Object, e As EventArgs) Handles btnPreview.Click
+        RunReport(Sub(doc) Call New FrmPrintPreview(doc) With {.ReportTitle = "会員一覧", .SaveFileNm = "members"}.Show(Me))
+    End Sub
+
+    Private Sub btnPrint_Click(sender As Object, e As EventArgs) Handles btnPrint.Click
+        RunReport(Sub(doc) lblReport.Text = "RepPrintOut: " & New FrmPrintPreview(doc).RepPrintOut())
+    End Sub
+
+    Private Sub btnPrintTo_Click(sender As Object, e As EventArgs) Handles btnPrintTo.Click
+        RunReport(Sub(doc) lblReport.Text = "RepPrintOutForPrinterSelect: " & New FrmPrintPreview(doc).RepPrintOutForPrinterSelect(txtPrinter.Text))
+    End Sub
+
+    Private Sub btnSaveExcel_Click(sender As Object, e As EventArgs) Handles btnSaveExcel.Click
+        Using dialog As New SaveFileDialog With {.Filter = "Excel (*.xls)|*.xls", .FileName = "members.xls"}
+            If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
+            RunReport(Sub(doc) lblReport.Text = "SaveExcel: " & New FrmPrintPreview(doc).SaveExcel(dialog.FileName))
+        End Using
+    End Sub
+
+    Private Sub btnPrintExcel_Click(sender As Object, e As EventArgs) Handles btnPrintExcel.Click
+        Using dialog As New SaveFileDialog With {.Filter = "Excel (*.xls)|*.xls", .FileName = "members.xls"}
+            If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
+            RunReport(Sub(doc) Call New FrmPrintExcel(doc, dialog.FileName).Show(Me))
+        End Using
     End Sub
 
     Private Sub ShowValues(sender As Object, e As EventArgs)
