@@ -60,7 +60,8 @@ namespace JalvoRia.VBReport8 {
       this.firstButton = Button("最初のページ", delegate { this.ViewPage = 1; });
       this.prevButton = Button("前のページ", delegate { this.ViewPage--; });
       this.pageBox = new ToolStripTextBox();
-      this.pageBox.Size = new Size(40, 21);
+      this.pageBox.AutoSize = false;
+      this.pageBox.Width = 40;
       this.pageBox.TextBoxTextAlign = System.Windows.Forms.HorizontalAlignment.Right;
       this.pageBox.KeyDown += this.pageBox_KeyDown;
       this.pageLabel = new ToolStripLabel("/ 0");
@@ -347,15 +348,13 @@ namespace JalvoRia.VBReport8 {
       }
       GraphicsState state = g.Save();
       g.SetClip(page);
-      g.TranslateTransform(page.X, page.Y);
-      Size paper = this.PaperSize(this.viewPage - 1);
-      g.ScaleTransform((float)page.Width / paper.Width, (float)page.Height / paper.Height);
-      this.DrawPage(g, this.viewPage - 1);
+      this.DrawPage(g, this.viewPage - 1, page);
       g.Restore(state);
     }
 
-    /// <summary>index 番目のページを g に描きます (g の単位は 1/100 mm、原点は用紙の左上)</summary>
-    private void DrawPage(Graphics g, int index) {
+    /// <summary>index 番目のページを、用紙が g の target いっぱいになるように描きます</summary>
+    private void DrawPage(Graphics g, int index, RectangleF target) {
+      Draw.DrawPage(g, this.document.Pages[index], target, index + 1, this.PageCount, this.document.FileName);
     }
 
     #endregion
@@ -555,13 +554,10 @@ namespace JalvoRia.VBReport8 {
           e.PageSettings.Landscape = page.orientation == 0;
         };
         print.PrintPage += delegate (object sender, PrintPageEventArgs e) {
-          Graphics g = e.Graphics;
-          if (!this.ignoreInvalidArea) {
-            g.TranslateTransform(-e.PageSettings.HardMarginX, -e.PageSettings.HardMarginY);
-          }
-          g.PageUnit = GraphicsUnit.Millimeter;
-          g.ScaleTransform(0.01f, 0.01f);
-          this.DrawPage(g, pages[next]);
+          // 印刷の Graphics は 1/100 インチ。原点はプリンタの印字できる範囲の左上。
+          Size paper = this.PaperSize(pages[next]);
+          PointF origin = this.ignoreInvalidArea ? PointF.Empty : new PointF(-e.PageSettings.HardMarginX, -e.PageSettings.HardMarginY);
+          this.DrawPage(e.Graphics, pages[next], new RectangleF(origin, new SizeF(paper.Width / 2.54f, paper.Height / 2.54f)));
           next++;
           count++;
           if (progress != null) {
@@ -710,9 +706,7 @@ namespace JalvoRia.VBReport8 {
             bitmap.SetResolution(96, 96);
             using (Graphics g = Graphics.FromImage(bitmap)) {
               g.Clear(Color.White);
-              g.PageUnit = GraphicsUnit.Millimeter;
-              g.ScaleTransform(0.01f, 0.01f);
-              this.DrawPage(g, i);
+              this.DrawPage(g, i, new RectangleF(0, 0, bitmap.Width, bitmap.Height));
             }
             bitmap.Save(this.formatFileName.GetFileName(fileName, fileName, i + 1, ".bmp"), ImageFormat.Bmp);
           }
