@@ -1,0 +1,137 @@
+using System;
+using System.Diagnostics;
+using System.Drawing;
+using System.IO;
+using JalvoRia.VBReport8;
+using PdfSharp.Pdf;
+using PdfSharp.Pdf.IO;
+using Xunit;
+
+namespace JalvoRia.VBReport8.Tests
+{
+    /// <summary>
+    /// A report from Templates/report.xls saved as PDF (Report.SavePDF) and drawn by the page
+    /// renderer; the PDFs are read back with PDFsharp and poppler's pdftotext.
+    /// </summary>
+    public class PdfTests : IDisposable
+    {
+        private static readonly string Template = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", "report.xls");
+        private readonly string file = Path.Combine(Path.GetTempPath(), "pdftest-" + Guid.NewGuid().ToString("N") + ".pdf");
+        private readonly CellReport report = new CellReport();
+
+        public void Dispose()
+        {
+            report.Dispose();
+            File.Delete(file);
+        }
+
+        /// <summary>Two invoices: a Japanese name, numbers in their format and a SUM.</summary>
+        private void Invoices()
+        {
+            report.FileName = Template;
+            report.Report.Start("pdf");
+            report.Report.File();
+            string[] customers = { "山田商店", "Smith & Co." };
+            report.Page.Start("Invoice", "1");
+            for (int i = 0; i < customers.Length; i++)
+            {
+                if (i > 0) { report.Page.Next(); }
+                report.Cell("**customer").Value = customers[i];
+                report.Cell("C7").Value = 1200.5 * (i + 1);
+                report.Cell("D10").Func("SUM(C7:C9)", null);
+                report.Cell("D10").Attr.Format = "#,##0.00";
+            }
+            report.Page.End();
+            report.Report.End();
+            Assert.Equal(ErrorNo.OK, report.ErrorNo);
+        }
+
+        [Fact]
+        public void SavePdfWritesAPageAReportPageWithTheCellTexts()
+        {
+            Invoices();
+            report.Report.SavePDF(file);
+            Assert.Equal(ErrorNo.OK, report.ErrorNo);
+            Assert.Equal(2, PdfReader.Open(file, PdfDocumentOpenMode.Import).PageCount);
+            Process pdftotext = Process.Start(new ProcessStartInfo("pdftotext", "-layout \"" + file + "\" -") { RedirectStandardOutput = true, UseShellExecute = false });
+            string text = pdftotext.StandardOutput.ReadToEnd();
+            pdftotext.WaitForExit();
+            Assert.Contains("山田商店", text);
+            Assert.Contains("Smith & Co.", text);
+            Assert.Contains("1,200.50", text);
+            Assert.Contains("2,401.00", text);
+            Assert.Contains("Page 2", text);
+        }
+
+        [Fact]
+        public void PdfOptionsGiveMetadataAndAUserPassword()
+        {
+            Invoices();
+            report.PDF.Title = "請求書";
+            report.PDF.Author = "Tester";
+            report.PDF.Subject = "Invoices";
+            report.PDF.Application = "PdfTests";
+            report.PDF.ImageType = ImageType.PNG;
+            report.PDF.EncryptionType = PDFEncryptionType.RC4_128;
+            report.PDF.UserPassword = "secret";
+            report.PDF.Permit = PDFPermit.Print;
+            MemoryStream stream = new MemoryStream();
+            report.Report.SavePDF(stream);
+            Assert.Equal(ErrorNo.OK, report.ErrorNo);
+            Assert.Throws<PdfReaderException>(() => PdfReader.Open(new MemoryStream(stream.ToArray()), PdfDocumentOpenMode.Import));
+            PdfDocument pdf = PdfReader.Open(new MemoryStream(stream.ToArray()), "secret", PdfDocumentOpenMode.Import);
+            Assert.Equal("請求書", pdf.Info.Title);
+            Assert.Equal("Tester", pdf.Info.Author);
+            Assert.Equal("Invoices", pdf.Info.Subject);
+            Assert.Equal("PdfTests", pdf.Info.Creator);
+        }
+
+        [Fact]
+        public void AStoppedSaveAndABadPathEndWithTheirErrors()
+        {
+            Invoices();
+            int pages = 0;
+            PDFPageSavedEventHandler stop = (s, e) => { pages = e.PageNumber; e.Stop = true; };
+            report.PDFPageSaved += stop;
+            MemoryStream stream = new MemoryStream();
+            report.Report.SavePDF(stream);
+            Assert.Equal(ErrorNo.UserStopped, report.ErrorNo);
+            Assert.Equal(1, pages);
+            Assert.Equal(0, stream.Length);
+
+            report.PDFPageSaved -= stop;
+            report.Report.SavePDF(Path.Combine(Path.GetTempPath(), "no-such-folder-" + Guid.NewGuid().ToString("N"), "x.pdf"));
+            Assert.Equal(ErrorNo.WriteFailed, report.ErrorNo);
+        }
+
+        [Fact]
+        public void DrawPageDrawsFillsAndTextOntoAGraphics()
+        {
+            Invoices();
+            Document document = report.GetDocument("pdf");
+            ViewData page = document.Pages[0];
+            using (Bitmap bitmap = new Bitmap(595, 842))
+            {
+                using (Graphics g = Graphics.FromImage(bitmap))
+                {
+                    g.Clear(Color.White);
+                    Draw.DrawPage(g, page, new RectangleF(0, 0, 595, 842), 1, document.AllPage, null);
+                }
+                // The header row (A6) has the template's grey fill; its cell text is drawn dark.
+                CellData header = page.cellData.Find(c => c.start.X == 0 && c.start.Y == 5);
+                float perUnit = 595f / page.paperWidth;
+                Color fill = bitmap.GetPixel((int)(header.end.Right * perUnit) - 3, (int)(header.end.Y * perUnit) + 3);
+                Assert.Equal(Color.FromArgb(0xDD, 0xDD, 0xDD).ToArgb(), fill.ToArgb());
+                bool dark = false;
+                for (int x = (int)(header.end.X * perUnit); x < header.end.Right * perUnit; x++)
+                {
+                    for (int y = (int)(header.end.Y * perUnit) + 2; y < header.end.Bottom * perUnit - 1; y++)
+                    {
+                        dark |= bitmap.GetPixel(x, y).GetBrightness() < 0.4f;
+                    }
+                }
+                Assert.True(dark);
+            }
+        }
+    }
+}
