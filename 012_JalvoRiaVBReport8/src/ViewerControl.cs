@@ -692,8 +692,21 @@ namespace JalvoRia.VBReport8 {
       });
     }
 
-    /// <summary>PDF に保存します</summary>
+    /// <summary>PDF に保存します (1 ページに 1 つの PDF のページ)</summary>
     public ExceptionErrorCode SavePDF(string fileName) {
+      this.Save(delegate (ProgressDialog progress) {
+        if (this.PageCount == 0) {
+          this.SetError(ExceptionErrorCode.SaveAbort, "保存する帳票がありません");
+          return;
+        }
+        using (JalvoRia.PDF.Document pdf = new JalvoRia.PDF.Document()) {
+          if (Draw.DrawPdf(this.document, pdf, JalvoRia.PDF.Objects.ImageObject.ImageType.Default, (page, total) => !this.Step(progress, total, page))) {
+            using (FileStream stream = new FileStream(fileName, FileMode.Create)) {
+              pdf.Save(stream);
+            }
+          }
+        }
+      });
       return this.errorNo;
     }
 

@@ -13,26 +13,31 @@ using JalvoRia.VBReport8;
 //   drawing <template.xls> <image> <out.xls>       page setup, an image, a line, a shape and a text box
 //   section <template.xls> <out.xls> <rows> [max]  a list with header, details (max per page) and footer
 //   repeat <template.xls> <out.xls> <labels>       labels stacked three to a sheet
-<<<<<<< HEAD
-//   errors <template.xls>                          a missing template, a missing sheet, a bad cell
+//   errors <template.xls>                          a missing template, a missing sheet, a bad cell, a bad PDF path
+// An output ending in .pdf is saved as PDF (Report.SavePDF(file)), one PDF page a report page.
+//   pdf <template.xls> <out.pdf> <user password> [stop]
+//                                                  invoices as PDF through SavePDF(stream), with every PDF option;
+//                                                  stop ends the save from the first page's event
 //   preview <template.xls> <image> [Small|Medium|Large] [Excel|PDF|BMP] [save-name]
 //                                                  the two invoices and the drawing page (one report) in a window
 //                                                  with the ViewerControl; its save button saves in that kind
 //   print <template.xls> <image> <printer> <pages> <copies> [viewer]
 //                                                  print them with Report.PrintOut, or with the viewer's
 //                                                  SetPrinter(false, printer) and PrintOut("example", pages)
-=======
-//   errors <template.xls>                          a missing template, a missing sheet, a bad cell, a bad PDF path
-// An output ending in .pdf is saved as PDF (Report.SavePDF(file)), one PDF page a report page.
-//   pdf <template.xls> <out.pdf> <user password> [stop]
-//                                                  invoices as PDF through SavePDF(stream), with every PDF option;
-//                                                  stop ends the save from the first page's event
->>>>>>> pdf
 static class Program
 {
     static CellReport report = new CellReport();
 
     static int Main(string[] a)
+    {
+        // Disposing the report deletes its work book in the temporary folder.
+        using (report)
+        {
+            return Run(a);
+        }
+    }
+
+    static int Run(string[] a)
     {
         if (a.Length > 0 && (a[0] == "preview" || a[0] == "print"))
         {
