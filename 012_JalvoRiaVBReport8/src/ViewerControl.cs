@@ -60,8 +60,7 @@ namespace JalvoRia.VBReport8 {
       this.firstButton = Button("最初のページ", delegate { this.ViewPage = 1; });
       this.prevButton = Button("前のページ", delegate { this.ViewPage--; });
       this.pageBox = new ToolStripTextBox();
-      this.pageBox.AutoSize = false;
-      this.pageBox.Width = 40;
+      this.pageBox.TextBox.MinimumSize = new Size(40, 0);
       this.pageBox.TextBoxTextAlign = System.Windows.Forms.HorizontalAlignment.Right;
       this.pageBox.KeyDown += this.pageBox_KeyDown;
       this.pageLabel = new ToolStripLabel("/ 0");
@@ -195,6 +194,9 @@ namespace JalvoRia.VBReport8 {
         this.lengthButton.Image = Icon("toolStripLengthButton", size);
         this.printButton.Image = Icon("toolStripSplitPrintButton", size);
         this.saveButton.Image = Icon("toolStripSaveButton", size);
+        // Mono はアイコンの大きさを変えてもツールバーの高さを変えない
+        this.toolStrip.AutoSize = false;
+        this.toolStrip.Height = size + 9;
       }
     }
 
@@ -548,16 +550,21 @@ namespace JalvoRia.VBReport8 {
         print.PrintController = new StandardPrintController();
         print.DefaultPageSettings.Color = this.colorMode;
         if (this.printerResolution != null) print.DefaultPageSettings.PrinterResolution = this.printerResolution;
+        // Mono の印刷面 (libgdiplus) は 72 dpi でないとクリップがずれて、クリップした文字や図形が消える
+        if (Environment.OSVersion.Platform == PlatformID.Unix) {
+          print.DefaultPageSettings.PrinterResolution = new PrinterResolution { Kind = PrinterResolutionKind.Custom, X = 72, Y = 72 };
+        }
         if (this.paperSource != null) print.DefaultPageSettings.PaperSource = this.paperSource;
         print.QueryPageSettings += delegate (object sender, QueryPageSettingsEventArgs e) {
           ViewData page = this.document.Pages[pages[next]];
           e.PageSettings.Landscape = page.orientation == 0;
         };
         print.PrintPage += delegate (object sender, PrintPageEventArgs e) {
-          // 印刷の Graphics は 1/100 インチ。原点はプリンタの印字できる範囲の左上。
+          // Draw はピクセルで描く。原点はプリンタの印字できる範囲の左上 (HardMargin は 1/100 インチ)。
+          Graphics g = e.Graphics;
           Size paper = this.PaperSize(pages[next]);
-          PointF origin = this.ignoreInvalidArea ? PointF.Empty : new PointF(-e.PageSettings.HardMarginX, -e.PageSettings.HardMarginY);
-          this.DrawPage(e.Graphics, pages[next], new RectangleF(origin, new SizeF(paper.Width / 2.54f, paper.Height / 2.54f)));
+          PointF origin = this.ignoreInvalidArea ? PointF.Empty : new PointF(-e.PageSettings.HardMarginX * g.DpiX / 100, -e.PageSettings.HardMarginY * g.DpiY / 100);
+          this.DrawPage(g, pages[next], new RectangleF(origin, new SizeF(paper.Width * g.DpiX / 2540, paper.Height * g.DpiY / 2540)));
           next++;
           count++;
           if (progress != null) {
