@@ -555,15 +555,16 @@ namespace JalvoRia.VBReport8 {
           print.DefaultPageSettings.PrinterResolution = new PrinterResolution { Kind = PrinterResolutionKind.Custom, X = 72, Y = 72 };
         }
         if (this.paperSource != null) print.DefaultPageSettings.PaperSource = this.paperSource;
-        print.QueryPageSettings += delegate (object sender, QueryPageSettingsEventArgs e) {
-          ViewData page = this.document.Pages[pages[next]];
-          e.PageSettings.Landscape = page.orientation == 0;
-        };
         print.PrintPage += delegate (object sender, PrintPageEventArgs e) {
           // Draw はピクセルで描く。原点はプリンタの印字できる範囲の左上 (HardMargin は 1/100 インチ)。
           Graphics g = e.Graphics;
           Size paper = this.PaperSize(pages[next]);
           PointF origin = this.ignoreInvalidArea ? PointF.Empty : new PointF(-e.PageSettings.HardMarginX * g.DpiX / 100, -e.PageSettings.HardMarginY * g.DpiY / 100);
+          // 用紙はプリンタの既定の向き (Mono は印刷中に向きを変えられない)。向きの違うページは 90 度回して描く
+          if ((paper.Width > paper.Height) != (e.PageBounds.Width > e.PageBounds.Height)) {
+            g.TranslateTransform(e.PageBounds.Width * g.DpiX / 100, 0);
+            g.RotateTransform(90);
+          }
           this.DrawPage(g, pages[next], new RectangleF(origin, new SizeF(paper.Width * g.DpiX / 2540, paper.Height * g.DpiY / 2540)));
           next++;
           count++;
