@@ -700,7 +700,7 @@ namespace JalvoRia.VBReport8 {
       });
     }
 
-    /// <summary>PDF に保存します (1 ページに 1 つの PDF のページ)</summary>
+    /// <summary>PDF に保存します (1 ページに 1 つの PDF のページ。画像は CellReport の既定と同じ JPEG)</summary>
     public ExceptionErrorCode SavePDF(string fileName) {
       this.Save(delegate (ProgressDialog progress) {
         if (this.PageCount == 0) {
@@ -708,7 +708,7 @@ namespace JalvoRia.VBReport8 {
           return;
         }
         using (JalvoRia.PDF.Document pdf = new JalvoRia.PDF.Document()) {
-          if (Draw.DrawPdf(this.document, pdf, JalvoRia.PDF.Objects.ImageObject.ImageType.Default, (page, total) => !this.Step(progress, total, page))) {
+          if (Draw.DrawPdf(this.document, pdf, JalvoRia.PDF.Objects.ImageObject.ImageType.JPEG, (page, total) => !this.Step(progress, total, page))) {
             using (FileStream stream = new FileStream(fileName, FileMode.Create)) {
               pdf.Save(stream);
             }
@@ -729,7 +729,10 @@ namespace JalvoRia.VBReport8 {
               g.Clear(Color.White);
               this.DrawPage(g, i, new RectangleF(0, 0, bitmap.Width, bitmap.Height));
             }
-            bitmap.Save(this.formatFileName.GetFileName(fileName, fileName, i + 1, ".bmp"), ImageFormat.Bmp);
+            // ストリームで書く: Bitmap.Save(ファイル名) は libgdiplus がパスを読むので、"\" で結んだ名前のまま作る
+            using (FileStream stream = new FileStream(this.formatFileName.GetFileName(fileName, fileName, i + 1, ".bmp"), FileMode.Create)) {
+              bitmap.Save(stream, ImageFormat.Bmp);
+            }
           }
           if (!this.Step(progress, this.PageCount, i + 1)) {
             return;

@@ -64,13 +64,13 @@ namespace JalvoRia.VBReport8.Tests
             Application.DoEvents();
         }
 
-        /// <summary>Runs action on the dialog named name once it is open (it is modal: a timer finds it).</summary>
+        /// <summary>Runs action on the dialog named name (or with that title) once it is open (it is modal: a timer finds it).</summary>
         private static void OnDialog(string name, Action<Form> action)
         {
             System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 100 };
             timer.Tick += delegate
             {
-                Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Name == name && f.Visible);
+                Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => (f.Name == name || f.Text == name) && f.Visible);
                 if (dialog != null)
                 {
                     timer.Dispose();
@@ -78,6 +78,25 @@ namespace JalvoRia.VBReport8.Tests
                 }
             };
             timer.Start();
+        }
+
+        /// <summary>The dark pixels of the preview area as drawn now: the page's text and borders.</summary>
+        private int DarkPixels()
+        {
+            Control preview = viewer.Controls.Cast<Control>().Single(c => !(c is ToolStrip));
+            using (Bitmap shot = new Bitmap(preview.Width, preview.Height))
+            {
+                preview.DrawToBitmap(shot, new Rectangle(Point.Empty, preview.Size));
+                int dark = 0;
+                for (int y = 0; y < shot.Height - 20; y++)
+                {
+                    for (int x = 0; x < shot.Width - 20; x++)
+                    {
+                        dark += shot.GetPixel(x, y).GetBrightness() < 0.3f ? 1 : 0;
+                    }
+                }
+                return dark;
+            }
         }
 
         private static T Find<T>(Form dialog, string name) where T : Control
@@ -147,6 +166,12 @@ namespace JalvoRia.VBReport8.Tests
             Click("ページ全体");
             Assert.Equal(whole, viewer.ViewZoom);
 
+            viewer.ShowReportFrame = ReportFrame.None;
+            Assert.True(DarkPixels() > 500);
+            viewer.Clear();
+            Assert.Equal(0, viewer.PageCount);
+            Assert.Equal(0, DarkPixels());
+
             viewer.ToolBarIcon = ToolBarIcon.Large;
             Assert.Equal(32, Item("保存").Image.Width);
             viewer.ToolBarIcon = ToolBarIcon.Small;
@@ -206,9 +231,32 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal(3, book.SheetCount);
             book.CloseBook(false);
 
+            string pdf = Path.Combine(dir, "all.pdf");
+            Assert.Equal(ExceptionErrorCode.Success, viewer.SavePDF(pdf));
+            string[] pages = Pages(PdfText(pdf));
+            Assert.Equal(3, pages.Length);
+            Assert.Contains(Customers[2], pages[2]);
+
+            // the save button with SaveKind BMP: one bitmap a page, through the file dialog (Mono's "Save As")
+            viewer.SaveKind = SaveKind.BMP;
+            OnDialog("Save As", dialog =>
+            {
+                Control[] all = dialog.Controls.Cast<Control>().ToArray();
+                all.OfType<ComboBox>().First(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle == ComboBoxStyle.DropDown).Text = Path.Combine(dir, "page.bmp");
+                all.OfType<Button>().First(b => b.Text == "Save").PerformClick();
+            });
+            Click("保存");
+            string[] bitmaps = Directory.GetFiles(dir, "page*.bmp").OrderBy(f => f).ToArray();
+            Assert.Equal(new[] { "page00001.bmp", "page00002.bmp", "page00003.bmp" }, bitmaps.Select(Path.GetFileName));
+            using (Bitmap page = new Bitmap(bitmaps[0]))
+            {
+                Assert.True(page.Height > page.Width);
+            }
+
             viewer.SaveAs(Path.Combine(dir, "no", "such", "dir.xls"), ExcelVersion.Ver2003);
             Assert.Equal(ExceptionErrorCode.SaveAbort, viewer.ErrorNo);
             Assert.True(viewer.IsSaved);
+            Assert.Equal(ExceptionErrorCode.SaveAbort, viewer.SavePDF(Path.Combine(dir, "no", "such", "dir.pdf")));
         }
     }
 }
