@@ -60,7 +60,7 @@ namespace JalvoRia.VBReport8 {
       this.firstButton = Button("最初のページ", delegate { this.ViewPage = 1; });
       this.prevButton = Button("前のページ", delegate { this.ViewPage--; });
       this.pageBox = new ToolStripTextBox();
-      this.pageBox.Size = new Size(40, 21);
+      this.pageBox.TextBox.MinimumSize = new Size(40, 0);
       this.pageBox.TextBoxTextAlign = System.Windows.Forms.HorizontalAlignment.Right;
       this.pageBox.KeyDown += this.pageBox_KeyDown;
       this.pageLabel = new ToolStripLabel("/ 0");
@@ -194,6 +194,9 @@ namespace JalvoRia.VBReport8 {
         this.lengthButton.Image = Icon("toolStripLengthButton", size);
         this.printButton.Image = Icon("toolStripSplitPrintButton", size);
         this.saveButton.Image = Icon("toolStripSaveButton", size);
+        // Mono はアイコンの大きさを変えてもツールバーの高さを変えない
+        this.toolStrip.AutoSize = false;
+        this.toolStrip.Height = size + 9;
       }
     }
 
@@ -347,15 +350,13 @@ namespace JalvoRia.VBReport8 {
       }
       GraphicsState state = g.Save();
       g.SetClip(page);
-      g.TranslateTransform(page.X, page.Y);
-      Size paper = this.PaperSize(this.viewPage - 1);
-      g.ScaleTransform((float)page.Width / paper.Width, (float)page.Height / paper.Height);
-      this.DrawPage(g, this.viewPage - 1);
+      this.DrawPage(g, this.viewPage - 1, page);
       g.Restore(state);
     }
 
-    /// <summary>index 番目のページを g に描きます (g の単位は 1/100 mm、原点は用紙の左上)</summary>
-    private void DrawPage(Graphics g, int index) {
+    /// <summary>index 番目のページを、用紙が g の target いっぱいになるように描きます</summary>
+    private void DrawPage(Graphics g, int index, RectangleF target) {
+      Draw.DrawPage(g, this.document.Pages[index], target, index + 1, this.PageCount, this.document.FileName);
     }
 
     #endregion
@@ -549,19 +550,22 @@ namespace JalvoRia.VBReport8 {
         print.PrintController = new StandardPrintController();
         print.DefaultPageSettings.Color = this.colorMode;
         if (this.printerResolution != null) print.DefaultPageSettings.PrinterResolution = this.printerResolution;
+        // Mono の印刷面 (libgdiplus) は 72 dpi でないとクリップがずれて、クリップした文字や図形が消える
+        if (Environment.OSVersion.Platform == PlatformID.Unix) {
+          print.DefaultPageSettings.PrinterResolution = new PrinterResolution { Kind = PrinterResolutionKind.Custom, X = 72, Y = 72 };
+        }
         if (this.paperSource != null) print.DefaultPageSettings.PaperSource = this.paperSource;
-        print.QueryPageSettings += delegate (object sender, QueryPageSettingsEventArgs e) {
-          ViewData page = this.document.Pages[pages[next]];
-          e.PageSettings.Landscape = page.orientation == 0;
-        };
         print.PrintPage += delegate (object sender, PrintPageEventArgs e) {
+          // Draw はピクセルで描く。原点はプリンタの印字できる範囲の左上 (HardMargin は 1/100 インチ)。
           Graphics g = e.Graphics;
-          if (!this.ignoreInvalidArea) {
-            g.TranslateTransform(-e.PageSettings.HardMarginX, -e.PageSettings.HardMarginY);
+          Size paper = this.PaperSize(pages[next]);
+          PointF origin = this.ignoreInvalidArea ? PointF.Empty : new PointF(-e.PageSettings.HardMarginX * g.DpiX / 100, -e.PageSettings.HardMarginY * g.DpiY / 100);
+          // 用紙はプリンタの既定の向き (Mono は印刷中に向きを変えられない)。向きの違うページは 90 度回して描く
+          if ((paper.Width > paper.Height) != (e.PageBounds.Width > e.PageBounds.Height)) {
+            g.TranslateTransform(e.PageBounds.Width * g.DpiX / 100, 0);
+            g.RotateTransform(90);
           }
-          g.PageUnit = GraphicsUnit.Millimeter;
-          g.ScaleTransform(0.01f, 0.01f);
-          this.DrawPage(g, pages[next]);
+          this.DrawPage(g, pages[next], new RectangleF(origin, new SizeF(paper.Width * g.DpiX / 2540, paper.Height * g.DpiY / 2540)));
           next++;
           count++;
           if (progress != null) {
@@ -696,8 +700,21 @@ namespace JalvoRia.VBReport8 {
       });
     }
 
-    /// <summary>PDF に保存します</summary>
+    /// <summary>PDF に保存します (1 ページに 1 つの PDF のページ。画像は CellReport の既定と同じ JPEG)</summary>
     public ExceptionErrorCode SavePDF(string fileName) {
+      this.Save(delegate (ProgressDialog progress) {
+        if (this.PageCount == 0) {
+          this.SetError(ExceptionErrorCode.SaveAbort, "保存する帳票がありません");
+          return;
+        }
+        using (JalvoRia.PDF.Document pdf = new JalvoRia.PDF.Document()) {
+          if (Draw.DrawPdf(this.document, pdf, JalvoRia.PDF.Objects.ImageObject.ImageType.JPEG, (page, total) => !this.Step(progress, total, page))) {
+            using (FileStream stream = new FileStream(fileName, FileMode.Create)) {
+              pdf.Save(stream);
+            }
+          }
+        }
+      });
       return this.errorNo;
     }
 
@@ -710,11 +727,12 @@ namespace JalvoRia.VBReport8 {
             bitmap.SetResolution(96, 96);
             using (Graphics g = Graphics.FromImage(bitmap)) {
               g.Clear(Color.White);
-              g.PageUnit = GraphicsUnit.Millimeter;
-              g.ScaleTransform(0.01f, 0.01f);
-              this.DrawPage(g, i);
+              this.DrawPage(g, i, new RectangleF(0, 0, bitmap.Width, bitmap.Height));
             }
-            bitmap.Save(this.formatFileName.GetFileName(fileName, fileName, i + 1, ".bmp"), ImageFormat.Bmp);
+            // ストリームで書く: Bitmap.Save(ファイル名) は libgdiplus がパスを読むので、"\" で結んだ名前のまま作る
+            using (FileStream stream = new FileStream(this.formatFileName.GetFileName(fileName, fileName, i + 1, ".bmp"), FileMode.Create)) {
+              bitmap.Save(stream, ImageFormat.Bmp);
+            }
           }
           if (!this.Step(progress, this.PageCount, i + 1)) {
             return;

@@ -14,16 +14,16 @@ using JalvoRia.VBReport8;
 //   section <template.xls> <out.xls> <rows> [max]  a list with header, details (max per page) and footer
 //   repeat <template.xls> <out.xls> <labels>       labels stacked three to a sheet
 //   errors <template.xls>                          a missing template, a missing sheet, a bad cell, a bad PDF path
+// An output ending in .pdf is saved as PDF (Report.SavePDF(file)), one PDF page a report page.
+//   pdf <template.xls> <out.pdf> <user password> [stop]
+//                                                  invoices as PDF through SavePDF(stream), with every PDF option;
+//                                                  stop ends the save from the first page's event
 //   preview <template.xls> <image> [Small|Medium|Large] [Excel|PDF|BMP] [save-name]
 //                                                  the two invoices and the drawing page (one report) in a window
 //                                                  with the ViewerControl; its save button saves in that kind
 //   print <template.xls> <image> <printer> <pages> <copies> [viewer]
 //                                                  print them with Report.PrintOut, or with the viewer's
 //                                                  SetPrinter(false, printer) and PrintOut("example", pages)
-// An output ending in .pdf is saved as PDF (Report.SavePDF(file)), one PDF page a report page.
-//   pdf <template.xls> <out.pdf> <user password> [stop]
-//                                                  invoices as PDF through SavePDF(stream), with every PDF option;
-//                                                  stop ends the save from the first page's event
 static class Program
 {
     static CellReport report = new CellReport();
@@ -53,7 +53,7 @@ static class Program
             case "errors": Errors(a[1]); return 0;
             case "pdf": return Pdf(a[1], a[2], a[3], a.Length > 4 && a[4] == "stop");
             default:
-                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors|preview|print|pdf ... (see Program.cs)");
+                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors|preview|print ... (see Program.cs)");
                 return 2;
         }
         report.Report.End();
