@@ -1,0 +1,121 @@
+Imports System.Diagnostics
+Imports System.Threading
+Imports JalvoRia.VBReport8
+Imports UICommon
+
+' UICommon's report forms on a report that VBRepUtility fills from Templates/members.xls (sheets List and Card). Printing
+' goes to the CUPS queue "PDF" (cups-pdf writes each job to ~/PDF).
+Public Class ReportFormsTests
+    Implements IDisposable
+
+    Private Shared ReadOnly Template As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", "members.xls")
+    Private Shared ReadOnly PdfDir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "uicommon-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly rep As New CellReport()
+
+    Public Sub New()
+        Directory.CreateDirectory(dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        rep.Dispose()
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Function MakeReport(cardSheet As String) As Document
+        ReportStart(rep, Template, "members")
+        PageStart(rep, "List", "1", "会員一覧")
+        rep.Cell("A4", 0, 0).Value = "001"
+        rep.Cell("B4", 0, 0).Value = "Yamada"
+        rep.Cell("A4", 0, 1).Value = "002"
+        rep.Cell("B4", 0, 1).Value = "Sato"
+        PageNext(rep, cardSheet, "1", "Sato")
+        rep.Cell("**name").Value = "Sato Hanako"
+        ReportEnd(rep)
+        Return rep.GetDocument("members")
+    End Function
+
+    Private Shared Function Texts(page As ViewData) As String()
+        Return page.cellTextInfoList.SelectMany(Function(t) t.textInfoList).Select(Function(t) t.text).ToArray()
+    End Function
+
+    Private Shared Function PrintedPages(before As String()) As String()
+        For i As Integer = 1 To 300
+            Dim file As String = Directory.GetFiles(PdfDir, "*.pdf").Except(before).FirstOrDefault()
+            If file IsNot Nothing Then
+                Thread.Sleep(500)
+                Dim p As Process = Process.Start(New ProcessStartInfo("pdftotext", """" & file & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                Dim text As String = p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+                Return text.Split(ChrW(12)).Where(Function(s) s.Trim().Length > 0).ToArray()
+            End If
+            Thread.Sleep(100)
+        Next
+        Throw New TimeoutException("no PDF from the printer in " & PdfDir)
+    End Function
+
+    Private Shared Function PdfFiles() As String()
+        Directory.CreateDirectory(PdfDir)
+        Return Directory.GetFiles(PdfDir, "*.pdf")
+    End Function
+
+    <Fact>
+    Public Sub VBRepUtilityFillsTheReportAndFrmPrintPreviewShowsIt()
+        Dim doc As Document = MakeReport("Card")
+        Assert.Equal(2, doc.AllPage)
+        Assert.Contains("Yamada", Texts(doc.Pages(0)))
+        Assert.Contains("Sato Hanako", Texts(doc.Pages(1)))
+        Assert.Equal({"会員一覧", "Sato"}, doc.ReportInfo.Select(Function(r) r.sheetName).ToArray())
+
+        Using preview As New FrmPrintPreview(doc) With {.ReportTitle = "Members", .SaveFileNm = "members"}
+            preview.Show()
+            Application.DoEvents()
+            Assert.Equal("Members", preview.Text)
+            Dim viewer As ViewerControl = CType(preview.Controls.Find("ViewerControl1", True)(0), ViewerControl)
+            Assert.Equal(2, viewer.PageCount)
+            Assert.Equal("members", viewer.SaveFileName)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASheetTheTemplateLacksThrowsNamingIt()
+        Dim ex As Exception = Assert.Throws(Of Exception)(Sub() MakeReport("NoSuchSheet"))
+        Assert.Equal("指定したシートが帳票雛形ファイルに存在しません。 [NoSuchSheet]", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub RepPrintOutAndRepPrintOutForPrinterSelectPrintEveryPage()
+        Dim doc As Document = MakeReport("Card")
+        Dim before As String() = PdfFiles()
+        Assert.True(New FrmPrintPreview(doc).RepPrintOut())
+        Dim pages As String() = PrintedPages(before)
+        Assert.Equal(2, pages.Length)
+        Assert.Contains("Sato Hanako", pages(1))
+
+        before = PdfFiles()
+        Assert.True(New FrmPrintPreview(doc).RepPrintOutForPrinterSelect("PDF"))
+        Assert.Equal(2, PrintedPages(before).Length)
+    End Sub
+
+    <Fact>
+    Public Sub SaveExcelAndFrmPrintExcelSaveTheBook()
+        Dim doc As Document = MakeReport("Card")
+        Dim file As String = Path.Combine(dir, "members.xls")
+        Assert.True(New FrmPrintPreview(doc).SaveExcel(file))
+        Dim shown As String = Path.Combine(dir, "shown.xls")
+        Dim form As New FrmPrintExcel(doc, shown)
+        form.Show()
+        Application.DoEvents()
+        Assert.True(form.IsDisposed)
+
+        Dim lo As Process = Process.Start(New ProcessStartInfo("libreoffice", "-env:UserInstallation=file://" & dir & "/lo --headless --convert-to csv --outdir """ & dir & """ """ & file & """ """ & shown & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        lo.StandardOutput.ReadToEnd()
+        lo.WaitForExit()
+        For Each csv In {"members.csv", "shown.csv"}
+            Assert.Contains("Yamada", IO.File.ReadAllText(Path.Combine(dir, csv)))
+        Next
+
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() New FrmPrintPreview(doc).SaveExcel(Path.Combine(dir, "no", "such", "dir.xls")))
+        Assert.Contains("[SaveAbort]", ex.Message)
+    End Sub
+End Class
