@@ -43,7 +43,7 @@ namespace BeXlsReport8.Tests
             form.PageAttrHeader("", "&A", "");
             form.PageAttrFooter("", "&P / &N", "");
             form.PageAttrCenter(true, false);
-            string[] customers = { "Alpha Trading", "Beta Works" };
+            string[] customers = { "Kappa Forms", "Lambda Forms" };
             for (int i = 0; i < customers.Length; i++)
             {
                 if (i > 0) { form.PageNext(); }
@@ -77,9 +77,9 @@ namespace BeXlsReport8.Tests
             }
             form.PageBegin("Label", "1");
             form.PageRepeat(3);
-            form.SetCellValue("**name", 0, 0, "Alpha Trading");
+            form.SetCellValue("**name", 0, 0, "Kappa Forms");
             form.PageNext();
-            form.SetCellValue("**name", 0, 0, "Beta Works");
+            form.SetCellValue("**name", 0, 0, "Lambda Forms");
         }
 
         private static string Run(string file, string arguments)
@@ -98,6 +98,23 @@ namespace BeXlsReport8.Tests
         private static string[] PdfPages(string file)
         {
             return Run("pdftotext", "\"" + file + "\" -").Split('\f').Where(p => p.Trim().Length > 0).ToArray();
+        }
+
+        /// <summary>The pages of the next job cups-pdf writes with marker in it (other jobs may print at the same time).</summary>
+        private static string[] NextPrintedPdf(string[] before, string marker)
+        {
+            for (int i = 0; i < 300; i++)
+            {
+                Thread.Sleep(100);
+                foreach (string file in PdfFiles().Except(before))
+                {
+                    Thread.Sleep(500);
+                    string[] pages = PdfPages(file);
+                    if (pages.Any(p => p.Contains(marker))) { return pages; }
+                    before = before.Concat(new[] { file }).ToArray();
+                }
+            }
+            throw new TimeoutException("no PDF with " + marker + " from the printer in " + PdfDir);
         }
 
         [Fact]
@@ -120,7 +137,7 @@ namespace BeXlsReport8.Tests
             Assert.False(viewer.ShowSaveButton);
             ViewData second = viewer.Document.Pages[1];
             string[] texts = second.cellTextInfoList.SelectMany(t => t.textInfoList).Select(t => t.text).ToArray();
-            Assert.Contains("Beta Works", texts);
+            Assert.Contains("Lambda Forms", texts);
             Assert.Contains("2026/12/15", texts);
             // 4 x 120.5 + 2 x 1000, through the inserted copy of the item row.
             Assert.Contains("2,482.0", texts);
@@ -134,19 +151,11 @@ namespace BeXlsReport8.Tests
             string[] before = PdfFiles();
             form.Output("2,4");
             Assert.Equal(0, form.GetErrorNo());
-            string file = null;
-            for (int i = 0; i < 300 && file == null; i++)
-            {
-                Thread.Sleep(100);
-                file = PdfFiles().Except(before).FirstOrDefault();
-            }
-            Assert.NotNull(file);
-            Thread.Sleep(500);
-            string[] pages = PdfPages(file);
+            string[] pages = NextPrintedPdf(before, "Lambda Forms");
             Assert.Equal(2, pages.Length);
-            Assert.Contains("Beta Works", pages[0]);
-            Assert.DoesNotContain("Alpha", pages[0]);
-            Assert.Contains("Beta Works", pages[1]);
+            Assert.Contains("Lambda Forms", pages[0]);
+            Assert.DoesNotContain("Kappa", pages[0]);
+            Assert.Contains("Lambda Forms", pages[1]);
         }
 
         [Fact]
@@ -164,12 +173,12 @@ namespace BeXlsReport8.Tests
             {
                 // The first sheet, as LibreOffice reads it: Alpha's invoice with the total of its items.
                 string csv = File.ReadAllText(Path.Combine(dir, "out" + year + ".csv"));
-                Assert.Contains("Alpha Trading", csv);
+                Assert.Contains("Kappa Forms", csv);
                 Assert.Matches(@"2,?361\.5", csv);
             }
             string[] pdf = PdfPages(Path.Combine(dir, "out.pdf"));
             Assert.Equal(4, pdf.Length);
-            Assert.Contains("Alpha Trading", pdf[0]);
+            Assert.Contains("Kappa Forms", pdf[0]);
         }
 
         [Fact]

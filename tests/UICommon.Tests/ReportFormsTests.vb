@@ -30,7 +30,7 @@ Public Class ReportFormsTests
         rep.Cell("A4", 0, 1).Value = "002"
         rep.Cell("B4", 0, 1).Value = "Sato"
         PageNext(rep, cardSheet, "1", "Sato")
-        rep.Cell("**name").Value = "Sato Hanako"
+        rep.Cell("**name").Value = "Forms Hanako"
         ReportEnd(rep)
         Return rep.GetDocument("members")
     End Function
@@ -39,19 +39,20 @@ Public Class ReportFormsTests
         Return page.cellTextInfoList.SelectMany(Function(t) t.textInfoList).Select(Function(t) t.text).ToArray()
     End Function
 
-    Private Shared Function PrintedPages(before As String()) As String()
+    ''' <summary>The pages of the next job cups-pdf writes with marker in it (other jobs may print at the same time).</summary>
+    Private Shared Function PrintedPages(before As String(), marker As String) As String()
         For i As Integer = 1 To 300
-            Dim file As String = Directory.GetFiles(PdfDir, "*.pdf").Except(before).FirstOrDefault()
-            If file IsNot Nothing Then
+            Thread.Sleep(100)
+            For Each file As String In Directory.GetFiles(PdfDir, "*.pdf").Except(before).ToArray()
                 Thread.Sleep(500)
                 Dim p As Process = Process.Start(New ProcessStartInfo("pdftotext", """" & file & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-                Dim text As String = p.StandardOutput.ReadToEnd()
+                Dim pages As String() = p.StandardOutput.ReadToEnd().Split(ChrW(12)).Where(Function(s) s.Trim().Length > 0).ToArray()
                 p.WaitForExit()
-                Return text.Split(ChrW(12)).Where(Function(s) s.Trim().Length > 0).ToArray()
-            End If
-            Thread.Sleep(100)
+                If pages.Any(Function(page) page.Contains(marker)) Then Return pages
+                before = before.Concat({file}).ToArray()
+            Next
         Next
-        Throw New TimeoutException("no PDF from the printer in " & PdfDir)
+        Throw New TimeoutException("no PDF with " & marker & " from the printer in " & PdfDir)
     End Function
 
     Private Shared Function PdfFiles() As String()
@@ -64,7 +65,7 @@ Public Class ReportFormsTests
         Dim doc As Document = MakeReport("Card")
         Assert.Equal(2, doc.AllPage)
         Assert.Contains("Yamada", Texts(doc.Pages(0)))
-        Assert.Contains("Sato Hanako", Texts(doc.Pages(1)))
+        Assert.Contains("Forms Hanako", Texts(doc.Pages(1)))
         Assert.Equal({"会員一覧", "Sato"}, doc.ReportInfo.Select(Function(r) r.sheetName).ToArray())
 
         Using preview As New FrmPrintPreview(doc) With {.ReportTitle = "Members", .SaveFileNm = "members"}
@@ -88,13 +89,13 @@ Public Class ReportFormsTests
         Dim doc As Document = MakeReport("Card")
         Dim before As String() = PdfFiles()
         Assert.True(New FrmPrintPreview(doc).RepPrintOut())
-        Dim pages As String() = PrintedPages(before)
+        Dim pages As String() = PrintedPages(before, "Forms Hanako")
         Assert.Equal(2, pages.Length)
-        Assert.Contains("Sato Hanako", pages(1))
+        Assert.Contains("Forms Hanako", pages(1))
 
         before = PdfFiles()
         Assert.True(New FrmPrintPreview(doc).RepPrintOutForPrinterSelect("PDF"))
-        Assert.Equal(2, PrintedPages(before).Length)
+        Assert.Equal(2, PrintedPages(before, "Forms Hanako").Length)
     End Sub
 
     <Fact>
