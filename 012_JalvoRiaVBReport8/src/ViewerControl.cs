@@ -98,6 +98,14 @@ namespace JalvoRia.VBReport8 {
       this.UpdateView();
     }
 
+    protected override void Dispose(bool disposing) {
+      // Mono の ToolStrip は項目を破棄しないので、ページ欄は終了時のファイナライザで破棄され、落ちる
+      if (disposing) {
+        this.pageBox.Dispose();
+      }
+      base.Dispose(disposing);
+    }
+
     private ToolStripButton Button(string text, EventHandler click) {
       ToolStripButton button = new ToolStripButton(text, null, click);
       button.DisplayStyle = ToolStripItemDisplayStyle.Image;
