@@ -218,13 +218,14 @@ namespace JalvoRia.Xls {
 			// The printer's papers are matched on the first paperName.Length characters,
 			// case-sensitive, so the first name starting with paperName wins. A printer without
 			// that paper falls back to the standard paper of that name (PaperKind, whose numbers
-			// are the DEVMODE paper numbers). Returns -1 when neither matches.
+			// are the DEVMODE paper numbers). Returns -1 when neither matches. A paper without a number
+			// (Mono's CUPS papers other than Letter, Legal, ... are Custom, 0) takes the standard one.
 			PrinterSettings settings = new PrinterSettings();
 			if (!string.IsNullOrEmpty(printerName))
 				settings.PrinterName = printerName;
 			try {
 				foreach (PaperSize paper in settings.PaperSizes) {
-					if (String.Compare(paper.PaperName, 0, paperName, 0, paperName.Length, false) == 0)
+					if (String.Compare(paper.PaperName, 0, paperName, 0, paperName.Length, false) == 0 && paper.RawKind != 0)
 						return paper.RawKind;
 				}
 			}
