@@ -21,8 +21,22 @@ namespace JalvoRia.VBReport8
 		private Cells cells = new Cells();
 
 		private const uint TVM_SETINSERTMARK = 0x111A;
-		[DllImport("user32.dll", CharSet = CharSet.Unicode)]
-		private extern static int SendMessage(IntPtr hWnd, uint Msg, IntPtr wParam, IntPtr lParam);
+		[DllImport("user32.dll", CharSet = CharSet.Unicode, EntryPoint = "SendMessage")]
+		private extern static int SendMessageW(IntPtr hWnd, uint Msg, IntPtr wParam, IntPtr lParam);
+		// user32 is missing under Mono: there the tree scrolls one line through TopNode and shows no insert mark.
+		private static int SendMessage(IntPtr hWnd, uint Msg, IntPtr wParam, IntPtr lParam)
+		{
+			try { return SendMessageW(hWnd, Msg, wParam, lParam); }
+			catch (EntryPointNotFoundException)
+			{
+				TreeView tree = Control.FromHandle(hWnd) as TreeView;
+				TreeNode top = Msg == WM_VSCROLL && tree != null ? tree.TopNode : null;
+				top = top == null ? null : wParam == (IntPtr)SB_LINEUP ? top.PrevVisibleNode : top.NextVisibleNode;
+				if (top != null)
+					tree.TopNode = top;
+				return 0;
+			}
+		}
 
 		private const uint WM_VSCROLL = 0x0115; 
 		private const int SB_LINEUP = 0;
@@ -183,7 +197,7 @@ namespace JalvoRia.VBReport8
 		[Category("動作")]
 		[Description("")]
 		[Browsable(true)]
-		public Orientation Orientation
+		public System.Windows.Forms.Orientation Orientation
 		{
 			set { this.splitContainer.Orientation = value; }
 		}

@@ -138,7 +138,8 @@ namespace JalvoRia.VBReport8.Design
 		public IntPtr Handle
 		{
 			// The owner is whatever window is active when Show is called, usually the designer.
-			get { return GetActiveWindow();}
+			// user32 is missing under Mono: there the active form, else the first open one, stands for the active window.
+			get { try { return GetActiveWindow(); } catch (EntryPointNotFoundException) { Form form = Form.ActiveForm ?? (Application.OpenForms.Count > 0 ? Application.OpenForms[0] : null); return form == null ? IntPtr.Zero : form.Handle; } }
 		}
 	}
 	#region Editor
