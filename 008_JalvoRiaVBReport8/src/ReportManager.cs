@@ -909,7 +909,7 @@ namespace JalvoRia.VBReport8
                 // clearing it.
                 if (cellInfo.FontInfo.FontStyle != Design.FontStyle.None)
                 {
-                    cell.Attr.FontStyle = cellInfo.FontInfo.FontStyle; // スタイル
+                    cell.Attr.FontStyle = (System.Drawing.FontStyle)cellInfo.FontInfo.FontStyle; // スタイル
                 }
                 if (cellInfo.FontInfo.FontULine != FontULine.None)
                 {
@@ -919,7 +919,7 @@ namespace JalvoRia.VBReport8
 
             if (cellInfo.PatternInfo.PatternStyle != VBStyle.Pattern_Invalid)
             {
-                cell.Attr.Pattern = cellInfo.PatternInfo.PatternStyle; // パターン
+                cell.Attr.Pattern = (Pattern)cellInfo.PatternInfo.PatternStyle; // パターン
                 // A color whose Name is "0" or blank is treated as unset, and the fixed fallback
                 // color is applied instead. The same rule is used for all the border colors below.
                 if ((cellInfo.PatternInfo.ForeColor.Name != "0") && (cellInfo.PatternInfo.ForeColor.Name.Trim() != ""))
@@ -943,11 +943,11 @@ namespace JalvoRia.VBReport8
             {
                 if ((cellInfo.BoxInfo.BorderColor.Name != "0") && (cellInfo.BoxInfo.BorderColor.Name.Trim() != ""))
                 {
-                    cell.Attr.Box(cellInfo.BoxInfo.BoxType, cellInfo.BoxInfo.BorderStyle, cellInfo.BoxInfo.BorderColor); // ボックス
+                    cell.Attr.Box(cellInfo.BoxInfo.BoxType, (BorderStyle)cellInfo.BoxInfo.BorderStyle, cellInfo.BoxInfo.BorderColor); // ボックス
                 }
                 else
                 {
-                    cell.Attr.Box(cellInfo.BoxInfo.BoxType, cellInfo.BoxInfo.BorderStyle, cellInfo.BoxInfo.FixedBorderColor); // ボックス
+                    cell.Attr.Box(cellInfo.BoxInfo.BoxType, (BorderStyle)cellInfo.BoxInfo.BorderStyle, cellInfo.BoxInfo.FixedBorderColor); // ボックス
                 }
             }
 
@@ -955,11 +955,11 @@ namespace JalvoRia.VBReport8
             {
                 if ((cellInfo.LineLeft.BorderColor.Name != "0") && (cellInfo.LineLeft.BorderColor.Name.Trim() != ""))
                 {
-                    cell.Attr.LineLeft(cellInfo.LineLeft.BorderStyle, cellInfo.LineLeft.BorderColor); // left
+                    cell.Attr.LineLeft((BorderStyle)cellInfo.LineLeft.BorderStyle, cellInfo.LineLeft.BorderColor); // left
                 }
                 else
                 {
-                    cell.Attr.LineLeft(cellInfo.LineLeft.BorderStyle, cellInfo.LineLeft.FixedBorderColor); // left
+                    cell.Attr.LineLeft((BorderStyle)cellInfo.LineLeft.BorderStyle, cellInfo.LineLeft.FixedBorderColor); // left
                 }
             }
 
@@ -967,11 +967,11 @@ namespace JalvoRia.VBReport8
             {
                 if ((cellInfo.LineTop.BorderColor.Name != "0") && (cellInfo.LineTop.BorderColor.Name.Trim() != ""))
                 {
-                    cell.Attr.LineTop(cellInfo.LineTop.BorderStyle, cellInfo.LineTop.BorderColor); // top
+                    cell.Attr.LineTop((BorderStyle)cellInfo.LineTop.BorderStyle, cellInfo.LineTop.BorderColor); // top
                 }
                 else
                 {
-                    cell.Attr.LineTop(cellInfo.LineTop.BorderStyle, cellInfo.LineTop.FixedBorderColor); // top
+                    cell.Attr.LineTop((BorderStyle)cellInfo.LineTop.BorderStyle, cellInfo.LineTop.FixedBorderColor); // top
                 }
             }
 
@@ -979,11 +979,11 @@ namespace JalvoRia.VBReport8
             {
                 if ((cellInfo.LineRight.BorderColor.Name != "0") && (cellInfo.LineRight.BorderColor.Name.Trim() != ""))
                 {
-                    cell.Attr.LineRight(cellInfo.LineRight.BorderStyle, cellInfo.LineRight.BorderColor); // right
+                    cell.Attr.LineRight((BorderStyle)cellInfo.LineRight.BorderStyle, cellInfo.LineRight.BorderColor); // right
                 }
                 else
                 {
-                    cell.Attr.LineRight(cellInfo.LineRight.BorderStyle, cellInfo.LineRight.FixedBorderColor); // right
+                    cell.Attr.LineRight((BorderStyle)cellInfo.LineRight.BorderStyle, cellInfo.LineRight.FixedBorderColor); // right
                 }
             }
 
@@ -991,11 +991,11 @@ namespace JalvoRia.VBReport8
             {
                 if ((cellInfo.LineBottom.BorderColor.Name != "0") && (cellInfo.LineBottom.BorderColor.Name.Trim() != ""))
                 {
-                    cell.Attr.LineBottom(cellInfo.LineBottom.BorderStyle, cellInfo.LineBottom.BorderColor); // bottom
+                    cell.Attr.LineBottom((BorderStyle)cellInfo.LineBottom.BorderStyle, cellInfo.LineBottom.BorderColor); // bottom
                 }
                 else
                 {
-                    cell.Attr.LineBottom(cellInfo.LineBottom.BorderStyle, cellInfo.LineBottom.FixedBorderColor); // bottom
+                    cell.Attr.LineBottom((BorderStyle)cellInfo.LineBottom.BorderStyle, cellInfo.LineBottom.FixedBorderColor); // bottom
                 }
             }
 
@@ -1003,22 +1003,22 @@ namespace JalvoRia.VBReport8
             {
                 if ((cellInfo.LineLeftUp.BorderColor.Name != "0") && (cellInfo.LineLeftUp.BorderColor.Name.Trim() != ""))
                 {
-                    cell.Attr.LineLeftUp(cellInfo.LineLeftUp.BorderStyle, cellInfo.LineLeftUp.BorderColor); // left up
+                    cell.Attr.LineLeftUp((BorderStyle)cellInfo.LineLeftUp.BorderStyle, cellInfo.LineLeftUp.BorderColor); // left up
                 }
                 else
                 {
-                    cell.Attr.LineLeftUp(cellInfo.LineLeftUp.BorderStyle, cellInfo.LineLeftUp.FixedBorderColor); // left up
+                    cell.Attr.LineLeftUp((BorderStyle)cellInfo.LineLeftUp.BorderStyle, cellInfo.LineLeftUp.FixedBorderColor); // left up
                 }
             }
             if (cellInfo.LineRightUp.BorderStyle != XlsLineStyle.Invalid) // right up
             {
                 if ((cellInfo.LineRightUp.BorderColor.Name != "0") && (cellInfo.LineRightUp.BorderColor.Name.Trim() != ""))
                 {
-                    cell.Attr.LineRightUp(cellInfo.LineRightUp.BorderStyle, cellInfo.LineRightUp.BorderColor); // right up
+                    cell.Attr.LineRightUp((BorderStyle)cellInfo.LineRightUp.BorderStyle, cellInfo.LineRightUp.BorderColor); // right up
                 }
                 else
                 {
-                    cell.Attr.LineRightUp(cellInfo.LineRightUp.BorderStyle, cellInfo.LineRightUp.FixedBorderColor);
+                    cell.Attr.LineRightUp((BorderStyle)cellInfo.LineRightUp.BorderStyle, cellInfo.LineRightUp.FixedBorderColor);
                 }
             }
 

@@ -27,7 +27,11 @@ namespace JalvoRia.VBReport8
         /// is File; add new members at the end so existing numbers stay.
         /// </summary>
         Embed,
-        Stream
+        Stream,
+        /// <summary>デザイン: 1 件 1 ページの単票</summary>
+        SimpleGrid,
+        /// <summary>デザイン: ヘッダー・明細・フッターのセクションレポート</summary>
+        SectionReport
     }
     #endregion 
 }
