@@ -911,7 +911,7 @@ namespace JalvoRia.VBReport8
 					cellInfo.CellPosition.EndColumnIndex < 0 ||
 					cellInfo.CellPosition.EndRowIndex < 0)
 				{
-					((CellInfo)this.propertyGrid.SelectedObject).CellPosition = (CellPosition)e.OldValue;
+					((CellInfo)this.propertyGrid.SelectedObject).CellPosition = (Design.CellPosition)e.OldValue;
 				}
 			}
 

@@ -74,7 +74,16 @@ namespace JalvoRia.VBReport8.Design
 			{
 				cells = value;
 				CellInfo book = value.BookInfo;
-				value.BookInfo = (CellInfo)book.Clone();
+				if (book == null)
+				{
+					// A new design: the editor starts it with a book and a sheet (and the three
+					// sections of a section report).
+					cellInfoEditor.ReportType = value.ReportType;
+					cellInfoEditor.Clear();
+					value.BookInfo = cellInfoEditor.GetCellInfos().BookInfo;
+				}
+				else
+					value.BookInfo = (CellInfo)book.Clone();
 				cellInfoEditor.SetCellInfos(value);
 				cellInfoEditor.SetDataset(value.DataSource);
 				value.BookInfo = book;
