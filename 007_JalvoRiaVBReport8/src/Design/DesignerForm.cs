@@ -20,7 +20,7 @@ namespace JalvoRia.VBReport8.Design
 		public DesignerForm()
 		{
 			this.Text = "セル情報エディタ";
-			this.ClientSize = new Size(640, 560);
+			this.ClientSize = new Size(640, 760);
 			this.StartPosition = FormStartPosition.CenterScreen;
 			Panel panel = new Panel();
 			panel.Dock = DockStyle.Bottom;
