@@ -1,5 +1,7 @@
 using System;
+using System.Drawing;
 using System.IO;
+using System.Reflection;
 using System.Text;
 using System.Windows.Forms;
 
@@ -70,6 +72,18 @@ public class ExcelData : DataObject
 		w.Write(location.Length + 1);
 		w.Write(Encoding.Unicode.GetBytes(location + "\0"));
 		return stream.ToArray();
+	}
+
+	/// <summary>
+	/// Hands the data to a tree as Windows hands a drop on the node: DragEnter, DragOver and DragDrop with the
+	/// key state (1 the left button, 4 Shift). Mono's drag and drop passes no key state, so a Shift drop goes this way.
+	/// </summary>
+	public void DropOn(TreeView tree, TreeNode node, int keyState)
+	{
+		Point p = tree.PointToScreen(new Point(node.Bounds.X + 4, node.Bounds.Bottom - 2));
+		DragEventArgs e = new DragEventArgs(this, keyState, p.X, p.Y, DragDropEffects.Copy | DragDropEffects.Link, DragDropEffects.None);
+		foreach (string name in new[] { "OnDragEnter", "OnDragOver", "OnDragDrop" })
+			typeof(Control).GetMethod(name, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(tree, new object[] { e });
 	}
 
 	public override object GetData(string format, bool autoConvert)

@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Drawing;
 using System.IO;
-using System.Reflection;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using JalvoRia.VBReport8;
@@ -138,16 +137,18 @@ class DesignerWindow : Form
 	}
 
 	/// <summary>
-	/// The range named in the box, with its texts and merged cells read from the template.
+	/// The range named in the box ("Sheet!A1:D4", or "A1:D4" on the first sheet), with its texts and merged
+	/// cells read from the template.
 	/// </summary>
 	private ExcelData Cut()
 	{
-		Match m = Regex.Match(range.Text, @"^(.+)!([A-Z]+)(\d+)(?::([A-Z]+)(\d+))?$");
+		Match m = Regex.Match(range.Text, @"^(?:(.+)!)?([A-Z]+)(\d+)(?::([A-Z]+)(\d+))?$");
 		int sx = Column(m.Groups[2].Value), sy = int.Parse(m.Groups[3].Value);
 		int ex = m.Groups[4].Success ? Column(m.Groups[4].Value) : sx, ey = m.Groups[4].Success ? int.Parse(m.Groups[5].Value) : sy;
 		XlsCore book = new XlsCore(800912677);
 		book.ReadBook(template);
-		book.SheetNo = book.SheetNo2(m.Groups[1].Value);
+		string sheet = m.Groups[1].Success ? m.Groups[1].Value : book.SheetName2(0);
+		book.SheetNo = book.SheetNo2(sheet);
 		string[,] texts = new string[ey - sy + 1, ex - sx + 1];
 		for (int y = sy; y <= ey; y++)
 			for (int x = sx; x <= ex; x++)
@@ -156,7 +157,7 @@ class DesignerWindow : Form
 		int[][] merges = Array.ConvertAll(scope, r => new[] { r.Y - sy + 1, r.X - sx + 1, r.Height - r.Y + 1, r.Width - r.X + 1 });
 		book.CloseBook(false);
 		string r1c1 = "R" + sy + "C" + sx + (m.Groups[4].Success ? ":R" + ey + "C" + ex : "");
-		return new ExcelData(Path.GetFullPath(template), m.Groups[1].Value, r1c1, texts, merges);
+		return new ExcelData(Path.GetFullPath(template), sheet, r1c1, texts, merges);
 	}
 
 	private static int Column(string letters)
@@ -176,13 +177,8 @@ class DesignerWindow : Form
 		foreach (Form open in Application.OpenForms)
 			form = open as DesignerForm ?? form;
 		TreeView tree = form == null ? null : Find<TreeView>(form);
-		if (tree == null || tree.SelectedNode == null)
-			return;
-		Rectangle bounds = tree.SelectedNode.Bounds;
-		Point p = tree.PointToScreen(new Point(bounds.X + 4, bounds.Bottom - 2));
-		DragEventArgs e = new DragEventArgs(data, 4 | 1, p.X, p.Y, DragDropEffects.Copy | DragDropEffects.Link, DragDropEffects.None);
-		foreach (string name in new[] { "OnDragEnter", "OnDragOver", "OnDragDrop" })
-			typeof(Control).GetMethod(name, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(tree, new object[] { e });
+		if (tree != null && tree.SelectedNode != null)
+			data.DropOn(tree, tree.SelectedNode, 4 | 1);
 	}
 
 	private static T Find<T>(Control control) where T : Control

@@ -1,0 +1,164 @@
+using System;
+using System.Data;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Text;
+using System.Threading;
+using System.Windows.Forms;
+using JalvoRia.VBReport8.Design;
+using Xunit;
+
+namespace JalvoRia.VBReport8.Tests
+{
+	/// <summary>
+	/// The cell editor as CellEditor opens it (DesignerForm on a CellDesigner's Cells): editing the tree through its
+	/// toolbar and property grid, and cells dropped on the tree as Excel drags them (examples/Designer/ExcelData.cs).
+	/// </summary>
+	public class DesignerTests : IDisposable
+	{
+		private readonly DesignerForm form = new DesignerForm();
+		private readonly Cells cells = new Cells();
+		private TreeView tree;
+
+		public DesignerTests()
+		{
+			DataSet dataSet = new DataSet("売上");
+			dataSet.Tables.Add("明細").Columns.Add("商品名");
+			cells.DataSource = dataSet;
+			form.Cells = cells;
+			form.Show();
+			tree = Find<TreeView>(form);
+		}
+
+		public void Dispose()
+		{
+			form.Dispose();
+		}
+
+		private static T Find<T>(Control control) where T : Control
+		{
+			foreach (Control child in control.Controls)
+			{
+				T found = child as T ?? Find<T>(child);
+				if (found != null)
+					return found;
+			}
+			return null;
+		}
+
+		private void Click(string text)
+		{
+			Find<ToolStrip>(Find<SplitContainer>(form).Panel1).Items.Cast<ToolStripItem>().First(item => item.Text == text).PerformClick();
+		}
+
+		private void Button(string text)
+		{
+			form.Controls.OfType<Panel>().First().Controls.OfType<Button>().First(button => button.Text == text).PerformClick();
+		}
+
+		/// <summary>
+		/// Sets a property of the selected node by its label in the grid and raises the grid's change, as a user's
+		/// edit does.
+		/// </summary>
+		private void Set(string label, object value)
+		{
+			PropertyGrid grid = Find<PropertyGrid>(form);
+			grid.Refresh();
+			GridItem root = grid.SelectedGridItem;
+			while (root.Parent != null)
+				root = root.Parent;
+			Func<GridItem, GridItem> find = null;
+			find = item => item.Label == label ? item : item.GridItems.Cast<GridItem>().Select(find).FirstOrDefault(found => found != null);
+			GridItem target = find(root);
+			object old = target.Value;
+			target.PropertyDescriptor.SetValue(target.Parent.GridItemType == GridItemType.Property ? target.Parent.Value : grid.SelectedObject, value);
+			typeof(PropertyGrid).GetMethod("OnPropertyValueChanged", BindingFlags.NonPublic | BindingFlags.Instance)
+				.Invoke(grid, new object[] { new PropertyValueChangedEventArgs(target, old) });
+		}
+
+		private string[] Items(TreeNode node)
+		{
+			return node.Nodes.Cast<TreeNode>().Select(child => child.Text).ToArray();
+		}
+
+		[Fact]
+		public void DesignIsEditedUndoneAndSavedThroughTheEditor()
+		{
+			TreeNode sheet = tree.Nodes[0].Nodes[0];
+			Assert.Equal(new[] { "新しいブック", "新しいシート" }, new[] { tree.Nodes[0].Text, sheet.Text });
+			tree.SelectedNode = sheet;
+			Click("子に追加");
+			Click("子に追加");
+			tree.SelectedNode = sheet.Nodes[0];
+			Set("ID", "customer");
+			Set("開始行番号", -1);
+			Set("開始行番号", 2);
+			Set("繰返し間隔", 0);
+			Assert.Equal("customer", sheet.Nodes[0].Text);
+			CellInfo customer = (CellInfo)sheet.Nodes[0].Tag;
+			Assert.Equal(2, customer.CellPosition.StartRowIndex);
+			Assert.Equal(1, customer.RepeatInfo.RepeatLength);
+			Click("下に移動");
+			Assert.Equal(new[] { "新しい項目", "customer" }, Items(sheet));
+			tree.SelectedNode = sheet.Nodes[0];
+			Click("項目を削除");
+			Assert.Equal(new[] { "customer" }, Items(sheet));
+			Button("元に戻す");
+			Assert.Equal(new[] { "新しい項目", "customer" }, Items(sheet));
+			Button("元に戻す");
+			Assert.Equal(new[] { "customer", "新しい項目" }, Items(sheet));
+			Button("やり直し");
+			Button("やり直し");
+			Button("OK");
+
+			Assert.Equal(DialogResult.OK, form.DialogResult);
+			Assert.False(form.IsShow);
+			MemoryStream stream = new MemoryStream();
+			form.Cells.SaveStream(stream);
+			stream.Position = 0;
+			CellDesigner designer = new CellDesigner();
+			designer.DataSource = cells.DataSource;
+			CellInfo book = designer.GetCellInfo(stream);
+			Assert.Equal(new[] { "customer" }, book.CellInfoes[0].CellInfoes.Select(info => info.ID));
+			Assert.Equal(2, book.CellInfoes[0].CellInfoes[0].CellPosition.StartRowIndex);
+			Assert.Same(cells.DataSource, book.CellInfoes[0].CellInfoes[0].CellValue.DataSource);
+		}
+
+		private void Drop(ExcelData data, TreeNode node, int keyState, int count)
+		{
+			data.DropOn(tree, node, keyState);
+			for (int i = 0; i < 200 && node.Nodes.Count < count; i++)
+			{
+				Application.DoEvents();
+				Thread.Sleep(10);
+			}
+		}
+
+		[Fact]
+		public void CellsDroppedFromExcelBecomeNodes()
+		{
+			string file = Path.Combine(Path.GetTempPath(), "請求書.xls");
+			TreeNode sheet = tree.Nodes[0].Nodes[0];
+			// A strip whose four cells are merged: one item, one child. The Link format cannot carry the
+			// Japanese sheet name in this code page; the Hyperlink format does.
+			ExcelData strip = new ExcelData(file, "見積", "R1C1:R1C4", new[,] { { "見積書", "", "", "" } }, new[] { 0, 0, 1, 4 });
+			string link = Encoding.GetEncoding(0).GetString(((MemoryStream)strip.GetData("Link")).ToArray());
+			strip.SetData("Link", Encoding.ASCII.GetBytes(link));
+			Drop(strip, sheet, 1, 1);
+			Assert.Equal(new[] { "請求書", "見積" }, new[] { tree.Nodes[0].Text, sheet.Text });
+			CellInfo range = (CellInfo)sheet.Nodes[0].Tag;
+			Assert.Equal("A1:D1", range.ID);
+			Assert.Equal(new[] { 0, 3 }, new[] { range.CellPosition.StartColumnIndex, range.CellPosition.EndColumnIndex });
+			Assert.Equal(new[] { "A1" }, range.CellInfoes.Select(info => info.ID));
+
+			// With Shift held the cells whose text starts with ** become variables at their own place.
+			string[,] texts = { { "見積書", "", "" }, { "", "", "" }, { "宛先", "**customer", "" }, { "", "", "**date" } };
+			Drop(new ExcelData(file, "見積", "R1C1:R4C3", texts), sheet, 4 | 1, 3);
+			CellInfo[] variables = sheet.Nodes.Cast<TreeNode>().Skip(1).Select(node => (CellInfo)node.Tag).ToArray();
+			Assert.Equal(new[] { "**customer", "**date" }, variables.Select(info => info.ID));
+			Assert.Equal(new[] { 2, 1, 3, 2 }, variables.SelectMany(info => new[] { info.CellPosition.StartRowIndex, info.CellPosition.StartColumnIndex }));
+			Assert.Equal(CellType.ID, variables[0].CellType);
+		}
+	}
+}
