@@ -126,6 +126,26 @@ namespace JalvoRia.VBReport8
 			if (this.RunPageStart != null) { this.RunPageStart(this, EventArgs.Empty); }
 		}
 
+		/// <summary>
+		/// デザイン (CellInfoEditor で作ったブックの CellInfo) をそのデータセットから帳票にします。
+		/// 終わると帳票は閉じているので、Report.SaveAs で保存します。
+		/// </summary>
+		/// <param name="cellInfo">ブックの CellInfo (CellDesigner.GetCellInfo)</param>
+		/// <param name="fileName">テンプレートのファイル (空は新しいブック)</param>
+		/// <param name="sheetName">テンプレートのシート名</param>
+		/// <param name="version">新しいブックのバージョン</param>
+		/// <param name="pageInfo">ページの識別</param>
+		public ErrorNo Run(Design.CellInfo cellInfo, string fileName, string sheetName, ExcelVersion version, string pageInfo)
+		{
+			ReportManager reportManager = new ReportManager(this);
+			reportManager.FileName = fileName;
+			reportManager.SheetName = sheetName;
+			reportManager.ExcelVersion = version;
+			reportManager.PageInfo = pageInfo;
+			this.SetError(reportManager.Run(cellInfo));
+			return this.errorNo;
+		}
+
 		#endregion
 
 		#region プロパティ

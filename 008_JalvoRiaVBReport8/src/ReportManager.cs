@@ -207,7 +207,7 @@ namespace JalvoRia.VBReport8
                     // records already written by a repeating child. For example, a child repeating
                     // 5 times from record 0 leaves recordIndex at 4, and the loop then continues
                     // at 5.
-                    errorNo = SetSectionCellInfo(cellInfo, pageIndex, dataSet, detail, maxIndex, ref recordIndex); // セルの描画を繰り返す
+                    errorNo = SetSectionCellInfo(cellInfo, recordIndex, dataSet, detail, maxIndex, ref recordIndex); // セルの描画を繰り返す
                 }
                 catch
                 {
