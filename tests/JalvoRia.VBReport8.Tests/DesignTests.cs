@@ -182,6 +182,14 @@ namespace JalvoRia.VBReport8.Tests
                 Assert.Equal(new[] { "レポートヘッダ", "明細", "レポートフッタ" }, fromStream.BookInfo.CellInfoes[0].CellInfoes.Select(c => c.ID));
                 Assert.Null(fromStream.BookInfo.CellValue.DataSource);
             }
+            CellDesigner designer = new CellDesigner();
+            designer.DataSource = dataSet;
+            Assert.Same(dataSet, designer.GetCellInfo(file).CellInfoes[0].CellInfoes[1].CellInfoes[0].CellValue.DataSource);
+            using (FileStream stream = File.OpenRead(file))
+            {
+                Assert.Equal("A4:C4", designer.GetCellInfo(stream).CellInfoes[0].CellInfoes[1].CellPosition.ToString());
+            }
+            Assert.Equal("売上", designer.Cells.DataSetName);
         }
     }
 }
