@@ -119,7 +119,7 @@ namespace JalvoRia.VBReport8 {
 		/// </summary>
 		private void DrawFill(CellData cell) {
 			CellAttrInfo attr = AttrOf(XfOf(cell));
-			if (attr.fls <= 0) { return; }
+			if (attr.fls <= 0 || MergeOf(cell) != Rectangle.Empty) { return; }
 			Brush brush = attr.fls == 1 || attr.fls - 2 >= patterns.Length ? (Brush)new SolidBrush(PaletteColor(attr.icvBack, true))
 				: new HatchBrush(patterns[attr.fls - 2], PaletteColor(attr.icvFore, false), PaletteColor(attr.icvBack, true));
 			g.FillRectangle(brush, cell.end);
@@ -152,13 +152,31 @@ namespace JalvoRia.VBReport8 {
 			}
 		}
 
+		/// <summary>
+		/// The merged range (X, Y to Width, Height as the last column and row) that covers the
+		/// cell when the cell is not its top left one, else Rectangle.Empty.
+		/// </summary>
+		private Rectangle MergeOf(CellData cell) {
+			Point p = cell.start.Location;
+			foreach (Rectangle m in view.mergeRectArray ?? new Rectangle[0]) {
+				if (p.X >= m.X && p.X <= m.Width && p.Y >= m.Y && p.Y <= m.Height && p != m.Location) { return m; }
+			}
+			return Rectangle.Empty;
+		}
+
+		/// <summary>
+		/// The cell's borders; a cell inside a merged range draws only those on the range's edge.
+		/// </summary>
 		private void DrawBorders(CellData cell) {
 			CellAttrInfo attr = AttrOf(XfOf(cell));
-			Rectangle r = cell.end;
-			DrawBorder(attr.dgTop, attr.icvTop, new PointF(r.Left, r.Top), new PointF(r.Right, r.Top));
-			DrawBorder(attr.dgBottom, attr.icvBottom, new PointF(r.Left, r.Bottom), new PointF(r.Right, r.Bottom));
-			DrawBorder(attr.dgLeft, attr.icvLeft, new PointF(r.Left, r.Top), new PointF(r.Left, r.Bottom));
-			DrawBorder(attr.dgRight, attr.icvRight, new PointF(r.Right, r.Top), new PointF(r.Right, r.Bottom));
+			Rectangle r = cell.end, m = MergeOf(cell);
+			bool inside = m != Rectangle.Empty;
+			Point p = cell.start.Location;
+			if (!inside || p.Y == m.Y) { DrawBorder(attr.dgTop, attr.icvTop, new PointF(r.Left, r.Top), new PointF(r.Right, r.Top)); }
+			if (!inside || p.Y == m.Height) { DrawBorder(attr.dgBottom, attr.icvBottom, new PointF(r.Left, r.Bottom), new PointF(r.Right, r.Bottom)); }
+			if (!inside || p.X == m.X) { DrawBorder(attr.dgLeft, attr.icvLeft, new PointF(r.Left, r.Top), new PointF(r.Left, r.Bottom)); }
+			if (!inside || p.X == m.Width) { DrawBorder(attr.dgRight, attr.icvRight, new PointF(r.Right, r.Top), new PointF(r.Right, r.Bottom)); }
+			if (inside) { return; }
 			if ((attr.grbitDiag & 1) != 0) { DrawBorder(attr.dgDiag, attr.icvDiag, new PointF(r.Left, r.Top), new PointF(r.Right, r.Bottom)); }
 			if ((attr.grbitDiag & 2) != 0) { DrawBorder(attr.dgDiag, attr.icvDiag, new PointF(r.Left, r.Bottom), new PointF(r.Right, r.Top)); }
 		}
