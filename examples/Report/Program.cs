@@ -224,7 +224,7 @@ static class Program
         report.PDF.Producer = "JalvoRia.VBReport8";
         report.PDF.ImageType = ImageType.PNG;
         report.PDF.Quality = 90;
-        report.PDF.EmbedFonts = new[] { "ＭＳ Ｐゴシック" };
+        report.PDF.EmbedFonts = new[] { "Arial" };
         report.PDF.EncryptionType = PDFEncryptionType.AES;
         report.PDF.UserPassword = userPassword;
         report.PDF.OwnerPassword = "owner-" + userPassword;

@@ -86,8 +86,10 @@ namespace JalvoRia.PDF {
 		/// </summary>
 		internal XFont GetFont(System.Drawing.Font font) {
 			double size = font.Unit == System.Drawing.GraphicsUnit.Pixel || font.Unit == System.Drawing.GraphicsUnit.World ? font.Size : font.SizeInPoints;
-			bool embed = resources.EmbedFonts != null && Array.Exists(resources.EmbedFonts, name => string.Equals(name, font.Name, StringComparison.OrdinalIgnoreCase));
-			return new XFont(font.Name, size, (XFontStyleEx)(int)font.Style,
+			// Mono's Font.Name is the family fontconfig found; the name asked for is OriginalFontName.
+			string family = font.OriginalFontName ?? font.Name;
+			bool embed = resources.EmbedFonts != null && Array.Exists(resources.EmbedFonts, name => string.Equals(name, family, StringComparison.OrdinalIgnoreCase));
+			return new XFont(family, size, (XFontStyleEx)(int)font.Style,
 				new XPdfFontOptions(PdfFontEncoding.Unicode, embed ? PdfFontEmbedding.EmbedCompleteFontFile : PdfFontEmbedding.TryComputeSubset));
 		}
 
