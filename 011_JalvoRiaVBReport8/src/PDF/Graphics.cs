@@ -178,17 +178,19 @@ namespace JalvoRia.PDF.Drawing {
 		}
 
 		/// <summary>
-		/// Breaks a line where it passes the width: after a space, or between any two characters
-		/// where there is no space (Japanese has none).
+		/// Breaks a line where it passes the width, at the last place that doesn't split a word of
+		/// Latin letters and figures (beside a space or a Japanese character), or inside a word
+		/// longer than the width.
 		/// </summary>
 		private void Wrap(string line, XFont xfont, float width, List<string> lines) {
 			while (width > 0 && line.Length > 1 && xg.MeasureString(line, xfont).Width > width) {
 				int fit = 1;
 				while (fit < line.Length && xg.MeasureString(line.Substring(0, fit + 1), xfont).Width <= width) { fit++; }
-				int space = line.LastIndexOf(' ', Math.Min(fit, line.Length - 1));
-				int cut = space > 0 ? space + 1 : fit;
+				int cut = fit;
+				while (cut > 1 && line[cut - 1] < 128 && line[cut - 1] != ' ' && line[cut] < 128 && line[cut] != ' ') { cut--; }
+				if (cut <= 1) { cut = fit; }
 				lines.Add(line.Substring(0, cut).TrimEnd(' '));
-				line = line.Substring(cut);
+				line = line.Substring(cut).TrimStart(' ');
 			}
 			lines.Add(line);
 		}
