@@ -526,7 +526,7 @@ namespace JalvoRia.VBReport8
 		/// <remarks>
 		/// Numbers, strings, cells and ranges of the same sheet, + - * / ^ &amp; % and comparisons,
 		/// SUM AVERAGE MIN MAX COUNT IF ROUND ROUNDUP ROUNDDOWN ABS INT. Anything else (another
-		/// sheet, a name, another function) gives null and the book's cached value is shown.
+		/// sheet, a name, another function, a circular reference) keeps the book's cached value.
 		/// </remarks>
 		private class Calc
 		{
@@ -540,7 +540,7 @@ namespace JalvoRia.VBReport8
 				foreach (object[] cell in cells) { this.cells[new Point((int)cell[0], (int)cell[1])] = cell; }
 			}
 
-			/// <summary>セルの値 (double か string、計算できない時は null)</summary>
+			/// <summary>セルの値 (double か string。計算できない時はブックの値、計算中は null)</summary>
 			public object Value(int x, int y)
 			{
 				Point key = new Point(x, y);
@@ -565,6 +565,7 @@ namespace JalvoRia.VBReport8
 				}
 				this.text = saveText;
 				this.at = saveAt;
+				if (value == null) { value = (int)cell[4] == 2 ? cell[5] : (object)((string)cell[3] ?? ""); }
 				this.values[key] = value;
 				return value;
 			}
@@ -658,8 +659,9 @@ namespace JalvoRia.VBReport8
 				if (double.TryParse(word, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number)) { return number; }
 				if (this.Take("(")) { return this.Function(word); }
 				Point cell = Cell(word);
-				if (this.Take(":")) { throw new FormatException(); }
-				return this.Value(cell.X, cell.Y);
+				object referred = this.Value(cell.X, cell.Y);
+				if (referred == null || this.Take(":")) { throw new FormatException(); }
+				return referred;
 			}
 
 			private void Expect(string token)

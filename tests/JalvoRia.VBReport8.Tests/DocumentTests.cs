@@ -93,6 +93,31 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
+        public void FormulasAreComputedOrKeepTheBooksValue()
+        {
+            report.FileName = Template;
+            report.Report.Start("doc");
+            report.Report.File();
+            report.Page.Start("List", "1");
+            report.Cell("A1").Value = 3;
+            report.Cell("A2").Value = "x";
+            report.Cell("B1").Func("IF(A1>2,\"big\",\"small\")&A2", null);
+            report.Cell("B2").Func("ROUND(-A1*2.5/2,0)+SUM(A1:A2)*2^2", null);
+            // A function the sheet can't compute keeps the result the book holds, and so does the
+            // cell that closes a circle of references (C1 waits on C2, C2 finds C1 unfinished).
+            report.Cell("B3").Func("TODAY()", 45000.0);
+            report.Cell("C1").Func("C2+1", 7.0);
+            report.Cell("C2").Func("C1+1", 8.0);
+            report.Cell("B4").Func("B3+1", null);
+            report.Page.End();
+            report.Report.End();
+
+            ViewData page = report.GetDocument("doc").Pages[0];
+            Assert.Equal(new[] { "bigx", "8", "45000", "45001", "9", "8" },
+                new[] { Text(page, 1, 0), Text(page, 1, 1), Text(page, 1, 2), Text(page, 1, 3), Text(page, 2, 0), Text(page, 2, 1) });
+        }
+
+        [Fact]
         public void FromToSelectsListedPagesAndOpenRanges()
         {
             FromTo range = new FromTo("1,3,5, 15-");
