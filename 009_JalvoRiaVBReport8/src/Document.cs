@@ -91,7 +91,7 @@ namespace JalvoRia.VBReport8
 			this.books.Add(book);
 		}
 
-		/// <summary>ページの範囲から外した時に使う用紙 (Excel の用紙番号: 幅, 高さ 0.1 mm)</summary>
+		/// <summary>Excel の用紙番号ごとの大きさ (幅, 高さ 0.1 mm。無い番号はブックの用紙の大きさ)</summary>
 		private static readonly Dictionary<int, Size> paperSizes = new Dictionary<int, Size>
 		{
 			{ 1, new Size(2159, 2794) }, { 5, new Size(2159, 3556) }, { 7, new Size(1842, 2667) },
