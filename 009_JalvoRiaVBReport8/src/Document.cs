@@ -244,7 +244,14 @@ namespace JalvoRia.VBReport8
 			}
 			Size printable = new Size(paperWidth * 10 - (margin.X + margin.Width) * 100, paperHeight * 10 - (margin.Y + margin.Height) * 100);
 			List<Point> columns = Split(cellWidth, area.X, area.Width, printable.Width, vBreaks);
-			List<Point> rows = Split(cellHeight, area.Y, area.Height, printable.Height, hBreaks);
+			// Print title rows are printed again above each page that starts below them.
+			int titleTop = -1, titleEnd = int.MaxValue;
+			foreach (Rectangle title in core.NameRangePos("Print_Titles") ?? new Rectangle[0])
+			{
+				if (title.X == 0 && title.Height < 65535) { titleTop = title.Y; titleEnd = title.Height; }
+			}
+			int titleHeight = titleTop < 0 ? 0 : Sum(cellHeight, titleTop, titleEnd + 1);
+			List<Point> rows = Split(cellHeight, area.Y, area.Height, printable.Height, hBreaks, titleEnd, titleHeight);
 			FromTo fromTo = new FromTo(info.pageInfo);
 			int pageNo = 0;
 			for (int outer = 0; outer < (order == 0 ? columns.Count : rows.Count); outer++)
@@ -297,10 +304,12 @@ namespace JalvoRia.VBReport8
 					view.printAreas = printAreas;
 					Rectangle cellsRect = new Rectangle(column.X, row.X, column.Y - column.X + 1, row.Y - row.X + 1);
 					view.pageRect.Add(cellsRect);
-					view.pageRectCount = 1;
-					Size content = new Size(Sum(cellWidth, column.X, column.Y + 1), Sum(cellHeight, row.X, row.Y + 1));
+					int titled = row.X > titleEnd ? titleHeight : 0;
+					if (titled > 0) { view.pageRect.Add(new Rectangle(column.X, titleTop, column.Y - column.X + 1, titleEnd - titleTop + 1)); }
+					view.pageRectCount = view.pageRect.Count;
+					Size content = new Size(Sum(cellWidth, column.X, column.Y + 1), Sum(cellHeight, row.X, row.Y + 1) + titled);
 					view.offset = new Point(view.marginArea.X + ((center & 1) != 0 ? Math.Max(0, (printable.Width - content.Width) / 2) : 0),
-						view.marginArea.Y + ((center & 2) != 0 ? Math.Max(0, (printable.Height - content.Height) / 2) : 0));
+						view.marginArea.Y + titled + ((center & 2) != 0 ? Math.Max(0, (printable.Height - content.Height) / 2) : 0));
 					this.ReadCells(core, view, cells, merges, calc);
 					this.ReadShapes(core, view, shapes);
 					view.isComplete = true;
@@ -309,14 +318,14 @@ namespace JalvoRia.VBReport8
 			}
 		}
 
-		/// <summary>from から to までを size 以内の区切り (始め, 終わり) に分けます</summary>
-		private static List<Point> Split(int[] lengths, int from, int to, int size, int[] breaks)
+		/// <summary>from から to までを size 以内の区切り (始め, 終わり) に分けます (titleEnd より後で始まる区切りは titleSize を除いた大きさ)</summary>
+		private static List<Point> Split(int[] lengths, int from, int to, int size, int[] breaks, int titleEnd = int.MaxValue, int titleSize = 0)
 		{
 			List<Point> parts = new List<Point>();
 			int start = from, length = 0;
 			for (int i = from; i <= to; i++)
 			{
-				if (i > start && (length + lengths[i] > size || Array.IndexOf(breaks, i) >= 0))
+				if (i > start && (length + lengths[i] > size - (start > titleEnd ? titleSize : 0) || Array.IndexOf(breaks, i) >= 0))
 				{
 					parts.Add(new Point(start, i - 1));
 					start = i;
@@ -338,12 +347,14 @@ namespace JalvoRia.VBReport8
 		/// <summary>ページのセル (値は表示形式で整形した文字列)</summary>
 		private void ReadCells(XlsCore core, ViewData view, List<object[]> cells, Rectangle[] merges, Calc calc)
 		{
-			Rectangle page = view.pageRect[0];
 			view.cellTextInfoList = new List<SerializeText>();
 			foreach (object[] cell in cells)
 			{
 				int x = (int)cell[0], y = (int)cell[1], xfno = (int)cell[2], type = (int)cell[4];
-				if (!page.Contains(x, y)) { continue; }
+				// The page's own cells, or its print title rows (pageRect[1]) just above them.
+				Rectangle page = view.pageRect.Find(rect => rect.Contains(x, y));
+				if (page.IsEmpty) { continue; }
+				int top = view.offset.Y - (page == view.pageRect[0] ? 0 : Sum(view.cellHeight, page.Y, page.Bottom));
 				Rectangle span = new Rectangle(x, y, 1, 1);
 				foreach (Rectangle merge in merges)
 				{
@@ -352,7 +363,7 @@ namespace JalvoRia.VBReport8
 				CellData data = new CellData();
 				data.type = type;
 				data.start = span;
-				data.end = new Rectangle(view.offset.X + Sum(view.cellWidth, page.X, x), view.offset.Y + Sum(view.cellHeight, page.Y, y),
+				data.end = new Rectangle(view.offset.X + Sum(view.cellWidth, page.X, x), top + Sum(view.cellHeight, page.Y, y),
 					Sum(view.cellWidth, x, span.Right), Sum(view.cellHeight, y, span.Bottom));
 				data.formula = (string)cell[6];
 				data.isValidFormula = !string.IsNullOrEmpty(data.formula);

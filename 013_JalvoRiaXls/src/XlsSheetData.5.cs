@@ -348,15 +348,16 @@ namespace JalvoRia.Xls
                 NameArea nameArea = xlsBookData.nameInfo.nameAreas[k];
                 if (isPrintArea)
                 {
-                    // A record of 14 bytes or fewer is not excluded by this code check.
-                    if (nameArea.recordLength > 14 && nameArea.record[14] != 0x06)
+                    // record[15] holds the code (record[14] is the name's character flag). A record
+                    // of 15 bytes or fewer is not excluded by this code check.
+                    if (nameArea.recordLength > 15 && nameArea.record[15] != 0x06)
                     {
                         continue;
                     }
                 }
                 else if (isTitles)
                 {
-                    if (nameArea.recordLength > 14 && nameArea.record[14] != 0x07)
+                    if (nameArea.recordLength > 15 && nameArea.record[15] != 0x07)
                     {
                         continue;
                     }

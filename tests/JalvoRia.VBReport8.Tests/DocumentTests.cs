@@ -70,6 +70,32 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
+        public void PrintTitleRowsRepeatAtTheTopOfLaterPages()
+        {
+            report.FileName = Template;
+            report.Report.Start("doc");
+            report.Report.File();
+            report.Page.Start("List", "1");
+            report.Page.Attr.PrintTitle(0, 0, -1, -1);
+            report.Cell("A1").Value = "title";
+            for (int i = 1; i < 120; i++)
+            {
+                report.Pos(0, i).Value = "行" + i;
+            }
+            report.Page.End();
+            report.Report.End();
+
+            // Pages 2 and 3 print row 1 at the top margin and their own rows below it, one row
+            // fewer a page, as LibreOffice prints the saved book.
+            Document document = report.GetDocument("doc");
+            Assert.Equal(new[] { 0, 53, 105 }, document.Pages.Select(p => p.pageRect[0].Y).ToArray());
+            ViewData second = document.Pages[1];
+            Assert.Equal("title", Text(second, 0, 0));
+            Assert.Equal(new[] { 2700, 2700 + second.cellHeight[0] },
+                new[] { 0, 53 }.Select(y => second.cellData.Single(c => c.start.X == 0 && c.start.Y == y).end.Y).ToArray());
+        }
+
+        [Fact]
         public void PageBreakAndLandscapeScaleSplitThePages()
         {
             report.FileName = Template;
