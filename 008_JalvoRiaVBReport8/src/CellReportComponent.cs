@@ -48,6 +48,8 @@ namespace JalvoRia.VBReport8
 		private int totalPage;
 		/// <summary>作成した帳票 (Report.Start の名前ごと)</summary>
 		private Documents documents = new Documents();
+		/// <summary>作成中の帳票のドキュメント</summary>
+		private Document document;
 
 		private int repeatRows;
 		private int repeatCount = -1;
@@ -115,6 +117,9 @@ namespace JalvoRia.VBReport8
 
 		/// <summary>セクションのページが終わる時 (フッターを繰り返す時)</summary>
 		public event SectionEndPageEventHandler SectionEndPage;
+
+		/// <summary>PDF の 1 ページを保存した時 (Stop で保存を止めます)</summary>
+		public event PDFPageSavedEventHandler PDFPageSaved;
 
 		internal void OnRunReportStart()
 		{
@@ -379,6 +384,12 @@ namespace JalvoRia.VBReport8
 			this.totalPage = 0;
 			this.pages.Clear();
 			this.templateNames.Clear();
+			this.document = this.documents[name ?? ""];
+			if (this.document == null)
+			{
+				this.document = new Document(name);
+				this.documents.Add(this.document);
+			}
 			this.SetError(ErrorNo.OK);
 		}
 
@@ -393,6 +404,7 @@ namespace JalvoRia.VBReport8
 		{
 			this.ExcelFileType = string.Compare(Path.GetExtension(this.FileName), ".xlsx", true) == 0 ? ExcelFileType.xlsx : ExcelFileType.xls;
 			this.isCreate = false;
+			this.SetDocument(ReportType.File, this.FileName);
 			this.Open(this.coreComponent.OpenBook(this.NewWorkFile(), this.FileName ?? ""));
 		}
 
@@ -400,12 +412,14 @@ namespace JalvoRia.VBReport8
 		internal void ReportStream(byte[] bytes)
 		{
 			this.ReportEmbed(bytes);
+			this.SetDocument(ReportType.Stream, "");
 		}
 
 		/// <summary>埋め込みのテンプレートを開きます</summary>
 		internal void ReportEmbed(byte[] bytes)
 		{
 			this.isCreate = false;
+			this.SetDocument(ReportType.Embed, "");
 			this.Open(this.coreComponent.OpenBookEmbed(this.NewWorkFile(), bytes));
 		}
 
@@ -420,7 +434,19 @@ namespace JalvoRia.VBReport8
 			}
 			this.ExcelFileType = ExcelFileType.xls;
 			this.isCreate = true;
+			this.SetDocument(ReportType.Create, "");
 			this.Open(this.coreComponent.CreateBook(this.NewWorkFile(), 1, (xlsVersion)0));
+		}
+
+		private void SetDocument(ReportType reportType, string fileName)
+		{
+			if (this.document == null)
+			{
+				this.ReportStart("");
+			}
+			this.document.ReportType = reportType;
+			this.document.FileName = fileName ?? "";
+			this.document.ExcelFileType = this.ExcelFileType;
 		}
 
 		private void Open(int result)
@@ -477,9 +503,17 @@ namespace JalvoRia.VBReport8
 				}
 				this.coreComponent.ActiveSheet = 0;
 			}
+			int first = this.document.ReportInfo.Count;
+			ErrorNo errorNo = this.coreComponent.ErrorNo;
+			this.document.Read(this.coreComponent, 0, this.pages.Count);
+			this.coreComponent.SetError(errorNo);
 			this.coreComponent.CloseBook(true);
 			this.isOpened = false;
 			this.SetError(this.coreComponent.ErrorNo);
+			if (this.pages.Count > 0 && File.Exists(this.workFiles[this.workFiles.Count - 1]))
+			{
+				this.document.SetBook(first, File.ReadAllBytes(this.workFiles[this.workFiles.Count - 1]));
+			}
 		}
 
 		/// <summary>作成した帳票をファイルに保存します</summary>
@@ -516,16 +550,73 @@ namespace JalvoRia.VBReport8
 			throw new NotImplementedException();
 		}
 
-		/// <summary>PDF の保存 (PDF の機能で実装します)</summary>
+		/// <summary>
+		/// 作成した帳票を PDF にします (PDF のオプションを使い、ページごとに PDFPageSaved を起こします)
+		/// </summary>
 		internal void ReportSavePDF(Stream stream)
 		{
-			throw new NotImplementedException();
+			if (this.isOpened)
+			{
+				this.ReportEnd();
+			}
+			if (this.document == null || this.document.AllPage == 0)
+			{
+				this.SetError(ErrorNo.NotOpened);
+				return;
+			}
+			using (JalvoRia.PDF.Document pdf = new JalvoRia.PDF.Document())
+			{
+				pdf.Title = this.PDFTitle;
+				pdf.Author = this.PDFAuthor;
+				pdf.Subject = this.PDFSubject;
+				pdf.Creator = this.PDFApplication;
+				pdf.Producer = this.PDFProducer;
+				pdf.Resources.Quality = this.PDFQuality > 0 ? this.PDFQuality : 75;
+				pdf.Resources.PatternQuality = this.PDFPatternQuality > 0 ? this.PDFPatternQuality : 75;
+				pdf.Resources.EmbedFonts = this.PDFEmbedFonts;
+				pdf.Resources.ReplaceYenSign = this.PDFIsReplaceYenSign;
+				pdf.Encrypt(this.PDFEncryptionType, this.PDFOwnerPassword, this.PDFUserPassword, this.PDFPermit);
+				bool saved = Draw.DrawPdf(this.document, pdf, (JalvoRia.PDF.Objects.ImageObject.ImageType)((int)this.PDFImageType + 1), (pageNo, totalPage) =>
+				{
+					PDFPageSavedEventArgs e = new PDFPageSavedEventArgs(pageNo, totalPage);
+					if (this.PDFPageSaved != null) { this.PDFPageSaved(this, e); }
+					return e.Stop;
+				});
+				if (!saved)
+				{
+					this.SetError(ErrorNo.UserStopped);
+					return;
+				}
+				try
+				{
+					pdf.Save(stream);
+				}
+				catch (Exception)
+				{
+					this.SetError(ErrorNo.StreamWrite);
+					return;
+				}
+			}
+			this.SetError(ErrorNo.OK);
 		}
 
-		/// <summary>PDF の保存 (PDF の機能で実装します)</summary>
+		/// <summary>作成した帳票を PDF ファイルに保存します</summary>
 		internal void ReportSavePDF(string fileName)
 		{
-			throw new NotImplementedException();
+			MemoryStream stream = new MemoryStream();
+			this.ReportSavePDF(stream);
+			if (this.errorNo != ErrorNo.OK)
+			{
+				return;
+			}
+			try
+			{
+				File.WriteAllBytes(fileName, stream.ToArray());
+			}
+			catch (Exception)
+			{
+				this.SetError(ErrorNo.WriteFailed);
+			}
 		}
 
 		#endregion
