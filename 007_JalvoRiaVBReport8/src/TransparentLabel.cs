@@ -4,16 +4,11 @@ namespace JalvoRia.VBReport8
 {
 	/// <summary>
 	/// The label that follows the cursor over the tree while something is dragged onto the
-	/// editor. Its background is not painted, so the nodes under it stay visible.
+	/// editor. It is drawn as a transparent window over the tree (the editor gives it a transparent back
+	/// colour), so the nodes under it stay visible.
 	/// </summary>
 	public class TransparentLabel : Label
 	{
-		public TransparentLabel()
-		{
-			this.SetStyle(ControlStyles.SupportsTransparentBackColor, true);
-			this.AutoSize = true;
-		}
-
 		protected override CreateParams CreateParams
 		{
 			get
