@@ -13,6 +13,7 @@ using JalvoRia.VBReport8.Xls;
 // component. "..." on Cells opens the cell editor as the designer does (CellEditor, DesignerForm).
 //   design <template.xls> <design-file> [section]  the window; "保存" saves the design to the file and reads it back
 //   show <design-file>                             reads a design back and prints its tree
+//   run <template.xls> grid|section|nodata <out.xls> [design-file]  builds a design in code and runs it (CellReport.Run)
 // Under the grid, a range of the template (as "Invoice!A1:D4") is dragged out as Excel would drag it: a data object
 // with Link, HTML Format (merged cells), Hyperlink and SymbolicLink. Drop it on a node of the editor's tree.
 // "** を変数で" drops the same range with Shift held (the ** variables); Mono's drag and drop passes no key
@@ -26,8 +27,9 @@ static class Program
 		{
 			case "design": Application.Run(new DesignerWindow(a[1], a[2], a.Length > 3 && a[3] == "section")); return 0;
 			case "show": Show(a[1]); return 0;
+			case "run": return Run(a[1], a[2], a[3], a.Length > 4 ? a[4] : null);
 			default:
-				Console.Error.WriteLine("usage: design <template.xls> <design-file> [section] | show <design-file> (see Program.cs)");
+				Console.Error.WriteLine("usage: design <template.xls> <design-file> [section] | show <design-file> | run ... (see Program.cs)");
 				return 2;
 		}
 	}
@@ -68,6 +70,86 @@ static class Program
 		foreach (CellInfo child in info.CellInfoes)
 			n += Count(child);
 		return n;
+	}
+
+	/// <summary>
+	/// Builds a design in code on the example's DataSet and runs it with CellReport.Run into out.xls: "grid" fills the
+	/// Invoice sheet (3 rows a page, so 20 pages), "section" the List sheet (header, 25 details a page, footer),
+	/// "nodata" the grid design on a designer without a DataSet (the code's error). With a design file the design is
+	/// saved (Cells.SaveFile) and the one read back (CellDesigner.GetCellInfo(file)) runs.
+	/// </summary>
+	static int Run(string template, string kind, string output, string file)
+	{
+		CellDesigner designer = new CellDesigner();
+		if (kind != "nodata")
+			designer.DataSource = Sales();
+		bool section = kind == "section";
+		designer.Cells.ReportType = section ? ReportType.SectionReport : ReportType.SimpleGrid;
+		CellInfo book = Item(section ? InfoKind.Page : InfoKind.ReportInfo, "report", "A1", "", DataType.String);
+		book.CellValue.DataSource = designer.Cells.DataSource;
+		CellInfo sheet = Item(InfoKind.RootCell, section ? "List" : "Invoice", "A1", "", DataType.String);
+		sheet.SheetName = sheet.ID;
+		book.CellInfoes.Add(sheet);
+		if (section)
+		{
+			CellInfo header = Item(InfoKind.SectionHeaderCell, "レポートヘッダ", "A1:C3", "", DataType.String);
+			header.CellInfoes.Add(Item(InfoKind.Cell, "B2", "B2", "明細.日付", DataType.DateTime));
+			header.CellInfoes[0].Format = "yyyy/mm/dd";
+			CellInfo detail = Item(InfoKind.Cell, "明細", "A4:C4", "", DataType.MultiCell);
+			detail.CellInfoes.Add(Item(InfoKind.Cell, "A4", "A4", "明細.番号", DataType.Int));
+			detail.CellInfoes.Add(Item(InfoKind.Cell, "B4", "B4", "明細.商品名", DataType.String));
+			detail.CellInfoes.Add(Item(InfoKind.Cell, "C4", "C4", "明細.単価", DataType.Double));
+			detail.CellInfoes[2].Format = "#,##0.00";
+			CellInfo footer = Item(InfoKind.SectionFooterCell, "レポートフッタ", "A5:C5", "", DataType.String);
+			footer.CellInfoes.Add(Item(InfoKind.Cell, "A5", "A5", "", DataType.FixedValue));
+			footer.CellInfoes[0].CellValue.Comment = "以上";
+			sheet.CellInfoes.AddRange(new[] { header, detail, footer });
+		}
+		else
+		{
+			CellInfo date = Item(InfoKind.Cell, "**date", "A1", "明細.日付", DataType.DateTime);
+			date.CellType = CellType.ID;
+			date.Format = "yyyy/mm/dd";
+			date.FontInfo.Font = new Font("IPAGothic", 12, System.Drawing.FontStyle.Bold);
+			CellInfo rows = Item(InfoKind.Cell, "A7:C7", "A7:C7", "", DataType.MultiCell);
+			rows.RepeatInfo.RepeatType = RepeatType.Horizontaly;
+			rows.RepeatInfo.RepeatTimes = 3;
+			rows.BoxInfo.BorderStyle = JalvoRia.VBReport8.Design.BorderStyle.Thin;
+			rows.PatternInfo.PatternStyle = PatternStyle.Pattern_Solid;
+			rows.PatternInfo.FixedBackColor = xlColor.xlColorIndexAutomatic + 26;
+			rows.CellInfoes.Add(Item(InfoKind.Cell, "A7", "A7", "明細.商品名", DataType.String));
+			rows.CellInfoes.Add(Item(InfoKind.Cell, "B7", "B7", "数量", DataType.Int));
+			rows.CellInfoes.Add(Item(InfoKind.Cell, "C7", "C7", "単価", DataType.Double));
+			sheet.CellInfoes.AddRange(new[] { date, rows });
+		}
+		designer.Cells.BookInfo = book;
+		if (file != null)
+		{
+			designer.Cells.SaveFile(file);
+			book = designer.GetCellInfo(file);
+			Console.WriteLine("saved and read back {0} ({1} items)", file, Count(book));
+		}
+		CellReport report = new CellReport();
+		report.RunReportStart += delegate { report.Section.MaxDetailCount = 25; Console.WriteLine("RunReportStart"); };
+		report.RunPageStart += delegate { Console.WriteLine("RunPageStart"); };
+		ErrorNo error = report.Run(book, template, sheet.SheetName, ExcelVersion.Ver2003, "1");
+		Console.WriteLine("Run: {0} ({1}) {2}", error, (int)error, report.ErrorMessage);
+		if (error != ErrorNo.OK)
+			return 1;
+		report.Report.SaveAs(output, ExcelVersion.Ver2003);
+		Console.WriteLine("SaveAs {0}: {1}, pages {2}", output, report.ErrorNo, report.Page.TotalCount);
+		return report.ErrorNo == ErrorNo.OK ? 0 : 1;
+	}
+
+	static CellInfo Item(int kind, string id, string position, string field, DataType dataType)
+	{
+		CellInfo info = new CellInfo();
+		info.InfoKind = kind;
+		info.ID = id;
+		info.CellPosition = (JalvoRia.VBReport8.Design.CellPosition)new CellPositionConverter().ConvertFrom(position);
+		info.CellValue.DisplayMember = field;
+		info.CellValue.DataType = dataType;
+		return info;
 	}
 
 	public static void Print(CellInfo info, string indent)
