@@ -70,6 +70,32 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
+        public void PrintTitleRowsRepeatAtTheTopOfLaterPages()
+        {
+            report.FileName = Template;
+            report.Report.Start("doc");
+            report.Report.File();
+            report.Page.Start("List", "1");
+            report.Page.Attr.PrintTitle(0, 0, -1, -1);
+            report.Cell("A1").Value = "title";
+            for (int i = 1; i < 120; i++)
+            {
+                report.Pos(0, i).Value = "行" + i;
+            }
+            report.Page.End();
+            report.Report.End();
+
+            // Pages 2 and 3 print row 1 at the top margin and their own rows below it, one row
+            // fewer a page, as LibreOffice prints the saved book.
+            Document document = report.GetDocument("doc");
+            Assert.Equal(new[] { 0, 53, 105 }, document.Pages.Select(p => p.pageRect[0].Y).ToArray());
+            ViewData second = document.Pages[1];
+            Assert.Equal("title", Text(second, 0, 0));
+            Assert.Equal(new[] { 2700, 2700 + second.cellHeight[0] },
+                new[] { 0, 53 }.Select(y => second.cellData.Single(c => c.start.X == 0 && c.start.Y == y).end.Y).ToArray());
+        }
+
+        [Fact]
         public void PageBreakAndLandscapeScaleSplitThePages()
         {
             report.FileName = Template;
@@ -90,6 +116,31 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal(new[] { 0, 20 }, document.Pages.Select(p => p.pageRect[0].Y).ToArray());
             Assert.Equal(new[] { 29700, 21000, 0 }, new[] { document.Pages[0].paperWidth, document.Pages[0].paperHeight, document.Pages[0].orientation });
             Assert.Equal(document.Pages[0].widthOrg[1] / 2, document.Pages[0].cellWidth[1]);
+        }
+
+        [Fact]
+        public void FormulasAreComputedOrKeepTheBooksValue()
+        {
+            report.FileName = Template;
+            report.Report.Start("doc");
+            report.Report.File();
+            report.Page.Start("List", "1");
+            report.Cell("A1").Value = 3;
+            report.Cell("A2").Value = "x";
+            report.Cell("B1").Func("IF(A1>2,\"big\",\"small\")&A2", null);
+            report.Cell("B2").Func("ROUND(-A1*2.5/2,0)+SUM(A1:A2)*2^2", null);
+            // A function the sheet can't compute keeps the result the book holds, and so does the
+            // cell that closes a circle of references (C1 waits on C2, C2 finds C1 unfinished).
+            report.Cell("B3").Func("TODAY()", 45000.0);
+            report.Cell("C1").Func("C2+1", 7.0);
+            report.Cell("C2").Func("C1+1", 8.0);
+            report.Cell("B4").Func("B3+1", null);
+            report.Page.End();
+            report.Report.End();
+
+            ViewData page = report.GetDocument("doc").Pages[0];
+            Assert.Equal(new[] { "bigx", "8", "45000", "45001", "9", "8" },
+                new[] { Text(page, 1, 0), Text(page, 1, 1), Text(page, 1, 2), Text(page, 1, 3), Text(page, 2, 0), Text(page, 2, 1) });
         }
 
         [Fact]
