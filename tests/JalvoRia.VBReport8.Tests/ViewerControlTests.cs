@@ -9,6 +9,9 @@ using JalvoRia.VBReport8;
 using JalvoRia.VBReport8.Xls;
 using Xunit;
 
+// The windows of these tests and the designer's share Mono's one X connection and Application.OpenForms: one at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace JalvoRia.VBReport8.Tests
 {
     /// <summary>
