@@ -384,13 +384,8 @@ namespace JalvoRia.VBReport8
 		/// <summary>新しいブックに帳票を作ります</summary>
 		internal void ReportCreate(ExcelVersion version)
 		{
-			// There is no engine for xlsx books.
-			if (version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010)
-			{
-				this.SetError(ErrorNo.InvalidParameter);
-				return;
-			}
-			this.ExcelFileType = ExcelFileType.xls;
+			// Ver2007 and Ver2010 make an .xlsx book, the older versions an .xls book.
+			this.ExcelFileType = (version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010) ? ExcelFileType.xlsx : ExcelFileType.xls;
 			this.isCreate = true;
 			this.Open(this.coreComponent.CreateBook(this.NewWorkFile(), 1, (xlsVersion)0));
 		}
@@ -413,7 +408,7 @@ namespace JalvoRia.VBReport8
 		private string NewWorkFile()
 		{
 			string fileName;
-			Tools.GetRandomFileName(Document.TemporaryPath, "RP", "xls", out fileName);
+			Tools.GetRandomFileName(Document.TemporaryPath, "RP", this.ExcelFileType == ExcelFileType.xlsx ? "xlsx" : "xls", out fileName);
 			this.workFiles.Add(fileName);
 			return fileName;
 		}
@@ -461,7 +456,8 @@ namespace JalvoRia.VBReport8
 			{
 				this.ReportEnd();
 			}
-			if (version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010)
+			// The book is written in its own format: an .xlsx book as Ver2007/Ver2010, an .xls book as the older versions.
+			if ((version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010) != (this.ExcelFileType == ExcelFileType.xlsx))
 			{
 				this.SetError(ErrorNo.InvalidParameter);
 				return;

@@ -12,7 +12,7 @@ namespace JalvoRia.VBReport8
 	/// use that the engine has in another shape: colours given as Color, border methods with a
 	/// colour, the attribute number setter and the drawing values of shapes.
 	/// </remarks>
-	internal class CoreComponent : XlsCore
+	internal partial class CoreComponent : XlsCore
 	{
 		/// <summary>エンジンのコンポーネント識別キー</summary>
 		private const int componentKey = 800912677;
@@ -32,120 +32,140 @@ namespace JalvoRia.VBReport8
 
 		public new Color FontColor
 		{
-			set { base.FontColor = this.ToXlColor(value); }
+			set
+			{
+				if (this.IsXlsx) { this.XlsxFontColor(null, value); }
+				else { base.FontColor = this.ToXlColor(value); }
+			}
 		}
 
 		public xlColor FontColor2
 		{
-			set { base.FontColor = value; }
+			set
+			{
+				if (this.IsXlsx) { this.XlsxFontColor(value, null); }
+				else { base.FontColor = value; }
+			}
 		}
 
 		public new Color BackColor
 		{
-			set { base.BackColor = this.ToXlColor(value); }
+			set
+			{
+				if (this.IsXlsx) { this.XlsxColor("back", null, value); }
+				else { base.BackColor = this.ToXlColor(value); }
+			}
 		}
 
 		public xlColor BackColor2
 		{
-			set { base.BackColor = value; }
+			set
+			{
+				if (this.IsXlsx) { this.XlsxColor("back", value, null); }
+				else { base.BackColor = value; }
+			}
 		}
 
 		public new Color ForeColor
 		{
-			set { base.ForeColor = this.ToXlColor(value); }
+			set
+			{
+				if (this.IsXlsx) { this.XlsxColor("fore", null, value); }
+				else { base.ForeColor = this.ToXlColor(value); }
+			}
 		}
 
 		public xlColor ForeColor2
 		{
-			set { base.ForeColor = value; }
-		}
-
-		/// <summary>セルの書式番号 (設定では値はそのままで書式だけを変えます)</summary>
-		public new int AttrNo
-		{
-			get { return base.AttrNo; }
 			set
 			{
-				object cellValue = this.Value;
-				if (cellValue == null)
-				{
-					this.Str2(null, value);
-				}
-				else
-				{
-					this.Value2(cellValue, value);
-				}
+				if (this.IsXlsx) { this.XlsxColor("fore", value, null); }
+				else { base.ForeColor = value; }
 			}
 		}
 
 		public new void LineTop(BorderStyle borderStyle, xlColor borderColor)
 		{
-			base.LineTop = WithColor(borderStyle, borderColor);
+			if (this.IsXlsx) { this.XlsxBorder("top", borderStyle, borderColor, null); }
+			else { base.LineTop = WithColor(borderStyle, borderColor); }
 		}
 
 		public new void LineTop(BorderStyle borderStyle, Color borderColor)
 		{
-			this.LineTop(borderStyle, this.ToXlColor(borderColor));
+			if (this.IsXlsx) { this.XlsxBorder("top", borderStyle, null, borderColor); }
+			else { this.LineTop(borderStyle, this.ToXlColor(borderColor)); }
 		}
 
 		public new void LineBottom(BorderStyle borderStyle, xlColor borderColor)
 		{
-			base.LineBottom = WithColor(borderStyle, borderColor);
+			if (this.IsXlsx) { this.XlsxBorder("bottom", borderStyle, borderColor, null); }
+			else { base.LineBottom = WithColor(borderStyle, borderColor); }
 		}
 
 		public new void LineBottom(BorderStyle borderStyle, Color borderColor)
 		{
-			this.LineBottom(borderStyle, this.ToXlColor(borderColor));
+			if (this.IsXlsx) { this.XlsxBorder("bottom", borderStyle, null, borderColor); }
+			else { this.LineBottom(borderStyle, this.ToXlColor(borderColor)); }
 		}
 
 		public new void LineLeft(BorderStyle borderStyle, xlColor borderColor)
 		{
-			base.LineLeft = WithColor(borderStyle, borderColor);
+			if (this.IsXlsx) { this.XlsxBorder("left", borderStyle, borderColor, null); }
+			else { base.LineLeft = WithColor(borderStyle, borderColor); }
 		}
 
 		public new void LineLeft(BorderStyle borderStyle, Color borderColor)
 		{
-			this.LineLeft(borderStyle, this.ToXlColor(borderColor));
+			if (this.IsXlsx) { this.XlsxBorder("left", borderStyle, null, borderColor); }
+			else { this.LineLeft(borderStyle, this.ToXlColor(borderColor)); }
 		}
 
 		public new void LineRight(BorderStyle borderStyle, xlColor borderColor)
 		{
-			base.LineRight = WithColor(borderStyle, borderColor);
+			if (this.IsXlsx) { this.XlsxBorder("right", borderStyle, borderColor, null); }
+			else { base.LineRight = WithColor(borderStyle, borderColor); }
 		}
 
 		public new void LineRight(BorderStyle borderStyle, Color borderColor)
 		{
-			this.LineRight(borderStyle, this.ToXlColor(borderColor));
+			if (this.IsXlsx) { this.XlsxBorder("right", borderStyle, null, borderColor); }
+			else { this.LineRight(borderStyle, this.ToXlColor(borderColor)); }
 		}
 
 		public new void LineLeftUp(BorderStyle borderStyle, xlColor borderColor)
 		{
-			base.LineLeftUp = WithColor(borderStyle, borderColor);
+			if (this.IsXlsx) { this.XlsxBorder("down", borderStyle, borderColor, null); }
+			else { base.LineLeftUp = WithColor(borderStyle, borderColor); }
 		}
 
 		public new void LineLeftUp(BorderStyle borderStyle, Color borderColor)
 		{
-			this.LineLeftUp(borderStyle, this.ToXlColor(borderColor));
+			if (this.IsXlsx) { this.XlsxBorder("down", borderStyle, null, borderColor); }
+			else { this.LineLeftUp(borderStyle, this.ToXlColor(borderColor)); }
 		}
 
 		public new void LineRightUp(BorderStyle borderStyle, xlColor borderColor)
 		{
-			base.LineRightUp = WithColor(borderStyle, borderColor);
+			if (this.IsXlsx) { this.XlsxBorder("up", borderStyle, borderColor, null); }
+			else { base.LineRightUp = WithColor(borderStyle, borderColor); }
 		}
 
 		public new void LineRightUp(BorderStyle borderStyle, Color borderColor)
 		{
-			this.LineRightUp(borderStyle, this.ToXlColor(borderColor));
+			if (this.IsXlsx) { this.XlsxBorder("up", borderStyle, null, borderColor); }
+			else { this.LineRightUp(borderStyle, this.ToXlColor(borderColor)); }
 		}
 
 		public void Box(BoxType boxType, BorderStyle borderStyle, xlColor borderColor)
 		{
-			this.Box(WithColor(borderStyle, borderColor), boxType);
+			if (this.IsXlsx) { this.XlsxBox(boxType, borderStyle, borderColor, null); }
+			else { this.Box(WithColor(borderStyle, borderColor), boxType); }
 		}
 
 		public void Box(BoxType boxType, BorderStyle borderStyle, Color borderColor)
 		{
-			this.Box(boxType, borderStyle, this.ToXlColor(borderColor));
+			if (this.IsXlsx) { this.XlsxBox(boxType, borderStyle, null, borderColor); }
+			else { this.Box(boxType, borderStyle, this.ToXlColor(borderColor)); }
 		}
 
 		/// <summary>
@@ -306,21 +326,41 @@ namespace JalvoRia.VBReport8
 
 		public void AddImage(string fileName, int sxoff, int syoff, int exoff, int eyoff, int width, int height, int rowOffset, int sheetNo)
 		{
+			if (this.IsXlsx)
+			{
+				this.XlsxAddImage(fileName, sxoff, syoff, exoff, eyoff, width, height, rowOffset, sheetNo);
+				return;
+			}
 			this.AddImage(fileName, sxoff, syoff, exoff, eyoff, width, height, this.drawValue, rowOffset, sheetNo);
 		}
 
 		public void AddLine(int shapeType, int sxoff, int syoff, int exoff, int eyoff, int width, int height, int rowOffset, int sheetNo)
 		{
+			if (this.IsXlsx)
+			{
+				this.XlsxAddLine(shapeType, sxoff, syoff, exoff, eyoff, width, height, rowOffset, sheetNo);
+				return;
+			}
 			this.AddLine(shapeType, sxoff, syoff, exoff, eyoff, width, height, this.drawValue, rowOffset, sheetNo);
 		}
 
 		public void AddShape(int shapeType, int sxoff, int syoff, int exoff, int eyoff, int width, int height, int rowOffset, int sheetNo)
 		{
+			if (this.IsXlsx)
+			{
+				this.XlsxAddShape(shapeType, sxoff, syoff, exoff, eyoff, width, height, rowOffset, sheetNo);
+				return;
+			}
 			this.AddShape(shapeType, sxoff, syoff, exoff, eyoff, width, height, this.drawValue, rowOffset, sheetNo);
 		}
 
 		public void AddTextBox(int shapeType, string text, int sxoff, int syoff, int exoff, int eyoff, int width, int height, int rowOffset, int sheetNo)
 		{
+			if (this.IsXlsx)
+			{
+				this.XlsxAddTextBox(shapeType, text, sxoff, syoff, exoff, eyoff, width, height, rowOffset, sheetNo);
+				return;
+			}
 			this.AddTextBox(shapeType, text, sxoff, syoff, exoff, eyoff, width, height, this.drawValue, rowOffset, sheetNo);
 		}
 

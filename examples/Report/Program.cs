@@ -3,10 +3,10 @@ using System.Drawing;
 using System.Drawing.Printing;
 using JalvoRia.VBReport8;
 
-// The caller's part for the report API (CellReport): each command fills a template .xls (sheets
+// The caller's part for the report API (CellReport): each command fills a template .xls or .xlsx (sheets
 // Invoice, Label and List, as in tests/JalvoRia.VBReport8.Tests/Templates/report.xls) and saves the report.
 //   template <template.xls> <out.xls>              two invoices: **names, values, formulas, attributes
-//   create <out.xls>                               a new book with two pages
+//   create <out.xls>                               a new book with two pages (an .xlsx name: a Ver2007 book)
 //   drawing <template.xls> <image> <out.xls>       page setup, an image, a line, a shape and a text box
 //   section <template.xls> <out.xls> <rows> [max]  a list with header, details (max per page) and footer
 //   repeat <template.xls> <out.xls> <labels>       labels stacked three to a sheet
@@ -20,7 +20,7 @@ static class Program
         switch (a.Length > 0 ? a[0] : "")
         {
             case "template": Template(a[1]); break;
-            case "create": Create(); break;
+            case "create": Create(Version(a[1])); break;
             case "drawing": Drawing(a[1], a[2]); break;
             case "section": Section(a[1], int.Parse(a[3]), a.Length > 4 ? int.Parse(a[4]) : 10); break;
             case "repeat": Repeat(a[1], int.Parse(a[3])); break;
@@ -31,10 +31,17 @@ static class Program
         }
         report.Report.End();
         Check("Report.End");
-        report.Report.SaveAs(a[a[0] == "create" ? 1 : a[0] == "drawing" ? 3 : 2], ExcelVersion.Ver2003);
+        string output = a[a[0] == "create" ? 1 : a[0] == "drawing" ? 3 : 2];
+        report.Report.SaveAs(output, Version(output));
         Check("Report.SaveAs");
         Console.WriteLine("pages: " + report.Page.TotalCount);
         return report.ErrorNo == ErrorNo.OK ? 0 : 1;
+    }
+
+    // An .xlsx file name asks for an Excel 2007 book, any other for an Excel 2003 (.xls) book.
+    static ExcelVersion Version(string file)
+    {
+        return file.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) ? ExcelVersion.Ver2007 : ExcelVersion.Ver2003;
     }
 
     static void Check(string step)
@@ -80,10 +87,10 @@ static class Program
         report.Page.End();
     }
 
-    static void Create()
+    static void Create(ExcelVersion version)
     {
         report.Report.Start("new");
-        report.Report.Create(ExcelVersion.Ver2003);
+        report.Report.Create(version);
         Check("Report.Create");
         report.Page.Start("売上", "1");
         report.Cell("A1").Value = "月";
