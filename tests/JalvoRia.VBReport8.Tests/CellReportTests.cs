@@ -234,7 +234,7 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
-        public void XlsxTemplatesAndVersionsAreRefused()
+        public void BrokenXlsxAndAnXlsBookSavedAsXlsxAreRefused()
         {
             report.Report.Start("");
             report.Report.Embed(new byte[] { 0x50, 0x4B, 3, 4, 0, 0, 0, 0 });
