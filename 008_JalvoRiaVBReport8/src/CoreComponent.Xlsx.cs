@@ -153,7 +153,8 @@ namespace JalvoRia.VBReport8
 			this.book = new XSSFWorkbook();
 			for (int i = 0; i < Math.Max(sheetMax, 1); i++)
 			{
-				this.book.CreateSheet("Sheet" + (i + 1));
+				// A4, as the xls engine's new book.
+				this.book.CreateSheet("Sheet" + (i + 1)).PrintSetup.PaperSize = 9;
 			}
 			return this.StartXlsx(fileName);
 		}
@@ -261,6 +262,11 @@ namespace JalvoRia.VBReport8
 
 		public new string SheetName
 		{
+			get
+			{
+				if (!this.IsXlsx) { return base.SheetName; }
+				return this.XlsxValid() ? this.sheet.SheetName : "";
+			}
 			set
 			{
 				if (!this.IsXlsx)
@@ -352,6 +358,7 @@ namespace JalvoRia.VBReport8
 			try
 			{
 				ISheet copy = this.book.CloneSheet(sheetNo);
+				CopyPrintSetup(this.book.GetSheetAt(sheetNo).PrintSetup, copy.PrintSetup);
 				int selected = this.book.GetSheetIndex(this.sheet);
 				if (insertPosition < this.book.NumberOfSheets - 1)
 				{
@@ -368,6 +375,22 @@ namespace JalvoRia.VBReport8
 			{
 				this.SetXlsxError(ErrorNo.CopyFailed);
 			}
+		}
+
+		/// <summary>用紙の設定を写します (NPOI はシートの複製で用紙の設定を落とします)</summary>
+		private static void CopyPrintSetup(IPrintSetup from, IPrintSetup to)
+		{
+			to.PaperSize = from.PaperSize;
+			to.Scale = from.Scale;
+			to.Landscape = from.Landscape;
+			to.LeftToRight = from.LeftToRight;
+			to.FitWidth = from.FitWidth;
+			to.FitHeight = from.FitHeight;
+			to.UsePage = from.UsePage;
+			to.PageStart = from.PageStart;
+			to.NoColor = from.NoColor;
+			to.Draft = from.Draft;
+			to.Copies = from.Copies;
 		}
 
 		public new void DeleteSheet(int sheetNo, int deleteCount)
@@ -2149,6 +2172,446 @@ namespace JalvoRia.VBReport8
 			if (this.drawValue.textVertical == 1) { shape.TextDirection = TextDirection.STACKED; }
 			else if (this.drawValue.textVertical == 2) { shape.TextDirection = TextDirection.VERTICAL; }
 			else if (this.drawValue.textVertical == 3) { shape.TextDirection = TextDirection.VERTICAL_270; }
+		}
+
+		#endregion
+		#region 帳票のページの読み出し (Document.Read が呼びます)
+
+		/// <summary>エラー値を戻します (Document.Read の読み出しの後)</summary>
+		internal new void SetError(ErrorNo err)
+		{
+			if (this.IsXlsx) { this.SetXlsxError(err); }
+			else { base.SetError(err); }
+		}
+
+		public new void GetPageMode2(ref int paperSize, ref int scale, ref int orientation, ref int resolution)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution);
+				return;
+			}
+			if (!this.XlsxValid()) { return; }
+			IPrintSetup setup = this.sheet.PrintSetup;
+			// A sheet without page setup prints on A4, as a new xls book does.
+			paperSize = ((XSSFSheet)this.sheet).GetCTWorksheet().IsSetPageSetup() && setup.PaperSize > 0 ? setup.PaperSize : 9;
+			scale = setup.Scale > 0 ? setup.Scale : 100;
+			orientation = setup.Landscape ? 0 : 2;
+			resolution = 0;
+		}
+
+		public new void GetSheetMode(ref int order, ref int center)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetSheetMode(ref order, ref center);
+				return;
+			}
+			if (!this.XlsxValid()) { return; }
+			order = this.sheet.PrintSetup.LeftToRight ? 1 : 0;
+			center = (this.sheet.HorizontallyCenter ? 1 : 0) | (this.sheet.VerticallyCenter ? 2 : 0);
+		}
+
+		/// <summary>用紙の大きさ (xlsx は用紙の番号だけなので 0: A4 とします)</summary>
+		public new void GetPaperSize(ref int height, ref int width, ref string paperName)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetPaperSize(ref height, ref width, ref paperName);
+				return;
+			}
+			height = width = 0;
+		}
+
+		/// <summary>余白 (mm。X 左、Y 上、Width 右、Height 下)</summary>
+		public new void GetMargin(ref Rectangle margin, ref short header, ref short footer)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetMargin(ref margin, ref header, ref footer);
+				return;
+			}
+			if (!this.XlsxValid()) { return; }
+			Func<MarginType, int> mm = type => (int)Math.Round(this.sheet.GetMargin(type) * 25.4);
+			margin = new Rectangle(mm(MarginType.LeftMargin), mm(MarginType.TopMargin), mm(MarginType.RightMargin), mm(MarginType.BottomMargin));
+			header = (short)mm(MarginType.HeaderMargin);
+			footer = (short)mm(MarginType.FooterMargin);
+		}
+
+		/// <summary>ヘッダーとフッター (Excel の &amp;L &amp;C &amp;R の形)</summary>
+		public new void GetHeaderFooter(ref string header, ref string footer)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetHeaderFooter(ref header, ref footer);
+				return;
+			}
+			if (!this.XlsxValid()) { return; }
+			Func<IHeaderFooter, string> raw = part => (part.Left.Length > 0 ? "&L" + part.Left : "")
+				+ (part.Center.Length > 0 ? "&C" + part.Center : "") + (part.Right.Length > 0 ? "&R" + part.Right : "");
+			header = raw(this.sheet.Header);
+			footer = raw(this.sheet.Footer);
+		}
+
+		/// <summary>書式、表示形式、フォントの数 (フォントの番号は xls と同じく 4 を飛ばします)</summary>
+		public new void GetAttrCount(ref int attr, ref int format, ref int font)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetAttrCount(ref attr, ref format, ref font);
+				return;
+			}
+			if (this.book == null) { return; }
+			attr = this.book.NumCellStyles;
+			format = this.book.GetStylesSource().GetNumberFormats().Count;
+			font = this.book.NumberOfFonts;
+		}
+
+		private static short FontNo(int index)
+		{
+			return (short)(index < 4 ? index : index + 1);
+		}
+
+		public new void GetFontInfo(int fntNo, ref string fontName, ref double fontPoint, ref int fontColor, ref int fontStyle, ref int fontULine)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetFontInfo(fntNo, ref fontName, ref fontPoint, ref fontColor, ref fontStyle, ref fontULine);
+				return;
+			}
+			if (this.book == null) { return; }
+			int index = fntNo < 4 ? fntNo : fntNo - 1;
+			if (index < 0 || index >= this.book.NumberOfFonts) { index = 0; }
+			XSSFFont font = (XSSFFont)this.book.GetFontAt((short)index);
+			fontName = font.FontName;
+			fontPoint = font.FontHeightInPoints;
+			fontColor = font.GetXSSFColor() != null ? this.PaletteOf(font.GetXSSFColor()) : (font.Color > 0 && font.Color < 64 ? font.Color : 64);
+			fontStyle = (int)((font.IsBold ? FontStyle.Bold : 0) | (font.IsItalic ? FontStyle.Italic : 0)
+				| (font.Underline != FontUnderlineType.None ? FontStyle.Underline : 0) | (font.IsStrikeout ? FontStyle.Strikeout : 0));
+			fontULine = (int)font.Underline;
+		}
+
+		private Color[] palette;
+
+		/// <summary>既定のパレット (0 から 63。xlsx の色はこの一番近い色の番号で読みます)</summary>
+		public new Color[] GetPalette()
+		{
+			if (!this.IsXlsx) { return base.GetPalette(); }
+			if (this.palette == null)
+			{
+				Color[] basic = { Color.Black, Color.White, Color.Red, Color.Lime, Color.Blue, Color.Yellow, Color.Magenta, Color.Cyan };
+				this.palette = new Color[64];
+				for (int i = 0; i < 64; i++)
+				{
+					byte[] rgb = IndexedColorRgb(i);
+					this.palette[i] = i < 8 ? basic[i] : rgb == null ? Color.Black : Color.FromArgb(rgb[0], rgb[1], rgb[2]);
+				}
+			}
+			return (Color[])this.palette.Clone();
+		}
+
+		/// <summary>色のパレットでの番号 (自動は 64)</summary>
+		private short PaletteOf(XSSFColor color)
+		{
+			if (color == null || color.IsAuto) { return 64; }
+			byte[] rgb = color.RGB;
+			if (rgb == null) { return (short)(color.Indexed > 0 && color.Indexed < 64 ? color.Indexed : 64); }
+			Color[] colors = this.GetPalette();
+			int found = 64, nearest = int.MaxValue;
+			for (int i = 8; i < 64; i++)
+			{
+				int r = colors[i].R - rgb[0], g = colors[i].G - rgb[1], b = colors[i].B - rgb[2];
+				if (r * r + g * g + b * b < nearest)
+				{
+					nearest = r * r + g * g + b * b;
+					found = i;
+				}
+			}
+			return (short)found;
+		}
+
+		public new void GetAttr(int xfno, ref CellAttrInfo attr)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetAttr(xfno, ref attr);
+				return;
+			}
+			if (this.book == null || xfno < 0 || xfno >= this.book.NumCellStyles) { return; }
+			XSSFCellStyle style = (XSSFCellStyle)this.book.GetCellStyleAt(xfno);
+			attr.ifnt = FontNo(style.FontIndex);
+			attr.ifmt = style.DataFormat;
+			attr.alc = (short)style.Alignment;
+			attr.fWrap = (short)(style.WrapText ? 1 : 0);
+			attr.alcV = (short)style.VerticalAlignment;
+			attr.trot = style.Rotation < 0 ? (short)(90 - style.Rotation) : style.Rotation;
+			attr.cIndent = style.Indention;
+			attr.fShrinkToFit = (short)(style.ShrinkToFit ? 1 : 0);
+			attr.dgTop = (short)style.BorderTop;
+			attr.dgBottom = (short)style.BorderBottom;
+			attr.dgLeft = (short)style.BorderLeft;
+			attr.dgRight = (short)style.BorderRight;
+			attr.dgDiag = (short)style.BorderDiagonalLineStyle;
+			attr.grbitDiag = (short)style.BorderDiagonal;
+			attr.icvTop = this.PaletteOf(style.TopBorderXSSFColor);
+			attr.icvBottom = this.PaletteOf(style.BottomBorderXSSFColor);
+			attr.icvLeft = this.PaletteOf(style.LeftBorderXSSFColor);
+			attr.icvRight = this.PaletteOf(style.RightBorderXSSFColor);
+			attr.icvDiag = this.PaletteOf(style.DiagonalBorderXSSFColor);
+			attr.fls = (short)style.FillPattern;
+			attr.icvFore = this.PaletteOf(style.FillForegroundXSSFColor);
+			attr.icvBack = this.PaletteOf(style.FillBackgroundXSSFColor);
+			attr.fLocked = (short)(style.IsLocked ? 1 : 0);
+			attr.fHidden = (short)(style.IsHidden ? 1 : 0);
+		}
+
+		public new string GetFormat(int fmtNo)
+		{
+			if (!this.IsXlsx) { return base.GetFormat(fmtNo); }
+			return this.book == null ? "" : this.book.CreateDataFormat().GetFormat((short)fmtNo) ?? "General";
+		}
+
+		/// <summary>値を表示形式で文字列にします (xls と同じ整形。ブックの中身は使いません)</summary>
+		public new string FormatCellData(int dataType, string stringData, double dblData, string format, int formatNo, bool formatMode, ref int color, ref bool isDateTime)
+		{
+			if (!this.IsXlsx) { return base.FormatCellData(dataType, stringData, dblData, format, formatNo, formatMode, ref color, ref isDateTime); }
+			int fontColor = -1;
+			string source = stringData ?? "";
+			if (dataType == 2 || dataType == 3) { source = "\u0001" + (string.IsNullOrEmpty(stringData) ? dblData.ToString() : stringData); }
+			string formatted = JalvoRia.VBReport8.Format.FormatString(source, dblData, format, formatNo, ref fontColor, ref isDateTime, formatMode);
+			if (formatted.Length == 0) { return formatted; }
+			if (fontColor != -1) { color = fontColor; }
+			if (formatted[0] != '\0' && (dataType == 2 || dataType == 3 || formatted[0] == '\u0002')) { formatted = formatted.Substring(1); }
+			return formatted;
+		}
+
+		private List<ICell> readCells;
+		private int readIndex;
+
+		/// <summary>シートのセルを 1 つずつ (type 0 空白、1 文字列、2 数値、3 真偽値とエラー。数式は計算した値と式)</summary>
+		public new bool GetReadBin(ref int x, ref int y, ref int xfno, ref string s, ref int type, ref double dbl, ref int num, ref string formulaString, int offset, ref int next, bool isFirst, bool mode)
+		{
+			if (!this.IsXlsx) { return base.GetReadBin(ref x, ref y, ref xfno, ref s, ref type, ref dbl, ref num, ref formulaString, offset, ref next, isFirst, mode); }
+			if (!this.XlsxValid()) { return false; }
+			if (isFirst)
+			{
+				this.readCells = new List<ICell>();
+				foreach (IRow row in this.sheet)
+				{
+					foreach (ICell each in row) { this.readCells.Add(each); }
+				}
+				this.readIndex = 0;
+			}
+			if (this.readCells == null || this.readIndex >= this.readCells.Count)
+			{
+				next = -1;
+				return false;
+			}
+			ICell cell = this.readCells[this.readIndex++];
+			x = cell.ColumnIndex;
+			y = cell.RowIndex;
+			xfno = cell.CellStyle.Index;
+			CellType cellType = cell.CellType;
+			if (cellType == CellType.Formula)
+			{
+				formulaString = cell.CellFormula;
+				cellType = cell.CachedFormulaResultType;
+			}
+			switch (cellType)
+			{
+				case CellType.String: type = 1; s = cell.StringCellValue; break;
+				case CellType.Numeric: type = 2; dbl = cell.NumericCellValue; break;
+				case CellType.Boolean: type = 3; dbl = cell.BooleanCellValue ? 1 : 0; break;
+				case CellType.Error: type = 3; dbl = cell.ErrorCellValue; break;
+				default: type = 0; break;
+			}
+			next = this.readIndex;
+			return true;
+		}
+
+		public new Rectangle[] GetMergeCellScope()
+		{
+			if (!this.IsXlsx) { return base.GetMergeCellScope(); }
+			if (!this.XlsxValid() || this.sheet.NumMergedRegions == 0) { return null; }
+			List<Rectangle> merges = new List<Rectangle>();
+			for (int i = 0; i < this.sheet.NumMergedRegions; i++)
+			{
+				CellRangeAddress merged = this.sheet.GetMergedRegion(i);
+				merges.Add(new Rectangle(merged.FirstColumn, merged.FirstRow, merged.LastColumn, merged.LastRow));
+			}
+			return merges.ToArray();
+		}
+
+		public new Rectangle[] GetPrintArea()
+		{
+			if (!this.IsXlsx) { return base.GetPrintArea(); }
+			if (!this.XlsxValid()) { return null; }
+			string area = this.book.GetPrintArea(this.book.GetSheetIndex(this.sheet));
+			if (string.IsNullOrEmpty(area)) { return null; }
+			try
+			{
+				AreaReference reference = new AreaReference(area, this.book.SpreadsheetVersion);
+				return new[] { new Rectangle(reference.FirstCell.Col, reference.FirstCell.Row, reference.LastCell.Col, reference.LastCell.Row) };
+			}
+			catch (Exception)
+			{
+				return null;
+			}
+		}
+
+		/// <summary>列の幅 (文字の幅の 1/256)</summary>
+		public new int GetColWidth(int col)
+		{
+			if (!this.IsXlsx) { return base.GetColWidth(col); }
+			return this.XlsxValid() ? (int)this.sheet.GetColumnWidth(col) : 0;
+		}
+
+		/// <summary>行の高さ (ポイント)</summary>
+		public new double GetRowHeight(int row)
+		{
+			if (!this.IsXlsx) { return base.GetRowHeight(row); }
+			if (!this.XlsxValid()) { return 0; }
+			IRow each = this.sheet.GetRow(row);
+			return each == null ? this.sheet.DefaultRowHeightInPoints : each.HeightInPoints;
+		}
+
+		public new void GetBreakCount(ref int vCount, ref int hCount)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetBreakCount(ref vCount, ref hCount);
+				return;
+			}
+			if (!this.XlsxValid()) { return; }
+			vCount = this.sheet.ColumnBreaks.Length;
+			hCount = this.sheet.RowBreaks.Length;
+		}
+
+		/// <summary>改ページ (xls と同じく、新しいページの最初の列)</summary>
+		public new void GetVBreak(int[] vBreak, int count)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetVBreak(vBreak, count);
+				return;
+			}
+			if (!this.XlsxValid()) { return; }
+			int[] breaks = this.sheet.ColumnBreaks;
+			for (int i = 0; i < count && i < breaks.Length; i++) { vBreak[i] = breaks[i] + 1; }
+		}
+
+		/// <summary>改ページ (xls と同じく、新しいページの最初の行)</summary>
+		public new void GetHBreak(int[] hBreak, int count)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetHBreak(hBreak, count);
+				return;
+			}
+			if (!this.XlsxValid()) { return; }
+			int[] breaks = this.sheet.RowBreaks;
+			for (int i = 0; i < count && i < breaks.Length; i++) { hBreak[i] = breaks[i] + 1; }
+		}
+
+		private List<XSSFShape> readShapes;
+		private List<byte[]> readImages = new List<byte[]>();
+
+		public new void GetShapeCount(ref int count, ref int pos)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetShapeCount(ref count, ref pos);
+				return;
+			}
+			if (!this.XlsxValid()) { return; }
+			XSSFDrawing drawing = ((XSSFSheet)this.sheet).GetDrawingPatriarch();
+			this.readShapes = drawing == null ? new List<XSSFShape>() : drawing.GetShapes().FindAll(shape => shape.GetAnchor() is XSSFClientAnchor);
+			count = this.readShapes.Count;
+			pos = 0;
+		}
+
+		/// <summary>図形の種類と位置と線・塗り・文字 (xls の図形と同じ形で)</summary>
+		public new void GetShapeInfo(ref int shapeType, ref SHAPEDATA shapeData, ref SHAPEPOSITION shapePosition, ref TEXTBOXINFO textBoxInfo, bool isFirst)
+		{
+			if (!this.IsXlsx)
+			{
+				base.GetShapeInfo(ref shapeType, ref shapeData, ref shapePosition, ref textBoxInfo, isFirst);
+				return;
+			}
+			if (isFirst) { this.readIndex = 0; }
+			if (this.readShapes == null || this.readIndex >= this.readShapes.Count) { return; }
+			XSSFShape shape = this.readShapes[this.readIndex++];
+			XSSFClientAnchor anchor = (XSSFClientAnchor)shape.GetAnchor();
+			XSSFSheet at = (XSSFSheet)this.sheet;
+			Func<int, double> colEmu = col => Math.Max(1, at.GetColumnWidthInPixels(col) * 9525.0);
+			Func<int, double> rowEmu = row => Math.Max(1, (at.GetRow(row) == null ? at.DefaultRowHeightInPoints : at.GetRow(row).HeightInPoints) * 12700.0);
+			shapePosition.sx = (ushort)anchor.Col1;
+			shapePosition.sxh = (ushort)Math.Min(1023, anchor.Dx1 * 1024 / colEmu(anchor.Col1));
+			shapePosition.sy = (ushort)anchor.Row1;
+			shapePosition.syv = (ushort)Math.Min(255, anchor.Dy1 * 256 / rowEmu(anchor.Row1));
+			shapePosition.ex = (ushort)anchor.Col2;
+			shapePosition.exh = (ushort)Math.Min(1023, anchor.Dx2 * 1024 / colEmu(anchor.Col2));
+			shapePosition.ey = (ushort)anchor.Row2;
+			shapePosition.eyv = (ushort)Math.Min(255, anchor.Dy2 * 256 / rowEmu(anchor.Row2));
+			shapeData.name = shape.ShapeName ?? "";
+			XSSFPicture picture = shape as XSSFPicture;
+			if (picture != null)
+			{
+				shapeType = 75;
+				shapeData.figureNo = 75 << 4;
+				this.readImages.Add(picture.PictureData.Data);
+				shapeData.blipNo = this.readImages.Count;
+				shapeData.lineColor = uint.MaxValue;
+				shapeData.isNoFill = true;
+				return;
+			}
+			XSSFSimpleShape simple = shape as XSSFSimpleShape;
+			NPOI.OpenXmlFormats.Dml.Spreadsheet.CT_ShapeProperties properties = simple != null ? simple.GetCTShape().spPr
+				: shape is XSSFConnector ? ((XSSFConnector)shape).GetCTConnector().spPr : null;
+			shapeType = simple == null ? 20 : simple is XSSFTextBox ? 202 : OfficeShape(simple.ShapeType);
+			shapeData.figureNo = shapeType << 4;
+			if (properties == null) { return; }
+			CT_LineProperties line = properties.ln;
+			if (line != null)
+			{
+				if (line.noFill != null) { shapeData.lineColor = uint.MaxValue; }
+				else if (line.solidFill != null && line.solidFill.srgbClr != null) { shapeData.lineColor = Bgr(line.solidFill.srgbClr.val); }
+				if (line.w > 0) { shapeData.lineWidth = line.w; }
+				if (line.headEnd != null) { shapeData.arrowStyleS = (ushort)line.headEnd.type; }
+				if (line.tailEnd != null) { shapeData.arrowStyleE = (ushort)line.tailEnd.type; }
+			}
+			shapeData.isNoFill = properties.noFill != null || shapeType == 20;
+			if (properties.solidFill != null && properties.solidFill.srgbClr != null) { shapeData.fillColor = Bgr(properties.solidFill.srgbClr.val); }
+			if (simple != null && !string.IsNullOrEmpty(simple.Text))
+			{
+				textBoxInfo.textData.s = simple.Text;
+				textBoxInfo.textData.fntNo = new short[] { 0 };
+				textBoxInfo.textBox.alcV = (short)(simple.VerticalAlignment == NPOI.SS.UserModel.VerticalAlignment.Center ? 2 : simple.VerticalAlignment == NPOI.SS.UserModel.VerticalAlignment.Bottom ? 3 : 1);
+				NPOI.XSSF.UserModel.TextAlign align = simple.TextParagraphs.Count > 0 ? simple.TextParagraphs[0].TextAlign : NPOI.XSSF.UserModel.TextAlign.LEFT;
+				textBoxInfo.textBox.alcH = (short)(align == NPOI.XSSF.UserModel.TextAlign.CENTER ? 2 : align == NPOI.XSSF.UserModel.TextAlign.RIGHT ? 3 : 1);
+			}
+		}
+
+		/// <summary>RGB を図形の色 0x00BBGGRR に</summary>
+		private static uint Bgr(byte[] rgb)
+		{
+			return rgb == null || rgb.Length < 3 ? 0u : (uint)(rgb[0] | rgb[1] << 8 | rgb[2] << 16);
+		}
+
+		/// <summary>DrawingML の図形を xls の図形の番号に (ShapeOf の逆。無いものは四角形)</summary>
+		private static int OfficeShape(int shapeType)
+		{
+			foreach (int office in new[] { 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 20 })
+			{
+				if (ShapeOf(office) == shapeType) { return office; }
+			}
+			return 1;
+		}
+
+		public new byte[] GetImageData(int index)
+		{
+			if (!this.IsXlsx) { return base.GetImageData(index); }
+			return index > 0 && index <= this.readImages.Count ? this.readImages[index - 1] : null;
 		}
 
 		#endregion

@@ -108,7 +108,7 @@ namespace JalvoRia.VBReport8
 		/// Lengths in a ViewData are in 1/100 mm. Cell sizes, cell and shape rectangles are on the
 		/// paper (the print scale applied); the *Org values are the sheet's own (unscaled).
 		/// </remarks>
-		internal void Read(XlsCore core, int first, int count)
+		internal void Read(CoreComponent core, int first, int count)
 		{
 			for (int sheet = first; sheet < first + count; sheet++)
 			{
@@ -122,7 +122,7 @@ namespace JalvoRia.VBReport8
 			}
 		}
 
-		private void ReadSheet(XlsCore core, ReportInfo info)
+		private void ReadSheet(CoreComponent core, ReportInfo info)
 		{
 			int paperKind = 9, scale = 100, orientation = 2, resolution = 0, order = 0, center = 0;
 			core.GetPageMode2(ref paperKind, ref scale, ref orientation, ref resolution);
@@ -337,7 +337,7 @@ namespace JalvoRia.VBReport8
 		}
 
 		/// <summary>ページのセル (値は表示形式で整形した文字列)</summary>
-		private void ReadCells(XlsCore core, ViewData view, List<object[]> cells, Rectangle[] merges, Calc calc)
+		private void ReadCells(CoreComponent core, ViewData view, List<object[]> cells, Rectangle[] merges, Calc calc)
 		{
 			Rectangle page = view.pageRect[0];
 			view.cellTextInfoList = new List<SerializeText>();
@@ -387,7 +387,7 @@ namespace JalvoRia.VBReport8
 		}
 
 		/// <summary>ページに掛かる図形と画像</summary>
-		private void ReadShapes(XlsCore core, ViewData view, List<object[]> shapes)
+		private void ReadShapes(CoreComponent core, ViewData view, List<object[]> shapes)
 		{
 			Rectangle page = view.pageRect[0];
 			view.shapeTextInfoList = new List<SerializeText>();

@@ -185,5 +185,37 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal("name 2", Text(book.GetSheetAt(2), 4, 0));
             Assert.Equal("name 3", Text(book.GetSheetAt(3), 0, 0));
         }
+        [Fact]
+        public void DocumentReadsTheXlsxReportsPages()
+        {
+            Open();
+            report.Page.Start("List", "1");
+            for (int i = 0; i < 120; i++)
+            {
+                report.Pos(0, i).Value = "行" + i;
+                report.Pos(1, i).Value = i * 1.5;
+            }
+            report.Cell("C1").Func("SUM(B1:B120)", null);
+            report.Cell("C1").Attr.Format = "#,##0.00";
+            report.Cell("C1").Attr.FontColor2 = xlColor.xlColorIndexAutomatic + 10;
+            report.Cell("C3").Drawing.AddShape(ShapeType.Ellipse, 30, 15);
+            report.Page.End();
+            report.Report.End();
+            Assert.Equal(ErrorNo.OK, report.ErrorNo);
+
+            Document document = report.GetDocument("test");
+            Assert.Equal(3, document.AllPage);
+            Assert.Equal(new[] { 0, 53, 106 }, document.Pages.Select(p => p.pageRect[0].Y).ToArray());
+            ViewData first = document.Pages[0];
+            Func<ViewData, int, int, string> text = (page, x, y) =>
+            {
+                CellData cell = page.cellData.Single(c => c.start.X == x && c.start.Y == y);
+                return cell.pos < 0 ? "" : page.cellTextInfoList[(int)cell.pos].textInfoList[0].text;
+            };
+            Assert.Equal(new[] { "行53", "79.5", "10,710.00" }, new[] { text(document.Pages[1], 0, 53), text(document.Pages[1], 1, 53), text(first, 2, 0) });
+            CellData sum = first.cellData.Single(c => c.start.X == 2 && c.start.Y == 0);
+            Assert.Equal(Color.Red.ToArgb(), first.palette[first.fontInfo[first.attrInfo[first.cellTextInfoList[(int)sum.pos].xfno].ifnt].fontColor].ToArgb());
+            Assert.Equal(3, first.shapeInfo.Single().shapeType);
+        }
     }
 }
