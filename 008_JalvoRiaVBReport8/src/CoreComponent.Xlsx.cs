@@ -165,6 +165,8 @@ namespace JalvoRia.VBReport8
 			this.sheet = this.book.NumberOfSheets > 0 ? this.book.GetSheetAt(0) : null;
 			this.varNames.Clear();
 			this.styles.Clear();
+			this.palette = null;
+			this.paletteSlots.Clear();
 			this.SetXlsxError(ErrorNo.OK);
 			return 0;
 		}
@@ -2310,23 +2312,38 @@ namespace JalvoRia.VBReport8
 			return (Color[])this.palette.Clone();
 		}
 
-		/// <summary>色のパレットでの番号 (自動は 64)</summary>
+		private Dictionary<int, short> paletteSlots = new Dictionary<int, short>();
+
+		/// <summary>
+		/// 色のパレットでの番号 (自動は 64)。既定のパレットに無い RGB は、xls のブックがパレットを
+		/// 変えるのと同じく、63 番から順にその色に置き換えた番号です (空きが無くなれば一番近い色)
+		/// </summary>
 		private short PaletteOf(XSSFColor color)
 		{
 			if (color == null || color.IsAuto) { return 64; }
 			byte[] rgb = color.RGB;
 			if (rgb == null) { return (short)(color.Indexed > 0 && color.Indexed < 64 ? color.Indexed : 64); }
-			Color[] colors = this.GetPalette();
+			this.GetPalette();
+			int key = rgb[0] << 16 | rgb[1] << 8 | rgb[2];
+			short slot;
+			if (this.paletteSlots.TryGetValue(key, out slot)) { return slot; }
 			int found = 64, nearest = int.MaxValue;
 			for (int i = 8; i < 64; i++)
 			{
-				int r = colors[i].R - rgb[0], g = colors[i].G - rgb[1], b = colors[i].B - rgb[2];
+				int r = this.palette[i].R - rgb[0], g = this.palette[i].G - rgb[1], b = this.palette[i].B - rgb[2];
 				if (r * r + g * g + b * b < nearest)
 				{
 					nearest = r * r + g * g + b * b;
 					found = i;
 				}
 			}
+			int free = 63 - this.paletteSlots.Count;
+			if (nearest > 0 && free >= 8)
+			{
+				this.palette[free] = Color.FromArgb(rgb[0], rgb[1], rgb[2]);
+				found = free;
+			}
+			this.paletteSlots[key] = (short)found;
 			return (short)found;
 		}
 
@@ -2361,6 +2378,13 @@ namespace JalvoRia.VBReport8
 			attr.fls = (short)style.FillPattern;
 			attr.icvFore = this.PaletteOf(style.FillForegroundXSSFColor);
 			attr.icvBack = this.PaletteOf(style.FillBackgroundXSSFColor);
+			// As the xls engine reads an XF: a solid fill's colour goes in icvBack.
+			if (style.FillPattern == FillPattern.SolidForeground)
+			{
+				short fore = attr.icvFore;
+				attr.icvFore = attr.icvBack;
+				attr.icvBack = fore;
+			}
 			attr.fLocked = (short)(style.IsLocked ? 1 : 0);
 			attr.fHidden = (short)(style.IsHidden ? 1 : 0);
 		}
@@ -2585,11 +2609,24 @@ namespace JalvoRia.VBReport8
 			if (simple != null && !string.IsNullOrEmpty(simple.Text))
 			{
 				textBoxInfo.textData.s = simple.Text;
-				textBoxInfo.textData.fntNo = new short[] { 0 };
+				textBoxInfo.textData.fntNo = new short[] { this.TextFontNo(simple) };
 				textBoxInfo.textBox.alcV = (short)(simple.VerticalAlignment == NPOI.SS.UserModel.VerticalAlignment.Center ? 2 : simple.VerticalAlignment == NPOI.SS.UserModel.VerticalAlignment.Bottom ? 3 : 1);
 				NPOI.XSSF.UserModel.TextAlign align = simple.TextParagraphs.Count > 0 ? simple.TextParagraphs[0].TextAlign : NPOI.XSSF.UserModel.TextAlign.LEFT;
 				textBoxInfo.textBox.alcH = (short)(align == NPOI.XSSF.UserModel.TextAlign.CENTER ? 2 : align == NPOI.XSSF.UserModel.TextAlign.RIGHT ? 3 : 1);
 			}
+		}
+
+		/// <summary>テキストボックスの文字のフォント (ブックの同じ名前と大きさのフォントの番号。無ければ 0)</summary>
+		private short TextFontNo(XSSFSimpleShape shape)
+		{
+			if (shape.TextParagraphs.Count == 0 || shape.TextParagraphs[0].TextRuns.Count == 0) { return 0; }
+			XSSFTextRun run = shape.TextParagraphs[0].TextRuns[0];
+			for (int i = 0; i < this.book.NumberOfFonts; i++)
+			{
+				IFont font = this.book.GetFontAt((short)i);
+				if (font.FontName == run.FontFamily && Math.Abs(font.FontHeightInPoints - run.FontSize) < 0.01) { return FontNo(i); }
+			}
+			return 0;
 		}
 
 		/// <summary>RGB を図形の色 0x00BBGGRR に</summary>
