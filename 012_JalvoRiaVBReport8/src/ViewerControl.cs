@@ -632,7 +632,8 @@ namespace JalvoRia.VBReport8 {
 
     private void SaveWithDialog() {
       using (SaveFileDialog dialog = new SaveFileDialog()) {
-        dialog.Filter = this.saveKind == SaveKind.PDF ? "PDF (*.pdf)|*.pdf" : this.saveKind == SaveKind.BMP ? "BMP (*.bmp)|*.bmp" : "Excel (*.xls)|*.xls";
+        bool xlsx = this.document != null && this.document.ExcelFileType == ExcelFileType.Xlsx;
+        dialog.Filter = this.saveKind == SaveKind.PDF ? "PDF (*.pdf)|*.pdf" : this.saveKind == SaveKind.BMP ? "BMP (*.bmp)|*.bmp" : xlsx ? "Excel (*.xlsx)|*.xlsx" : "Excel (*.xls)|*.xls";
         dialog.FileName = this.saveFileName;
         if (dialog.ShowDialog(this.FindForm()) != DialogResult.OK) {
           return;
@@ -642,7 +643,7 @@ namespace JalvoRia.VBReport8 {
         } else if (this.saveKind == SaveKind.BMP) {
           this.SaveBMP(dialog.FileName);
         } else {
-          this.SaveAs(dialog.FileName, ExcelVersion.Ver2003);
+          this.SaveAs(dialog.FileName, xlsx ? ExcelVersion.Ver2007 : ExcelVersion.Ver2003);
         }
         if (this.errorNo != ExceptionErrorCode.Success) {
           MessageBox.Show(this, this.errorMessage, this.saveButton.Text);
@@ -651,14 +652,16 @@ namespace JalvoRia.VBReport8 {
     }
 
     /// <summary>
-    /// 帳票の全ページを 1 つのブックのシートにして保存します (xls のみ)。帳票のブックを xls エンジンで
+    /// 帳票の全ページを 1 つのブックのシートにして保存します (xls の帳票は xls、xlsx の帳票は xlsx)。帳票のブックをエンジンで
     /// 開き、DefaultSheet を選んで書きます。
     /// </summary>
     public void SaveAs(string fileName, ExcelVersion version) {
       this.Save(delegate (ProgressDialog progress) {
         List<ReportInfo> infos = this.document == null ? new List<ReportInfo>() : this.document.ReportInfo;
-        if (infos.Count == 0 || version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010) {
-          this.SetError(ExceptionErrorCode.SaveAbort, "xls で保存する帳票がありません");
+        // An xlsx report is saved as Ver2007/Ver2010 (.xlsx), an xls report as the older versions.
+        bool xlsx = this.document != null && this.document.ExcelFileType == ExcelFileType.Xlsx;
+        if (infos.Count == 0 || (version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010) != xlsx) {
+          this.SetError(ExceptionErrorCode.SaveAbort, "この形式で保存する帳票がありません");
           return;
         }
         // シートごとの ReportInfo は帳票のブックを持つ。エンジンはブックをまたいでシートを写せない
@@ -679,6 +682,7 @@ namespace JalvoRia.VBReport8 {
           }
         }
         CoreComponent core = new CoreComponent();
+        core.ExcelFileType = this.document.ExcelFileType;
         if (core.OpenBook(fileName, infos[0].fileName) < 0) {
           this.SetError(ExceptionErrorCode.SaveAbort, core.ErrorNo.ToString() + ": " + fileName);
           return;

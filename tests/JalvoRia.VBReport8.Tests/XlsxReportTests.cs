@@ -217,5 +217,43 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal(Color.Red.ToArgb(), first.palette[first.fontInfo[first.attrInfo[first.cellTextInfoList[(int)sum.pos].xfno].ifnt].fontColor].ToArgb());
             Assert.Equal(3, first.shapeInfo.Single().shapeType);
         }
+        [Fact]
+        public void XlsxReportGoesToPdfAndTheViewerSavesItAsXlsx()
+        {
+            Open();
+            report.Page.Start("Invoice", "1");
+            report.Cell("**customer").Value = "山田商店";
+            report.Page.Next();
+            report.Cell("**customer").Value = "Smith";
+            report.Page.End();
+            report.Report.End();
+            string pdf = Path.Combine(dir, "report.pdf");
+            report.Report.SavePDF(pdf);
+            Assert.Equal(ErrorNo.OK, report.ErrorNo);
+            var pdftotext = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("pdftotext", "\"" + pdf + "\" -") { RedirectStandardOutput = true, UseShellExecute = false });
+            string[] pages = pdftotext.StandardOutput.ReadToEnd().Split('\f');
+            pdftotext.WaitForExit();
+            Assert.Contains("山田商店", pages[0]);
+            Assert.Contains("Smith", pages[1]);
+
+            using (System.Windows.Forms.Form form = new System.Windows.Forms.Form())
+            {
+                ViewerControl viewer = new ViewerControl();
+                form.Controls.Add(viewer);
+                viewer.Document = report.GetDocument("test");
+                Assert.Equal(2, viewer.PageCount);
+                viewer.SaveAs(Path.Combine(dir, "all.xls"), ExcelVersion.Ver2003);
+                Assert.Equal(ExceptionErrorCode.SaveAbort, viewer.ErrorNo);
+                string xlsx = Path.Combine(dir, "all.xlsx");
+                viewer.SaveAs(xlsx, ExcelVersion.Ver2010);
+                Assert.Equal(ExceptionErrorCode.Success, viewer.ErrorNo);
+                using (FileStream stream = File.OpenRead(xlsx))
+                {
+                    XSSFWorkbook book = new XSSFWorkbook(stream);
+                    Assert.Equal(new[] { "Invoice", "Invoice (2)" }, Enumerable.Range(0, book.NumberOfSheets).Select(book.GetSheetName));
+                    Assert.Equal("Smith", Text(book.GetSheetAt(1), 2, 1));
+                }
+            }
+        }
     }
 }
