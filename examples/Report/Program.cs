@@ -30,6 +30,15 @@ static class Program
 
     static int Main(string[] a)
     {
+        // Disposing the report deletes its work book in the temporary folder.
+        using (report)
+        {
+            return Run(a);
+        }
+    }
+
+    static int Run(string[] a)
+    {
         if (a.Length > 0 && (a[0] == "preview" || a[0] == "print"))
         {
             return Output(a);
@@ -44,7 +53,7 @@ static class Program
             case "errors": Errors(a[1]); return 0;
             case "pdf": return Pdf(a[1], a[2], a[3], a.Length > 4 && a[4] == "stop");
             default:
-                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors|preview|print ... (see Program.cs)");
+                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors|pdf|preview|print ... (see Program.cs)");
                 return 2;
         }
         report.Report.End();
@@ -273,7 +282,7 @@ static class Program
         report.PDF.Producer = "JalvoRia.VBReport8";
         report.PDF.ImageType = ImageType.PNG;
         report.PDF.Quality = 90;
-        report.PDF.EmbedFonts = new[] { "ＭＳ Ｐゴシック" };
+        report.PDF.EmbedFonts = new[] { "Arial" };
         report.PDF.EncryptionType = PDFEncryptionType.AES;
         report.PDF.UserPassword = userPassword;
         report.PDF.OwnerPassword = "owner-" + userPassword;
