@@ -9,6 +9,7 @@ using JalvoRia.VBReport8;
 // The caller's part for the report API (CellReport): each command fills a template .xls or .xlsx (sheets
 // Invoice, Label and List, as in tests/JalvoRia.VBReport8.Tests/Templates/report.xls) and saves the report.
 //   template <template.xls> <out.xls>              two invoices: **names, values, formulas, attributes
+//   stream|embed <template.xls> <out.xls>          the same, the template read by Report.File(Stream) or Report.Embed(bytes)
 //   create <out.xls>                               a new book with two pages (an .xlsx name: a Ver2007 book)
 //   drawing <template.xls> <image> <out.xls>       page setup, an image, a line, a shape and a text box
 //   section <template.xls> <out.xls> <rows> [max]  a list with header, details (max per page) and footer
@@ -46,6 +47,7 @@ static class Program
         switch (a.Length > 0 ? a[0] : "")
         {
             case "template": Template(a[1]); break;
+            case "stream": case "embed": openWith = a[0]; Template(a[1]); break;
             case "create": Create(Version(a[1])); break;
             case "drawing": Drawing(a[1], a[2]); break;
             case "section": Section(a[1], int.Parse(a[3]), a.Length > 4 ? int.Parse(a[4]) : 10); break;
@@ -53,7 +55,7 @@ static class Program
             case "errors": Errors(a[1]); return 0;
             case "pdf": return Pdf(a[1], a[2], a[3], a.Length > 4 && a[4] == "stop");
             default:
-                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors|pdf|preview|print ... (see Program.cs)");
+                Console.Error.WriteLine("usage: template|stream|embed|create|drawing|section|repeat|errors|pdf|preview|print ... (see Program.cs)");
                 return 2;
         }
         report.Report.End();
@@ -119,12 +121,26 @@ static class Program
         Console.WriteLine("{0}: {1} ({2}) {3}", step, report.ErrorNo, (int)report.ErrorNo, report.ErrorMessage);
     }
 
+    // How the template is opened: "file" (Report.File), "stream" (Report.File(Stream)) or "embed" (Report.Embed(bytes)).
+    static string openWith = "file";
+
     static void Open(string template)
     {
         report.FileName = template;
         report.Report.Start("example");
-        report.Report.File();
-        Check("Report.File");
+        if (openWith == "file")
+        {
+            report.Report.File();
+        }
+        else if (openWith == "stream")
+        {
+            using (System.IO.Stream stream = System.IO.File.OpenRead(template)) { report.Report.File(stream); }
+        }
+        else
+        {
+            report.Report.Embed(System.IO.File.ReadAllBytes(template));
+        }
+        Check("Report.File (" + openWith + ", " + (report.ExcelFileType == ExcelFileType.Xlsx ? "xlsx" : "xls") + ")");
     }
 
     static void Template(string template)
