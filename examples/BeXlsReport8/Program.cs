@@ -9,7 +9,8 @@ using BeXlsReport8;
 // The template has the sheets Invoice (**date, **customer, a header row, **item, 合計) and Label (**name,
 // **address), as tests/BeXlsReport8.Tests/Templates/invoice.xls. Each customer argument is one invoice page
 // and one label. Actions:
-//   show            the form with the viewer's print and save buttons
+//   show[=zoom]     the form with the viewer's print and save buttons (it opens on the whole page; a zoom in % is
+//                   set once it is shown)
 //   custom | menu   the form with the custom save button, or the custom save menu: the form sends the save
 //                   message to this window, which prints it
 //   print[=pages]   Output() or Output(pages), e.g. print=1,3
@@ -87,13 +88,13 @@ class CallerForm : Form
             return;
         }
         Build(args[1], DateTime.Parse(args[3]));
-        if (action == "show" || action == "custom" || action == "menu")
+        if (action.StartsWith("show") || action == "custom" || action == "menu")
         {
             report.PrintStatus = 0;
             report.OutputStatus = 0;
             report.SaveKind = 0;
             report.ToolSize = 1;
-            report.SaveCustom = action != "show";
+            report.SaveCustom = !action.StartsWith("show");
             report.SaveCustomToMenu = action == "menu";
             report.SaveMenuSize = 1;
             report.SetOptionViewCaption("請求書 " + args[3]);
@@ -102,6 +103,8 @@ class CallerForm : Form
             report.SetShowProgressDialog(false);
             report.FormClosed += delegate { Close(); };
             report.Show(this);
+            if (action.StartsWith("show=")) { report.SetOptionViewZoom(int.Parse(action.Substring(5))); }
+            Console.WriteLine("ScaleMode: " + report.GetScaleMode());
             Check("Show");
             status.Text = "waiting for the custom save message";
             return;
