@@ -3,6 +3,9 @@ Imports System.Threading
 Imports JalvoRia.VBReport8
 Imports UICommon
 
+' The windows of these tests and of UICommonTests share Mono's one Windows Forms driver: the classes run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' UICommon's report forms on a report that VBRepUtility fills from Templates/members.xls (sheets List and Card). Printing
 ' goes to the CUPS queue "PDF" (cups-pdf writes each job to ~/PDF).
 Public Class ReportFormsTests
