@@ -93,6 +93,7 @@ namespace JalvoRia.VBReport8
 			if (disposing)
 			{
 				this.coreComponent.Dispose();
+				this.documents.AllClear();
 				foreach (string file in this.workFiles)
 				{
 					File.Delete(file);

@@ -129,7 +129,7 @@ static class Program
 			book = designer.GetCellInfo(file);
 			Console.WriteLine("saved and read back {0} ({1} items)", file, Count(book));
 		}
-		CellReport report = new CellReport();
+		using CellReport report = new CellReport();
 		report.RunReportStart += delegate { report.Section.MaxDetailCount = 25; Console.WriteLine("RunReportStart"); };
 		report.RunPageStart += delegate { Console.WriteLine("RunPageStart"); };
 		ErrorNo error = report.Run(book, template, sheet.SheetName, ExcelVersion.Ver2003, "1");

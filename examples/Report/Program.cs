@@ -106,6 +106,7 @@ static class Program
             Console.WriteLine("SetPrinter: {0} {1} {2}", viewer.SetPrinter(false, a[3]), viewer.ErrorNo, viewer.ErrorMessage);
             viewer.PrintOut("example", a[4]);
             Console.WriteLine("PrintOut: {0} {1}", viewer.ErrorNo, viewer.ErrorMessage);
+            form.Dispose();
             return viewer.ErrorNo == ExceptionErrorCode.Success ? 0 : 1;
         }
         if (a.Length > 3) { viewer.ToolBarIcon = (ToolBarIcon)Enum.Parse(typeof(ToolBarIcon), a[3]); }

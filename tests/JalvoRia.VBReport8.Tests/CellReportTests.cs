@@ -276,6 +276,20 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
+        public void DisposeDeletesTheDocumentsBookOfAnEmbeddedTemplate()
+        {
+            report.Report.Start("embed");
+            report.Report.Embed(File.ReadAllBytes(Template));
+            report.Page.Start("Invoice", "1");
+            report.Page.End();
+            report.Report.End();
+            string book = report.GetDocument("embed").FileName;
+            Assert.True(File.Exists(book));
+            report.Dispose();
+            Assert.False(File.Exists(book));
+        }
+
+        [Fact]
         public void SectionRefusesCopyAndFillsThePageWhenAsked()
         {
             Open();
