@@ -178,7 +178,7 @@ namespace JalvoRia.VBReport8
                     int color = Array.FindIndex(colorNames, name => string.Equals(name, tag, StringComparison.OrdinalIgnoreCase));
                     if (color >= 0) { section.color = color + 8; }
                     else if (tag.StartsWith("Color", StringComparison.OrdinalIgnoreCase) && int.TryParse(tag.Substring(5), out n)) { section.color = n + 7; }
-                    else if (tag.StartsWith("$")) { locale = true; }
+                    else if (tag.StartsWith("$")) { locale = true; if (tag.EndsWith("0411")) { tag = "$-411"; } }
                     else if (tag.Length > 1 && "<>=".IndexOf(tag[0]) >= 0)
                     {
                         int length = (tag.Length > 1 && "<>=".IndexOf(tag[1]) >= 0) ? 2 : 1;
