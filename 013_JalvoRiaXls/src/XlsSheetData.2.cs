@@ -815,6 +815,11 @@ namespace JalvoRia.Xls
                 }
                 if(printerEnv == null || printerEnv.Length < 104+64)
                 {
+                    if (unmanagedDevMode != IntPtr.Zero)
+                    {
+                        GlobalUnlock(unmanagedDevMode);
+                        GlobalFree(unmanagedDevMode);
+                    }
                     return -34;
                 }
 

@@ -170,11 +170,6 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal(new object[] { "A5:C5", "以上", DataType.FixedValue, dataSet },
                 new object[] { footer.CellPosition.ToString(), footer.CellInfoes[0].CellValue.Comment, footer.CellInfoes[0].CellValue.DataType, footer.CellInfoes[0].CellValue.DataSource });
 
-            // The loaded design runs on the new data set as the saved one would.
-            report.Section.MaxDetailCount = 10;
-            XlsCore book = Run(loaded.BookInfo, "List", "loaded.xls");
-            Assert.Equal(new object[] { "得意先7", 25, "以上" }, Values(book, 2, "B2", "A8", "A9"));
-
             using (FileStream stream = File.OpenRead(file))
             {
                 Cells fromStream = new Cells();

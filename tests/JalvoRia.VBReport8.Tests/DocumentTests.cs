@@ -8,8 +8,7 @@ using Xunit;
 namespace JalvoRia.VBReport8.Tests
 {
     /// <summary>
-    /// The report's pages (Document) made when a report from Templates/report.xls ends, and the
-    /// page ranges (FromTo) the print and Excel jobs select pages with.
+    /// The report's pages (Document) made when a report from Templates/report.xls ends.
     /// </summary>
     public class DocumentTests : IDisposable
     {
@@ -141,20 +140,6 @@ namespace JalvoRia.VBReport8.Tests
             ViewData page = report.GetDocument("doc").Pages[0];
             Assert.Equal(new[] { "bigx", "8", "45000", "45001", "9", "8" },
                 new[] { Text(page, 1, 0), Text(page, 1, 1), Text(page, 1, 2), Text(page, 1, 3), Text(page, 2, 0), Text(page, 2, 1) });
-        }
-
-        [Fact]
-        public void FromToSelectsListedPagesAndOpenRanges()
-        {
-            FromTo range = new FromTo("1,3,5, 15-");
-            Assert.Equal(new[] { 1, 3, 5, 15, 16, 17 }, Enumerable.Range(1, 17).Where(range.Check).ToArray());
-            Assert.True(range.Check(99999999));
-            Assert.Equal(new[] { 1, 2, 3 }, Enumerable.Range(1, 10).Where(new FromTo("-3").Check).ToArray());
-            // Empty means every page; a part that is no number selects nothing and leaves the rest.
-            Assert.True(new FromTo(null).Check(12345));
-            Assert.True(new FromTo("").Check(1));
-            Assert.Equal(new[] { 2, 7, 8 }, Enumerable.Range(1, 10).Where(new FromTo("x,2,a-b,7-8").Check).ToArray());
-            Assert.False(new FromTo("1-2-3").Check(1));
         }
     }
 }

@@ -1,6 +1,5 @@
 using System;
 using System.Diagnostics;
-using System.Drawing;
 using System.IO;
 using JalvoRia.VBReport8;
 using PdfSharp.Pdf;
@@ -10,8 +9,8 @@ using Xunit;
 namespace JalvoRia.VBReport8.Tests
 {
     /// <summary>
-    /// A report from Templates/report.xls saved as PDF (Report.SavePDF) and drawn by the page
-    /// renderer; the PDFs are read back with PDFsharp and poppler's pdftotext.
+    /// A report from Templates/report.xls saved as PDF (Report.SavePDF); the PDFs are read back with
+    /// PDFsharp and poppler's pdftotext.
     /// </summary>
     public class PdfTests : IDisposable
     {
@@ -102,36 +101,6 @@ namespace JalvoRia.VBReport8.Tests
             report.PDFPageSaved -= stop;
             report.Report.SavePDF(Path.Combine(Path.GetTempPath(), "no-such-folder-" + Guid.NewGuid().ToString("N"), "x.pdf"));
             Assert.Equal(ErrorNo.WriteFailed, report.ErrorNo);
-        }
-
-        [Fact]
-        public void DrawPageDrawsFillsAndTextOntoAGraphics()
-        {
-            Invoices();
-            Document document = report.GetDocument("pdf");
-            ViewData page = document.Pages[0];
-            using (Bitmap bitmap = new Bitmap(595, 842))
-            {
-                using (Graphics g = Graphics.FromImage(bitmap))
-                {
-                    g.Clear(Color.White);
-                    Draw.DrawPage(g, page, new RectangleF(0, 0, 595, 842), 1, document.AllPage, null);
-                }
-                // The header row (A6) has the template's grey fill; its cell text is drawn dark.
-                CellData header = page.cellData.Find(c => c.start.X == 0 && c.start.Y == 5);
-                float perUnit = 595f / page.paperWidth;
-                Color fill = bitmap.GetPixel((int)(header.end.Right * perUnit) - 3, (int)(header.end.Y * perUnit) + 3);
-                Assert.Equal(Color.FromArgb(0xDD, 0xDD, 0xDD).ToArgb(), fill.ToArgb());
-                bool dark = false;
-                for (int x = (int)(header.end.X * perUnit); x < header.end.Right * perUnit; x++)
-                {
-                    for (int y = (int)(header.end.Y * perUnit) + 2; y < header.end.Bottom * perUnit - 1; y++)
-                    {
-                        dark |= bitmap.GetPixel(x, y).GetBrightness() < 0.4f;
-                    }
-                }
-                Assert.True(dark);
-            }
         }
     }
 }

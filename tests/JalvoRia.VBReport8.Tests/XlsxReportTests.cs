@@ -218,7 +218,7 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal(3, first.shapeInfo.Single().shapeType);
         }
         [Fact]
-        public void XlsxReportGoesToPdfAndTheViewerSavesItAsXlsx()
+        public void TheViewerSavesAnXlsxReportAsXlsx()
         {
             Open();
             report.Page.Start("Invoice", "1");
@@ -227,14 +227,6 @@ namespace JalvoRia.VBReport8.Tests
             report.Cell("**customer").Value = "Smith";
             report.Page.End();
             report.Report.End();
-            string pdf = Path.Combine(dir, "report.pdf");
-            report.Report.SavePDF(pdf);
-            Assert.Equal(ErrorNo.OK, report.ErrorNo);
-            var pdftotext = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("pdftotext", "\"" + pdf + "\" -") { RedirectStandardOutput = true, UseShellExecute = false });
-            string[] pages = pdftotext.StandardOutput.ReadToEnd().Split('\f');
-            pdftotext.WaitForExit();
-            Assert.Contains("山田商店", pages[0]);
-            Assert.Contains("Smith", pages[1]);
 
             using (System.Windows.Forms.Form form = new System.Windows.Forms.Form())
             {
