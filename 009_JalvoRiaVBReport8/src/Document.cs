@@ -337,7 +337,7 @@ namespace JalvoRia.VBReport8
 			return parts;
 		}
 
-		private static int Sum(int[] lengths, int from, int to)
+		internal static int Sum(int[] lengths, int from, int to)
 		{
 			int sum = 0;
 			for (int i = from; i < to && i < lengths.Length; i++) { sum += lengths[i]; }

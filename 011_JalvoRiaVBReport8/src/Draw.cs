@@ -24,11 +24,6 @@ namespace JalvoRia.VBReport8 {
 			g = graphics;
 		}
 
-		public ViewGraphics Graphics {
-			get { return g; }
-			set { g = value; }
-		}
-
 		/// <summary>
 		/// Draws a page onto a System.Drawing Graphics, the paper filling target (in the Graphics'
 		/// pixels): for the preview, the printer and pictures.
@@ -77,7 +72,7 @@ namespace JalvoRia.VBReport8 {
 			foreach (CellData cell in view.cellData) { DrawBorders(cell); }
 			foreach (CellData cell in view.cellData) { DrawCellText(cell, texts); }
 			Rectangle page = view.pageRect[0];
-			g.SetClip(new Rectangle(view.offset.X, view.offset.Y, Sum(view.cellWidth, page.X, page.Right), Sum(view.cellHeight, page.Y, page.Bottom)));
+			g.SetClip(new Rectangle(view.offset.X, view.offset.Y, Document.Sum(view.cellWidth, page.X, page.Right), Document.Sum(view.cellHeight, page.Y, page.Bottom)));
 			foreach (ShapeInfo shape in view.shapeInfo) { DrawShape(shape); }
 			g.ResetClip(new Region(), CombineMode.Replace);
 			DrawHeaderFooter(view.headerString, view.headerMargin, false, pageNo, pageCount, fileName);
@@ -498,11 +493,5 @@ namespace JalvoRia.VBReport8 {
 		}
 
 		#endregion
-
-		private static int Sum(int[] lengths, int from, int to) {
-			int sum = 0;
-			for (int i = from; i < to && i < lengths.Length; i++) { sum += lengths[i]; }
-			return sum;
-		}
 	}
 }
