@@ -690,20 +690,6 @@ namespace JalvoRia.VBReport8
 			}
 		}
 
-		public new void Str2(string value, int attr)
-		{
-			if (!this.IsXlsx)
-			{
-				base.Str2(value, attr);
-				return;
-			}
-			this.EachCell(cell =>
-			{
-				if (value != null) { this.SetString(cell, value); }
-				this.SetAttrNo(cell, attr);
-			});
-		}
-
 		public new void Value2(object value, int attr)
 		{
 			if (!this.IsXlsx)
