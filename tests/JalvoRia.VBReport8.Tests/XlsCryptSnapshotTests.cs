@@ -107,6 +107,7 @@ namespace JalvoRia.VBReport8.Tests
                 new object[] { 2, 45366.0, "", 14, "2024/3/15", -1, true },
                 new object[] { 2, 45366.0, "ggge\"年\"m\"月\"d\"日\"", 0, "令和6年3月15日", -1, true },
                 new object[] { 2, 45366.0, "[$-1030411]ge\\年m\\月d\\日", 0, "R6年3月15日", -1, true },
+                new object[] { 2, 45366.0, "yyyy年m月d日", 0, "2024年3月15日", -1, true },
                 new object[] { 1, 0.0, "0;-0;0;\"<\"@\">\"", 0, "<abc>", -1, false },
             };
             foreach (object[] c in cases)

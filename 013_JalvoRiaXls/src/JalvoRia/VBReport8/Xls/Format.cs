@@ -203,7 +203,8 @@ namespace JalvoRia.VBReport8
                 {
                     if (c == '@') { section.hasText = true; }
                     if ("gGeE".IndexOf(c) >= 0) { era = true; }
-                    sb.Append(c);
+                    // A letter outside ASCII (年, 円 ...) is shown as it stands, as Excel shows it.
+                    sb.Append(c > '\u007f' ? "\\" + c : c.ToString());
                 }
             }
             // Japanese eras (g, e) need the Japanese locale where the format names none.
