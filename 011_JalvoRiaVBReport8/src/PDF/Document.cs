@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Text.RegularExpressions;
 using JalvoRia.PDF.Objects;
 using JalvoRia.VBReport8;
 using PdfSharp.Drawing;
@@ -84,13 +85,18 @@ namespace JalvoRia.PDF {
 		/// points, else in the page's units; fonts named in EmbedFonts embedded whole, others as
 		/// subsets.
 		/// </summary>
-		internal XFont GetFont(System.Drawing.Font font) {
+		internal XFont GetFont(System.Drawing.Font font, string text = null) {
 			double size = font.Unit == System.Drawing.GraphicsUnit.Pixel || font.Unit == System.Drawing.GraphicsUnit.World ? font.Size : font.SizeInPoints;
 			// Mono's Font.Name is the family fontconfig found; the name asked for is OriginalFontName.
 			string family = font.OriginalFontName ?? font.Name;
 			bool embed = resources.EmbedFonts != null && Array.Exists(resources.EmbedFonts, name => string.Equals(name, family, StringComparison.OrdinalIgnoreCase));
-			return new XFont(family, size, (XFontStyleEx)(int)font.Style,
-				new XPdfFontOptions(PdfFontEncoding.Unicode, embed ? PdfFontEmbedding.EmbedCompleteFontFile : PdfFontEmbedding.TryComputeSubset));
+			XPdfFontOptions options = new XPdfFontOptions(PdfFontEncoding.Unicode, embed ? PdfFontEmbedding.EmbedCompleteFontFile : PdfFontEmbedding.TryComputeSubset);
+			XFont xfont = new XFont(family, size, (XFontStyleEx)(int)font.Style, options);
+			// Text with characters the (Latin) face lacks, such as Japanese, is set in IPA Gothic.
+			if (text != null && Array.Exists(GlyphHelper.GlyphIndicesFromString(text, xfont), pair => pair.GlyphIndex == 0 && pair.CodePoint >= ' ')) {
+				xfont = new XFont(FontResolver.FixedPitch(family) ? "MS Gothic" : "MS PGothic", size, (XFontStyleEx)(int)font.Style, options);
+			}
+			return xfont;
 		}
 
 		/// <summary>
@@ -123,17 +129,25 @@ namespace JalvoRia.PDF {
 	}
 
 	/// <summary>
-	/// PDFsharp's font resolver: every font name maps to Debian's IPA Gothic (fonts-ipafont-gothic),
-	/// fixed-pitch names (ＭＳ ゴシック, ＭＳ 明朝, Courier) to IPAGothic and the others to the
-	/// proportional IPAPGothic; bold and italic are simulated.
+	/// PDFsharp's font resolver: Japanese font names map to Debian's IPA Gothic (fonts-ipafont-gothic),
+	/// fixed-pitch names (ＭＳ ゴシック, ＭＳ 明朝) to IPAGothic and the others to the proportional
+	/// IPAPGothic, bold and italic simulated; Latin names (Arial, Times New Roman, Courier New, ...)
+	/// to their metric-compatible Liberation Sans, Serif or Mono (fonts-liberation2).
 	/// </summary>
 	internal class FontResolver : IFontResolver {
-		private static readonly string[] folders = { "/usr/share/fonts/opentype/ipafont-gothic/", "/usr/share/fonts/truetype/ipafont-gothic/", "/usr/share/fonts/truetype/" };
+		private static readonly string[] folders = { "/usr/share/fonts/opentype/ipafont-gothic/", "/usr/share/fonts/truetype/ipafont-gothic/", "/usr/share/fonts/truetype/", "/usr/share/fonts/truetype/liberation2/", "/usr/share/fonts/truetype/liberation/" };
+
+		internal static bool FixedPitch(string name) {
+			return name == "MS ゴシック" || name == "MS 明朝" || name == "MS Gothic" || name == "MS Mincho" || Regex.IsMatch(name, "^(Courier|Consolas|Lucida Console)|Mono$");
+		}
 
 		public FontResolverInfo ResolveTypeface(string familyName, bool isBold, bool isItalic) {
 			string name = familyName.Replace("ＭＳ", "MS").Replace("　", " ").Replace("Ｐ", "P");
-			bool fixedPitch = name == "MS ゴシック" || name == "MS 明朝" || name == "MS Gothic" || name == "MS Mincho" || name.StartsWith("Courier");
-			return new FontResolverInfo(fixedPitch ? "ipag" : "ipagp", isBold, isItalic);
+			if (!Regex.IsMatch(name, "[^ -~]|Gothic|Mincho|Meiryo|^IPA|^Yu |^HG")) {
+				string face = FixedPitch(name) ? "LiberationMono-" : Regex.IsMatch(name, "Times|Georgia|Cambria|Century|Garamond|Palatino|(?<!Sans )Serif") ? "LiberationSerif-" : "LiberationSans-";
+				return new FontResolverInfo(face + (isBold ? "Bold" : "") + (isItalic ? "Italic" : "") + (isBold || isItalic ? "" : "Regular"));
+			}
+			return new FontResolverInfo(FixedPitch(name) ? "ipag" : "ipagp", isBold, isItalic);
 		}
 
 		public byte[] GetFont(string faceName) {

@@ -140,7 +140,7 @@ namespace JalvoRia.PDF.Drawing {
 		public void DrawString(string s, Font font, Brush brush, float x, float y, StringFormat format) { DrawString(s, font, brush, new PointF(x, y), format); }
 
 		public float GetTextSize(string text, Font font) {
-			return (float)xg.MeasureString(text, document.GetFont(font)).Width;
+			return (float)xg.MeasureString(text, document.GetFont(font, text)).Width;
 		}
 
 		/// <summary>
@@ -152,7 +152,7 @@ namespace JalvoRia.PDF.Drawing {
 			if (string.IsNullOrEmpty(s)) { return; }
 			Apply();
 			if (document.Resources.ReplaceYenSign) { s = s.Replace('\\', '\u00A5'); }
-			XFont xfont = document.GetFont(font);
+			XFont xfont = document.GetFont(font, s);
 			StringFormatFlags flags = format == null ? 0 : format.FormatFlags;
 			StringAlignment alignment = format == null ? StringAlignment.Near : format.Alignment;
 			StringAlignment lineAlignment = format == null ? StringAlignment.Near : format.LineAlignment;
