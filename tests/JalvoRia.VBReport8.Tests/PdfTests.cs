@@ -62,6 +62,27 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Contains("Page 2", text);
         }
 
+        /// <summary>An Arial date that fits its column in Excel fits in the PDF (Liberation Sans, not the wider IPA Gothic).</summary>
+        [Fact]
+        public void ADateThatFitsItsArialCellIsNotShownAsSharps()
+        {
+            report.FileName = Template;
+            report.Report.Start("pdf");
+            report.Report.File();
+            report.Page.Start("Invoice", "1");
+            report.Cell("**date").Value = new DateTime(2024, 12, 31);
+            report.Cell("B4").Attr.Format = "yyyy/mm/dd";
+            report.Cell("B4").Attr.FontName = "Arial";
+            report.Cell("B4").ColWidth = 10.5;
+            report.Page.End();
+            report.Report.End();
+            report.Report.SavePDF(file);
+            Process pdftotext = Process.Start(new ProcessStartInfo("pdftotext", "\"" + file + "\" -") { RedirectStandardOutput = true, UseShellExecute = false });
+            string text = pdftotext.StandardOutput.ReadToEnd();
+            pdftotext.WaitForExit();
+            Assert.Contains("2024/12/31", text);
+        }
+
         [Fact]
         public void PdfOptionsGiveMetadataAndAUserPassword()
         {
