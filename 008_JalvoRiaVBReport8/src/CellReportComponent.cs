@@ -397,7 +397,14 @@ namespace JalvoRia.VBReport8
 		/// <summary>Report.Start の名前の帳票 (無い時は null)</summary>
 		public Document GetDocument(string name)
 		{
-			return this.documents[name ?? ""];
+			Document document = this.documents[name ?? ""];
+			if (document != null)
+			{
+				// The viewer saves the PDF with the report's picture settings as they are now.
+				document.PDFImageType = this.PDFImageType;
+				document.PDFQuality = this.PDFQuality;
+			}
+			return document;
 		}
 
 		/// <summary>FileName のテンプレートを開きます</summary>

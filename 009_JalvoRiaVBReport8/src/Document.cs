@@ -76,6 +76,11 @@ namespace JalvoRia.VBReport8
 
 		public string PrinterName { get; set; }
 
+		/// <summary>PDF に保存する時の画像の形式と品質 (CellReport.GetDocument がその時の帳票の PDF の設定を渡します)</summary>
+		public ImageType PDFImageType { get; set; }
+
+		public int PDFQuality { get; set; }
+
 		/// <summary>一時フォルダの使われていない Excel ファイル名</summary>
 		public string GetRandomExcelName()
 		{

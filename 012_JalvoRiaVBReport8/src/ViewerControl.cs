@@ -120,6 +120,8 @@ namespace JalvoRia.VBReport8 {
       get { return this.document; }
       set {
         this.document = value;
+        // The forms' designers disable the viewer until it has a report to show.
+        this.Enabled = value != null;
         this.viewPage = 1;
         this.UpdateView();
       }
@@ -720,7 +722,8 @@ namespace JalvoRia.VBReport8 {
           return;
         }
         using (JalvoRia.PDF.Document pdf = new JalvoRia.PDF.Document()) {
-          if (Draw.DrawPdf(this.document, pdf, JalvoRia.PDF.Objects.ImageObject.ImageType.JPEG, (page, total) => !this.Step(progress, total, page))) {
+          pdf.Resources.Quality = this.document.PDFQuality > 0 ? this.document.PDFQuality : 75;
+          if (Draw.DrawPdf(this.document, pdf, (JalvoRia.PDF.Objects.ImageObject.ImageType)((int)this.document.PDFImageType + 1), (page, total) => !this.Step(progress, total, page))) {
             using (FileStream stream = new FileStream(fileName, FileMode.Create)) {
               pdf.Save(stream);
             }

@@ -131,6 +131,7 @@ namespace BeXlsReport8.Tests
             ViewerControl viewer = (ViewerControl)form.Controls.Find("viewerControl1", true)[0];
             Assert.Equal("Invoices", form.Text);
             Assert.Equal(4, viewer.PageCount);
+            Assert.True(viewer.Enabled);
             Assert.True(viewer.OverFit);
             Assert.False(viewer.EnablePrintButton);
             Assert.True(viewer.ShowPrintButton);
@@ -179,6 +180,8 @@ namespace BeXlsReport8.Tests
             string[] pdf = PdfPages(Path.Combine(dir, "out.pdf"));
             Assert.Equal(4, pdf.Length);
             Assert.Contains("Kappa Forms", pdf[0]);
+            // The picture as the PNG asked for (Flate, "image" in pdfimages' list), not the viewer's JPEG.
+            Assert.Contains(" image  yes", Run("pdfimages", "-list \"" + Path.Combine(dir, "out.pdf") + "\""));
         }
 
         [Fact]

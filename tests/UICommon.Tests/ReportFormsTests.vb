@@ -77,6 +77,7 @@ Public Class ReportFormsTests
             Assert.Equal("Members", preview.Text)
             Dim viewer As ViewerControl = CType(preview.Controls.Find("ViewerControl1", True)(0), ViewerControl)
             Assert.Equal(2, viewer.PageCount)
+            Assert.True(viewer.Enabled)
             Assert.Equal("members", viewer.SaveFileName)
         End Using
     End Sub
