@@ -84,6 +84,7 @@ class CallerForm : Form
             report.SetCellValue("ZZZ0", 0, 0, 1);
             Check("SetCellValue(ZZZ0)");
             report.End();
+            report.Dispose();
             Close();
             return;
         }
