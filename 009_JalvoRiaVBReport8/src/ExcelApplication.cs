@@ -50,7 +50,7 @@ namespace JalvoRia.VBReport8
             {
                 // The version-independent ProgID is tried first. A failure is swallowed so the
                 // versioned fallbacks below still run.
-                this.excelApplication = Type.GetTypeFromProgID("Excel.Application");
+                this.excelApplication = GetTypeFromProgID("Excel.Application");
             }
             catch
             {
@@ -63,7 +63,7 @@ namespace JalvoRia.VBReport8
                 {
                     try
                     {
-                        this.excelApplication = Type.GetTypeFromProgID(
+                        this.excelApplication = GetTypeFromProgID(
                             "Excel.Application." + i.ToString());
                     }
                     catch
@@ -116,6 +116,40 @@ namespace JalvoRia.VBReport8
                 }
             }
             this.isValid = true;
+        }
+
+        /// <summary>
+        /// Where there is no COM (Mono: Type.GetTypeFromProgID throws NotImplementedException), the
+        /// class whose ProgId fits is looked for in the program's folder, as Visual Basic's
+        /// CreateObject does there. None found gives null, as an unregistered ProgID does.
+        /// </summary>
+        internal static Type GetTypeFromProgID(string progId)
+        {
+            try
+            {
+                return Type.GetTypeFromProgID(progId);
+            }
+            catch (NotImplementedException)
+            {
+            }
+            foreach (string file in System.IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll"))
+            {
+                try
+                {
+                    foreach (Type type in Assembly.LoadFrom(file).GetExportedTypes())
+                    {
+                        ProgIdAttribute progIdAttribute = (ProgIdAttribute)Attribute.GetCustomAttribute(type, typeof(ProgIdAttribute), false);
+                        if (progIdAttribute != null && progIdAttribute.Value == progId)
+                        {
+                            return type;
+                        }
+                    }
+                }
+                catch
+                {
+                }
+            }
+            return null;
         }
 
         /// <summary>

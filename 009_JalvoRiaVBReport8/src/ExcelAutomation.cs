@@ -68,7 +68,7 @@ namespace JalvoRia.VBReport8
 				Type type = null;
 				try
 				{
-					type = Type.GetTypeFromProgID("Excel.Application");
+					type = ExcelApplication.GetTypeFromProgID("Excel.Application");
 				}
 				catch
 				{
@@ -81,7 +81,7 @@ namespace JalvoRia.VBReport8
 					{
 						try
 						{
-							type = Type.GetTypeFromProgID("Excel.Application." + i.ToString());
+							type = ExcelApplication.GetTypeFromProgID("Excel.Application." + i.ToString());
 						}
 						catch
 						{
