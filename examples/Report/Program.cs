@@ -1,5 +1,6 @@
 using System;
 using System.Drawing;
+using System.IO;
 using System.Drawing.Printing;
 using JalvoRia.VBReport8;
 
@@ -11,6 +12,11 @@ using JalvoRia.VBReport8;
 //   section <template.xls> <out.xls> <rows> [max]  a list with header, details (max per page) and footer
 //   repeat <template.xls> <out.xls> <labels>       labels stacked three to a sheet
 //   errors <template.xls>                          a missing template, a missing sheet, a bad cell
+//   excel merge <template.xls> <out.xls|out.xlsx>  the two invoices of `template` merged by Excel into one book
+//   excel print <template.xls> <pages> <copies>    those pages printed by Excel; shows Excel's print record
+//   excel save <book.xls|.xlsx>                    Excel recalculates the book and saves it
+//   excel chart <template.xls> <sheet>             pictures of the sheet's charts for the preview of its first page
+// (Excel is the stand-in stubs/Excel, found in the program's folder; without it Excel counts as not installed.)
 static class Program
 {
     static CellReport report = new CellReport();
@@ -25,8 +31,9 @@ static class Program
             case "section": Section(a[1], int.Parse(a[3]), a.Length > 4 ? int.Parse(a[4]) : 10); break;
             case "repeat": Repeat(a[1], int.Parse(a[3])); break;
             case "errors": Errors(a[1]); return 0;
+            case "excel": return Excel(a);
             default:
-                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors ... (see Program.cs)");
+                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors|excel ... (see Program.cs)");
                 return 2;
         }
         report.Report.End();
@@ -200,5 +207,74 @@ static class Program
         report.Cell("ZZZ0").Value = 1;
         Check("Cell(ZZZ0)");
         report.Report.End();
+    }
+
+    static int Excel(string[] a)
+    {
+        Console.WriteLine("Excel installed: " + ExcelAutomation.IsInstalled);
+        if (a[1] == "save")
+        {
+            using (ExcelAutomation automation = new ExcelAutomation())
+            {
+                automation.Save(a[2]);
+            }
+            return 0;
+        }
+        if (a[1] == "chart")
+        {
+            Open(a[2]);
+            report.Page.Start(a[3], "1");
+            report.Page.End();
+        }
+        else
+        {
+            Template(a[2]);
+        }
+        report.Report.End();
+        Check("Report.End");
+        Document document = report.GetDocument("example");
+        // the book Excel saves opens at the last invoice's total (sheets counted from 1, as ExcelAutomation counts them)
+        document.DefaultSheet = document.ReportInfo.Count;
+        document.DefaultCell = "D10";
+        if (a[1] == "merge" && a[3].EndsWith(".xlsx"))
+        {
+            document.ExcelFileType = ExcelFileType.Excel2007;
+        }
+        ErrorNo errorNo = ErrorNo.OK;
+        using (ExcelAutomation automation = new ExcelAutomation(document))
+        {
+            automation.AutomationProgress += (s, e) =>
+            {
+                Console.WriteLine("{0} {1}/{2}", e.Type, e.Count, e.Total);
+                return false;
+            };
+            switch (a[1])
+            {
+                case "merge":
+                    errorNo = automation.SaveAs(a[3], a[3].EndsWith(".xlsx") ? 2007 : 2003);
+                    break;
+                case "print":
+                    errorNo = automation.PrintOut(a[3], int.Parse(a[4]));
+                    foreach (ReportInfo info in document.ReportInfo)
+                    {
+                        if (File.Exists(info.fileName + ".printout.txt"))
+                        {
+                            Console.Write(File.ReadAllText(info.fileName + ".printout.txt"));
+                        }
+                    }
+                    break;
+                case "chart":
+                    ViewData page = document.Pages[0];
+                    document.Save(0);
+                    automation.Save(document.ReportInfo[0].fileName, page);
+                    foreach (ShapeInfo shape in page.shapeInfo)
+                    {
+                        Console.WriteLine("shape drawType {0} cells {1} area {2} picture {3} bytes", shape.drawType, shape.rect, shape.graphArea, shape.graphImage == null ? 0 : shape.graphImage.Length);
+                    }
+                    break;
+            }
+        }
+        Console.WriteLine("Excel {0}: {1} ({2})", a[1], errorNo, (int)errorNo);
+        return errorNo == ErrorNo.OK ? 0 : 1;
     }
 }

@@ -32,7 +32,7 @@ namespace Excel
         public string Version { get { return "16.0"; } }
         public bool DisplayAlerts { get; set; }
         public bool EnableEvents { get; set; }
-        /// <summary>XlFileFormat of a new book and of SaveAs without a format or a known extension.</summary>
+        /// <summary>XlFileFormat of a new book and of SaveAs without a format.</summary>
         public int DefaultSaveFormat { get; set; }
         public Workbooks Workbooks { get; private set; }
 
@@ -154,9 +154,7 @@ namespace Excel
 
         public bool SaveAs(string fileName)
         {
-            string extension = Path.GetExtension(fileName).ToLowerInvariant();
-            bool xlsx = extension == ".xls" ? false : extension == ".xlsx" || extension == ".xlsm" || this.Application.DefaultSaveFormat != xlExcel8;
-            return this.SaveAs(fileName, xlsx ? xlOpenXMLWorkbook : xlExcel8);
+            return this.SaveAs(fileName, this.Application.DefaultSaveFormat);
         }
 
         public bool SaveAs(string fileName, int fileFormat)
