@@ -191,7 +191,7 @@ namespace JalvoRia.VBReport8
 				Tools.GetRandomFileName(tmpName2, "", "png", out tempPng);
 				// グラフをPNGファイルに出力
 				chart.Export(tempPng, "PNG", false);
-				worksheet.Cells(pos.X, pos.Y).Activate();
+				worksheet.Cells(pos.Y, pos.X).Activate();
 				ShapeInfo shapeInfo = new ShapeInfo();
 				shapeInfo.graphImage = System.IO.File.ReadAllBytes(tempPng);
 				// Export can write an empty file. In that case the image is taken from the

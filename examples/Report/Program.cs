@@ -267,6 +267,7 @@ static class Program
                     ViewData page = document.Pages[0];
                     document.Save(0);
                     automation.Save(document.ReportInfo[0].fileName, page);
+                    Console.WriteLine("saved " + document.ReportInfo[0].fileName);
                     foreach (ShapeInfo shape in page.shapeInfo)
                     {
                         Console.WriteLine("shape drawType {0} cells {1} area {2} picture {3} bytes", shape.drawType, shape.rect, shape.graphArea, shape.graphImage == null ? 0 : shape.graphImage.Length);

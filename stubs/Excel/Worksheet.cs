@@ -184,8 +184,9 @@ namespace Excel
             {
                 foreach (HSSFShape shape in patriarch.Children)
                 {
-                    // object type 5 of the shape's OBJ record: a chart
-                    if (shape is HSSFSimpleShape && ((HSSFSimpleShape)shape).ShapeType == 5)
+                    // a chart's drawing shape is a host control (shape type 201), as are form controls, which
+                    // report templates don't hold
+                    if (shape is HSSFSimpleShape && ((HSSFSimpleShape)shape).ShapeType == 201)
                     {
                         charts.Add(new ChartObject(this, (IClientAnchor)shape.Anchor, shape.ShapeName, charts.Count + 1));
                     }
