@@ -2,7 +2,7 @@
 # Installs what this machine lacks (Debian packages), builds every project and runs every test under Mono.
 set -euo pipefail
 cd "$(dirname "$0")"
-pkgs="mono-complete libgdiplus xvfb xauth fonts-ipafont-gothic python3-pyftpdlib postgresql python3-psycopg2"
+pkgs="mono-complete libgdiplus xvfb xauth fonts-ipafont-gothic python3-pyftpdlib postgresql python3-psycopg2 libreoffice-calc"
 missing=$(for p in $pkgs; do dpkg -s "$p" >/dev/null 2>&1 || echo "$p"; done)
 if [ -n "$missing" ]; then
   sudo=; [ "$(id -u)" = 0 ] || sudo=sudo

@@ -363,7 +363,7 @@ namespace Excel
         /// <summary>A blank (white) picture of the chart's size at 96 dpi: the chart itself is not drawn.</summary>
         internal Bitmap Picture()
         {
-            Bitmap picture = new Bitmap(Math.Max(1, (int)Math.Round(this.width * 96 / 72)), Math.Max(1, (int)Math.Round(this.height * 96 / 72)));
+            Bitmap picture = new Bitmap(Math.Max(1, (int)(this.width * 96 / 72)), Math.Max(1, (int)(this.height * 96 / 72)));
             using (Graphics graphics = Graphics.FromImage(picture))
             {
                 graphics.Clear(Color.White);
