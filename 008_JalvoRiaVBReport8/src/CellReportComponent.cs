@@ -131,6 +131,26 @@ namespace JalvoRia.VBReport8
 			if (this.RunPageStart != null) { this.RunPageStart(this, EventArgs.Empty); }
 		}
 
+		/// <summary>
+		/// デザイン (CellInfoEditor で作ったブックの CellInfo) をそのデータセットから帳票にします。
+		/// 終わると帳票は閉じているので、Report.SaveAs で保存します。
+		/// </summary>
+		/// <param name="cellInfo">ブックの CellInfo (CellDesigner.GetCellInfo)</param>
+		/// <param name="fileName">テンプレートのファイル (空は新しいブック)</param>
+		/// <param name="sheetName">テンプレートのシート名</param>
+		/// <param name="version">新しいブックのバージョン</param>
+		/// <param name="pageInfo">ページの識別</param>
+		public ErrorNo Run(Design.CellInfo cellInfo, string fileName, string sheetName, ExcelVersion version, string pageInfo)
+		{
+			ReportManager reportManager = new ReportManager(this);
+			reportManager.FileName = fileName;
+			reportManager.SheetName = sheetName;
+			reportManager.ExcelVersion = version;
+			reportManager.PageInfo = pageInfo;
+			this.SetError(reportManager.Run(cellInfo));
+			return this.errorNo;
+		}
+
 		#endregion
 
 		#region プロパティ
@@ -406,13 +426,8 @@ namespace JalvoRia.VBReport8
 		/// <summary>新しいブックに帳票を作ります</summary>
 		internal void ReportCreate(ExcelVersion version)
 		{
-			// There is no engine for xlsx books.
-			if (version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010)
-			{
-				this.SetError(ErrorNo.InvalidParameter);
-				return;
-			}
-			this.ExcelFileType = ExcelFileType.xls;
+			// Ver2007 and Ver2010 make an .xlsx book, the older versions an .xls book.
+			this.ExcelFileType = (version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010) ? ExcelFileType.xlsx : ExcelFileType.xls;
 			this.isCreate = true;
 			this.SetDocument(ReportType.Create, "");
 			this.Open(this.coreComponent.CreateBook(this.NewWorkFile(), 1, (xlsVersion)0));
@@ -447,7 +462,7 @@ namespace JalvoRia.VBReport8
 		private string NewWorkFile()
 		{
 			string fileName;
-			Tools.GetRandomFileName(Document.TemporaryPath, "RP", "xls", out fileName);
+			Tools.GetRandomFileName(Document.TemporaryPath, "RP", this.ExcelFileType == ExcelFileType.xlsx ? "xlsx" : "xls", out fileName);
 			this.workFiles.Add(fileName);
 			return fileName;
 		}
@@ -503,7 +518,8 @@ namespace JalvoRia.VBReport8
 			{
 				this.ReportEnd();
 			}
-			if (version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010)
+			// The book is written in its own format: an .xlsx book as Ver2007/Ver2010, an .xls book as the older versions.
+			if ((version == ExcelVersion.Ver2007 || version == ExcelVersion.Ver2010) != (this.ExcelFileType == ExcelFileType.xlsx))
 			{
 				this.SetError(ErrorNo.InvalidParameter);
 				return;
@@ -524,10 +540,28 @@ namespace JalvoRia.VBReport8
 			}
 		}
 
-		/// <summary>印刷 (印刷の機能で実装します)</summary>
+		/// <summary>帳票を印刷します (ViewerControl と同じ印刷。空のプリンタ名は通常使うプリンタ)</summary>
 		internal void ReportPrintOut(string printerName, string printPageInfo, int copies)
 		{
-			throw new NotImplementedException();
+			if (this.isOpened)
+			{
+				this.ReportEnd();
+			}
+			if (this.document == null)
+			{
+				this.SetError(ErrorNo.NotOpened);
+				return;
+			}
+			using (ViewerControl viewer = new ViewerControl())
+			{
+				viewer.ShowProgressDialog = false;
+				viewer.Document = this.document;
+				if (viewer.SetPrinter(false, printerName))
+				{
+					viewer.Print(this.document.DocumentName, printPageInfo, (short)copies);
+				}
+				this.SetError(viewer.ErrorNo == ExceptionErrorCode.Success ? ErrorNo.OK : ErrorNo.PrintFailed);
+			}
 		}
 
 		/// <summary>

@@ -2,12 +2,16 @@ using System;
 using System.Drawing;
 using System.IO;
 using System.Drawing.Printing;
+using Form = System.Windows.Forms.Form;
+using Application = System.Windows.Forms.Application;
+using DockStyle = System.Windows.Forms.DockStyle;
 using JalvoRia.VBReport8;
 
-// The caller's part for the report API (CellReport): each command fills a template .xls (sheets
+// The caller's part for the report API (CellReport): each command fills a template .xls or .xlsx (sheets
 // Invoice, Label and List, as in tests/JalvoRia.VBReport8.Tests/Templates/report.xls) and saves the report.
 //   template <template.xls> <out.xls>              two invoices: **names, values, formulas, attributes
-//   create <out.xls>                               a new book with two pages
+//   stream|embed <template.xls> <out.xls>          the same, the template read by Report.File(Stream) or Report.Embed(bytes)
+//   create <out.xls>                               a new book with two pages (an .xlsx name: a Ver2007 book)
 //   drawing <template.xls> <image> <out.xls>       page setup, an image, a line, a shape and a text box
 //   section <template.xls> <out.xls> <rows> [max]  a list with header, details (max per page) and footer
 //   repeat <template.xls> <out.xls> <labels>       labels stacked three to a sheet
@@ -16,6 +20,12 @@ using JalvoRia.VBReport8;
 //   pdf <template.xls> <out.pdf> <user password> [stop]
 //                                                  invoices as PDF through SavePDF(stream), with every PDF option;
 //                                                  stop ends the save from the first page's event
+//   preview <template.xls> <image> [Small|Medium|Large] [Excel|PDF|BMP] [save-name]
+//                                                  the two invoices and the drawing page (one report) in a window
+//                                                  with the ViewerControl; its save button saves in that kind
+//   print <template.xls> <image> <printer> <pages> <copies> [viewer]
+//                                                  print them with Report.PrintOut, or with the viewer's
+//                                                  SetPrinter(false, printer) and PrintOut("example", pages)
 //   excel merge <template.xls> <out.xls|out.xlsx>  the two invoices of `template` merged by Excel into one book
 //   excel print <template.xls> <pages> <copies>    those pages printed by Excel; shows Excel's print record
 //   excel save <book.xls|.xlsx>                    Excel recalculates the book and saves it
@@ -36,10 +46,15 @@ static class Program
 
     static int Run(string[] a)
     {
+        if (a.Length > 0 && (a[0] == "preview" || a[0] == "print"))
+        {
+            return Output(a);
+        }
         switch (a.Length > 0 ? a[0] : "")
         {
             case "template": Template(a[1]); break;
-            case "create": Create(); break;
+            case "stream": case "embed": openWith = a[0]; Template(a[1]); break;
+            case "create": Create(Version(a[1])); break;
             case "drawing": Drawing(a[1], a[2]); break;
             case "section": Section(a[1], int.Parse(a[3]), a.Length > 4 ? int.Parse(a[4]) : 10); break;
             case "repeat": Repeat(a[1], int.Parse(a[3])); break;
@@ -47,7 +62,7 @@ static class Program
             case "excel": return Excel(a);
             case "pdf": return Pdf(a[1], a[2], a[3], a.Length > 4 && a[4] == "stop");
             default:
-                Console.Error.WriteLine("usage: template|create|drawing|section|repeat|errors|excel ... (see Program.cs)");
+                Console.Error.WriteLine("usage: template|stream|embed|create|drawing|section|repeat|errors|pdf|preview|print|excel ... (see Program.cs)");
                 return 2;
         }
         report.Report.End();
@@ -61,11 +76,51 @@ static class Program
         }
         else
         {
-            report.Report.SaveAs(output, ExcelVersion.Ver2003);
+            report.Report.SaveAs(output, Version(output));
             Check("Report.SaveAs");
         }
         Console.WriteLine("pages: " + report.Page.TotalCount);
         return report.ErrorNo == ErrorNo.OK ? 0 : 1;
+    }
+
+    // An .xlsx file name asks for an Excel 2007 book, any other for an Excel 2003 (.xls) book.
+    static ExcelVersion Version(string file)
+    {
+        return file.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) ? ExcelVersion.Ver2007 : ExcelVersion.Ver2003;
+    }
+
+    static int Output(string[] a)
+    {
+        Template(a[1]);
+        DrawingPage(a[2]);
+        report.Report.End();
+        Check("Report.End");
+        Document document = report.GetDocument("example");
+        Console.WriteLine("pages: " + document.AllPage);
+        if (a[0] == "print" && a.Length < 7)
+        {
+            report.Report.PrintOut(a[3], a[4], int.Parse(a[5]));
+            Check("Report.PrintOut");
+            return report.ErrorNo == ErrorNo.OK ? 0 : 1;
+        }
+        Form form = new Form { Text = "preview", Size = new Size(900, 760) };
+        ViewerControl viewer = new ViewerControl { Dock = DockStyle.Fill };
+        form.Controls.Add(viewer);
+        viewer.Document = document;
+        if (a[0] == "print")
+        {
+            viewer.Copies = short.Parse(a[5]);
+            Console.WriteLine("SetPrinter: {0} {1} {2}", viewer.SetPrinter(false, a[3]), viewer.ErrorNo, viewer.ErrorMessage);
+            viewer.PrintOut("example", a[4]);
+            Console.WriteLine("PrintOut: {0} {1}", viewer.ErrorNo, viewer.ErrorMessage);
+            return viewer.ErrorNo == ExceptionErrorCode.Success ? 0 : 1;
+        }
+        if (a.Length > 3) { viewer.ToolBarIcon = (ToolBarIcon)Enum.Parse(typeof(ToolBarIcon), a[3]); }
+        if (a.Length > 4) { viewer.SaveKind = (SaveKind)Enum.Parse(typeof(SaveKind), a[4]); }
+        if (a.Length > 5) { viewer.SaveFileName = a[5]; }
+        Application.Run(form);
+        Console.WriteLine("viewer: {0} {1}", viewer.ErrorNo, viewer.ErrorMessage);
+        return 0;
     }
 
     static void Check(string step)
@@ -73,12 +128,26 @@ static class Program
         Console.WriteLine("{0}: {1} ({2}) {3}", step, report.ErrorNo, (int)report.ErrorNo, report.ErrorMessage);
     }
 
+    // How the template is opened: "file" (Report.File), "stream" (Report.File(Stream)) or "embed" (Report.Embed(bytes)).
+    static string openWith = "file";
+
     static void Open(string template)
     {
         report.FileName = template;
         report.Report.Start("example");
-        report.Report.File();
-        Check("Report.File");
+        if (openWith == "file")
+        {
+            report.Report.File();
+        }
+        else if (openWith == "stream")
+        {
+            using (System.IO.Stream stream = System.IO.File.OpenRead(template)) { report.Report.File(stream); }
+        }
+        else
+        {
+            report.Report.Embed(System.IO.File.ReadAllBytes(template));
+        }
+        Check("Report.File (" + openWith + ", " + (report.ExcelFileType == ExcelFileType.Xlsx ? "xlsx" : "xls") + ")");
     }
 
     static void Template(string template)
@@ -111,10 +180,10 @@ static class Program
         report.Page.End();
     }
 
-    static void Create()
+    static void Create(ExcelVersion version)
     {
         report.Report.Start("new");
-        report.Report.Create(ExcelVersion.Ver2003);
+        report.Report.Create(version);
         Check("Report.Create");
         report.Page.Start("売上", "1");
         report.Cell("A1").Value = "月";
@@ -137,6 +206,11 @@ static class Program
     static void Drawing(string template, string image)
     {
         Open(template);
+        DrawingPage(image);
+    }
+
+    static void DrawingPage(string image)
+    {
         report.Page.Start("Invoice", "1");
         report.Page.Attr.Size(PageOrientation.Landscape, 90, PaperKind.A4);
         report.Page.Attr.Margin(15, 15, 20, 20, 8, 8);
