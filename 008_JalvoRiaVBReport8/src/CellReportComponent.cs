@@ -442,6 +442,7 @@ namespace JalvoRia.VBReport8
 			this.document.ReportType = reportType;
 			this.document.FileName = fileName ?? "";
 			this.document.ExcelFileType = this.ExcelFileType;
+			this.document.ExcelMode = this.ExcelMode;
 		}
 
 		private void Open(int result)

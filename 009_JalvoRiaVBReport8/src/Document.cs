@@ -65,6 +65,9 @@ namespace JalvoRia.VBReport8
 
 		public ExcelFileType ExcelFileType { get; set; }
 
+		/// <summary>Excel で印刷するかどうか (作った CellReport の ExcelMode。ビューアの印刷の設定の初めの値)</summary>
+		public bool ExcelMode { get; set; }
+
 		/// <summary>保存したブックで選択するシート (0 から)</summary>
 		public int DefaultSheet { get; set; }
 

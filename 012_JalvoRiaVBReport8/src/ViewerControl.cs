@@ -503,12 +503,27 @@ namespace JalvoRia.VBReport8 {
       using (PrintSetDialog dialog = new PrintSetDialog(this)) {
         dialog.Copies = this.Copies;
         dialog.PrintType = PrintType.All;
+        // a report made in Excel mode offers printing through Excel, checked
+        dialog.ShowUseExcelPrint = dialog.ExcelMode = this.document != null && this.document.ExcelMode;
         if (dialog.ShowDialog(this.FindForm()) != DialogResult.OK) {
           return;
         }
         this.Copies = dialog.Copies;
         string pages = dialog.PrintPage.Length == 0 ? this.viewPage.ToString() : dialog.PrintPage;
-        this.Print(this.document == null ? "" : this.document.DocumentName, pages, dialog.Copies);
+        if (dialog.ExcelMode) {
+          this.PrintWithExcel(pages, dialog.Copies);
+        } else {
+          this.Print(this.document == null ? "" : this.document.DocumentName, pages, dialog.Copies);
+        }
+      }
+    }
+
+    /// <summary>範囲のページを Excel (ExcelAutomation) で、選んだプリンタに印刷します</summary>
+    private void PrintWithExcel(string printPageInfo, short copies) {
+      this.document.PrinterName = this.PrinterName;
+      using (ExcelAutomation automation = new ExcelAutomation(this.document)) {
+        VBReport8.ErrorNo errorNo = automation.PrintOut(printPageInfo, copies);
+        this.SetError(errorNo == VBReport8.ErrorNo.OK ? ExceptionErrorCode.Success : ExceptionErrorCode.PrintAbort, errorNo == VBReport8.ErrorNo.OK ? "" : errorNo.ToString());
       }
     }
 

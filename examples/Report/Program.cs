@@ -30,6 +30,8 @@ using JalvoRia.VBReport8;
 //   excel print <template.xls> <pages> <copies>    those pages printed by Excel; shows Excel's print record
 //   excel save <book.xls|.xlsx>                    Excel recalculates the book and saves it
 //   excel chart <template.xls> <sheet>             pictures of the sheet's charts for the preview of its first page
+//   excel view <template.xls>                      the invoices in the viewer, made in Excel mode: its print dialog
+//                                                  prints through Excel; shows Excel's print record when it closes
 // (Excel is the stand-in stubs/Excel, found in the program's folder; without it Excel counts as not installed.)
 static class Program
 {
@@ -348,6 +350,8 @@ static class Program
             }
             return 0;
         }
+        // Excel mode: the viewer's print dialog offers printing through Excel
+        report.ExcelMode = a[1] == "view";
         if (a[1] == "chart")
         {
             Open(a[2]);
@@ -381,8 +385,20 @@ static class Program
                 case "merge":
                     errorNo = automation.SaveAs(a[3], a[3].EndsWith(".xlsx") ? 2007 : 2003);
                     break;
+                case "view":
                 case "print":
-                    errorNo = automation.PrintOut(a[3], int.Parse(a[4]));
+                    if (a[1] == "view")
+                    {
+                        Form form = new Form { Text = "preview", Size = new Size(900, 760) };
+                        ViewerControl viewer = new ViewerControl { Dock = DockStyle.Fill, Document = document };
+                        form.Controls.Add(viewer);
+                        Application.Run(form);
+                        Console.WriteLine("viewer: {0} {1}", viewer.ErrorNo, viewer.ErrorMessage);
+                    }
+                    else
+                    {
+                        errorNo = automation.PrintOut(a[3], int.Parse(a[4]));
+                    }
                     foreach (ReportInfo info in document.ReportInfo)
                     {
                         if (File.Exists(info.fileName + ".printout.txt"))

@@ -223,6 +223,40 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
+        public void PrintsThroughExcelInExcelMode()
+        {
+            report.ExcelMode = true;
+            report.Report.Start("excel");
+            report.Report.File();
+            report.Page.Start("Invoice", "1");
+            for (int i = 0; i < Customers.Length; i++)
+            {
+                if (i > 0) { report.Page.Next(); }
+                report.Cell("**customer").Value = Customers[i];
+            }
+            report.Page.End();
+            report.Report.End();
+            Document document = report.GetDocument("excel");
+            viewer.Document = document;
+            viewer.ViewPage = 2;
+            bool offered = false;
+            OnDialog("PrintSetDialog", dialog =>
+            {
+                CheckBox excel = Find<CheckBox>(dialog, "checkExcelMode");
+                offered = excel.Visible && excel.Checked;
+                Find<RadioButton>(dialog, "radioViewPage").Checked = true;
+                Find<TextBox>(dialog, "textCopies").Text = "2";
+                Find<Button>(dialog, "buttonPrint").PerformClick();
+            });
+            ((ToolStripSplitButton)Item("印刷")).PerformButtonClick();
+            Assert.True(offered);
+            Assert.Equal(ExceptionErrorCode.Success, viewer.ErrorNo);
+            // Excel (the stand-in beside the tests) records the page it printed beside the page's book
+            Assert.Contains("\tpages=1-1\tfirst page number=2\tcopies=2\tprinter=" + viewer.PrinterName + "\t",
+                File.ReadAllText(document.ReportInfo[1].fileName + ".printout.txt"));
+        }
+
+        [Fact]
         public void SavesTheReportAsOneBookAndPdfAndAbortsOnAnUnwritableFile()
         {
             string xls = Path.Combine(dir, "all.xls");
