@@ -68,7 +68,7 @@ namespace JalvoRia.VBReport8
 		/// <summary>Excel で印刷するかどうか (作った CellReport の ExcelMode。ビューアの印刷の設定の初めの値)</summary>
 		public bool ExcelMode { get; set; }
 
-		/// <summary>保存したブックで選択するシート (0 から)</summary>
+		/// <summary>保存したブックで選択するシート (1 から。0 は初めのシート)</summary>
 		public int DefaultSheet { get; set; }
 
 		/// <summary>保存したブックで選択するセル ("A1" の形)</summary>

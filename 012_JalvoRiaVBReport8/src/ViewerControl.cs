@@ -718,7 +718,7 @@ namespace JalvoRia.VBReport8 {
           this.SetError(ExceptionErrorCode.SaveAbort, core.ErrorNo.ToString() + ": " + fileName);
           return;
         }
-        core.ActiveSheet = this.document.DefaultSheet;
+        core.ActiveSheet = Math.Max(0, this.document.DefaultSheet - 1);
         core.CloseBook(true);
         if (core.ErrorNo != VBReport8.ErrorNo.OK) {
           this.SetError(ExceptionErrorCode.SaveAbort, core.ErrorNo.ToString() + ": " + fileName);
