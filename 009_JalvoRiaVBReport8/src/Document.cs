@@ -65,7 +65,10 @@ namespace JalvoRia.VBReport8
 
 		public ExcelFileType ExcelFileType { get; set; }
 
-		/// <summary>保存したブックで選択するシート (0 から)</summary>
+		/// <summary>Excel で印刷するかどうか (作った CellReport の ExcelMode。ビューアの印刷の設定の初めの値)</summary>
+		public bool ExcelMode { get; set; }
+
+		/// <summary>保存したブックで選択するシート (1 から。0 は初めのシート)</summary>
 		public int DefaultSheet { get; set; }
 
 		/// <summary>保存したブックで選択するセル ("A1" の形)</summary>

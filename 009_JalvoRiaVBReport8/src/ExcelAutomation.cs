@@ -68,7 +68,7 @@ namespace JalvoRia.VBReport8
 				Type type = null;
 				try
 				{
-					type = Type.GetTypeFromProgID("Excel.Application");
+					type = ExcelApplication.GetTypeFromProgID("Excel.Application");
 				}
 				catch
 				{
@@ -81,7 +81,7 @@ namespace JalvoRia.VBReport8
 					{
 						try
 						{
-							type = Type.GetTypeFromProgID("Excel.Application." + i.ToString());
+							type = ExcelApplication.GetTypeFromProgID("Excel.Application." + i.ToString());
 						}
 						catch
 						{
@@ -191,7 +191,7 @@ namespace JalvoRia.VBReport8
 				Tools.GetRandomFileName(tmpName2, "", "png", out tempPng);
 				// グラフをPNGファイルに出力
 				chart.Export(tempPng, "PNG", false);
-				worksheet.Cells(pos.X, pos.Y).Activate();
+				worksheet.Cells(pos.Y, pos.X).Activate();
 				ShapeInfo shapeInfo = new ShapeInfo();
 				shapeInfo.graphImage = System.IO.File.ReadAllBytes(tempPng);
 				// Export can write an empty file. In that case the image is taken from the
