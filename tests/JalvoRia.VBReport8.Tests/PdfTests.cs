@@ -24,8 +24,8 @@ namespace JalvoRia.VBReport8.Tests
             File.Delete(file);
         }
 
-        /// <summary>Two invoices: a Japanese name, numbers in their format and a SUM.</summary>
-        private void Invoices()
+        /// <summary>Two invoices: a Japanese name, numbers in their format and a SUM (and a picture file, if given).</summary>
+        private void Invoices(string picture = null)
         {
             report.FileName = Template;
             report.Report.Start("pdf");
@@ -39,6 +39,7 @@ namespace JalvoRia.VBReport8.Tests
                 report.Cell("C7").Value = 1200.5 * (i + 1);
                 report.Cell("D10").Func("SUM(C7:C9)", null);
                 report.Cell("D10").Attr.Format = "#,##0.00";
+                if (picture != null) { report.Cell("A12").Drawing.AddImage(picture); }
             }
             report.Page.End();
             report.Report.End();
@@ -86,7 +87,11 @@ namespace JalvoRia.VBReport8.Tests
         [Fact]
         public void PdfOptionsGiveMetadataAndAUserPassword()
         {
-            Invoices();
+            // a 16-bit PNG, which PDFsharp doesn't read: it goes into the PDF as an 8-bit picture
+            string picture = Path.ChangeExtension(file, ".png");
+            File.WriteAllBytes(picture, Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABEAIAAADA54+dAAAADUlEQVR4nGP4/58BCAAK/AH/E8mFCQAAAABJRU5ErkJggg=="));
+            Invoices(picture);
+            File.Delete(picture);
             report.PDF.Title = "請求書";
             report.PDF.Author = "Tester";
             report.PDF.Subject = "Invoices";

@@ -112,16 +112,18 @@ namespace JalvoRia.VBReport8.Tests
             return Directory.Exists(PdfDir) ? Directory.GetFiles(PdfDir, "*.pdf") : new string[0];
         }
 
-        /// <summary>Waits for cups-pdf to write the next job and returns its text (pages split by form feeds).</summary>
+        /// <summary>Waits for cups-pdf to write this test's next job (other test projects print to the same queue)
+        /// and returns its text (pages split by form feeds).</summary>
         private static string NextPrintedPdf(string[] before)
         {
             for (int i = 0; i < 300; i++)
             {
-                string file = PdfFiles().Except(before).FirstOrDefault();
-                if (file != null)
+                foreach (string file in PdfFiles().Except(before))
                 {
                     Thread.Sleep(500);
-                    return PdfText(file);
+                    string text = PdfText(file);
+                    if (Customers.Any(text.Contains)) { return text; }
+                    before = before.Concat(new[] { file }).ToArray();
                 }
                 Thread.Sleep(100);
             }

@@ -109,7 +109,12 @@ namespace JalvoRia.PDF {
 			if (image.IsJpeg ? !(jpeg || resources.ImageType == ImageObject.ImageType.Default) : (jpeg || !image.IsPng || resources.DisableTransparent)) {
 				data = image.Convert(jpeg, resources.Quality, resources.DisableTransparent);
 			}
-			return XImage.FromStream(new MemoryStream(data));
+			try {
+				return XImage.FromStream(new MemoryStream(data));
+			} catch (InvalidOperationException) when (data == image.Data) {
+				// PDFsharp reads no 16-bit PNG: the picture is drawn again as an 8-bit one.
+				return XImage.FromStream(new MemoryStream(image.Convert(jpeg, resources.Quality, resources.DisableTransparent)));
+			}
 		}
 	}
 
