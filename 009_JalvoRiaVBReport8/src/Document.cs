@@ -201,7 +201,7 @@ namespace JalvoRia.VBReport8
 				shapeData.Init(0);
 				textBox.Init();
 				core.GetShapeInfo(ref shapeType, ref shapeData, ref position, ref textBox, i == 0);
-				shapes.Add(new object[] { shapeData, position, textBox });
+				shapes.Add(new object[] { shapeData, position, textBox, shapeType });
 				maxX = Math.Max(maxX, position.ex);
 				maxY = Math.Max(maxY, position.ey);
 			}
@@ -431,6 +431,16 @@ namespace JalvoRia.VBReport8
 				info.rectRelative = rectOrg;
 				info.rect = new Rectangle(view.offset.X + (sx - pageOrg.X) * view.scale / 100, view.offset.Y + (sy - pageOrg.Y) * view.scale / 100,
 					rectOrg.Width * view.scale / 100, rectOrg.Height * view.scale / 100);
+				if ((int)shape[3] == 5)
+				{
+					// A chart (OBJ ot 5): its picture comes from Excel (graphImage); rect is its cells
+					// (top left, bottom right), as ExcelAutomation.Save finds it, rectRelative its place
+					// on the paper.
+					info.drawType = 5;
+					info.shapeType = 0;
+					info.rectRelative = info.rect;
+					info.rect = new Rectangle(position.sx, position.sy, position.ex, position.ey);
+				}
 				info.shapeLine.width = data.lineWidth / 360;
 				info.shapeLine.style = data.lineColor == uint.MaxValue ? 0xFFFFFFFF : data.lineDash;
 				info.shapeLine.foreColor = ToColor(data.lineColor, view.palette);

@@ -277,8 +277,9 @@ namespace JalvoRia.VBReport8 {
 		#region 図形
 
 		/// <summary>
-		/// A picture (a metafile from the bitmap the book holds beside it, else left blank), or
-		/// a shape with its fill, line, arrows and text, turned by its angle.
+		/// A chart's picture from Excel (none until ExcelAutomation.Save gives it), a picture (a
+		/// metafile from the bitmap the book holds beside it, else left blank), or a shape with its
+		/// fill, line, arrows and text, turned by its angle.
 		/// </summary>
 		private void DrawShape(ShapeInfo shape) {
 			Rectangle r = shape.rect;
@@ -288,7 +289,9 @@ namespace JalvoRia.VBReport8 {
 				g.RotateTransform(shape.angle / 65536f);
 				g.TranslateTransform(-(r.X + r.Width / 2f), -(r.Y + r.Height / 2f));
 			}
-			if (shape.drawType == 1 && shape.image != null) {
+			if (shape.drawType == 5) {
+				if (shape.graphImage != null) { g.DrawImage(shape.graphImage, typeof(Bitmap), shape.rectRelative); }
+			} else if (shape.drawType == 1 && shape.image != null) {
 				if (shape.imageType != typeof(Metafile)) {
 					g.DrawImage(shape.image, shape.imageType, r);
 				} else if (shape.graphImage != null) {

@@ -29,7 +29,8 @@ using JalvoRia.VBReport8;
 //   excel merge <template.xls> <out.xls|out.xlsx>  the two invoices of `template` merged by Excel into one book
 //   excel print <template.xls> <pages> <copies>    those pages printed by Excel; shows Excel's print record
 //   excel save <book.xls|.xlsx>                    Excel recalculates the book and saves it
-//   excel chart <template.xls> <sheet>             pictures of the sheet's charts for the preview of its first page
+//   excel chart <template.xls> <sheet> [out.pdf]   pictures of the sheet's charts for the preview of its first page
+//                                                  (and that page as PDF, the chart's picture where the chart sits)
 //   excel view <template.xls>                      the invoices in the viewer, made in Excel mode: its print dialog
 //                                                  prints through Excel; shows Excel's print record when it closes
 // (Excel is the stand-in stubs/Excel, found in the program's folder; without it Excel counts as not installed.)
@@ -416,6 +417,11 @@ static class Program
                     foreach (ShapeInfo shape in page.shapeInfo)
                     {
                         Console.WriteLine("shape drawType {0} cells {1} area {2} picture {3} bytes", shape.drawType, shape.rect, shape.graphArea, shape.graphImage == null ? 0 : shape.graphImage.Length);
+                    }
+                    if (a.Length > 4)
+                    {
+                        report.Report.SavePDF(a[4]);
+                        Check("Report.SavePDF");
                     }
                     break;
             }

@@ -125,11 +125,28 @@ namespace JalvoRia.VBReport8.Tests
                     automation.Save(invoices);
                     automation.Save(document.ReportInfo[0].fileName, page);
                 }
-                ShapeInfo chart = page.shapeInfo[shapes];
+                // the page's chart (drawType 5, its cells in rect) takes the picture: none is appended
+                ShapeInfo chart = page.shapeInfo.Single(shape => shape.drawType == 5);
+                Assert.Equal(shapes, page.shapeInfo.Count);
                 Assert.Equal(new Rectangle(3, 1, 9, 15), chart.rect);
                 using (Image picture = Image.FromStream(new MemoryStream(chart.graphImage)))
                 {
                     Assert.Equal(chart.graphArea.Size, picture.Size);
+                }
+                // the page drawn shows the picture where the chart sits on the paper (a red one: the stand-in's is blank)
+                using (Bitmap red = new Bitmap(4, 4))
+                using (MemoryStream png = new MemoryStream())
+                {
+                    using (Graphics graphics = Graphics.FromImage(red)) { graphics.Clear(Color.Red); }
+                    red.Save(png, System.Drawing.Imaging.ImageFormat.Png);
+                    chart.graphImage = png.ToArray();
+                }
+                using (Bitmap bitmap = new Bitmap(page.paperWidth / 10, page.paperHeight / 10))
+                using (Graphics graphics = Graphics.FromImage(bitmap))
+                {
+                    Draw.DrawPage(graphics, page, new RectangleF(0, 0, bitmap.Width, bitmap.Height), 1, 1, "chart.xls");
+                    Point middle = new Point((chart.rectRelative.X + chart.rectRelative.Width / 2) / 10, (chart.rectRelative.Y + chart.rectRelative.Height / 2) / 10);
+                    Assert.Equal(Color.Red.ToArgb(), bitmap.GetPixel(middle.X, middle.Y).ToArgb());
                 }
                 Assert.Equal("B3", Read(document.ReportInfo[0].fileName).GetSheet("Sales").ActiveCell.FormatAsString());
             }
