@@ -406,6 +406,7 @@ static class Program
                         if (File.Exists(info.fileName + ".printout.txt"))
                         {
                             Console.Write(File.ReadAllText(info.fileName + ".printout.txt"));
+                            File.Delete(info.fileName + ".printout.txt");
                         }
                     }
                     break;

@@ -96,6 +96,7 @@ namespace JalvoRia.VBReport8.Tests
             }
             Assert.False(File.Exists(document.ReportInfo[0].fileName + ".printout.txt"));
             string record = File.ReadAllText(document.ReportInfo[1].fileName + ".printout.txt");
+            File.Delete(document.ReportInfo[1].fileName + ".printout.txt");
             Assert.Equal("book=" + document.ReportInfo[1].fileName + "\tsheet=B\tpages=1-1\tfirst page number=2\tcopies=3\tprinter=PDF"
                 + "\theader=(FileName)|&\"Times New Roman,Regular\"&12&A|\tfooter=|&P / 2|" + Environment.NewLine, record);
         }

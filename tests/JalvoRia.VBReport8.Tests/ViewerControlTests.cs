@@ -256,6 +256,7 @@ namespace JalvoRia.VBReport8.Tests
             // Excel (the stand-in beside the tests) records the page it printed beside the page's book
             Assert.Contains("\tpages=1-1\tfirst page number=2\tcopies=2\tprinter=" + viewer.PrinterName + "\t",
                 File.ReadAllText(document.ReportInfo[1].fileName + ".printout.txt"));
+            File.Delete(document.ReportInfo[1].fileName + ".printout.txt");
         }
 
         [Fact]
