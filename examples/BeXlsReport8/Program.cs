@@ -140,16 +140,16 @@ class CallerForm : Form
         report.ReportStart("invoice");
         report.PageBegin("Invoice", "1");
         Check("PageBegin(Invoice)");
-        report.PageAttrSize(1, 100, 9);
-        report.PageAttrMargin(20, 20, 25, 25, 10, 10);
-        report.PageAttrHeader("", "&A", "");
-        report.PageAttrFooter("", "&P / &N", "BeXlsReport8");
-        report.PageAttrCenter(true, false);
         for (int i = 4; i < args.Length; i++)
         {
             if (i > 4) { report.PageNext(); }
             string[] parts = args[i].Split(';');
             report.SetSheetName(parts[0]);
+            report.PageAttrSize(1, 100, 9);
+            report.PageAttrMargin(20, 20, 25, 25, 10, 10);
+            report.PageAttrHeader("", "&A", "");
+            report.PageAttrFooter("", "&P / &N", "BeXlsReport8");
+            report.PageAttrCenter(true, false);
             int n = parts.Length - 1;
             // A blank row after the title, two blank rows out, the memo column out, a tax column copied
             // from the amount column, and one item row copied for each further item.
