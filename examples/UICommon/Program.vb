@@ -173,6 +173,11 @@ Public Class MainForm
         End Try
     End Sub
 
+    ''' <summary>Disposing the report deletes its work book in the temporary folder.</summary>
+    Private Sub MainForm_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        If report IsNot Nothing Then report.Dispose()
+    End Sub
+
     Private Sub btnPreview_Click(sender As Object, e As EventArgs) Handles btnPreview.Click
         RunReport(Sub(doc) Call New FrmPrintPreview(doc) With {.ReportTitle = "会員一覧", .SaveFileNm = "members"}.Show(Me))
     End Sub
