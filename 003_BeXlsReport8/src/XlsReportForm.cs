@@ -19,18 +19,17 @@ namespace BeXlsReport8
         /// The parameters are declared as int, so wParam and lParam carry 32-bit values only; this
         /// form always passes 0.
         /// </summary>
-        [DllImport("User32.dll", EntryPoint = "SendMessage")]
-        private static extern int User32SendMessage(IntPtr hWnd, int Msg, int wParam, int lParam);
+        [DllImport("User32.dll")]
+        public static extern int SendMessage(IntPtr hWnd, int Msg, int wParam, int lParam);
 
-        // On Mono user32 delivers nothing, so a window of this process gets the message through its
-        // own WndProc, as Windows Forms dispatches it; other windows still go through user32.
-        public static int SendMessage(IntPtr hWnd, int Msg, int wParam, int lParam)
+        // Mono's user32 SendMessage delivers nothing (it returns 0): there a window of this process gets the
+        // message through its own WndProc, as Windows Forms dispatches it. False where user32 is to send it.
+        private static bool SendInProcess(IntPtr hWnd, int Msg)
         {
-            Control target = Control.FromHandle(hWnd);
-            if (target == null) return User32SendMessage(hWnd, Msg, wParam, lParam);
-            object[] message = { Message.Create(hWnd, Msg, (IntPtr)wParam, (IntPtr)lParam) };
-            typeof(Control).GetMethod("WndProc", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(target, message);
-            return (int)((Message)message[0]).Result;
+            Control target = Environment.OSVersion.Platform == PlatformID.Unix ? Control.FromHandle(hWnd) : null;
+            if (target == null) return false;
+            typeof(Control).GetMethod("WndProc", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(target, new object[] { Message.Create(hWnd, Msg, IntPtr.Zero, IntPtr.Zero) });
+            return true;
         }
 
         private System.ComponentModel.IContainer components;
@@ -1615,6 +1614,7 @@ namespace BeXlsReport8
             // The message is only sent in custom save mode. SendMessage waits until the target
             // window has handled it, and both parameters are always 0.
             if (m_bSaveCustom) {
+                if (!SendInProcess(m_hSendWnd, m_nSaveMessageID))
                 SendMessage(
                   m_hSendWnd,             // 送信先ウインドウハンドル
                   m_nSaveMessageID,        // メッセージ番号
@@ -1629,6 +1629,7 @@ namespace BeXlsReport8
             // This is the menu counterpart of buttonSave_Click and sends the same message under
             // the same condition.
             if (m_bSaveCustom) {
+                if (!SendInProcess(m_hSendWnd, m_nSaveMessageID))
                 SendMessage(
                   m_hSendWnd,             // 送信先ウインドウハンドル
                   m_nSaveMessageID,        // メッセージ番号

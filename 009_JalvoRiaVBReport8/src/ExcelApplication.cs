@@ -50,7 +50,12 @@ namespace JalvoRia.VBReport8
             {
                 // The version-independent ProgID is tried first. A failure is swallowed so the
                 // versioned fallbacks below still run.
-                this.excelApplication = GetTypeFromProgID("Excel.Application");
+                this.excelApplication = Type.GetTypeFromProgID("Excel.Application");
+            }
+            catch (NotImplementedException)
+            {
+                // No COM here (Mono): the class with this ProgId in the program's folder.
+                this.excelApplication = TypeFromProgIdAttribute("Excel.Application");
             }
             catch
             {
@@ -63,7 +68,7 @@ namespace JalvoRia.VBReport8
                 {
                     try
                     {
-                        this.excelApplication = GetTypeFromProgID(
+                        this.excelApplication = Type.GetTypeFromProgID(
                             "Excel.Application." + i.ToString());
                     }
                     catch
@@ -123,15 +128,8 @@ namespace JalvoRia.VBReport8
         /// class whose ProgId fits is looked for in the program's folder, as Visual Basic's
         /// CreateObject does there. None found gives null, as an unregistered ProgID does.
         /// </summary>
-        internal static Type GetTypeFromProgID(string progId)
+        internal static Type TypeFromProgIdAttribute(string progId)
         {
-            try
-            {
-                return Type.GetTypeFromProgID(progId);
-            }
-            catch (NotImplementedException)
-            {
-            }
             foreach (string file in System.IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll"))
             {
                 try

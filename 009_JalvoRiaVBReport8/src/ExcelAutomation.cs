@@ -68,7 +68,11 @@ namespace JalvoRia.VBReport8
 				Type type = null;
 				try
 				{
-					type = ExcelApplication.GetTypeFromProgID("Excel.Application");
+					type = Type.GetTypeFromProgID("Excel.Application");
+				}
+				catch (NotImplementedException)
+				{
+					type = ExcelApplication.TypeFromProgIdAttribute("Excel.Application");
 				}
 				catch
 				{
@@ -81,7 +85,7 @@ namespace JalvoRia.VBReport8
 					{
 						try
 						{
-							type = ExcelApplication.GetTypeFromProgID("Excel.Application." + i.ToString());
+							type = Type.GetTypeFromProgID("Excel.Application." + i.ToString());
 						}
 						catch
 						{

@@ -172,7 +172,7 @@ namespace BeXlsReport8.Tests
                 + string.Join(" ", new[] { 2000, 2002, 2003 }.Select(y => "\"" + Path.Combine(dir, "out" + y + ".xls") + "\"")));
             foreach (int year in new[] { 2000, 2002, 2003 })
             {
-                // The first sheet, as LibreOffice reads it: Alpha's invoice with the total of its items.
+                // The first sheet, as LibreOffice reads it: Kappa Forms' invoice with the total of its items.
                 string csv = File.ReadAllText(Path.Combine(dir, "out" + year + ".csv"));
                 Assert.Contains("Kappa Forms", csv);
                 Assert.Matches(@"2,?361\.5", csv);

@@ -31,7 +31,16 @@ namespace JalvoRia.VBReport8.Tests
         {
             Directory.CreateDirectory(dir);
             report.FileName = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", "report.xls");
-            report.Report.Start("viewer");
+            form.Controls.Add(viewer);
+            viewer.Document = Invoices("viewer");
+            form.Show();
+            Application.DoEvents();
+        }
+
+        /// <summary>The report named name: an invoice page for each customer.</summary>
+        private Document Invoices(string name)
+        {
+            report.Report.Start(name);
             report.Report.File();
             report.Page.Start("Invoice", "1");
             for (int i = 0; i < Customers.Length; i++)
@@ -42,10 +51,7 @@ namespace JalvoRia.VBReport8.Tests
             report.Page.End();
             report.Report.End();
             Assert.Equal(ErrorNo.OK, report.ErrorNo);
-            form.Controls.Add(viewer);
-            viewer.Document = report.GetDocument("viewer");
-            form.Show();
-            Application.DoEvents();
+            return report.GetDocument(name);
         }
 
         public void Dispose()
@@ -228,17 +234,7 @@ namespace JalvoRia.VBReport8.Tests
         public void PrintsThroughExcelInExcelMode()
         {
             report.ExcelMode = true;
-            report.Report.Start("excel");
-            report.Report.File();
-            report.Page.Start("Invoice", "1");
-            for (int i = 0; i < Customers.Length; i++)
-            {
-                if (i > 0) { report.Page.Next(); }
-                report.Cell("**customer").Value = Customers[i];
-            }
-            report.Page.End();
-            report.Report.End();
-            Document document = report.GetDocument("excel");
+            Document document = Invoices("excel");
             viewer.Document = document;
             viewer.ViewPage = 2;
             bool offered = false;
