@@ -729,7 +729,7 @@ namespace JalvoRia.VBReport8 {
       });
     }
 
-    /// <summary>PDF に保存します (1 ページに 1 つの PDF のページ。画像は CellReport の既定と同じ JPEG)</summary>
+    /// <summary>PDF に保存します (1 ページに 1 つの PDF のページ。画像は帳票の PDFImageType と PDFQuality)</summary>
     public ExceptionErrorCode SavePDF(string fileName) {
       this.Save(delegate (ProgressDialog progress) {
         if (this.PageCount == 0) {

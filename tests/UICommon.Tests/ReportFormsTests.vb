@@ -1,4 +1,3 @@
-Imports System.Diagnostics
 Imports System.Threading
 Imports JalvoRia.VBReport8
 Imports UICommon
