@@ -63,6 +63,8 @@ namespace JalvoRia.VBReport8 {
       this.pageBox.TextBox.MinimumSize = new Size(40, 0);
       this.pageBox.TextBoxTextAlign = System.Windows.Forms.HorizontalAlignment.Right;
       this.pageBox.KeyDown += this.pageBox_KeyDown;
+      // Mono のファイナライザはページ欄の TextBox を破棄しながら配置し直して落ちるので、破棄は Dispose だけでする
+      GC.SuppressFinalize(this.pageBox);
       this.pageLabel = new ToolStripLabel("/ 0");
       this.nextButton = Button("次のページ", delegate { this.ViewPage++; });
       this.lastButton = Button("最後のページ", delegate { this.ViewPage = this.PageCount; });
