@@ -278,8 +278,8 @@ namespace JalvoRia.VBReport8 {
 
 		/// <summary>
 		/// A chart's picture from Excel (none until ExcelAutomation.Save gives it), a picture (a
-		/// metafile from the bitmap the book holds beside it, else left blank), or a shape with its
-		/// fill, line, arrows and text, turned by its angle.
+		/// metafile from the bitmap the book holds beside it, else left blank; one that can't be
+		/// read is left blank too), or a shape with its fill, line, arrows and text, turned by its angle.
 		/// </summary>
 		private void DrawShape(ShapeInfo shape) {
 			Rectangle r = shape.rect;
@@ -292,10 +292,14 @@ namespace JalvoRia.VBReport8 {
 			if (shape.drawType == 5) {
 				if (shape.graphImage != null) { g.DrawImage(shape.graphImage, typeof(Bitmap), shape.rectRelative); }
 			} else if (shape.drawType == 1 && shape.image != null) {
-				if (shape.imageType != typeof(Metafile)) {
-					g.DrawImage(shape.image, shape.imageType, r);
-				} else if (shape.graphImage != null) {
-					g.DrawImage(shape.graphImage, typeof(Bitmap), r);
+				try {
+					if (shape.imageType != typeof(Metafile)) {
+						g.DrawImage(shape.image, shape.imageType, r);
+					} else if (shape.graphImage != null) {
+						g.DrawImage(shape.graphImage, typeof(Bitmap), r);
+					}
+				} catch (ArgumentException) {
+					// GDI+ reads no picture from these bytes (InvalidParameter)
 				}
 			} else if (shape.shapeType == (int)ShapeType.Line) {
 				DrawLineShape(shape, new PointF(shape.flipH ? r.Right : r.Left, shape.flipV ? r.Bottom : r.Top),
