@@ -89,12 +89,14 @@ namespace JalvoRia.PDF {
 			double size = font.Unit == System.Drawing.GraphicsUnit.Pixel || font.Unit == System.Drawing.GraphicsUnit.World ? font.Size : font.SizeInPoints;
 			// Mono's Font.Name is the family fontconfig found; the name asked for is OriginalFontName.
 			string family = font.OriginalFontName ?? font.Name;
-			bool embed = resources.EmbedFonts != null && Array.Exists(resources.EmbedFonts, name => string.Equals(name, family, StringComparison.OrdinalIgnoreCase));
-			XPdfFontOptions options = new XPdfFontOptions(PdfFontEncoding.Unicode, embed ? PdfFontEmbedding.EmbedCompleteFontFile : PdfFontEmbedding.TryComputeSubset);
-			XFont xfont = new XFont(family, size, (XFontStyleEx)(int)font.Style, options);
-			// Text with characters the (Latin) face lacks, such as Japanese, is set in IPA Gothic.
+			Func<string, XPdfFontOptions> options = face => new XPdfFontOptions(PdfFontEncoding.Unicode,
+				resources.EmbedFonts != null && Array.Exists(resources.EmbedFonts, name => string.Equals(name, face, StringComparison.OrdinalIgnoreCase)) ? PdfFontEmbedding.EmbedCompleteFontFile : PdfFontEmbedding.TryComputeSubset);
+			XFont xfont = new XFont(family, size, (XFontStyleEx)(int)font.Style, options(family));
+			// Text with characters the (Latin) face lacks, such as Japanese, is set in IPA Gothic,
+			// embedded whole only when EmbedFonts names that face itself.
 			if (text != null && Array.Exists(GlyphHelper.GlyphIndicesFromString(text, xfont), pair => pair.GlyphIndex == 0 && pair.CodePoint >= ' ')) {
-				xfont = new XFont(FontResolver.FixedPitch(family) ? "MS Gothic" : "MS PGothic", size, (XFontStyleEx)(int)font.Style, options);
+				string fallback = FontResolver.FixedPitch(family) ? "MS Gothic" : "MS PGothic";
+				xfont = new XFont(fallback, size, (XFontStyleEx)(int)font.Style, options(fallback));
 			}
 			return xfont;
 		}
