@@ -678,7 +678,9 @@ namespace JalvoRia.VBReport8 {
         } else if (this.saveKind == SaveKind.BMP) {
           this.SaveBMP(dialog.FileName);
         } else {
-          this.SaveAs(dialog.FileName, xlsx ? ExcelVersion.Ver2007 : ExcelVersion.Ver2003);
+          // The version is the chosen name's (.xlsx or .xls), so a name of the other kind gets SaveAs's answer.
+          string extension = Path.GetExtension(dialog.FileName).ToLowerInvariant();
+          this.SaveAs(dialog.FileName, extension == ".xlsx" || (xlsx && extension != ".xls") ? ExcelVersion.Ver2007 : ExcelVersion.Ver2003);
         }
         if (this.errorNo != ExceptionErrorCode.Success) {
           MessageBox.Show(this, this.errorMessage, this.saveButton.Text);
