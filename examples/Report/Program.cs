@@ -358,6 +358,8 @@ static class Program
         {
             Open(a[2]);
             report.Page.Start(a[3], "1");
+            Check("Page.Start");
+            if (report.ErrorNo != ErrorNo.OK) { return 1; }
             report.Page.End();
         }
         else
