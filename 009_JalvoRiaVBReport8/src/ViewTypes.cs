@@ -5,9 +5,6 @@ namespace JalvoRia.VBReport8
 	/// <summary>進捗の種類</summary>
 	public enum ProgressType
 	{
-		Start = 0,
-		Progress = 1,
-		End = 2,
 		Save = 3,
 		Print = 4,
 		PrintCurrent = 5,

@@ -30,8 +30,6 @@ namespace JalvoRia.PDF {
 		public string Creator { set { pdf.Info.Creator = value ?? ""; } }
 		public string Producer { set { pdf.Info.Elements.SetString("/Producer", value ?? ""); } }
 
-		public int PageCount { get { return pdf.PageCount; } }
-
 		/// <summary>
 		/// Adds a page of the given size in points (1/72 inch) and returns its Graphics, whose
 		/// units are points from the top left corner.

@@ -5,22 +5,18 @@ using System.IO;
 
 namespace JalvoRia.PDF {
 	/// <summary>
-	/// The bytes of a picture (JPEG, PNG, BMP, GIF, TIFF, EMF) and their type, read as a
-	/// System.Drawing image for the screen or handed to the PDF.
+	/// The bytes of a picture (JPEG, PNG, BMP, GIF, TIFF, EMF), read as a System.Drawing image
+	/// for the screen or handed to the PDF (the bytes tell the type; the one given is not kept).
 	/// </summary>
 	public class ImageBinary {
 		private byte[] data;
-		private Type imageType;
 		private Image image;
 
 		public ImageBinary(byte[] data, Type imageType) {
 			this.data = data;
-			this.imageType = imageType;
 		}
 
 		public byte[] Data { get { return data; } }
-
-		public Type ImageType { get { return imageType; } }
 
 		/// <summary>
 		/// The first bytes tell a JPEG (FF D8).
