@@ -594,12 +594,11 @@ namespace JalvoRia.VBReport8
 				pdf.Subject = this.PDFSubject;
 				pdf.Creator = this.PDFApplication;
 				pdf.Producer = this.PDFProducer;
-				pdf.Resources.Quality = this.PDFQuality > 0 ? this.PDFQuality : 75;
 				pdf.Resources.PatternQuality = this.PDFPatternQuality > 0 ? this.PDFPatternQuality : 75;
 				pdf.Resources.EmbedFonts = this.PDFEmbedFonts;
 				pdf.Resources.ReplaceYenSign = this.PDFIsReplaceYenSign;
 				pdf.Encrypt(this.PDFEncryptionType, this.PDFOwnerPassword, this.PDFUserPassword, this.PDFPermit);
-				bool saved = Draw.DrawPdf(this.document, pdf, (JalvoRia.PDF.Objects.ImageObject.ImageType)((int)this.PDFImageType + 1), (pageNo, totalPage) =>
+				bool saved = Draw.DrawPdf(this.document, pdf, this.PDFImageType, this.PDFQuality, (pageNo, totalPage) =>
 				{
 					PDFPageSavedEventArgs e = new PDFPageSavedEventArgs(pageNo, totalPage);
 					if (this.PDFPageSaved != null) { this.PDFPageSaved(this, e); }

@@ -38,18 +38,20 @@ namespace JalvoRia.VBReport8 {
 		}
 
 		/// <summary>
-		/// Draws every page of a document onto pages of the PDF, each of its paper's size.
+		/// Draws every page of a document onto pages of the PDF, each of its paper's size, with the
+		/// report's picture type and JPEG quality (75 when not set).
 		/// pageSaved is told the page number and the page count after each page; when it says
 		/// true the save stops and false is returned.
 		/// </summary>
-		public static bool DrawPdf(Document document, JalvoRia.PDF.Document pdf, JalvoRia.PDF.Objects.ImageObject.ImageType imageType, Func<int, int, bool> pageSaved) {
+		public static bool DrawPdf(Document document, JalvoRia.PDF.Document pdf, ImageType imageType, int quality, Func<int, int, bool> pageSaved) {
+			pdf.Resources.Quality = quality > 0 ? quality : 75;
 			using (Bitmap bitmap = new Bitmap(1, 1))
 			using (System.Drawing.Graphics measure = System.Drawing.Graphics.FromImage(bitmap)) {
 				for (int i = 0; i < document.AllPage; i++) {
 					ViewData view = document.Pages[i];
 					float toPoint = 72f / 2540f;
 					ViewGraphics vg = new ViewGraphics(measure, pdf.AddPage(view.paperWidth * toPoint, view.paperHeight * toPoint), pdf, GraphicsMode.Pdf);
-					vg.ImageType = imageType;
+					vg.ImageType = (JalvoRia.PDF.Objects.ImageObject.ImageType)((int)imageType + 1);
 					vg.ScaleTransform(toPoint, toPoint);
 					new Draw(vg).DrawPage(view, i + 1, document.AllPage, document.FileName);
 					if (pageSaved != null && pageSaved(i + 1, document.AllPage)) { return false; }

@@ -741,8 +741,7 @@ namespace JalvoRia.VBReport8 {
           return;
         }
         using (JalvoRia.PDF.Document pdf = new JalvoRia.PDF.Document()) {
-          pdf.Resources.Quality = this.document.PDFQuality > 0 ? this.document.PDFQuality : 75;
-          if (Draw.DrawPdf(this.document, pdf, (JalvoRia.PDF.Objects.ImageObject.ImageType)((int)this.document.PDFImageType + 1), (page, total) => !this.Step(progress, total, page))) {
+          if (Draw.DrawPdf(this.document, pdf, this.document.PDFImageType, this.document.PDFQuality, (page, total) => !this.Step(progress, total, page))) {
             using (FileStream stream = new FileStream(fileName, FileMode.Create)) {
               pdf.Save(stream);
             }
