@@ -81,8 +81,20 @@ namespace JalvoRia.VBReport8
 			{
 				this.book.Close();
 				this.book = null;
+				this.ReleaseBook();
 			}
 			base.Dispose(disposing);
+		}
+
+		/// <summary>ブックと共に終わるもの (写したセルの作業ブック、読んだ図形の画像) を放します</summary>
+		private void ReleaseBook()
+		{
+			if (this.clipBook != null) { this.clipBook.Close(); }
+			this.clipBook = null;
+			this.clipSheet = null;
+			this.clipStyles.Clear();
+			this.blockClip = null;
+			this.readImages.Clear();
 		}
 
 		#region ブックとシート
@@ -203,6 +215,7 @@ namespace JalvoRia.VBReport8
 			this.book.Close();
 			this.book = null;
 			this.sheet = null;
+			this.ReleaseBook();
 		}
 
 		/// <summary>数式の結果を入れておきます (読むだけのソフトのため。計算できない式は読み込み時の再計算に任せます)</summary>
