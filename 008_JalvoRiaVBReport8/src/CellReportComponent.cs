@@ -508,12 +508,22 @@ namespace JalvoRia.VBReport8
 				this.coreComponent.ActiveSheet = 0;
 			}
 			int first = this.document.ReportInfo.Count;
+			string workFile = this.workFiles[this.workFiles.Count - 1];
+			bool xlsx = this.ExcelFileType == ExcelFileType.xlsx;
 			ErrorNo errorNo = this.coreComponent.ErrorNo;
-			this.document.Read(this.coreComponent, 0, this.pages.Count);
+			if (!xlsx)
+			{
+				// The xls engine writes its book first and opens it again, so that NPOI computes the
+				// Document's formulas over that book (an .xlsx book is computed open, then written).
+				this.coreComponent.CloseBook(true);
+				errorNo = this.coreComponent.ErrorNo;
+				this.coreComponent.OpenBook(workFile, "");
+			}
+			this.document.Read(this.coreComponent, 0, this.pages.Count, this.coreComponent.FormulaBook(workFile));
 			this.coreComponent.SetError(errorNo);
-			this.coreComponent.CloseBook(true);
+			this.coreComponent.CloseBook(xlsx);
 			this.isOpened = false;
-			this.SetError(this.coreComponent.ErrorNo);
+			this.SetError(xlsx ? this.coreComponent.ErrorNo : errorNo);
 			if (this.pages.Count > 0 && File.Exists(this.workFiles[this.workFiles.Count - 1]))
 			{
 				this.document.SetBook(first, File.ReadAllBytes(this.workFiles[this.workFiles.Count - 1]));

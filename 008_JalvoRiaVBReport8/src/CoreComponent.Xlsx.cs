@@ -5,6 +5,7 @@ using System.IO;
 using System.Text.RegularExpressions;
 using JalvoRia.VBReport8.Xls;
 using JalvoRia.Xls;
+using NPOI.HSSF.UserModel;
 using NPOI.OpenXmlFormats.Dml;
 using NPOI.SS.UserModel;
 using NPOI.SS.Util;
@@ -221,6 +222,20 @@ namespace JalvoRia.VBReport8
 						catch (Exception) { }
 					}
 				}
+			}
+		}
+
+		/// <summary>数式を計算するブック (xlsx は開いているブック、xls は書き込んだ fileName を HSSF で開いたもの。開けない時は null)</summary>
+		internal IWorkbook FormulaBook(string fileName)
+		{
+			if (this.IsXlsx) { return this.book; }
+			try
+			{
+				using (FileStream stream = File.OpenRead(fileName)) { return new HSSFWorkbook(stream); }
+			}
+			catch (Exception)
+			{
+				return null;
 			}
 		}
 

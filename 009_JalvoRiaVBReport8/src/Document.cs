@@ -1,11 +1,11 @@
 using System;
 using System.Collections.Generic;
-using System.Linq;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
 using JalvoRia.VBReport8.Xls;
 using JalvoRia.Xls;
+using NPOI.SS.UserModel;
 
 namespace JalvoRia.VBReport8
 {
@@ -109,28 +109,29 @@ namespace JalvoRia.VBReport8
 		};
 
 		/// <summary>
-		/// 開いているブック (書き込みモード) のシート first 以降を読み、シートごとの ReportInfo
-		/// と印刷するページの ViewData を加えます
+		/// 開いているブックのシート first 以降を読み、シートごとの ReportInfo と印刷するページの
+		/// ViewData を加えます (数式の値は book (同じブックを NPOI で開いたもの) で計算します)
 		/// </summary>
 		/// <remarks>
 		/// Lengths in a ViewData are in 1/100 mm. Cell sizes, cell and shape rectangles are on the
 		/// paper (the print scale applied); the *Org values are the sheet's own (unscaled).
 		/// </remarks>
-		internal void Read(CoreComponent core, int first, int count)
+		internal void Read(CoreComponent core, int first, int count, IWorkbook book)
 		{
+			IFormulaEvaluator evaluator = book == null ? null : book.GetCreationHelper().CreateFormulaEvaluator();
 			for (int sheet = first; sheet < first + count; sheet++)
 			{
 				core.SheetNo = sheet;
 				ReportInfo info = new ReportInfo();
 				info.sheetName = core.SheetName;
 				int before = this.pages.Count;
-				this.ReadSheet(core, info);
+				this.ReadSheet(core, info, evaluator, book == null ? null : book.GetSheetAt(sheet));
 				info.realPageCount = this.pages.Count - before;
 				this.AddReport(info, null);
 			}
 		}
 
-		private void ReadSheet(CoreComponent core, ReportInfo info)
+		private void ReadSheet(CoreComponent core, ReportInfo info, IFormulaEvaluator evaluator, ISheet formulas)
 		{
 			int paperKind = 9, scale = 100, orientation = 2, resolution = 0, order = 0, center = 0;
 			core.GetPageMode2(ref paperKind, ref scale, ref orientation, ref resolution);
@@ -182,12 +183,12 @@ namespace JalvoRia.VBReport8
 			string text = null, formula = null;
 			for (bool isFirst = true; core.GetReadBin(ref x, ref y, ref xfno, ref text, ref type, ref dbl, ref num, ref formula, 0, ref next, isFirst, true); isFirst = false)
 			{
+				if (!string.IsNullOrEmpty(formula) && evaluator != null) { Evaluate(evaluator, formulas, x, y, ref type, ref text, ref dbl); }
 				cells.Add(new object[] { x, y, xfno, text, type, dbl, formula });
 				maxX = Math.Max(maxX, x);
 				maxY = Math.Max(maxY, y);
 				text = formula = null;
 			}
-			Calc calc = new Calc(cells);
 			Rectangle[] merges = core.GetMergeCellScope() ?? new Rectangle[0];
 			foreach (Rectangle merge in merges)
 			{
@@ -318,7 +319,7 @@ namespace JalvoRia.VBReport8
 					Size content = new Size(Sum(cellWidth, column.X, column.Y + 1), Sum(cellHeight, row.X, row.Y + 1) + titled);
 					view.offset = new Point(view.marginArea.X + ((center & 1) != 0 ? Math.Max(0, (printable.Width - content.Width) / 2) : 0),
 						view.marginArea.Y + titled + ((center & 2) != 0 ? Math.Max(0, (printable.Height - content.Height) / 2) : 0));
-					this.ReadCells(core, view, cells, merges, calc);
+					this.ReadCells(core, view, cells, merges);
 					this.ReadShapes(core, view, shapes);
 					view.isComplete = true;
 					this.pages.Add(view);
@@ -352,8 +353,32 @@ namespace JalvoRia.VBReport8
 			return sum;
 		}
 
+		/// <summary>
+		/// セルの数式の値 (真偽値とエラーは xls のエンジンが読むように文字列。計算できない時と循環参照はブックの値のまま)
+		/// </summary>
+		private static void Evaluate(IFormulaEvaluator evaluator, ISheet sheet, int x, int y, ref int type, ref string text, ref double value)
+		{
+			try
+			{
+				CellValue result = evaluator.Evaluate(sheet.GetRow(y).GetCell(x));
+				switch (result.CellType)
+				{
+					case CellType.Numeric: type = 2; value = result.NumberValue; break;
+					case CellType.String: type = 1; text = result.StringValue; break;
+					case CellType.Boolean: type = 1; text = result.BooleanValue ? "TRUE" : "FALSE"; break;
+					case CellType.Error:
+						// NPOI's own codes (below 0: a circular reference) are no Excel value.
+						if (result.ErrorValue >= 0) { type = 1; text = FormulaError.ForInt(result.ErrorValue).String; }
+						break;
+				}
+			}
+			catch (Exception)
+			{
+			}
+		}
+
 		/// <summary>ページのセル (値は表示形式で整形した文字列)</summary>
-		private void ReadCells(CoreComponent core, ViewData view, List<object[]> cells, Rectangle[] merges, Calc calc)
+		private void ReadCells(CoreComponent core, ViewData view, List<object[]> cells, Rectangle[] merges)
 		{
 			view.cellTextInfoList = new List<SerializeText>();
 			foreach (object[] cell in cells)
@@ -379,10 +404,6 @@ namespace JalvoRia.VBReport8
 				CellAttrInfo attr = xfno < view.attrInfo.Count ? view.attrInfo[xfno] : new CellAttrInfo();
 				data.fmt = core.GetFormat(attr.ifmt);
 				double value = (double)cell[5];
-				object result = data.isValidFormula ? calc.Value(x, y) : null;
-				if (result is string) { type = 1; cell[3] = result; }
-				if (result is double) { type = 2; value = (double)result; }
-				data.type = type;
 				// Every cell has its attribute (xfno) there; a blank cell has no text.
 				SerializeText serialize = new SerializeText();
 				serialize.xfno = xfno;
@@ -547,263 +568,6 @@ namespace JalvoRia.VBReport8
 		public void Dispose()
 		{
 			this.Clear();
-		}
-
-		/// <summary>
-		/// シートの数式の値 (書き込んだ数式には結果が無いので、表示する前に計算します)
-		/// </summary>
-		/// <remarks>
-		/// Numbers, strings, cells and ranges of the same sheet, + - * / ^ &amp; % and comparisons,
-		/// SUM AVERAGE MIN MAX COUNT IF ROUND ROUNDUP ROUNDDOWN ABS INT. Anything else (another
-		/// sheet, a name, another function, a circular reference) keeps the book's cached value.
-		/// </remarks>
-		private class Calc
-		{
-			private Dictionary<Point, object[]> cells = new Dictionary<Point, object[]>();
-			private Dictionary<Point, object> values = new Dictionary<Point, object>();
-			private string text;
-			private int at;
-
-			public Calc(List<object[]> cells)
-			{
-				foreach (object[] cell in cells) { this.cells[new Point((int)cell[0], (int)cell[1])] = cell; }
-			}
-
-			/// <summary>セルの値 (double か string。計算できない時はブックの値、計算中は null)</summary>
-			public object Value(int x, int y)
-			{
-				Point key = new Point(x, y);
-				object value;
-				if (this.values.TryGetValue(key, out value)) { return value; }
-				object[] cell;
-				if (!this.cells.TryGetValue(key, out cell)) { return 0.0; }
-				if (string.IsNullOrEmpty((string)cell[6])) { return (int)cell[4] == 2 ? cell[5] : (object)((string)cell[3] ?? ""); }
-				this.values[key] = null;
-				string saveText = this.text;
-				int saveAt = this.at;
-				this.text = (string)cell[6];
-				this.at = 0;
-				try
-				{
-					value = this.Compare();
-					if (this.at < this.text.Length) { value = null; }
-				}
-				catch (Exception)
-				{
-					value = null;
-				}
-				this.text = saveText;
-				this.at = saveAt;
-				if (value == null) { value = (int)cell[4] == 2 ? cell[5] : (object)((string)cell[3] ?? ""); }
-				this.values[key] = value;
-				return value;
-			}
-
-			private bool Take(string token)
-			{
-				while (this.at < this.text.Length && this.text[this.at] == ' ') { this.at++; }
-				if (string.Compare(this.text, this.at, token, 0, token.Length, true) != 0) { return false; }
-				this.at += token.Length;
-				return true;
-			}
-
-			private object Compare()
-			{
-				object left = this.Join();
-				foreach (string op in new[] { "<>", "<=", ">=", "=", "<", ">" })
-				{
-					if (!this.Take(op)) { continue; }
-					object right = this.Join();
-					int c = left is string || right is string ? string.Compare(Text(left), Text(right), true) : Number(left).CompareTo(Number(right));
-					bool result = op == "=" ? c == 0 : op == "<>" ? c != 0 : op == "<" ? c < 0 : op == ">" ? c > 0 : op == "<=" ? c <= 0 : c >= 0;
-					return result ? 1.0 : 0.0;
-				}
-				return left;
-			}
-
-			private object Join()
-			{
-				object left = this.Sum();
-				while (this.Take("&")) { left = Text(left) + Text(this.Sum()); }
-				return left;
-			}
-
-			private object Sum()
-			{
-				object left = this.Product();
-				while (true)
-				{
-					if (this.Take("+")) { left = Number(left) + Number(this.Product()); }
-					else if (this.Take("-")) { left = Number(left) - Number(this.Product()); }
-					else { return left; }
-				}
-			}
-
-			private object Product()
-			{
-				object left = this.Power();
-				while (true)
-				{
-					if (this.Take("*")) { left = Number(left) * Number(this.Power()); }
-					else if (this.Take("/")) { left = Number(left) / Number(this.Power()); }
-					else { return left; }
-				}
-			}
-
-			private object Power()
-			{
-				object left = this.Unary();
-				while (this.Take("^")) { left = Math.Pow(Number(left), Number(this.Unary())); }
-				return left;
-			}
-
-			private object Unary()
-			{
-				if (this.Take("-")) { return -Number(this.Unary()); }
-				if (this.Take("+")) { return this.Unary(); }
-				object value = this.Term();
-				while (this.Take("%")) { value = Number(value) / 100; }
-				return value;
-			}
-
-			private object Term()
-			{
-				if (this.Take("("))
-				{
-					object value = this.Compare();
-					this.Expect(")");
-					return value;
-				}
-				if (this.Take("\""))
-				{
-					int end = this.text.IndexOf('"', this.at);
-					string value = this.text.Substring(this.at, end - this.at);
-					this.at = end + 1;
-					return value;
-				}
-				int start = this.at;
-				while (this.at < this.text.Length && (char.IsLetterOrDigit(this.text[this.at]) || this.text[this.at] == '.' || this.text[this.at] == '$')) { this.at++; }
-				string word = this.text.Substring(start, this.at - start).Replace("$", "").ToUpperInvariant();
-				double number;
-				if (double.TryParse(word, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number)) { return number; }
-				if (this.Take("(")) { return this.Function(word); }
-				Point cell = Cell(word);
-				object referred = this.Value(cell.X, cell.Y);
-				if (referred == null || this.Take(":")) { throw new FormatException(); }
-				return referred;
-			}
-
-			private void Expect(string token)
-			{
-				if (!this.Take(token)) { throw new FormatException(); }
-			}
-
-			/// <summary>"B7" を (列, 行) に (0 から)</summary>
-			private static Point Cell(string word)
-			{
-				int i = 0, x = 0;
-				for (; i < word.Length && word[i] >= 'A' && word[i] <= 'Z'; i++) { x = x * 26 + word[i] - 'A' + 1; }
-				int y;
-				if (i == 0 || i > 3 || !int.TryParse(word.Substring(i), out y) || y < 1) { throw new FormatException(); }
-				return new Point(x - 1, y - 1);
-			}
-
-			/// <summary>引数 (範囲はその数値のセルを一つずつ)</summary>
-			private List<object> Arguments()
-			{
-				List<object> values = new List<object>();
-				if (this.Take(")")) { return values; }
-				do
-				{
-					int start = this.at;
-					Point from;
-					try
-					{
-						while (this.at < this.text.Length && char.IsWhiteSpace(this.text[this.at])) { this.at++; }
-						int begin = this.at;
-						while (this.at < this.text.Length && (char.IsLetterOrDigit(this.text[this.at]) || this.text[this.at] == '$')) { this.at++; }
-						from = Cell(this.text.Substring(begin, this.at - begin).Replace("$", "").ToUpperInvariant());
-					}
-					catch (FormatException)
-					{
-						from = new Point(-1, -1);
-					}
-					if (from.X >= 0 && this.Take(":"))
-					{
-						int begin = this.at;
-						while (this.at < this.text.Length && (char.IsLetterOrDigit(this.text[this.at]) || this.text[this.at] == '$')) { this.at++; }
-						Point to = Cell(this.text.Substring(begin, this.at - begin).Replace("$", "").ToUpperInvariant());
-						foreach (KeyValuePair<Point, object[]> cell in this.cells)
-						{
-							Point p = cell.Key;
-							if (p.X >= Math.Min(from.X, to.X) && p.X <= Math.Max(from.X, to.X) && p.Y >= Math.Min(from.Y, to.Y) && p.Y <= Math.Max(from.Y, to.Y))
-							{
-								object value = this.Value(p.X, p.Y);
-								if (value is double) { values.Add(value); }
-								if (value == null) { throw new FormatException(); }
-							}
-						}
-						continue;
-					}
-					this.at = start;
-					values.Add(this.Compare());
-				}
-				while (this.Take(","));
-				this.Expect(")");
-				return values;
-			}
-
-			private object Function(string name)
-			{
-				if (name == "IF")
-				{
-					List<object> args = this.Arguments();
-					return Number(args[0]) != 0 ? args[1] : args.Count > 2 ? args[2] : 0.0;
-				}
-				List<double> numbers = this.Arguments().ConvertAll(Number);
-				switch (name)
-				{
-					case "SUM": return numbers.Count == 0 ? 0.0 : Sum(numbers);
-					case "AVERAGE": return Sum(numbers) / numbers.Count;
-					case "MIN": return numbers.Count == 0 ? 0.0 : numbers.Min();
-					case "MAX": return numbers.Count == 0 ? 0.0 : numbers.Max();
-					case "COUNT": return (double)numbers.Count;
-					case "ABS": return Math.Abs(numbers[0]);
-					case "INT": return Math.Floor(numbers[0]);
-					case "ROUND": return Round(numbers[0], numbers[1], 0.5);
-					case "ROUNDUP": return Round(numbers[0], numbers[1], 1 - 1e-9);
-					case "ROUNDDOWN": return Round(numbers[0], numbers[1], 0);
-				}
-				throw new FormatException();
-			}
-
-			private static double Sum(List<double> numbers)
-			{
-				double sum = 0;
-				foreach (double number in numbers) { sum += number; }
-				return sum;
-			}
-
-			/// <summary>桁数 digits で 0 から離れる方へ add を足して切り捨て</summary>
-			private static double Round(double value, double digits, double add)
-			{
-				double scale = Math.Pow(10, (int)digits);
-				return Math.Sign(value) * Math.Floor(Math.Abs(value) * scale + add) / scale;
-			}
-
-			private static double Number(object value)
-			{
-				if (value is double) { return (double)value; }
-				double number;
-				if (string.IsNullOrEmpty((string)value)) { return 0; }
-				if (double.TryParse((string)value, out number)) { return number; }
-				throw new FormatException();
-			}
-
-			private static string Text(object value)
-			{
-				return value is double ? ((double)value).ToString(System.Globalization.CultureInfo.InvariantCulture) : (string)value ?? "";
-			}
 		}
 	}
 }

@@ -117,29 +117,33 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal(document.Pages[0].widthOrg[1] / 2, document.Pages[0].cellWidth[1]);
         }
 
-        [Fact]
-        public void FormulasAreComputedOrKeepTheBooksValue()
+        [Theory]
+        [InlineData("report.xls", "7")]
+        [InlineData("report.xlsx", "0")]
+        public void FormulasAreComputedByNpoiOrKeepTheBooksValue(string template, string circle)
         {
-            report.FileName = Template;
+            report.FileName = Path.Combine(Path.GetDirectoryName(Template), template);
             report.Report.Start("doc");
             report.Report.File();
             report.Page.Start("List", "1");
             report.Cell("A1").Value = 3;
-            report.Cell("A2").Value = "x";
-            report.Cell("B1").Func("IF(A1>2,\"big\",\"small\")&A2", null);
-            report.Cell("B2").Func("ROUND(-A1*2.5/2,0)+SUM(A1:A2)*2^2", null);
-            // A function the sheet can't compute keeps the result the book holds, and so does the
-            // cell that closes a circle of references (C1 waits on C2, C2 finds C1 unfinished).
-            report.Cell("B3").Func("TODAY()", 45000.0);
-            report.Cell("C1").Func("C2+1", 7.0);
-            report.Cell("C2").Func("C1+1", 8.0);
-            report.Cell("B4").Func("B3+1", null);
+            report.Cell("A2").Value = 4;
+            report.Cell("B1").Value = 5;
+            report.Cell("B2").Value = 6;
+            report.Cell("C1").Func("SUMPRODUCT(A1:A2,B1:B2)", null);
+            report.Cell("C2").Func("SUBSTITUTE(\"a-b\",\"-\",A1)", null);
+            report.Cell("C3").Func("ISERROR(1/0)", null);
+            report.Cell("C4").Func("A1/0", null);
+            // The cell that closes a circle of references keeps the result the book holds (Func's
+            // answer in an .xls book; an .xlsx book holds none).
+            report.Cell("D1").Func("D2+1", 7.0);
+            report.Cell("D2").Func("D1+1", 8.0);
             report.Page.End();
             report.Report.End();
 
             ViewData page = report.GetDocument("doc").Pages[0];
-            Assert.Equal(new[] { "bigx", "8", "45000", "45001", "9", "8" },
-                new[] { Text(page, 1, 0), Text(page, 1, 1), Text(page, 1, 2), Text(page, 1, 3), Text(page, 2, 0), Text(page, 2, 1) });
+            Assert.Equal(new[] { "39", "a3b", "TRUE", "#DIV/0!", circle },
+                new[] { Text(page, 2, 0), Text(page, 2, 1), Text(page, 2, 2), Text(page, 2, 3), Text(page, 3, 0) });
         }
     }
 }
