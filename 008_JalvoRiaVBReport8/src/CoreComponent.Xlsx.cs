@@ -1846,17 +1846,16 @@ namespace JalvoRia.VBReport8
 				return;
 			}
 			if (!this.XlsxValid()) { return; }
-			double[,] papers = { { 1, 215.9, 279.4 }, { 5, 215.9, 355.6 }, { 8, 297, 420 }, { 9, 210, 297 }, { 11, 148, 210 }, { 12, 257, 364 }, { 13, 182, 257 } };
 			int best = 9;
 			double nearest = double.MaxValue;
 			double small = Math.Min(width, height), large = Math.Max(width, height);
-			for (int i = 0; i < papers.GetLength(0); i++)
+			foreach (KeyValuePair<int, Size> paper in Document.paperSizes)
 			{
-				double distance = Math.Abs(papers[i, 1] - small) + Math.Abs(papers[i, 2] - large);
+				double distance = Math.Abs(paper.Value.Width / 10.0 - small) + Math.Abs(paper.Value.Height / 10.0 - large);
 				if (distance < nearest)
 				{
 					nearest = distance;
-					best = (int)papers[i, 0];
+					best = paper.Key;
 				}
 			}
 			this.sheet.PrintSetup.PaperSize = (short)best;
@@ -2215,7 +2214,7 @@ namespace JalvoRia.VBReport8
 			center = (this.sheet.HorizontallyCenter ? 1 : 0) | (this.sheet.VerticallyCenter ? 2 : 0);
 		}
 
-		/// <summary>用紙の大きさ (xlsx は用紙の番号だけなので 0: A4 とします)</summary>
+		/// <summary>用紙の大きさ (0.1 mm。xlsx は用紙の番号だけなので、その番号の大きさ。表に無い番号は 0)</summary>
 		public new void GetPaperSize(ref int height, ref int width, ref string paperName)
 		{
 			if (!this.IsXlsx)
@@ -2223,7 +2222,12 @@ namespace JalvoRia.VBReport8
 				base.GetPaperSize(ref height, ref width, ref paperName);
 				return;
 			}
-			height = width = 0;
+			int paperSize = 0, scale = 0, orientation = 0, resolution = 0;
+			this.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution);
+			Size size;
+			Document.paperSizes.TryGetValue(paperSize, out size);
+			height = size.Height;
+			width = size.Width;
 		}
 
 		/// <summary>余白 (mm。X 左、Y 上、Width 右、Height 下)</summary>

@@ -99,8 +99,8 @@ namespace JalvoRia.VBReport8
 			this.books.Add(book);
 		}
 
-		/// <summary>Excel の用紙番号ごとの大きさ (幅, 高さ 0.1 mm。無い番号はブックの用紙の大きさ)</summary>
-		private static readonly Dictionary<int, Size> paperSizes = new Dictionary<int, Size>
+		/// <summary>Excel の用紙番号ごとの大きさ (幅, 高さ 0.1 mm。無い番号はブックの用紙の大きさ。xlsx のコアも使います)</summary>
+		internal static readonly Dictionary<int, Size> paperSizes = new Dictionary<int, Size>
 		{
 			{ 1, new Size(2159, 2794) }, { 5, new Size(2159, 3556) }, { 7, new Size(1842, 2667) },
 			{ 8, new Size(2970, 4200) }, { 9, new Size(2100, 2970) }, { 11, new Size(1480, 2100) },
