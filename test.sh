@@ -2,7 +2,7 @@
 # Installs what this machine lacks (Debian packages), builds every project and runs every test under Mono.
 set -euo pipefail
 cd "$(dirname "$0")"
-pkgs="mono-complete libgdiplus xvfb xauth fonts-ipafont-gothic fonts-liberation2 python3-pyftpdlib postgresql python3-psycopg2 cups printer-driver-cups-pdf poppler-utils libreoffice-calc"
+pkgs="mono-complete libgdiplus xvfb xauth fonts-ipafont-gothic fonts-liberation2 python3-pyftpdlib postgresql python3-psycopg2 cups printer-driver-cups-pdf poppler-utils libreoffice-calc qpdf imagemagick"
 missing=$(for p in $pkgs; do dpkg -s "$p" >/dev/null 2>&1 || echo "$p"; done)
 sudo=; [ "$(id -u)" = 0 ] || sudo=sudo
 if [ -n "$missing" ]; then

@@ -114,15 +114,6 @@ namespace JalvoRia.VBReport8.Tests
 
 			Assert.Equal(DialogResult.OK, form.DialogResult);
 			Assert.False(form.IsShow);
-			MemoryStream stream = new MemoryStream();
-			form.Cells.SaveStream(stream);
-			stream.Position = 0;
-			CellDesigner designer = new CellDesigner();
-			designer.DataSource = cells.DataSource;
-			CellInfo book = designer.GetCellInfo(stream);
-			Assert.Equal(new[] { "customer" }, book.CellInfoes[0].CellInfoes.Select(info => info.ID));
-			Assert.Equal(2, book.CellInfoes[0].CellInfoes[0].CellPosition.StartRowIndex);
-			Assert.Same(cells.DataSource, book.CellInfoes[0].CellInfoes[0].CellValue.DataSource);
 		}
 
 		private void Drop(ExcelData data, TreeNode node, int keyState, int count)

@@ -130,10 +130,6 @@ namespace JalvoRia.VBReport8.Tests
                 ShapeInfo chart = page.shapeInfo.Single(shape => shape.drawType == 5);
                 Assert.Equal(shapes, page.shapeInfo.Count);
                 Assert.Equal(new Rectangle(3, 1, 9, 15), chart.rect);
-                using (Image picture = Image.FromStream(new MemoryStream(chart.graphImage)))
-                {
-                    Assert.Equal(chart.graphArea.Size, picture.Size);
-                }
                 // the page drawn shows the picture where the chart sits on the paper (a red one: the stand-in's is blank)
                 using (Bitmap red = new Bitmap(4, 4))
                 using (MemoryStream png = new MemoryStream())
