@@ -30,6 +30,8 @@ namespace JalvoRia.VBReport8
 		private XSSFWorkbook book;
 		private ISheet sheet;
 		private string bookFile;
+		/// <summary>テンプレートを開けなかったか (xls と同じく、開き直すまでシートの無いブック: SheetNotFound)</summary>
+		private bool openFailed;
 		private ErrorNo xlsxError = ErrorNo.OK;
 		private string cellText;
 		private int cellOffsetX;
@@ -58,12 +60,18 @@ namespace JalvoRia.VBReport8
 			this.xlsxError = (ErrorNo)Math.Abs((int)errorNo);
 		}
 
-		/// <summary>xlsx のブックが開いているか (開いていなければ NotOpened)</summary>
+		/// <summary>ブックの無い時のエラー</summary>
+		private ErrorNo NoBook
+		{
+			get { return this.openFailed ? ErrorNo.SheetNotFound : ErrorNo.NotOpened; }
+		}
+
+		/// <summary>xlsx のブックが開いているか (開いていなければ NotOpened、開けなかった後は SheetNotFound)</summary>
 		private bool XlsxValid()
 		{
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return false;
 			}
 			if (this.sheet == null)
@@ -102,6 +110,7 @@ namespace JalvoRia.VBReport8
 			}
 			if (string.IsNullOrEmpty(templateName) || !File.Exists(templateName))
 			{
+				this.openFailed = true;
 				this.SetXlsxError(ErrorNo.TemplateNotFound);
 				return -1;
 			}
@@ -135,6 +144,7 @@ namespace JalvoRia.VBReport8
 			}
 			catch (Exception)
 			{
+				this.openFailed = true;
 				this.SetXlsxError(ErrorNo.OpenFailed);
 				return -1;
 			}
@@ -162,6 +172,7 @@ namespace JalvoRia.VBReport8
 		private int StartXlsx(string fileName)
 		{
 			this.bookFile = fileName;
+			this.openFailed = false;
 			this.sheet = this.book.NumberOfSheets > 0 ? this.book.GetSheetAt(0) : null;
 			this.varNames.Clear();
 			this.styles.Clear();
@@ -1059,7 +1070,7 @@ namespace JalvoRia.VBReport8
 					.Replace("水", "Cyan").Replace("紫", "Magenta");
 				if (this.book == null)
 				{
-					this.SetXlsxError(ErrorNo.NotOpened);
+					this.SetXlsxError(this.NoBook);
 					return;
 				}
 				short number = this.book.CreateDataFormat().GetFormat(format);
@@ -1481,6 +1492,7 @@ namespace JalvoRia.VBReport8
 					base.Break = value;
 					return;
 				}
+				if (!this.XlsxValid()) { return; }
 				Rectangle? rc = this.FirstTarget();
 				if (rc == null)
 				{
@@ -1919,7 +1931,7 @@ namespace JalvoRia.VBReport8
 			target = null;
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return null;
 			}
 			// Sheet 0 and out-of-range numbers fall back to the current sheet.
@@ -2019,7 +2031,7 @@ namespace JalvoRia.VBReport8
 			if (string.IsNullOrEmpty(fileName)) { return; }
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return;
 			}
 			if (!File.Exists(fileName))
@@ -2089,7 +2101,7 @@ namespace JalvoRia.VBReport8
 		{
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return null;
 			}
 			if (shapeType < 0)
