@@ -2481,6 +2481,19 @@ namespace JalvoRia.VBReport8
 			}
 		}
 
+		/// <summary>名前の範囲 (xlsx は印刷タイトルだけ。xls と同じく、行のタイトルは全部の列、列のタイトルは全部の行の範囲)</summary>
+		public new Rectangle[] NameRangePos(string cellName)
+		{
+			if (!this.IsXlsx) { return base.NameRangePos(cellName); }
+			if (!this.XlsxValid()) { return null; }
+			List<Rectangle> areas = new List<Rectangle>();
+			if (string.Compare(cellName, "Print_Titles", true) != 0) { return areas.ToArray(); }
+			CellRangeAddress rows = this.sheet.RepeatingRows, columns = this.sheet.RepeatingColumns;
+			if (columns != null) { areas.Add(new Rectangle(columns.FirstColumn, 0, columns.LastColumn, maxRow)); }
+			if (rows != null) { areas.Add(new Rectangle(0, rows.FirstRow, maxColumn, rows.LastRow)); }
+			return areas.ToArray();
+		}
+
 		/// <summary>列の幅 (文字の幅の 1/256)</summary>
 		public new int GetColWidth(int col)
 		{

@@ -68,10 +68,12 @@ namespace JalvoRia.VBReport8.Tests
             Assert.False(File.Exists(info.fileName));
         }
 
-        [Fact]
-        public void PrintTitleRowsRepeatAtTheTopOfLaterPages()
+        [Theory]
+        [InlineData("report.xls")]
+        [InlineData("report.xlsx")]
+        public void PrintTitleRowsRepeatAtTheTopOfLaterPages(string template)
         {
-            report.FileName = Template;
+            report.FileName = Path.Combine(Path.GetDirectoryName(Template), template);
             report.Report.Start("doc");
             report.Report.File();
             report.Page.Start("List", "1");
