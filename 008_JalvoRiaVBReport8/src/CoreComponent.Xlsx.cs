@@ -2184,11 +2184,12 @@ namespace JalvoRia.VBReport8
 			else { base.SetError(err); }
 		}
 
-		public new void GetPageMode2(ref int paperSize, ref int scale, ref int orientation, ref int resolution)
+		/// <summary>ページ設定 (pageStart: シートの先頭ページ番号、シートが決めていない時は 0)</summary>
+		internal new void GetPageMode2(ref int paperSize, ref int scale, ref int orientation, ref int resolution, ref int pageStart)
 		{
 			if (!this.IsXlsx)
 			{
-				base.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution);
+				base.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution, ref pageStart);
 				return;
 			}
 			if (!this.XlsxValid()) { return; }
@@ -2198,6 +2199,7 @@ namespace JalvoRia.VBReport8
 			scale = setup.Scale > 0 ? setup.Scale : 100;
 			orientation = setup.Landscape ? 0 : 2;
 			resolution = 0;
+			pageStart = setup.UsePage ? setup.PageStart : 0;
 		}
 
 		public new void GetSheetMode(ref int order, ref int center)

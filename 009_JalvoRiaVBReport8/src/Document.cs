@@ -132,8 +132,8 @@ namespace JalvoRia.VBReport8
 
 		private void ReadSheet(CoreComponent core, ReportInfo info)
 		{
-			int paperKind = 9, scale = 100, orientation = 2, resolution = 0, order = 0, center = 0;
-			core.GetPageMode2(ref paperKind, ref scale, ref orientation, ref resolution);
+			int paperKind = 9, scale = 100, orientation = 2, resolution = 0, order = 0, center = 0, pageStart = 0;
+			core.GetPageMode2(ref paperKind, ref scale, ref orientation, ref resolution, ref pageStart);
 			core.GetSheetMode(ref order, ref center);
 			if (scale < 10 || scale > 400) { scale = 100; }
 			int paperHeight = 0, paperWidth = 0;
@@ -272,6 +272,7 @@ namespace JalvoRia.VBReport8
 					ViewData view = new ViewData();
 					view.sheetNo = this.reportInfo.Count;
 					view.sheetName = info.sheetName;
+					view.pageNo = pageStart > 0 ? pageStart + pageNo - 1 : 0;
 					view.scale = scale;
 					view.paperKind = paperKind;
 					view.paperInfo = new PaperInfo { Kind = paperKind, PaperName = paperName, Width = paperWidth * 10, Height = paperHeight * 10 };

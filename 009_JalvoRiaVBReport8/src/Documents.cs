@@ -393,6 +393,10 @@ namespace JalvoRia.VBReport8
         public int order;
         public int center;
         public bool setPage;
+        /// <summary>
+        /// The number &amp;P shows on this page when its sheet sets a first page number (0: its place in the document).
+        /// </summary>
+        public int pageNo;
         public bool isComplete;
         public Rectangle[] mergeRectArray;
         internal bool isDspZeros;

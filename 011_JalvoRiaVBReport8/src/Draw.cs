@@ -60,10 +60,12 @@ namespace JalvoRia.VBReport8 {
 
 		/// <summary>
 		/// Draws the page: pageNo and pageCount are what &amp;P and &amp;N of the header and footer
-		/// show, fileName what &amp;F shows.
+		/// show (view.pageNo instead of pageNo where the page's sheet sets its first page number),
+		/// fileName what &amp;F shows.
 		/// </summary>
 		public void DrawPage(ViewData view, int pageNo, int pageCount, string fileName) {
 			this.view = view;
+			if (view.pageNo > 0) { pageNo = view.pageNo; }
 			HashSet<Point> texts = new HashSet<Point>();
 			foreach (CellData cell in view.cellData) {
 				if (TextOf(cell) != "") { texts.Add(cell.start.Location); }

@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using JalvoRia.VBReport8;
 using PdfSharp.Pdf;
 using PdfSharp.Pdf.IO;
@@ -60,7 +61,31 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Contains("Smith & Co.", text);
             Assert.Contains("1,200.50", text);
             Assert.Contains("2,401.00", text);
-            Assert.Contains("Page 2", text);
+            Assert.Contains("Page 1", text);
+        }
+
+        [Theory]
+        [InlineData("report.xls")]
+        [InlineData("report.xlsx")]
+        public void PageNumbersStartAtTheSheetsFirstPageNumber(string template)
+        {
+            // Invoice sets first page number 1: each invoice sheet counts from 1 (the first one
+            // runs to two pages); List sets none and keeps its place in the document.
+            report.FileName = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", template);
+            report.Report.Start("pdf");
+            report.Report.File();
+            report.Page.Start("Invoice", "1");
+            report.Cell("A70").Value = "end";
+            report.Page.Next();
+            report.Page.Start("List", "1");
+            report.Report.End();
+            report.Report.SavePDF(file);
+            Assert.Equal(ErrorNo.OK, report.ErrorNo);
+            Process pdftotext = Process.Start(new ProcessStartInfo("pdftotext", "\"" + file + "\" -") { RedirectStandardOutput = true, UseShellExecute = false });
+            string[] pages = pdftotext.StandardOutput.ReadToEnd().Split('\f');
+            pdftotext.WaitForExit();
+            Assert.Equal(new[] { "Page 1", "Page 2", "Page 1", "Page 4" },
+                pages.Take(4).Select(page => System.Text.RegularExpressions.Regex.Match(page, @"Page \d+").Value).ToArray());
         }
 
         /// <summary>An Arial date that fits its column in Excel fits in the PDF (Liberation Sans, not the wider IPA Gothic).</summary>

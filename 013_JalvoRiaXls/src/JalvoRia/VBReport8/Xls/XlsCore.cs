@@ -3308,6 +3308,12 @@ namespace JalvoRia.VBReport8.Xls
 
 		/// <summary>ページ設定の取得</summary>
 		public void GetPageMode2(ref int paperSize, ref int scale, ref int orientation, ref int resolution) {
+			int pageStart = -1;
+			GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution, ref pageStart);
+		}
+
+		/// <summary>ページ設定の取得 (pageStart: シートの先頭ページ番号、シートが決めていない時は 0)</summary>
+		internal void GetPageMode2(ref int paperSize, ref int scale, ref int orientation, ref int resolution, ref int pageStart) {
 			if (!IsValid()) { return; }
 			if (xlsBookInfo.xlsSheetData == null) {
 				SetError(ErrorNo.SheetNotFound);
@@ -3315,9 +3321,9 @@ namespace JalvoRia.VBReport8.Xls
 			}
 			int fitWidth = -1;
 			int fitHeight = -1;
-			int pageStart = -1;
 			int options = -1;
 			int result = xlsBookInfo.xlsSheetData.GetPageMode(ref orientation, ref scale, ref fitWidth, ref fitHeight, ref paperSize, ref resolution, ref pageStart, ref options);
+			if (xlsBookInfo.xlsSheetData.SETUP2.fUsePage == 0) { pageStart = 0; }
 			SetError((ErrorNo)result);
 		}
 
