@@ -31,6 +31,8 @@ namespace JalvoRia.VBReport8
 		private XSSFWorkbook book;
 		private ISheet sheet;
 		private string bookFile;
+		/// <summary>テンプレートを開けなかったか (xls と同じく、開き直すまでシートの無いブック: SheetNotFound)</summary>
+		private bool openFailed;
 		private ErrorNo xlsxError = ErrorNo.OK;
 		private string cellText;
 		private int cellOffsetX;
@@ -59,12 +61,18 @@ namespace JalvoRia.VBReport8
 			this.xlsxError = (ErrorNo)Math.Abs((int)errorNo);
 		}
 
-		/// <summary>xlsx のブックが開いているか (開いていなければ NotOpened)</summary>
+		/// <summary>ブックの無い時のエラー</summary>
+		private ErrorNo NoBook
+		{
+			get { return this.openFailed ? ErrorNo.SheetNotFound : ErrorNo.NotOpened; }
+		}
+
+		/// <summary>xlsx のブックが開いているか (開いていなければ NotOpened、開けなかった後は SheetNotFound)</summary>
 		private bool XlsxValid()
 		{
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return false;
 			}
 			if (this.sheet == null)
@@ -103,6 +111,7 @@ namespace JalvoRia.VBReport8
 			}
 			if (string.IsNullOrEmpty(templateName) || !File.Exists(templateName))
 			{
+				this.openFailed = true;
 				this.SetXlsxError(ErrorNo.TemplateNotFound);
 				return -1;
 			}
@@ -136,6 +145,7 @@ namespace JalvoRia.VBReport8
 			}
 			catch (Exception)
 			{
+				this.openFailed = true;
 				this.SetXlsxError(ErrorNo.OpenFailed);
 				return -1;
 			}
@@ -163,6 +173,7 @@ namespace JalvoRia.VBReport8
 		private int StartXlsx(string fileName)
 		{
 			this.bookFile = fileName;
+			this.openFailed = false;
 			this.sheet = this.book.NumberOfSheets > 0 ? this.book.GetSheetAt(0) : null;
 			this.varNames.Clear();
 			this.styles.Clear();
@@ -1074,7 +1085,7 @@ namespace JalvoRia.VBReport8
 					.Replace("水", "Cyan").Replace("紫", "Magenta");
 				if (this.book == null)
 				{
-					this.SetXlsxError(ErrorNo.NotOpened);
+					this.SetXlsxError(this.NoBook);
 					return;
 				}
 				short number = this.book.CreateDataFormat().GetFormat(format);
@@ -1496,6 +1507,7 @@ namespace JalvoRia.VBReport8
 					base.Break = value;
 					return;
 				}
+				if (!this.XlsxValid()) { return; }
 				Rectangle? rc = this.FirstTarget();
 				if (rc == null)
 				{
@@ -1933,7 +1945,7 @@ namespace JalvoRia.VBReport8
 			target = null;
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return null;
 			}
 			// Sheet 0 and out-of-range numbers fall back to the current sheet.
@@ -2033,7 +2045,7 @@ namespace JalvoRia.VBReport8
 			if (string.IsNullOrEmpty(fileName)) { return; }
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return;
 			}
 			if (!File.Exists(fileName))
@@ -2103,7 +2115,7 @@ namespace JalvoRia.VBReport8
 		{
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return null;
 			}
 			if (shapeType < 0)
@@ -2186,11 +2198,12 @@ namespace JalvoRia.VBReport8
 			else { base.SetError(err); }
 		}
 
-		public new void GetPageMode2(ref int paperSize, ref int scale, ref int orientation, ref int resolution)
+		/// <summary>ページ設定 (pageStart: シートの先頭ページ番号、シートが決めていない時は 0)</summary>
+		internal new void GetPageMode2(ref int paperSize, ref int scale, ref int orientation, ref int resolution, ref int pageStart)
 		{
 			if (!this.IsXlsx)
 			{
-				base.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution);
+				base.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution, ref pageStart);
 				return;
 			}
 			if (!this.XlsxValid()) { return; }
@@ -2200,6 +2213,7 @@ namespace JalvoRia.VBReport8
 			scale = setup.Scale > 0 ? setup.Scale : 100;
 			orientation = setup.Landscape ? 0 : 2;
 			resolution = 0;
+			pageStart = setup.UsePage ? setup.PageStart : 0;
 		}
 
 		public new void GetSheetMode(ref int order, ref int center)
@@ -2486,6 +2500,19 @@ namespace JalvoRia.VBReport8
 			{
 				return null;
 			}
+		}
+
+		/// <summary>名前の範囲 (xlsx は印刷タイトルだけ。xls と同じく、行のタイトルは全部の列、列のタイトルは全部の行の範囲)</summary>
+		public new Rectangle[] NameRangePos(string cellName)
+		{
+			if (!this.IsXlsx) { return base.NameRangePos(cellName); }
+			if (!this.XlsxValid()) { return null; }
+			List<Rectangle> areas = new List<Rectangle>();
+			if (string.Compare(cellName, "Print_Titles", true) != 0) { return areas.ToArray(); }
+			CellRangeAddress rows = this.sheet.RepeatingRows, columns = this.sheet.RepeatingColumns;
+			if (columns != null) { areas.Add(new Rectangle(columns.FirstColumn, 0, columns.LastColumn, maxRow)); }
+			if (rows != null) { areas.Add(new Rectangle(0, rows.FirstRow, maxColumn, rows.LastRow)); }
+			return areas.ToArray();
 		}
 
 		/// <summary>列の幅 (文字の幅の 1/256)</summary>
