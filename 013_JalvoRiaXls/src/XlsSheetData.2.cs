@@ -256,7 +256,7 @@ namespace JalvoRia.Xls
                 return -3;
 
             Int16 result;
-            byte start_need = 0;
+            byte start_need = 254;
 
             // Here -2 means "leave this field unchanged". Any other out-of-range value falls back
             // to its default.
@@ -278,6 +278,8 @@ namespace JalvoRia.Xls
             // Any starting page other than 1 sets fUsePage. A start of 1 clears it.
             if (start != -2 && start != 1)
                 start_need = 1;
+            else if (start == 1)
+                start_need = 0;
  
             if (resolution != -2 && (resolution < 0 || resolution > 3))
                 resolution = 0;

@@ -1,5 +1,6 @@
 using System;
 using System.Diagnostics;
+using System.Drawing.Printing;
 using System.IO;
 using System.Linq;
 using JalvoRia.VBReport8;
@@ -77,6 +78,7 @@ namespace JalvoRia.VBReport8.Tests
             report.Page.Start("Invoice", "1");
             report.Cell("A70").Value = "end";
             report.Page.Next();
+            report.Page.Attr.Size(PaperKind.A4);  // leaves the first page number as it is
             report.Page.Start("List", "1");
             report.Report.End();
             report.Report.SavePDF(file);
