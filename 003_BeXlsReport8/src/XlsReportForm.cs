@@ -1615,12 +1615,12 @@ namespace BeXlsReport8
             // window has handled it, and both parameters are always 0.
             if (m_bSaveCustom) {
                 if (!SendInProcess(m_hSendWnd, m_nSaveMessageID))
-                SendMessage(
-                  m_hSendWnd,             // 送信先ウインドウハンドル
-                  m_nSaveMessageID,        // メッセージ番号
-                  0,               // WPARAM
-                  0   // LPARAM
-                );
+                    SendMessage(
+                      m_hSendWnd,             // 送信先ウインドウハンドル
+                      m_nSaveMessageID,        // メッセージ番号
+                      0,               // WPARAM
+                      0   // LPARAM
+                    );
             }
         }
 
@@ -1630,12 +1630,12 @@ namespace BeXlsReport8
             // the same condition.
             if (m_bSaveCustom) {
                 if (!SendInProcess(m_hSendWnd, m_nSaveMessageID))
-                SendMessage(
-                  m_hSendWnd,             // 送信先ウインドウハンドル
-                  m_nSaveMessageID,        // メッセージ番号
-                  0,               // WPARAM
-                  0   // LPARAM
-                );
+                    SendMessage(
+                      m_hSendWnd,             // 送信先ウインドウハンドル
+                      m_nSaveMessageID,        // メッセージ番号
+                      0,               // WPARAM
+                      0   // LPARAM
+                    );
             }
         }
 

@@ -21,21 +21,19 @@ namespace JalvoRia.VBReport8
 		private Cells cells = new Cells();
 
 		private const uint TVM_SETINSERTMARK = 0x111A;
-		[DllImport("user32.dll", CharSet = CharSet.Unicode, EntryPoint = "SendMessage")]
-		private extern static int SendMessageW(IntPtr hWnd, uint Msg, IntPtr wParam, IntPtr lParam);
-		// user32 is missing under Mono: there the tree scrolls one line through TopNode and shows no insert mark.
-		private static int SendMessage(IntPtr hWnd, uint Msg, IntPtr wParam, IntPtr lParam)
+		[DllImport("user32.dll", CharSet = CharSet.Unicode)]
+		private extern static int SendMessage(IntPtr hWnd, uint Msg, IntPtr wParam, IntPtr lParam);
+		// user32's SendMessage is missing under Mono: there the tree scrolls one line through TopNode and shows no
+		// insert mark. False where user32 is to send the message.
+		private static bool SendInProcess(IntPtr hWnd, uint Msg, IntPtr wParam)
 		{
-			try { return SendMessageW(hWnd, Msg, wParam, lParam); }
-			catch (EntryPointNotFoundException)
-			{
-				TreeView tree = Control.FromHandle(hWnd) as TreeView;
-				TreeNode top = Msg == WM_VSCROLL && tree != null ? tree.TopNode : null;
-				top = top == null ? null : wParam == (IntPtr)SB_LINEUP ? top.PrevVisibleNode : top.NextVisibleNode;
-				if (top != null)
-					tree.TopNode = top;
-				return 0;
-			}
+			if (Environment.OSVersion.Platform != PlatformID.Unix) return false;
+			TreeView tree = Control.FromHandle(hWnd) as TreeView;
+			TreeNode top = Msg == WM_VSCROLL && tree != null ? tree.TopNode : null;
+			top = top == null ? null : wParam == (IntPtr)SB_LINEUP ? top.PrevVisibleNode : top.NextVisibleNode;
+			if (top != null)
+				tree.TopNode = top;
+			return true;
 		}
 
 		private const uint WM_VSCROLL = 0x0115; 
@@ -1038,11 +1036,13 @@ namespace JalvoRia.VBReport8
 			// DragOver, so nodes out of view can be reached.
 			if (p.Y < scrollMargin)
 			{
-				SendMessage(this.treeView.Handle, WM_VSCROLL, (IntPtr)SB_LINEUP, (IntPtr)0);
+				if (!SendInProcess(this.treeView.Handle, WM_VSCROLL, (IntPtr)SB_LINEUP))
+					SendMessage(this.treeView.Handle, WM_VSCROLL, (IntPtr)SB_LINEUP, (IntPtr)0);
 			}
 			else if (p.Y > this.treeView.Bounds.Height - scrollMargin)
 			{
-				SendMessage(this.treeView.Handle, WM_VSCROLL, (IntPtr)SB_LINEDOWN, (IntPtr)0);
+				if (!SendInProcess(this.treeView.Handle, WM_VSCROLL, (IntPtr)SB_LINEDOWN))
+					SendMessage(this.treeView.Handle, WM_VSCROLL, (IntPtr)SB_LINEDOWN, (IntPtr)0);
 			}
 
 			TreeNode targetNode = this.treeView.GetNodeAt(p);
@@ -1151,8 +1151,9 @@ namespace JalvoRia.VBReport8
 			}
 			// A wParam of 0 places the insert mark before the given item, and an item handle of 0
 			// removes the mark.
-			SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0,
-				this.insertMode ? this.dropTreeNode.Handle : (IntPtr)0);
+			if (!SendInProcess(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0))
+				SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0,
+					this.insertMode ? this.dropTreeNode.Handle : (IntPtr)0);
 		}
 
 		// ドロップ成功したとき
@@ -1206,7 +1207,8 @@ namespace JalvoRia.VBReport8
 							}
 						}
 						this.dropLabel.Visible = false;
-						SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
+						if (!SendInProcess(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0))
+							SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
 						return;
 					}
 				}
@@ -1227,7 +1229,8 @@ namespace JalvoRia.VBReport8
 			}
 			this.treeView.SelectedNode = this.dropTreeNode;
 			this.dropLabel.Visible = false;
-			SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0,(IntPtr)0);
+			if (!SendInProcess(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0))
+				SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0,(IntPtr)0);
 		}
 
 		// ドラッグ終了
@@ -1237,7 +1240,8 @@ namespace JalvoRia.VBReport8
 			{
 				this.treeView.SelectedNode = this.dropTreeNode;
 				this.dropLabel.Visible = false;
-				SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
+				if (!SendInProcess(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0))
+					SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
 			}
 			this.OnTemplateEditorDropOver();
 		}
@@ -1306,7 +1310,8 @@ namespace JalvoRia.VBReport8
 					}
 				}
 				this.dropLabel.Visible = false;
-				SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
+				if (!SendInProcess(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0))
+					SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
 			}
 			else
 			{
@@ -1338,7 +1343,8 @@ namespace JalvoRia.VBReport8
 
 				this.treeView.SelectedNode = this.dropTreeNode;
 				this.dropLabel.Visible = false;
-				SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
+				if (!SendInProcess(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0))
+					SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
 			}
 		}
 
@@ -1387,7 +1393,8 @@ namespace JalvoRia.VBReport8
 				}
 				this.propertyGrid.Refresh();
 				this.dropLabel.Visible = false;
-				SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
+				if (!SendInProcess(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0))
+					SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
 			}
 		}
 
@@ -1459,7 +1466,8 @@ namespace JalvoRia.VBReport8
 				}
 				this.propertyGrid.Refresh();
 				this.dropLabel.Visible = false;
-				SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
+				if (!SendInProcess(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0))
+					SendMessage(this.treeView.Handle, TVM_SETINSERTMARK, (IntPtr)0, (IntPtr)0);
 			}
 		}
 
