@@ -896,6 +896,10 @@ namespace JalvoRia.VBReport8
 		// プロパティが変更された時
 		private void propertyGrid_PropertyValueChanged(object s, System.Windows.Forms.PropertyValueChangedEventArgs e)
 		{
+			// Mono's grid passes the new value as OldValue: the value before the edit is then read from oldCellInfo.
+			if (this.oldCellInfo != null && Equals(e.OldValue, e.ChangedItem.Value))
+				e = new PropertyValueChangedEventArgs(e.ChangedItem, ValueBefore(e.ChangedItem));
+
 			if (e.ChangedItem.Label == "ID")
 				this.treeView.SelectedNode.Text = (string)e.ChangedItem.Value;
 
@@ -935,6 +939,13 @@ namespace JalvoRia.VBReport8
 			// kept.
 			ModifyProperty();
 			this.propertyGrid.Refresh();
+		}
+
+		// The value of a grid item (a property of the item, or of one of its properties) in a copy of oldCellInfo,
+		// so that a value put back is not shared with the undo record.
+		private object ValueBefore(GridItem item)
+		{
+			return item.PropertyDescriptor.GetValue(item.Parent.GridItemType == GridItemType.Property ? ValueBefore(item.Parent) : this.oldCellInfo.Clone());
 		}
 
 		// ノードのラベル編集後

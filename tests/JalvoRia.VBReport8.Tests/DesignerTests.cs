@@ -58,8 +58,8 @@ namespace JalvoRia.VBReport8.Tests
 		}
 
 		/// <summary>
-		/// Sets a property of the selected node by its label in the grid and raises the grid's change, as a user's
-		/// edit does.
+		/// Sets a property of the selected node by its label through the grid's own item, as a user's edit does (Mono's
+		/// grid then raises its change with the new value as OldValue).
 		/// </summary>
 		private void Set(string label, object value)
 		{
@@ -71,10 +71,7 @@ namespace JalvoRia.VBReport8.Tests
 			Func<GridItem, GridItem> find = null;
 			find = item => item.Label == label ? item : item.GridItems.Cast<GridItem>().Select(find).FirstOrDefault(found => found != null);
 			GridItem target = find(root);
-			object old = target.Value;
-			target.PropertyDescriptor.SetValue(target.Parent.GridItemType == GridItemType.Property ? target.Parent.Value : grid.SelectedObject, value);
-			typeof(PropertyGrid).GetMethod("OnPropertyValueChanged", BindingFlags.NonPublic | BindingFlags.Instance)
-				.Invoke(grid, new object[] { new PropertyValueChangedEventArgs(target, old) });
+			target.GetType().GetMethod("SetValue").Invoke(target, new object[] { value, null });
 		}
 
 		private string[] Items(TreeNode node)
@@ -92,8 +89,8 @@ namespace JalvoRia.VBReport8.Tests
 			Click("子に追加");
 			tree.SelectedNode = sheet.Nodes[0];
 			Set("ID", "customer");
-			Set("開始行番号", -1);
 			Set("開始行番号", 2);
+			Set("開始行番号", -1);
 			Set("繰返し間隔", 0);
 			Assert.Equal("customer", sheet.Nodes[0].Text);
 			CellInfo customer = (CellInfo)sheet.Nodes[0].Tag;
