@@ -951,12 +951,12 @@ namespace JalvoRia.VBReport8
 		// ノードのラベル編集後
 		private void treeView_AfterLabelEdit(object sender, NodeLabelEditEventArgs e)
 		{
-			// ModifyProperty runs before the new label is copied into the ID. A null label means
-			// the edit was cancelled and the ID is kept.
-			ModifyProperty();
+			// ModifyProperty runs after the new label is copied into the ID, so the record holds the
+			// new name. A null label means the edit was cancelled and the ID is kept.
 			CellInfo cellInfo = (CellInfo)this.treeView.SelectedNode.Tag;
 			if (e.Label != null)
 				cellInfo.ID = e.Label;
+			ModifyProperty();
 
 			this.propertyGrid.Refresh();
 		}

@@ -122,6 +122,22 @@ namespace JalvoRia.VBReport8.Tests
 			Assert.Same(cells.DataSource, book.CellInfoes[0].CellInfoes[0].CellValue.DataSource);
 		}
 
+		[Fact]
+		public void RenameIsUndoneAndRedone()
+		{
+			TreeNode sheet = tree.Nodes[0].Nodes[0];
+			tree.SelectedNode = sheet;
+			Click("子に追加");
+			tree.SelectedNode = sheet.Nodes[0];
+			typeof(TreeView).GetMethod("OnAfterLabelEdit", BindingFlags.NonPublic | BindingFlags.Instance)
+				.Invoke(tree, new object[] { new NodeLabelEditEventArgs(sheet.Nodes[0], "total") });
+			Button("元に戻す");
+			Assert.Equal(new[] { "新しい項目" }, Items(sheet));
+			Button("やり直し");
+			Assert.Equal(new[] { "total" }, Items(sheet));
+			Assert.Equal("total", ((CellInfo)sheet.Nodes[0].Tag).ID);
+		}
+
 		private void Drop(ExcelData data, TreeNode node, int keyState, int count)
 		{
 			data.DropOn(tree, node, keyState);
