@@ -5,6 +5,7 @@ using System.IO;
 using System.Text.RegularExpressions;
 using JalvoRia.VBReport8.Xls;
 using JalvoRia.Xls;
+using NPOI.HSSF.UserModel;
 using NPOI.OpenXmlFormats.Dml;
 using NPOI.SS.UserModel;
 using NPOI.SS.Util;
@@ -30,6 +31,8 @@ namespace JalvoRia.VBReport8
 		private XSSFWorkbook book;
 		private ISheet sheet;
 		private string bookFile;
+		/// <summary>テンプレートを開けなかったか (xls と同じく、開き直すまでシートの無いブック: SheetNotFound)</summary>
+		private bool openFailed;
 		private ErrorNo xlsxError = ErrorNo.OK;
 		private string cellText;
 		private int cellOffsetX;
@@ -58,12 +61,18 @@ namespace JalvoRia.VBReport8
 			this.xlsxError = (ErrorNo)Math.Abs((int)errorNo);
 		}
 
-		/// <summary>xlsx のブックが開いているか (開いていなければ NotOpened)</summary>
+		/// <summary>ブックの無い時のエラー</summary>
+		private ErrorNo NoBook
+		{
+			get { return this.openFailed ? ErrorNo.SheetNotFound : ErrorNo.NotOpened; }
+		}
+
+		/// <summary>xlsx のブックが開いているか (開いていなければ NotOpened、開けなかった後は SheetNotFound)</summary>
 		private bool XlsxValid()
 		{
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return false;
 			}
 			if (this.sheet == null)
@@ -114,6 +123,7 @@ namespace JalvoRia.VBReport8
 			}
 			if (string.IsNullOrEmpty(templateName) || !File.Exists(templateName))
 			{
+				this.openFailed = true;
 				this.SetXlsxError(ErrorNo.TemplateNotFound);
 				return -1;
 			}
@@ -147,6 +157,7 @@ namespace JalvoRia.VBReport8
 			}
 			catch (Exception)
 			{
+				this.openFailed = true;
 				this.SetXlsxError(ErrorNo.OpenFailed);
 				return -1;
 			}
@@ -174,6 +185,7 @@ namespace JalvoRia.VBReport8
 		private int StartXlsx(string fileName)
 		{
 			this.bookFile = fileName;
+			this.openFailed = false;
 			this.sheet = this.book.NumberOfSheets > 0 ? this.book.GetSheetAt(0) : null;
 			this.varNames.Clear();
 			this.styles.Clear();
@@ -234,6 +246,20 @@ namespace JalvoRia.VBReport8
 						catch (Exception) { }
 					}
 				}
+			}
+		}
+
+		/// <summary>数式を計算するブック (xlsx は開いているブック、xls は書き込んだ fileName を HSSF で開いたもの。開けない時は null)</summary>
+		internal IWorkbook FormulaBook(string fileName)
+		{
+			if (this.IsXlsx) { return this.book; }
+			try
+			{
+				using (FileStream stream = File.OpenRead(fileName)) { return new HSSFWorkbook(stream); }
+			}
+			catch (Exception)
+			{
+				return null;
 			}
 		}
 
@@ -1072,7 +1098,7 @@ namespace JalvoRia.VBReport8
 					.Replace("水", "Cyan").Replace("紫", "Magenta");
 				if (this.book == null)
 				{
-					this.SetXlsxError(ErrorNo.NotOpened);
+					this.SetXlsxError(this.NoBook);
 					return;
 				}
 				short number = this.book.CreateDataFormat().GetFormat(format);
@@ -1494,6 +1520,7 @@ namespace JalvoRia.VBReport8
 					base.Break = value;
 					return;
 				}
+				if (!this.XlsxValid()) { return; }
 				Rectangle? rc = this.FirstTarget();
 				if (rc == null)
 				{
@@ -1844,17 +1871,16 @@ namespace JalvoRia.VBReport8
 				return;
 			}
 			if (!this.XlsxValid()) { return; }
-			double[,] papers = { { 1, 215.9, 279.4 }, { 5, 215.9, 355.6 }, { 8, 297, 420 }, { 9, 210, 297 }, { 11, 148, 210 }, { 12, 257, 364 }, { 13, 182, 257 } };
 			int best = 9;
 			double nearest = double.MaxValue;
 			double small = Math.Min(width, height), large = Math.Max(width, height);
-			for (int i = 0; i < papers.GetLength(0); i++)
+			foreach (KeyValuePair<int, Size> paper in Document.paperSizes)
 			{
-				double distance = Math.Abs(papers[i, 1] - small) + Math.Abs(papers[i, 2] - large);
+				double distance = Math.Abs(paper.Value.Width / 10.0 - small) + Math.Abs(paper.Value.Height / 10.0 - large);
 				if (distance < nearest)
 				{
 					nearest = distance;
-					best = (int)papers[i, 0];
+					best = paper.Key;
 				}
 			}
 			this.sheet.PrintSetup.PaperSize = (short)best;
@@ -1932,7 +1958,7 @@ namespace JalvoRia.VBReport8
 			target = null;
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return null;
 			}
 			// Sheet 0 and out-of-range numbers fall back to the current sheet.
@@ -2032,7 +2058,7 @@ namespace JalvoRia.VBReport8
 			if (string.IsNullOrEmpty(fileName)) { return; }
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return;
 			}
 			if (!File.Exists(fileName))
@@ -2102,7 +2128,7 @@ namespace JalvoRia.VBReport8
 		{
 			if (this.book == null)
 			{
-				this.SetXlsxError(ErrorNo.NotOpened);
+				this.SetXlsxError(this.NoBook);
 				return null;
 			}
 			if (shapeType < 0)
@@ -2185,11 +2211,12 @@ namespace JalvoRia.VBReport8
 			else { base.SetError(err); }
 		}
 
-		public new void GetPageMode2(ref int paperSize, ref int scale, ref int orientation, ref int resolution)
+		/// <summary>ページ設定 (pageStart: シートの先頭ページ番号、シートが決めていない時は 0)</summary>
+		internal new void GetPageMode2(ref int paperSize, ref int scale, ref int orientation, ref int resolution, ref int pageStart)
 		{
 			if (!this.IsXlsx)
 			{
-				base.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution);
+				base.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution, ref pageStart);
 				return;
 			}
 			if (!this.XlsxValid()) { return; }
@@ -2199,6 +2226,7 @@ namespace JalvoRia.VBReport8
 			scale = setup.Scale > 0 ? setup.Scale : 100;
 			orientation = setup.Landscape ? 0 : 2;
 			resolution = 0;
+			pageStart = setup.UsePage ? setup.PageStart : 0;
 		}
 
 		public new void GetSheetMode(ref int order, ref int center)
@@ -2213,7 +2241,7 @@ namespace JalvoRia.VBReport8
 			center = (this.sheet.HorizontallyCenter ? 1 : 0) | (this.sheet.VerticallyCenter ? 2 : 0);
 		}
 
-		/// <summary>用紙の大きさ (xlsx は用紙の番号だけなので 0: A4 とします)</summary>
+		/// <summary>用紙の大きさ (0.1 mm。xlsx は用紙の番号だけなので、その番号の大きさ。表に無い番号は 0)</summary>
 		public new void GetPaperSize(ref int height, ref int width, ref string paperName)
 		{
 			if (!this.IsXlsx)
@@ -2221,7 +2249,12 @@ namespace JalvoRia.VBReport8
 				base.GetPaperSize(ref height, ref width, ref paperName);
 				return;
 			}
-			height = width = 0;
+			int paperSize = 0, scale = 0, orientation = 0, resolution = 0;
+			this.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution);
+			Size size;
+			Document.paperSizes.TryGetValue(paperSize, out size);
+			height = size.Height;
+			width = size.Width;
 		}
 
 		/// <summary>余白 (mm。X 左、Y 上、Width 右、Height 下)</summary>
@@ -2480,6 +2513,19 @@ namespace JalvoRia.VBReport8
 			{
 				return null;
 			}
+		}
+
+		/// <summary>名前の範囲 (xlsx は印刷タイトルだけ。xls と同じく、行のタイトルは全部の列、列のタイトルは全部の行の範囲)</summary>
+		public new Rectangle[] NameRangePos(string cellName)
+		{
+			if (!this.IsXlsx) { return base.NameRangePos(cellName); }
+			if (!this.XlsxValid()) { return null; }
+			List<Rectangle> areas = new List<Rectangle>();
+			if (string.Compare(cellName, "Print_Titles", true) != 0) { return areas.ToArray(); }
+			CellRangeAddress rows = this.sheet.RepeatingRows, columns = this.sheet.RepeatingColumns;
+			if (columns != null) { areas.Add(new Rectangle(columns.FirstColumn, 0, columns.LastColumn, maxRow)); }
+			if (rows != null) { areas.Add(new Rectangle(0, rows.FirstRow, maxColumn, rows.LastRow)); }
+			return areas.ToArray();
 		}
 
 		/// <summary>列の幅 (文字の幅の 1/256)</summary>
