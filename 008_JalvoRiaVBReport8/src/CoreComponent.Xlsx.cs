@@ -2249,8 +2249,8 @@ namespace JalvoRia.VBReport8
 				base.GetPaperSize(ref height, ref width, ref paperName);
 				return;
 			}
-			int paperSize = 0, scale = 0, orientation = 0, resolution = 0;
-			this.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution);
+			int paperSize = 0, scale = 0, orientation = 0, resolution = 0, pageStart = 0;
+			this.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution, ref pageStart);
 			Size size;
 			Document.paperSizes.TryGetValue(paperSize, out size);
 			height = size.Height;
