@@ -3,7 +3,7 @@ using System.Runtime.InteropServices;
 namespace JalvoRia.Xls
 {
     /// <summary>
-    /// プリンターの初期化情報 (Win32 DEVMODEW の先頭部分)
+    /// プリンターの初期化情報 (Win32 DEVMODEW の先頭から、読む dmDriverExtra まで)
     /// </summary>
     [StructLayout(LayoutKind.Sequential, CharSet = CharSet.Unicode)]
     internal struct DEVMODE
@@ -14,10 +14,5 @@ namespace JalvoRia.Xls
         public short dmDriverVersion;
         public short dmSize;
         public short dmDriverExtra;
-        public int dmFields;
-        public short dmOrientation;
-        public short dmPaperSize;
-        public short dmPaperLength;
-        public short dmPaperWidth;
     }
 }
