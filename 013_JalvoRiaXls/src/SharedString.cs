@@ -12,24 +12,11 @@ namespace JalvoRia.Xls
     /// The SST and CONTINUE data read from a book are kept as they came (sharedStrings, one node
     /// per record) and decoded on first use; strings written later are added to the table and to
     /// memorySharedStrings. The writer emits the whole table as SST, CONTINUE and EXTSST.
+    /// The counters (cellCount is SST's cstTotal, stringCount its cstUnique) and the other state
+    /// fields are SharedStringRecord's, the snapshot the serializer keeps of this table.
     /// </remarks>
-    internal class SharedString
+    internal class SharedString : SharedStringRecord
     {
-        /// <summary>文字列を参照するセルの数 (SST の cstTotal)</summary>
-        internal uint cellCount;
-        /// <summary>文字列の数 (SST の cstUnique)</summary>
-        internal uint stringCount;
-        /// <summary>最後に WriteString した文字列の番号</summary>
-        internal uint stringNo;
-        /// <summary>読み込んだときの文字列の数</summary>
-        internal uint orgStringCount;
-        internal byte[] blockBuffer = new byte[8224];
-        internal int blockPos;
-        /// <summary>EXTSST の 1 区画の文字列数</summary>
-        internal short sstBucketSize = 8;
-        internal uint absPos;
-        internal bool isHeader = true;
-        internal bool isMemorySharedStringChange = true;
         /// <summary>読み込んだ SST と CONTINUE のデータ (BlockAreaCopy に渡されたまま)</summary>
         internal XlsList sharedStrings = new XlsList();
         /// <summary>読込み後に追加した文字列 (UTF-16)</summary>
