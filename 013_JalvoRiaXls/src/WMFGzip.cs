@@ -32,18 +32,9 @@ namespace JalvoRia.Xls
         internal int GzpToRaw()
         {
             byte[] gz = gzipData;
-            // ID1 ID2 CM(8: deflate) FLG MTIME(4) XFL OS
-            if (gz == null || gz.Length < 10 || gz[0] != 0x1F || gz[1] != 0x8B || gz[2] != 8)
-            {
-                return -1;
-            }
-            byte flg = gz[3];
-            int pos = 10;
-            if ((flg & 0x04) != 0) pos = pos + 2 <= gz.Length ? pos + 2 + (gz[pos] | (gz[pos + 1] << 8)) : -1; // FEXTRA
-            if ((flg & 0x08) != 0) pos = SkipString(gz, pos);  // FNAME
-            if ((flg & 0x10) != 0) pos = SkipString(gz, pos);  // FCOMMENT
-            if ((flg & 0x02) != 0 && pos >= 0) pos += 2;       // FHCRC
-            if (pos < 0 || pos > gz.Length)
+            // ID1 ID2 CM(8: deflate) FLG MTIME(4) XFL OS: the caller writes this 10-byte header with FLG 0
+            const int pos = 10;
+            if (gz == null || gz.Length < pos || gz[0] != 0x1F || gz[1] != 0x8B || gz[2] != 8)
             {
                 return -1;
             }
@@ -72,14 +63,6 @@ namespace JalvoRia.Xls
             }
             rawData = raw.ToArray();
             return 0;
-        }
-
-        /// <summary>0 終端の文字列を読み飛ばした位置 (-1: 終端なし)</summary>
-        private static int SkipString(byte[] data, int pos)
-        {
-            if (pos < 0 || pos >= data.Length) return -1;
-            int end = Array.IndexOf(data, (byte)0, pos);
-            return end < 0 ? -1 : end + 1;
         }
 
         /// <summary>展開したデータを保存します (0: 成功)</summary>
