@@ -5,36 +5,11 @@ namespace JalvoRia.Xls
     /// </summary>
     /// <remarks>
     /// After Initialize every field is -1, which XlsBookData.GetXfor reads as "keep the value of
-    /// the base attribute". A border line style of 0xFF sets "no line".
+    /// the base attribute". A border line style of 0xFF sets "no line". The fields are the public
+    /// CellAttrInfo's, which GetAttr hands out.
     /// </remarks>
-    internal class CELLATTR
+    internal class CELLATTR : JalvoRia.VBReport8.CellAttrInfo
     {
-        internal short ifnt;
-        internal short ifmt;
-        internal short alc;
-        internal short fWrap;
-        internal short alcV;
-        internal short trot;
-        internal short cIndent;
-        internal short fShrinkToFit;
-        internal short fMergeCell;
-        internal short dgTop;
-        internal short dgBottom;
-        internal short dgLeft;
-        internal short dgRight;
-        internal short dgDiag;
-        internal short icvTop;
-        internal short icvBottom;
-        internal short icvLeft;
-        internal short icvRight;
-        internal short icvDiag;
-        internal short grbitDiag;
-        internal short fls;
-        internal short icvFore;
-        internal short icvBack;
-        internal short fLocked;
-        internal short fHidden;
-
         internal CELLATTR Clone()
         {
             return (CELLATTR)MemberwiseClone();
