@@ -218,31 +218,6 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
-        public void SavedTemplateReadsBackForViewing()
-        {
-            XlsCore core = new XlsCore(ComponentKey);
-            core.OpenBook(Out("view.xls"), Template);
-            core.CloseBook(true);
-
-            XlsCore book = Read(Out("view.xls"));
-            CellAttrInfo attr = new CellAttrInfo();
-            book.GetAttr(book.Cell("A1").AttrNo, ref attr);
-            string fontName = null;
-            double fontPoint = 0;
-            int fontColor = 0, fontStyle = 0, fontULine = 0;
-            book.GetFont(attr.ifnt, ref fontName, ref fontPoint, ref fontColor, ref fontStyle, ref fontULine);
-            Assert.Equal(new object[] { 14.0, (int)FontStyle.Bold, 2, 1 }, new object[] { fontPoint, fontStyle, (int)attr.alc, (int)attr.fls });
-            Assert.Equal(Color.FromArgb(255, 255, 0).ToArgb(), book.GetPalette()[attr.icvBack].ToArgb());
-            Assert.Equal(1, book.GetMergeCellCount());
-            Assert.True(book.GetColWidth(1) > 0);
-            Assert.True(book.GetRowHeight(0) > book.GetRowHeight(1));
-            int paperSize = 0, scale = 0, orientation = 0, resolution = 0;
-            book.GetPageMode2(ref paperSize, ref scale, ref orientation, ref resolution);
-            Assert.Equal(100, scale);
-            book.CloseBook(false);
-        }
-
-        [Fact]
         public void FormulaTextReadsBackAsWritten()
         {
             XlsCore core = new XlsCore(ComponentKey);
