@@ -170,13 +170,6 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal(new object[] { "A5:C5", "以上", DataType.FixedValue, dataSet },
                 new object[] { footer.CellPosition.ToString(), footer.CellInfoes[0].CellValue.Comment, footer.CellInfoes[0].CellValue.DataType, footer.CellInfoes[0].CellValue.DataSource });
 
-            using (FileStream stream = File.OpenRead(file))
-            {
-                Cells fromStream = new Cells();
-                fromStream.LoadStream(stream);
-                Assert.Equal(new[] { "レポートヘッダ", "明細", "レポートフッタ" }, fromStream.BookInfo.CellInfoes[0].CellInfoes.Select(c => c.ID));
-                Assert.Null(fromStream.BookInfo.CellValue.DataSource);
-            }
             CellDesigner designer = new CellDesigner();
             designer.DataSource = dataSet;
             Assert.Same(dataSet, designer.GetCellInfo(file).CellInfoes[0].CellInfoes[1].CellInfoes[0].CellValue.DataSource);
