@@ -2359,20 +2359,12 @@ namespace JalvoRia.VBReport8
 			int key = rgb[0] << 16 | rgb[1] << 8 | rgb[2];
 			short slot;
 			if (this.paletteSlots.TryGetValue(key, out slot)) { return slot; }
-			int found = 64, nearest = int.MaxValue;
-			for (int i = 8; i < 64; i++)
-			{
-				int r = this.palette[i].R - rgb[0], g = this.palette[i].G - rgb[1], b = this.palette[i].B - rgb[2];
-				if (r * r + g * g + b * b < nearest)
-				{
-					nearest = r * r + g * g + b * b;
-					found = i;
-				}
-			}
+			Color wanted = Color.FromArgb(rgb[0], rgb[1], rgb[2]);
+			int found = (int)this.ToXlColor(wanted);
 			int free = 63 - this.paletteSlots.Count;
-			if (nearest > 0 && free >= 8)
+			if (this.palette[found].ToArgb() != wanted.ToArgb() && free >= 8)
 			{
-				this.palette[free] = Color.FromArgb(rgb[0], rgb[1], rgb[2]);
+				this.palette[free] = wanted;
 				found = free;
 			}
 			this.paletteSlots[key] = (short)found;
