@@ -191,6 +191,12 @@ namespace JalvoRia.VBReport8 {
 			return new Font(name, (float)(point * view.scale / 100 * PointUnit * shrink), style, GraphicsUnit.Pixel);
 		}
 
+		/// <summary>The text's colour: its number format's, else its font's.</summary>
+		private Color ColorOf(TextInfo text) {
+			FontInfo info = text.fontNo >= 0 && text.fontNo < view.fontInfo.Count ? view.fontInfo[text.fontNo] : null;
+			return text.color != Color.Empty ? text.color : PaletteColor(info != null ? info.fontColor : view.defFontColor, false);
+		}
+
 		private float MeasureWidth(string text, Font font) {
 			if (text == "") { return 0; }
 			return g.GraphicsMode == GraphicsMode.Pdf ? g.GetTextSize(text, font) : g.MeasureCharacterRanges(text, font).Width;
@@ -208,8 +214,7 @@ namespace JalvoRia.VBReport8 {
 			TextInfo first = serialize.textInfoList[0];
 			CellAttrInfo attr = AttrOf(serialize.xfno);
 			int fontNo = first.fontNo;
-			FontInfo fontInfo = fontNo >= 0 && fontNo < view.fontInfo.Count ? view.fontInfo[fontNo] : null;
-			Color color = first.color != Color.Empty ? first.color : PaletteColor(fontInfo != null ? fontInfo.fontColor : view.defFontColor, false);
+			Color color = ColorOf(first);
 			bool number = cell.type == 2;
 			bool wrap = attr.fWrap != 0 || attr.alc == 5 || attr.alc == 7 || attr.alcV == 3 || attr.alcV == 4;
 			int padding = 60 * view.scale / 100;
@@ -409,10 +414,9 @@ namespace JalvoRia.VBReport8 {
 			TextInfo text = view.shapeTextInfoList[(int)shape.shapeText.pos].textInfoList[0];
 			Rectangle m = shape.shapeText.margin, r = shape.rect;
 			RectangleF rect = RectangleF.FromLTRB(r.Left + m.X, r.Top + m.Y, r.Right - m.Width, r.Bottom - m.Height);
-			FontInfo info = text.fontNo >= 0 && text.fontNo < view.fontInfo.Count ? view.fontInfo[text.fontNo] : null;
 			using (StringFormat format = new StringFormat())
 			using (Font font = FontOf(text.fontNo, 1))
-			using (SolidBrush brush = new SolidBrush(text.color != Color.Empty ? text.color : PaletteColor(info != null ? info.fontColor : view.defFontColor, false))) {
+			using (SolidBrush brush = new SolidBrush(ColorOf(text))) {
 				format.Alignment = (StringAlignment)Math.Min(2, shape.shapeText.alcH >> 4);
 				format.LineAlignment = (StringAlignment)Math.Min(2, shape.shapeText.alcV >> 4);
 				g.DrawString(text.text, font, brush, rect, format);
