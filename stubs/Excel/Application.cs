@@ -87,6 +87,10 @@ namespace Excel
             get { return this.Books.Count == 0 ? null : this.Books[this.Books.Count - 1]; }
         }
 
+        public int Count { get { return this.Books.Count; } }
+
+        public Workbook this[int index] { get { return this.Books[index - 1]; } }
+
         public Workbook Open(string fileName)
         {
             fileName = Path.GetFullPath(fileName);
@@ -411,6 +415,12 @@ namespace Excel
         {
             get { return this.name.NameName; }
             set { this.name.NameName = value; }
+        }
+
+        public string Value
+        {
+            get { return "=" + this.name.RefersToFormula; }
+            set { this.name.RefersToFormula = value.TrimStart('='); }
         }
 
         /// <summary>Takes the R1C1 forms "=R<row>" (a whole row) and "=R<row>C<column>" (a cell) on the name's sheet.</summary>

@@ -88,7 +88,7 @@ namespace Excel
         }
 
         public PageSetup PageSetup { get { return new PageSetup(this.Sheet); } }
-        public Shapes Shapes { get { return new Shapes(); } }
+        public Shapes Shapes { get { return new Shapes(this.Sheet); } }
 
         [IndexerName("Cells")]
         public Range this[int row, int column] { get { return new Range(this, row - 1, column - 1); } }
@@ -246,6 +246,11 @@ namespace Excel
         public int Row { get { return this.row + 1; } }
         public int Column { get { return this.column + 1; } }
 
+        public bool Select()
+        {
+            return this.Activate();
+        }
+
         public bool Activate()
         {
             this.worksheet.Sheet.ActiveCell = new CellAddress(this.row, this.column);
@@ -279,9 +284,24 @@ namespace Excel
         public string RightFooter { get { return this.sheet.Footer.Right; } set { this.sheet.Footer.Right = value; } }
     }
 
-    /// <summary>The wrappers fetch a sheet's shapes with each sheet and ask nothing of them.</summary>
     public class Shapes
     {
+        private ISheet sheet;
+
+        internal Shapes(ISheet sheet)
+        {
+            this.sheet = sheet;
+        }
+
+        public int Count
+        {
+            get
+            {
+                HSSFPatriarch patriarch = this.sheet is HSSFSheet ? (HSSFPatriarch)((HSSFSheet)this.sheet).DrawingPatriarch : null;
+                XSSFDrawing drawing = this.sheet is XSSFSheet ? ((XSSFSheet)this.sheet).GetDrawingPatriarch() : null;
+                return patriarch != null ? patriarch.Children.Count : drawing != null ? drawing.GetShapes().Count : 0;
+            }
+        }
     }
 
     public class ChartObjects
