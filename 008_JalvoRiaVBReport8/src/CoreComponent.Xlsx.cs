@@ -400,6 +400,8 @@ namespace JalvoRia.VBReport8
 			{
 				ISheet copy = this.book.CloneSheet(sheetNo);
 				CopyPrintSetup(this.book.GetSheetAt(sheetNo).PrintSetup, copy.PrintSetup);
+				string area = this.book.GetPrintArea(sheetNo);  // NPOI's clone leaves the print area behind
+				if (area != null) { this.book.SetPrintArea(this.book.GetSheetIndex(copy), Regex.Replace(area, "[^,]*!", "")); }
 				int selected = this.book.GetSheetIndex(this.sheet);
 				if (insertPosition < this.book.NumberOfSheets - 1)
 				{

@@ -262,7 +262,8 @@ namespace JalvoRia.VBReport8
 			int titleHeight = titleTop < 0 ? 0 : Sum(cellHeight, titleTop, titleEnd + 1);
 			List<Point> rows = Split(cellHeight, area.Y, area.Height, printable.Height, hBreaks, titleEnd, titleHeight);
 			FromTo fromTo = new FromTo(info.pageInfo);
-			int pageNo = 0;
+			// A sheet that sets no first page number goes on from the document's page before it.
+			int pageNo = 0, pageBefore = this.pages.Count == 0 ? 0 : this.pages[this.pages.Count - 1].pageNo;
 			for (int outer = 0; outer < (order == 0 ? columns.Count : rows.Count); outer++)
 			{
 				for (int inner = 0; inner < (order == 0 ? rows.Count : columns.Count); inner++)
@@ -273,7 +274,7 @@ namespace JalvoRia.VBReport8
 					ViewData view = new ViewData();
 					view.sheetNo = this.reportInfo.Count;
 					view.sheetName = info.sheetName;
-					view.pageNo = pageStart > 0 ? pageStart + pageNo - 1 : 0;
+					view.pageNo = pageStart > 0 ? pageStart + pageNo - 1 : pageBefore + pageNo;
 					view.scale = scale;
 					view.paperKind = paperKind;
 					view.paperInfo = new PaperInfo { Kind = paperKind, PaperName = paperName, Width = paperWidth * 10, Height = paperHeight * 10 };

@@ -62,7 +62,7 @@ namespace JalvoRia.VBReport8 {
 
 		/// <summary>
 		/// Draws the page: pageNo and pageCount are what &amp;P and &amp;N of the header and footer
-		/// show (view.pageNo instead of pageNo where the page's sheet sets its first page number),
+		/// show (view.pageNo instead of pageNo where the Document has numbered the page),
 		/// fileName what &amp;F shows.
 		/// </summary>
 		public void DrawPage(ViewData view, int pageNo, int pageCount, string fileName) {

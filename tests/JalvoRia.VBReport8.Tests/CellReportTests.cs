@@ -7,6 +7,8 @@ using System.Linq;
 using JalvoRia.VBReport8;
 using JalvoRia.VBReport8.Xls;
 using JalvoRia.Xls;
+using NPOI.SS.Util;
+using NPOI.XSSF.UserModel;
 using Xunit;
 
 namespace JalvoRia.VBReport8.Tests
@@ -36,7 +38,7 @@ namespace JalvoRia.VBReport8.Tests
         {
             string file = Path.Combine(dir, name);
             report.Report.End();
-            report.Report.SaveAs(file, ExcelVersion.Ver2003);
+            report.Report.SaveAs(file, name.EndsWith("x") ? ExcelVersion.Ver2010 : ExcelVersion.Ver2003);
             Assert.Equal(ErrorNo.OK, report.ErrorNo);
             return file;
         }
@@ -93,22 +95,46 @@ namespace JalvoRia.VBReport8.Tests
             book.CloseBook(false);
         }
 
-        [Fact]
-        public void PagesKeepTheTemplatesPrintAreaAndTitles()
+        [Theory]
+        [InlineData("print-template.xls")]
+        [InlineData("print-template.xlsx")]
+        public void PagesKeepTheTemplatesPrintAreaAndTitles(string name)
         {
-            string template = Path.Combine(dir, "print-template.xls");
-            XlsCore core = new XlsCore(800912677);
-            Assert.Equal(0, core.CreateBook(template, 1, (xlsVersion)0));
-            core.Cell("A10").Str = "outside";
-            core.PrintArea(0, 0, 3, 5);
-            core.PrintTitle(0, 0, -1, -1);
-            core.CloseBook(true);
+            string template = Path.Combine(dir, name);
+            if (name.EndsWith("x"))
+            {
+                XSSFWorkbook xlsx = new XSSFWorkbook();
+                xlsx.CreateSheet("Sheet1").CreateRow(9).CreateCell(0).SetCellValue("outside");
+                xlsx.SetPrintArea(0, 0, 3, 0, 5);
+                xlsx.GetSheetAt(0).RepeatingRows = new CellRangeAddress(0, 0, -1, -1);
+                using (FileStream stream = File.Create(template)) { xlsx.Write(stream); }
+            }
+            else
+            {
+                XlsCore core = new XlsCore(800912677);
+                Assert.Equal(0, core.CreateBook(template, 1, (xlsVersion)0));
+                core.Cell("A10").Str = "outside";
+                core.PrintArea(0, 0, 3, 5);
+                core.PrintTitle(0, 0, -1, -1);
+                core.CloseBook(true);
+            }
             report.FileName = template;
             report.Report.Start("print");
             report.Report.File();
             report.Page.Start("Sheet1", "1");
             report.Page.Next();
             report.Page.End();
+            if (name.EndsWith("x"))
+            {
+                XSSFWorkbook saved = new XSSFWorkbook(Save("print.xlsx"));
+                Assert.Equal(2, saved.NumberOfSheets);
+                for (int i = 0; i < 2; i++)
+                {
+                    Assert.EndsWith("!$A$1:$D$6", saved.GetPrintArea(i));
+                    Assert.Equal(0, saved.GetSheetAt(i).RepeatingRows.LastRow);
+                }
+                return;
+            }
             XlsCore book = Read(Save("print.xls"));
 
             Assert.Equal(2, book.SheetCount);

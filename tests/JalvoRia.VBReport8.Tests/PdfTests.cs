@@ -71,7 +71,7 @@ namespace JalvoRia.VBReport8.Tests
         public void PageNumbersStartAtTheSheetsFirstPageNumber(string template)
         {
             // Invoice sets first page number 1: each invoice sheet counts from 1 (the first one
-            // runs to two pages); List sets none and keeps its place in the document.
+            // runs to two pages); List sets none and goes on from the page before it.
             report.FileName = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", template);
             report.Report.Start("pdf");
             report.Report.File();
@@ -86,7 +86,7 @@ namespace JalvoRia.VBReport8.Tests
             Process pdftotext = Process.Start(new ProcessStartInfo("pdftotext", "\"" + file + "\" -") { RedirectStandardOutput = true, UseShellExecute = false });
             string[] pages = pdftotext.StandardOutput.ReadToEnd().Split('\f');
             pdftotext.WaitForExit();
-            Assert.Equal(new[] { "Page 1", "Page 2", "Page 1", "Page 4" },
+            Assert.Equal(new[] { "Page 1", "Page 2", "Page 1", "Page 2" },
                 pages.Take(4).Select(page => System.Text.RegularExpressions.Regex.Match(page, @"Page \d+").Value).ToArray());
         }
 
