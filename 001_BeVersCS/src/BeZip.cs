@@ -234,7 +234,7 @@ namespace BeVersCS
                         File.Delete(destinationDirectoryName);
                     }
 
-                    using (var sourceStream = new FileStream(sourceArchiveFileName, FileMode.Open))
+                    using (var sourceStream = new FileStream(sourceArchiveFileName, FileMode.Open, FileAccess.Read))
                     {
                         using (var gzFileStream = new FileStream(destinationDirectoryName, FileMode.Create))
                         {
