@@ -519,6 +519,7 @@ namespace AltaVex
                 catch (System.Exception e)
                 {
                     System.Console.Write("The following error occurred: " + e.Message);
+                    return null;
                 }
 
                 return bufferStream.ToArray();
