@@ -645,7 +645,8 @@ namespace BeXlsReport8
 		//----------------------------------------------
         public void End()
         {
-            // Only the report is ended here. An open page is left as it is.
+            // Any open page is ended first, then the report.
+            PageEnd();
             ReportEnd();
         }
 
@@ -656,6 +657,7 @@ namespace BeXlsReport8
         {
             // Only one report may be open at a time, so an open one is ended before the next
             // starts.
+            PageEnd();
             if (m_bReportStart) ReportEnd();
 
             if (string.IsNullOrEmpty(m_strDocument))
