@@ -304,7 +304,6 @@ namespace MdbConvertAssister
             string strOut = "";
             OleDbConnection connection = new OleDbConnection();
             connection.ConnectionString = GetConnectionString();
-            connection.ConnectionString = "provider=SQLNCLI; Data Source=203.0.113.10,2433; Initial Catalog=qrdb;UID=sa; Password=<password>;";
 
             m_OutputArray = new System.Collections.ArrayList();
 
@@ -355,6 +354,7 @@ namespace MdbConvertAssister
             {
                 string dataAll = "";
                 dataAll = dataAll + "" + dataReader.GetInt32(0).ToString() + ",";
+                m_OutputArray.Add(dataAll);
             }
 
             m_record_count = m_OutputArray.Count;
