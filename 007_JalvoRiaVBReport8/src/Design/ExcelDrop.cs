@@ -146,6 +146,7 @@ namespace JalvoRia.VBReport8.Design
 			string line = "";
 			int index = 0;	// index at loaded cell
 			int row = 0;	// row count at loaded cell
+			List<Point> covered = new List<Point>();	// cells covered by merges from earlier rows
 			while ((line = sr.ReadLine()) != null)
 			{
 				line = line.Trim().ToLower();
@@ -168,6 +169,10 @@ namespace JalvoRia.VBReport8.Design
 
 					if (line.IndexOf("<td") >= 0)
 					{
+						while (covered.Contains(new Point(index, row)))
+						{
+							index++;
+						}
 						int posCol = line.IndexOf("colspan=");
 						int posRow = line.IndexOf("rowspan=");
 						int countCol = 1;
@@ -177,26 +182,51 @@ namespace JalvoRia.VBReport8.Design
 						{
 							if (posCol >= 0)
 							{
-								// Only the single character after "colspan=" (and after "rowspan="
-								// below) is parsed.
-								string col = line.Substring(posCol + 8, 1);
-								int.TryParse(col, out countCol);
+								// The digits after "colspan=" (and after "rowspan=" below) are
+								// parsed, skipping an opening quote.
+								countCol = GetSpan(line, posCol);
 							}
 							if (posRow >= 0)
 							{
-								string row1 = line.Substring(posRow + 8, 1);
-								int.TryParse(row1, out countRow);
+								countRow = GetSpan(line, posRow);
 							}
 							// Merge positions are the range origin plus the offsets counted in the
 							// HTML table. This means GetLink must already have set sx and sy
 							// before this runs.
 							dropData.mergeCell.Add(new MergeCell(dropData.sx + index, dropData.sy + row , countCol, countRow));
+							for (int r = 1; r < countRow; r++)
+							{
+								for (int c = 0; c < countCol; c++)
+								{
+									covered.Add(new Point(index + c, row + r));
+								}
+							}
 						}
 
 						index += countCol;
 					}
 				}
 			}
+		}
+
+		private static int GetSpan(string line, int pos)
+		{
+			int start = pos + 8;
+			if (start < line.Length && (line[start] == '"' || line[start] == '\''))
+			{
+				start++;
+			}
+			int end = start;
+			while (end < line.Length && line[end] >= '0' && line[end] <= '9')
+			{
+				end++;
+			}
+			int count;
+			if (!int.TryParse(line.Substring(start, end - start), out count))
+			{
+				count = 1;
+			}
+			return count;
 		}
 
 		/// <summary>
@@ -464,7 +494,7 @@ namespace JalvoRia.VBReport8.Design
 			{
 				value = value.Substring(0, pos - 1);
 			}
-			if (value[value.Length - 1] == '"')
+			if (value.Length > 0 && value[value.Length - 1] == '"')
 			{
 				value = value.Substring(0, value.Length - 1);
 			}
