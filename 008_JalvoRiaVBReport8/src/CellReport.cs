@@ -25,6 +25,17 @@ namespace JalvoRia.VBReport8
             parentComponent = parent;
         }
 
+        private static byte[] ReadAllFromStream(Stream stream)
+        {
+            byte[] b = new byte[stream.Length - stream.Position];
+            int n = 0, r;
+            while (n < b.Length && (r = stream.Read(b, n, b.Length - n)) > 0)
+                n += r;
+            if (n < b.Length)
+                Array.Resize(ref b, n);
+            return b;
+        }
+
         /// <summary>
         /// Report document open
         /// </summary>
@@ -84,8 +95,7 @@ namespace JalvoRia.VBReport8
         {
             // Reads from the stream's current position up to Length bytes. The stream must support
             // Length, and an empty stream fails on b[0] below.
-            byte[] b = new byte[stream.Length];
-            stream.Read(b, 0, (int)stream.Length);
+            byte[] b = ReadAllFromStream(stream);
             // D0 CF are the first bytes of an OLE compound file, which is the container of the old
             // .xls format. Anything else is treated as .xlsx, with no further check.
             if (b[0] == 0xD0 && b[1] == 0xCF)
@@ -106,8 +116,7 @@ namespace JalvoRia.VBReport8
         {
             // Same as File(Stream): it reads the whole stream, detects the format, then passes on
             // the bytes.
-            byte[] b = new byte[stream.Length];
-            stream.Read(b, 0, (int)stream.Length);
+            byte[] b = ReadAllFromStream(stream);
             // The D0 CF prefix means xls; any other start means xlsx.
             if (b[0] == 0xD0 && b[1] == 0xCF)
                 parentComponent.ExcelFileType = ExcelFileType.xls;
@@ -166,8 +175,7 @@ namespace JalvoRia.VBReport8
         {
             // Buffers the whole stream from its current position, then reuses the byte-array
             // detection logic.
-            byte[] b = new byte[stream.Length];
-            stream.Read(b, 0, (int)stream.Length);
+            byte[] b = ReadAllFromStream(stream);
             if (b[0] == 0xD0 && b[1] == 0xCF)
                 parentComponent.ExcelFileType = ExcelFileType.xls;
             else
