@@ -686,6 +686,10 @@ namespace JalvoRia.VBReport8
             fileName += extName;
             // When dirName is null, string concatenation treats it as empty, so the result starts
             // with a bare backslash.
+            if (dirName != null && dirName.Length == 0)
+            {
+                return fileName;
+            }
             return dirName + "\\" + fileName;
         }
 
