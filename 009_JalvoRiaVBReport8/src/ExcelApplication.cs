@@ -117,7 +117,7 @@ namespace JalvoRia.VBReport8
                 }
                 if (rs1.Length > 0)
                 {
-                    this.version = Convert.ToDouble(rs1);
+                    this.version = Convert.ToDouble(rs1, System.Globalization.CultureInfo.InvariantCulture);
                 }
             }
             this.isValid = true;
@@ -737,8 +737,9 @@ namespace JalvoRia.VBReport8
                 return false;
             }
             // Has no try/catch, so any COM error reaches the caller.
-            return (bool)this.typeWorkbooks.InvokeMember("Close",
+            Object obj = this.typeWorkbooks.InvokeMember("Close",
                 BindingFlags.InvokeMethod, null, this.workbooks, null);
+            return obj == null || (bool)obj;
         }
 
         public Workbook Add()
@@ -924,8 +925,8 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            // A method result that is not a bool makes this cast throw outside the try block.
-            return (bool)obj;
+            // A non-null method result that is not a bool makes this cast throw outside the try block.
+            return obj == null || (bool)obj;
         }
         public bool SaveAs(string fileName, int version)
         {
@@ -944,7 +945,7 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
         }
         public bool Save()
         {
@@ -962,7 +963,7 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
         }
         public bool PrintOut(int from, int to, int copies, bool preview, string printerName)
         {
@@ -982,7 +983,7 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
         }
         public bool Close(bool saveChanges)
         {
@@ -992,8 +993,9 @@ namespace JalvoRia.VBReport8
             }
             object[] paramObj = {saveChanges};
             // Has no try/catch, so any COM error reaches the caller.
-            return (bool)this.typeWorkbook.InvokeMember("Close",
+            Object obj = this.typeWorkbook.InvokeMember("Close",
                 BindingFlags.InvokeMethod, null, this.workbook, paramObj);
+            return obj == null || (bool)obj;
         }
 
         /// <summary>
