@@ -124,25 +124,25 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            // The position is passed as the string "Before" or "After" in the second positional
-            // slot, not as a named argument. Worksheet.Copy passes the same word as a named
-            // argument instead.
+            // The position word "Before" or "After" is the name of the parameter the sheet binds
+            // to, passed as a named argument in the same way as Worksheet.Copy.
             string strBefore = (before) ? "Before" : "After";
+            string[] paramName = { strBefore };
             object objWorksheet = worksheet.GetObject();
-            object[] paramArray = { objWorksheet, strBefore };
+            object[] paramArray = { objWorksheet };
             object obj = null;
             try
             {
                 obj = typeSheets.InvokeMember("Copy",
-                    BindingFlags.InvokeMethod, null, sheets, paramArray);
+                    BindingFlags.InvokeMethod, null, sheets, paramArray, null, null, paramName);
             }
             catch
             {
                 return false;
             }
-            // A null or non-bool result from the automation call makes this cast throw outside the
-            // try block, so only the invoke itself is guarded.
-            return (bool)obj;
+            // A non-null result that is not a bool makes this cast throw outside the try block, so
+            // only the invoke itself is guarded.
+            return obj == null || (bool)obj;
 
         }
         //sheets - Microsoft.Office.Interop.Excel.sheets.Delete()
@@ -162,7 +162,7 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
         }
 
         //-----------------------------
@@ -186,7 +186,7 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
 
         }
 
@@ -424,7 +424,7 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
         }
         //-----------------------------
         // worksheet - Microsoft.Office.Interop.Excel.Worksheet - Copy()
@@ -450,7 +450,7 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
         }
 
         //-----------------------------
@@ -476,7 +476,7 @@ namespace JalvoRia.VBReport8
                 obj = typeWorksheet.InvokeMember("Paste",
                 BindingFlags.InvokeMethod, null, worksheet, null);
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
         }
 
         //-----------------------------
@@ -500,7 +500,7 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
         }
         //-----------------------------
         // worksheet - PrintOut()
@@ -521,7 +521,7 @@ namespace JalvoRia.VBReport8
             {
                 return false;
             }
-            return (bool)obj;
+            return obj == null || (bool)obj;
         }
 
         //-----------------------------
@@ -661,10 +661,11 @@ namespace JalvoRia.VBReport8
                 return false;
             }
             object[] paramArray = { newName };
-            // A void or non-bool return from Add makes this cast throw, and no try block guards
-            // this call.
-            return (bool)typeStyles.InvokeMember("Add",
+            // Add returns the new style object, so success is reported when one comes back. No
+            // try block guards this call.
+            object obj = typeStyles.InvokeMember("Add",
       BindingFlags.InvokeMethod, null, styles, paramArray);
+            return obj != null;
         }
 
         //-----------------------------
