@@ -24,10 +24,10 @@ namespace JalvoRia.VBReport8
         /// </summary>
         OpenXMLWorkbook = 51, //.xlsx
         OpenXMLWorkbookMacroEnabled = 52, //.xlsm
-        OpenXMLTemplate = 17, //.xltx
+        OpenXMLTemplate = 54, //.xltx
         OpenXMLTemplateMacroEnabled = 53, //.xltm
         OpenBinaryWorkbook = 50, //.xlsb
-        OpenXMLAddIn = 18, //.xlam
+        OpenXMLAddIn = 55, //.xlam
         Excel8 = 56, //.xls
     }
 
