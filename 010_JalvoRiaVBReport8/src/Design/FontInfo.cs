@@ -78,12 +78,11 @@ namespace JalvoRia.VBReport8.Design
 
         public override string ToString()
         {
-            if (!apply)
+            // Apply may be true before any Font is assigned, while cellFont is still null.
+            if (!apply || cellFont == null)
             {
                 return "設定しない";
             }
-            // Throws if Apply is set to true before any Font is assigned, because cellFont is
-            // still null.
             return cellFont.Name.ToString();
         }
 
