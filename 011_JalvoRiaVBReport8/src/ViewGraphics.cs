@@ -31,6 +31,7 @@ namespace JalvoRia.VBReport8 {
         /// プレビューの描画の可否判定で使用するRectangleF構造体
         /// </summary>
         private System.Drawing.RectangleF rcBounds = new System.Drawing.RectangleF(0, 0, 0, 0);
+        private bool hasBounds = false;
         private JalvoRia.PDF.Document document = null;
         // PDFの色を画像のImageType型で決定する
         private ImageObject.ImageType imageType = ImageObject.ImageType.Default;
@@ -85,6 +86,13 @@ namespace JalvoRia.VBReport8 {
         static extern int SetBkMode(
             IntPtr hdc,
             int iBkMode
+            );
+        /// <summary>
+        /// Deletes a GDI object such as a font handle.
+        /// </summary>
+        [DllImport("gdi32.dll")]
+        static extern bool DeleteObject(
+            IntPtr hObject
             );
 
 
@@ -627,7 +635,7 @@ namespace JalvoRia.VBReport8 {
                            s,
                            s.Length);
 
-                        SelectObject(hdc, hFont);
+                        DeleteObject(SelectObject(hdc, hFont));
 
                         viewGraphics.ReleaseHdc(hdc);
                     } else {
@@ -669,7 +677,7 @@ namespace JalvoRia.VBReport8 {
                            s,
                            s.Length);
 
-                        SelectObject(hdc, hFont);
+                        DeleteObject(SelectObject(hdc, hFont));
 
                         viewGraphics.ReleaseHdc(hdc);
                     } else {
@@ -718,7 +726,7 @@ namespace JalvoRia.VBReport8 {
                            s,
                            s.Length);
 
-                        SelectObject(hdc, hFont);
+                        DeleteObject(SelectObject(hdc, hFont));
 
                         viewGraphics.ReleaseHdc(hdc);
                     } else {
@@ -762,7 +770,7 @@ namespace JalvoRia.VBReport8 {
                            s,
                            s.Length);
 
-                        SelectObject(hdc, hFont);
+                        DeleteObject(SelectObject(hdc, hFont));
 
                         viewGraphics.ReleaseHdc(hdc);
                     } else {
@@ -771,8 +779,9 @@ namespace JalvoRia.VBReport8 {
                     break;
                 case GraphicsMode.Calc:
                     System.Drawing.RectangleF drawArea = GetTextArea(s, font, format);
-                    drawArea.X += rect.X;
+                    drawArea.X += (format != null && format.Alignment == System.Drawing.StringAlignment.Far) ? rect.Right : rect.X;
                     drawArea.Y += rect.Y;
+                    drawArea = GetDrawArea(GetRectPoints(drawArea));
                     if (!drawArea.IntersectsWith(rect)) return;
                     drawArea.Intersect(rect);
                     CalculateDrawArea(GetRectPoints(drawArea));
@@ -807,7 +816,7 @@ namespace JalvoRia.VBReport8 {
                            s,
                            s.Length);
 
-                        SelectObject(hdc, hFont);
+                        DeleteObject(SelectObject(hdc, hFont));
 
                         viewGraphics.ReleaseHdc(hdc);
                     } else {
@@ -851,7 +860,7 @@ namespace JalvoRia.VBReport8 {
                            s,
                            s.Length);
 
-                        SelectObject(hdc, hFont);
+                        DeleteObject(SelectObject(hdc, hFont));
 
                         viewGraphics.ReleaseHdc(hdc);
                     } else {
@@ -1381,12 +1390,13 @@ namespace JalvoRia.VBReport8 {
             // widens the measured area.
             if (!drawArea.IntersectsWith(clipBounds)) return;
             drawArea.Intersect(clipBounds);
-            // An empty rcBounds is replaced rather than united. Union with the initial 0,0,0,0
+            // The first measured area replaces rcBounds rather than being united. Union with the initial 0,0,0,0
             // rectangle would otherwise always pull the origin into the result. For example, a
             // first shape at 100,100 of size 10x10 gives bounds of 100,100,10,10 rather than
             // 0,0,110,110.
-            if (rcBounds.IsEmpty) {
+            if (!hasBounds) {
                 rcBounds = drawArea;
+                hasBounds = true;
             } else {
                 rcBounds = System.Drawing.RectangleF.Union(rcBounds, drawArea);
             }
