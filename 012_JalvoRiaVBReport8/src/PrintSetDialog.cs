@@ -128,6 +128,7 @@ namespace JalvoRia.VBReport8 {
         copies = System.Convert.ToInt16(textCopies.Text);
       }
       catch {
+        this.DialogResult = DialogResult.None;
         return;
       }
 
