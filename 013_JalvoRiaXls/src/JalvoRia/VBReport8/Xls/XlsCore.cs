@@ -435,8 +435,8 @@ namespace JalvoRia.VBReport8.Xls
 					SetError(ErrorNo.InvalidCell);
 					return 0;
 				}
-				// The sheet data's column width is negated before it is returned.
-				return -xlsBookInfo.xlsSheetData.GetColWidth(rc.X);
+				// The sheet data's column width is returned as it is.
+				return xlsBookInfo.xlsSheetData.GetColWidth(rc.X);
 			}
 			set {
 				if (!IsValid()) { return; }
@@ -937,17 +937,17 @@ namespace JalvoRia.VBReport8.Xls
 			catch {
 				startX = startY = 0;
 			}
+			if (startX < 0 || startY < 0) { startX = startY = 0; }
 			// Only the first table is used. A non-DataSet argument throws InvalidCastException,
 			// which is not caught here.
 			DataSet dataSet = (DataSet)dataSource;
 			// Row and column counts are capped at the sheet limits of 65536 rows and 256 columns.
 			int rowCount = Math.Min(dataSet.Tables[0].Rows.Count, _MAX_ROW);
 			int colCount = Math.Min(dataSet.Tables[0].Columns.Count, _MAX_COLUMN);
-			// Table indices and sheet coordinates are the same numbers. Each value is written to
-			// the sheet cell matching its table row and column, and rows and columns before the
-			// start position are skipped.
-			for (int y = startY; y < rowCount; y++) {
-				for (int x = startX; x < colCount; x++) {
+			// Each value is written to the sheet cell offset from the start position by its table
+			// row and column.
+			for (int y = 0; y < rowCount; y++) {
+				for (int x = 0; x < colCount; x++) {
 					object data = dataSet.Tables[0].Rows[y][x];
 					// Database nulls are DBNull, not null, so they reach the default case and are
 					// written as empty text.
@@ -959,7 +959,7 @@ namespace JalvoRia.VBReport8.Xls
 					case TypeCode.Int16:
 					case TypeCode.UInt16:
 					case TypeCode.Int32:
-						xlsBookInfo.xlsSheetData.WriteNumber(x, y, Convert.ToInt32(data));
+						xlsBookInfo.xlsSheetData.WriteNumber(startX + x, startY + y, Convert.ToInt32(data));
 						break;
 					case TypeCode.UInt32:
 					case TypeCode.Int64:
@@ -975,10 +975,10 @@ namespace JalvoRia.VBReport8.Xls
 							// written before it in place.
 							return;
 						}
-						xlsBookInfo.xlsSheetData.WriteDouble(x, y, number);
+						xlsBookInfo.xlsSheetData.WriteDouble(startX + x, startY + y, number);
 						break;
 					default:
-						xlsBookInfo.xlsSheetData.WriteString(x, y, data.ToString());
+						xlsBookInfo.xlsSheetData.WriteString(startX + x, startY + y, data.ToString());
 						break;
 					}
 				}
@@ -4543,7 +4543,10 @@ namespace JalvoRia.VBReport8.Xls
 		}
 
 		private void CloseBook(bool closeMode, XlsBookInfo bookInfo) {
-			if (!IsValid()) { return; }
+			if (bookInfo == null || bookInfo.xlsBookData == null) {
+				SetError(ErrorNo.NotOpened);
+				return;
+			}
 			int result;
 			// Each open mode has its own close call. NotOpen returns without touching the error or
 			// the book data.
@@ -4580,6 +4583,7 @@ namespace JalvoRia.VBReport8.Xls
 				catch {
 					error = ErrorNo.StreamWrite;
 				}
+				File.Delete(bookInfo.fileName);
 			}
 			if (!string.IsNullOrEmpty(bookInfo.embedName)) {
 				// The embedded-template temporary file is removed after every close of that book.
