@@ -563,10 +563,14 @@ namespace JalvoRia.Xls
 							}
 						}
 					}
-					else
+					else if (childMXX != null)
 					{
 						au[END_MXTABLEX] = childMXX;
 						SetFlag(i);
+						if (minPos > i)
+						{
+							minPos = i;
+						}
 						child.minPos = child.maxPos = END_MXTABLEX;
 						child.SetFlag(END_MXTABLEX);
 					}
@@ -603,6 +607,11 @@ namespace JalvoRia.Xls
 					if (mx[i] == null)
 					{
 						mx[i] = new MXTableY<T>();
+						SetFlag(i);
+						if (maxPos < i)
+						{
+							maxPos = i;
+						}
 					}
 					MXTableY<T> child = mx[i];
 					MXTableX<T>[] au = child.GetASP();
