@@ -56,7 +56,7 @@ namespace JalvoRia.Xls
         #region  [XlsBase 関数]
         internal override byte[] GetBytes()
         {
-            byte[] wData = new byte[NAME.RECORD_SIZE + (etcs != null ? etcs.Length : 0) + (rgch != null ? rgch.Length : 0)];
+            byte[] wData = new byte[4 * sizeof(ushort) + 2 * sizeof(byte) + (etcs != null ? etcs.Length : 0) + (rgch != null ? rgch.Length : 0)];
             using (MemoryStream ms = new MemoryStream(wData, 0, wData.Length, true, true))
             {
                 try
