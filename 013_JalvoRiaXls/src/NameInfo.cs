@@ -220,14 +220,14 @@ namespace JalvoRia.Xls {
 			int cnt = 0;
 
 			areaList.Top();
-			// cnt counts every record, not only NAME records, so the index lines up with nameAreas
-			// only when the list holds NAME records alone.
+			// cnt counts only NAME records, so the index lines up with nameAreas.
 			while (areaList.SortedRead(ref id, ref len, ref rec, 0) == 0) {
-				if (id == (short)RecordId.Name &&
-					index == cnt) {
-					break;
+				if (id == (short)RecordId.Name) {
+					if (index == cnt) {
+						break;
+					}
+					cnt++;
 				}
-				cnt++;
 				prev = areaList.nowNode;
 			}
 			if (index != cnt) {
@@ -326,7 +326,12 @@ namespace JalvoRia.Xls {
 						// 複数シート削除でなく、単独なら
 						name_sheet_index < ( sheetNo + count ) ) {
 						// このレコード削除
-						this.nameAreas.RemoveAt( i );
+						this.DeleteArea( i );
+					} else if( name_sheet_index >= ( sheetNo + count ) ) {
+						// 後ろのシートの名前はシートNoを前詰め
+						int new_sheet_no = name_sheet_no - count;
+						this.nameAreas[i].record[8] = (byte)( new_sheet_no & 0xFF );
+						this.nameAreas[i].record[9] = (byte)( ( new_sheet_no >> 8 ) & 0xFF );
 					} // if
 				} // if
 			} // for
