@@ -514,9 +514,9 @@ namespace JalvoRia.Xls
             int ret = 0;
             try {
                 using (MemoryStream mem = new MemoryStream()) {
-                    // OpenOrCreate does not truncate, so if the old file is longer its tail bytes
-                    // remain after the new content.
-                    using (FileStream strm = new FileStream(fileName, FileMode.OpenOrCreate, FileAccess.ReadWrite)) {
+                    // Create truncates an existing file, so no old tail bytes remain after the
+                    // new content.
+                    using (FileStream strm = new FileStream(fileName, FileMode.Create, FileAccess.ReadWrite)) {
                         int len = this.serializeTable.Count;
                         for (int l = 0; l < len; l++) {
                             SerializeRecord rec = this.serializeTable[l];
