@@ -540,9 +540,8 @@ namespace JalvoRia.Xls
             {
                 uint readpos = readNode.pos;
                 ushort rsx = (ushort)((readpos & 0x0000FF00) >> 8);
-                // Only bits 16-23 of pos are compared as the row here, so rows above 255 never
-                // match this check.
-                ushort ry = (ushort)((readpos & 0x00FF0000) >> 16);
+                // The top 16 bits of pos are compared as the row here.
+                ushort ry = (ushort)((readpos & 0xFFFF0000) >> 16);
                 if (sy == ry && sx == rsx)
                 {
                     // A TXO or CONTINUE record at the same row and column is replaced by the new
