@@ -1712,9 +1712,8 @@ namespace JalvoRia.Xls
 
 				short sxMerge;
 				// Reads the trailing last-column field that the runs carry. For single-cell
-				// records the same bytes are a different field, so the extent is only widened from
-				// this value.
-				sxMerge = XlsBitConverter.ToInt16(data, len-2);
+				// records the cell's own column is used.
+				sxMerge = XlsStorage.IsValidDataId_MUL(id) ? XlsBitConverter.ToInt16(data, len-2) : (short)blank.col;
 
 				PointReGeneration(blank.col, blank.rw, sxMerge, blank.rw);
 
@@ -2163,12 +2162,12 @@ namespace JalvoRia.Xls
 						// Stops when the record is too short to hold the trailing SHRFMLA data.
 						// 0xffff at offset 12 means an extra result record of 4 + 2 bytes precedes
 						// it.
-						if (nowNode.len < cce + 22 +4+2+4)
+						if (data.Length < cce + 22 +4+2+4)
 							break;
 					}
 					else
 					{
-						if (nowNode.len < cce + 22 + 4)
+						if (data.Length < cce + 22 + 4)
 							break;
 					}
 
