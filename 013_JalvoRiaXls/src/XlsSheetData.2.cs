@@ -256,7 +256,7 @@ namespace JalvoRia.Xls
                 return -3;
 
             Int16 result;
-            byte start_need = 254;
+            byte start_need = 0;
 
             // Here -2 means "leave this field unchanged". Any other out-of-range value falls back
             // to its default.
@@ -278,8 +278,6 @@ namespace JalvoRia.Xls
             // Any starting page other than 1 sets fUsePage. A start of 1 clears it.
             if (start != -2 && start != 1)
                 start_need = 1;
-            else if (start == 1)
-                start_need = 0;
  
             if (resolution != -2 && (resolution < 0 || resolution > 3))
                 resolution = 0;
@@ -323,7 +321,7 @@ namespace JalvoRia.Xls
             if (orientation != -2)
                 SETUP2.fLandscape = (Int16)orientation;
 
-            if (start_need != 254)
+            if (start != -2)
                 SETUP2.fUsePage = start_need;
 
 
@@ -570,9 +568,13 @@ namespace JalvoRia.Xls
 
             if (gridLine != -2 && gridLine == 1)
                 printGridLines = 1;
+            else if (gridLine == 0)
+                printGridLines = 0;
 
             if (headNo != -2 && headNo == 1)
                 printHeadNo = 1;
+            else if (headNo == 0)
+                printHeadNo = 0;
 
             return 0;
         }
@@ -774,7 +776,7 @@ namespace JalvoRia.Xls
                 if (!string.IsNullOrEmpty(paperName))
                 {
                     char[] tempChars = new char[64];
-                    paperName.CopyTo(0, tempChars, 0, paperName.Length);
+                    paperName.CopyTo(0, tempChars, 0, Math.Min(paperName.Length, 64));
 
                     string tmp = new string(tempChars);
                     // Offset 104 is dmFormName. Only the first 64 bytes of the UTF-16 text are
@@ -848,7 +850,7 @@ namespace JalvoRia.Xls
                 if (!string.IsNullOrEmpty(paperName))
                 {
                     char[] tempChars = new char[64];
-                    paperName.CopyTo(0, tempChars, 0, paperName.Length);
+                    paperName.CopyTo(0, tempChars, 0, Math.Min(paperName.Length, 64));
 
                     string tmp = new string(tempChars);
                     Array.Copy(Encoding.Unicode.GetBytes(tmp), 0, printerEnv, 104, 64);
