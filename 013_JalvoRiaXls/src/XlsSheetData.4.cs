@@ -133,10 +133,10 @@ namespace JalvoRia.Xls
                                     dataRule.dxf.icvRight = (short)((flag & 0x3F80) >> 7);
                                     dataRule.dxf.grbitDiag = (short)((flag & 0xC000) >> 14);
 
-                                    // This 32-bit read begins at the same word as the 16-bit read
-                                    // above, so its low bits repeat the left and right colours.
-                                    // Top, bottom and diagonal come from the higher bits.
-                                    int lflag = XlsBitConverter.ToInt32(buff2, offset + 2);
+                                    // This 32-bit read is the second half of the border block, after
+                                    // the left and right colours read above. Top, bottom and
+                                    // diagonal come from it.
+                                    int lflag = XlsBitConverter.ToInt32(buff2, offset + 4);
 
                                     dataRule.dxf.icvTop = (short)((lflag & 0x007f));
                                     dataRule.dxf.icvBottom = (short)((lflag & 0x3F80) >> 7);
@@ -179,9 +179,8 @@ namespace JalvoRia.Xls
                                     dataRule.dxf.fWrap = (short)((flag & 0x0008) >> 3);
                                     dataRule.dxf.alcV = (short)((flag & 0x0070) >> 4);
                                     dataRule.dxf.trot = (short)((flag & 0xff00) >> 8);
-                                    // The offset is moved forward by 2 and then read at offset +
-                                    // 2, so the indent comes from 4 bytes past the alignment word.
-                                    offset += 2;
+                                    // The indent is read at offset + 2, the word right after the
+                                    // alignment word; the offset itself stays at the block start.
                                     flag = XlsBitConverter.ToInt16(buff2, offset + 2);
                                     dataRule.dxf.cIndent =(short)( flag & 0x00f);
                                 }
