@@ -977,10 +977,6 @@ namespace JalvoRia.Xls
                     if (cellNo == xfno)
                     {
                         isFind = true;
-                        if (storage.crypt.IsDecryptDone())
-                        {
-                            storage.crypt.BiffRecDecrypt((uint)(storage.Seek(0, 1) - recLen), (ushort)recType, (ushort)recLen, xlsBookData.buffer);
-                        }
                         return SetXfToAttr(xlsBookData.buffer);
                     }
                     cellNo++;
@@ -1044,7 +1040,7 @@ namespace JalvoRia.Xls
             if (s == null)
             {
                 // Blank cell
-                BLANK data = new BLANK((UInt16)y, (UInt16)x, (Int16)xfno);
+                BLANK data = new BLANK((UInt16)y, (UInt16)x, (Int16)(xfno < 0 ? -xfno : xfno));
                 return this.RecordWrite(x, y, (int)FileFormat.RecName.BLANK, 6, data.GetBytes(), 1);
             }
 
