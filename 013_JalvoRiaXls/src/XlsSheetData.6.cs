@@ -627,7 +627,7 @@ namespace JalvoRia.Xls
 
                 if (retx == XlsRecordId.RECORD_TXO)
                 {
-                    cch = XlsBitConverter.ToInt16(mem, 14);
+                    cch = XlsBitConverter.ToUInt16(mem, 10);
                     exists = true;
                 }
                 else if (exists &&
