@@ -182,6 +182,7 @@ namespace JalvoRia.Xls
 
             for (; ; )
             {
+                int lastPos = pos;
                 xlsBookData.baseXlsStorage.Seek(pos);
                 while (xlsBookData.baseXlsStorage.ReadRecord(ref chk, ref id) == 0)
                 {
@@ -199,6 +200,10 @@ namespace JalvoRia.Xls
                         width = XlsBitConverter.ToInt16(xlsBookData.baseXlsStorage.buffer, 0);
                         return width;
                     }
+                }
+                if (pos == lastPos)
+                {
+                    return width;
                 }
             }
         }
@@ -547,6 +552,7 @@ namespace JalvoRia.Xls
                                 case 0x00fd:
                                 case 0x027e:
                                 case 0x0006:
+                                case 0x0205:
                                     bytes3[blank.col] = bytes2;
                                     break;
                                 case 190:
@@ -616,7 +622,7 @@ namespace JalvoRia.Xls
                         if (xfCnt == 1)
                         {
                             mulblank.colFirst = (ushort)c;
-                            rcode = data.SortedAppend((short)513, (short)(6), mulblank.GetBytes(), (ushort)sy, (short)c, (short)c, 0, 0);
+                            rcode = data.SortedAppend((short)513, (short)(6), new BLANK((UInt16)sy, (UInt16)c, mulblank.rgixfe[c - sx]).GetBytes(), (ushort)sy, (short)c, (short)c, 0, 0);
                             if (rcode != 0)
                             {
                                 ey = -1;
@@ -628,6 +634,9 @@ namespace JalvoRia.Xls
                         {
                             // If the same property to create a MULBLANK with the number of pieces
                             int addlen = xfCnt * sizeof(Int16);
+                            short[] allXf = mulblank.rgixfe;
+                            mulblank.rgixfe = new short[allXf.Length];
+                            Array.Copy(allXf, c - sx, mulblank.rgixfe, 0, xfCnt);
                             mulblank.colFirst = (ushort)c;
                             mulblank.rgixfe[xfCnt] = (Int16)(c + xfCnt - 1);
 
@@ -638,7 +647,7 @@ namespace JalvoRia.Xls
                                 break;
                             }
                             mulblank.colFirst = (ushort)blankXf;
-                            mulblank.rgixfe[xfCnt] = (Int16)blankXf;
+                            mulblank.rgixfe = allXf;
 
                             c = c + xfCnt - 1;
                         }
