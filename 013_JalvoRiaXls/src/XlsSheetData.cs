@@ -1037,9 +1037,12 @@ namespace JalvoRia.Xls
 						break;
 					}
 					colinfo.SetBytes(buf8);
+					for (; pos < colinfo.colFirst && pos < col; pos++)
+					{
+						colWidth[pos] = point;
+					}
 					if (colinfo.colFirst <= pos && colinfo.colLast >= pos)
 					{
-						pos = colinfo.colFirst;
 						for (; pos <= colinfo.colLast; pos++)
 						{
 							if (pos == col)
@@ -1056,11 +1059,10 @@ namespace JalvoRia.Xls
 							}
 						}
 					}
-					else
-					{
-						colWidth[pos] = point;
-					}
-					pos++;
+				}
+				for (; pos < col; pos++)
+				{
+					colWidth[pos] = point;
 				}
 				return 0;
 			}
