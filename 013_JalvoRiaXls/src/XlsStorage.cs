@@ -274,7 +274,7 @@ namespace JalvoRia.Xls {
 			XLBOUNDSHEET bs = sheetList;
 			int sheetNo = 0;
 			while (sheetNo < sheetCount) {
-				if (String.Compare(bs.sheetName, 0, sheetName, 0, (int)bs.len, false) == 0) {
+				if (sheetName.Length == (int)bs.len && String.Compare(bs.sheetName, 0, sheetName, 0, (int)bs.len, false) == 0) {
 					if (Seek(bs.lbPlyPos) < 0) {
 						return (-1);
 					}
