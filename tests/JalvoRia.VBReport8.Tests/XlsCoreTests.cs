@@ -1,8 +1,11 @@
 using System;
+using System.Data;
 using System.Drawing;
 using System.IO;
 using JalvoRia.VBReport8;
 using JalvoRia.VBReport8.Xls;
+using NPOI.HSSF.UserModel;
+using NPOI.SS.UserModel;
 using Xunit;
 
 namespace JalvoRia.VBReport8.Tests
@@ -214,6 +217,61 @@ namespace JalvoRia.VBReport8.Tests
             int vCount = 0, hCount = 0;
             book.GetBreakCount(ref vCount, ref hCount);
             Assert.Equal(1, hCount);
+            book.CloseBook(false);
+        }
+
+        [Fact]
+        public void DataSourceIsWrittenFromTheCurrentCell()
+        {
+            DataTable table = new DataTable();
+            table.Columns.Add("Name", typeof(string));
+            table.Columns.Add("Count", typeof(int));
+            table.Rows.Add("apple", 3);
+            table.Rows.Add("pear", 5);
+            DataSet data = new DataSet();
+            data.Tables.Add(table);
+            XlsCore core = new XlsCore(ComponentKey);
+            core.CreateBook(Out("data.xls"), 1, (xlsVersion)0);
+            core.Cell("C3").SetDataSource(data);
+            Assert.Equal(ErrorNo.NoError, core.ErrorNo);
+            core.CloseBook(true);
+
+            XlsCore book = Read(Out("data.xls"));
+            Assert.Equal(new object[] { "apple", 3, "pear", 5, null },
+                new[] { book.Cell("C3").Value, book.Cell("D3").Value, book.Cell("C4").Value, book.Cell("D4").Value, book.Cell("A1").Value });
+            book.CloseBook(false);
+        }
+
+        [Fact]
+        public void MergingARowWithDataKeepsEachEmptyCellsColumnStyle()
+        {
+            string template = Out("columns.xls");
+            HSSFWorkbook xls = new HSSFWorkbook();
+            ISheet sheet = xls.CreateSheet("Sheet1");
+            foreach (int col in new[] { 1, 3, 4 })
+            {
+                ICellStyle style = xls.CreateCellStyle();
+                style.FillForegroundColor = (short)(10 + col);
+                style.FillPattern = FillPattern.SolidForeground;
+                sheet.SetDefaultColumnStyle(col, style);
+            }
+            using (FileStream stream = File.Create(template)) { xls.Write(stream); }
+            XlsCore core = new XlsCore(ComponentKey);
+            Assert.Equal(0, core.OpenBook(Out("merged.xls"), template));
+            core.Cell("A1").Str = "a";
+            core.Cell("C1").Str = "c";
+            core.Cell("A1:E1").MergeCells = true;
+            Assert.Equal(ErrorNo.NoError, core.ErrorNo);
+            core.CloseBook(true);
+
+            XlsCore book = Read(Out("merged.xls"));
+            CellAttrInfo attr = new CellAttrInfo();
+            short[] colors = Array.ConvertAll(new[] { "B1", "D1", "E1" }, cell =>
+            {
+                book.GetAttr(book.Cell(cell).AttrNo, ref attr);
+                return attr.icvBack;
+            });
+            Assert.Equal(new short[] { 11, 13, 14 }, colors);
             book.CloseBook(false);
         }
 
