@@ -231,6 +231,21 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
+        public void PrintButtonWithNoCopiesKeepsTheDialogOpen()
+        {
+            DialogResult result = DialogResult.Abort;
+            OnDialog("PrintSetDialog", dialog =>
+            {
+                Find<TextBox>(dialog, "textCopies").Text = "";
+                Find<Button>(dialog, "buttonPrint").PerformClick();
+                result = dialog.DialogResult;
+                Find<Button>(dialog, "buttonCancel").PerformClick();
+            });
+            ((ToolStripSplitButton)Item("印刷")).PerformButtonClick();
+            Assert.Equal(DialogResult.None, result);
+        }
+
+        [Fact]
         public void PrintsThroughExcelInExcelMode()
         {
             report.ExcelMode = true;
