@@ -164,5 +164,51 @@ namespace JalvoRia.VBReport8.Tests
 			Assert.Equal(new[] { 2, 1, 3, 2 }, variables.SelectMany(info => new[] { info.CellPosition.StartRowIndex, info.CellPosition.StartColumnIndex }));
 			Assert.Equal(CellType.ID, variables[0].CellType);
 		}
+
+		private static string[] Children(TreeNode node)
+		{
+			return ((CellInfo)node.Nodes[0].Tag).CellInfoes.Select(info => info.ID).ToArray();
+		}
+
+		[Fact]
+		public void StripMergedOverTenColumnsGivesOneChildForTheMerge()
+		{
+			TreeNode sheet = tree.Nodes[0].Nodes[0];
+			string[,] texts = new string[1, 12];
+			for (int c = 0; c < 12; c++)
+				texts[0, c] = c == 0 ? "見積書" : "";
+			Drop(new ExcelData(Path.Combine(Path.GetTempPath(), "wide.xls"), "Sheet1", "R1C1:R1C12", texts, new[] { 0, 0, 1, 10 }), sheet, 1, 1);
+			Assert.Equal(new[] { "A1", "K1", "L1" }, Children(sheet));
+		}
+
+		[Fact]
+		public void MergeInALaterRowIsPlacedAfterTheCellsCoveredFromAbove()
+		{
+			TreeNode sheet = tree.Nodes[0].Nodes[0];
+			System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 100 };
+			timer.Tick += delegate
+			{
+				Form dialog = Application.OpenForms.OfType<RepeatTypeDialog>().FirstOrDefault(f => f.Visible);
+				if (dialog == null)
+					return;
+				timer.Dispose();
+				dialog.Controls.OfType<RadioButton>().First(radio => radio.Text == "個別設定").Checked = true;
+				((Button)dialog.AcceptButton).PerformClick();
+			};
+			timer.Start();
+			string[,] texts = { { "品名", "数量", "" }, { "", "合計", "" } };
+			Drop(new ExcelData(Path.Combine(Path.GetTempPath(), "block.xls"), "Sheet1", "R1C1:R2C3", texts, new[] { 0, 0, 2, 1 }, new[] { 1, 1, 1, 2 }), sheet, 1, 1);
+			Assert.Equal(new[] { "A1", "B1", "C1", "B2" }, Children(sheet));
+		}
+
+		[Fact]
+		public void VariableDropSkipsACellWithEmptyTextBeforeAFormula()
+		{
+			TreeNode sheet = tree.Nodes[0].Nodes[0];
+			ExcelData data = new ExcelData(Path.Combine(Path.GetTempPath(), "vars.xls"), "Sheet1", "R1C1:R1C2", new[,] { { "", "**customer" } });
+			data.SetData("SymbolicLink", Encoding.ASCII.GetBytes("ID;PWXL;N;E\r\nC;Y1;X1;K\"\";EIF(B1=\"\",\"\",B1)\r\nC;Y1;X2;K\"**customer\"\r\nE\r\n"));
+			Drop(data, sheet, 4 | 1, 1);
+			Assert.Equal(new[] { "**customer" }, Items(sheet));
+		}
 	}
 }
