@@ -27,6 +27,12 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
+        public void NumberedFileNameOfABareBaseNameHasNoFolder()
+        {
+            Assert.Equal("sales00007.xlsx", new FormatFileName().GetFileName("r.xlsx", "sales.xls", 7, ".xls"));
+        }
+
+        [Fact]
         public void ReportEndMakesOnePagePerPrintedPage()
         {
             report.FileName = Template;
