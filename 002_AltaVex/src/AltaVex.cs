@@ -99,24 +99,24 @@ namespace AltaVex
         public static string FindSearchEX(string source, char test, int index)
         {
             int srcLength = source.Length;
-            int nextseachPos = 0;
-            int sosuu = 0;
+            int nextSearchPos = 0;
+            int fieldIndex = 0;
             do
             {
-                int pos = source.IndexOf(test, nextseachPos);
+                int pos = source.IndexOf(test, nextSearchPos);
                 if (pos == -1)
                 {
                     pos = srcLength;
                 }
 
-                if (sosuu == index)
+                if (fieldIndex == index)
                 {
-                    return source.Substring(nextseachPos, pos - nextseachPos);
+                    return source.Substring(nextSearchPos, pos - nextSearchPos);
                 }
-                sosuu++;
-                nextseachPos = pos + 1;
+                fieldIndex++;
+                nextSearchPos = pos + 1;
 
-            } while (nextseachPos < srcLength);
+            } while (nextSearchPos < srcLength);
 
             return "";
         }
@@ -132,23 +132,23 @@ namespace AltaVex
         public static string FindSearchEXtoEnd(string source, char test, int index)
         {
             int srcLength = source.Length;
-            int nextseachPos = 0;
-            int sosuu = 0;
+            int nextSearchPos = 0;
+            int fieldIndex = 0;
             do
             {
-                int pos = source.IndexOf(test, nextseachPos);
+                int pos = source.IndexOf(test, nextSearchPos);
                 if (pos == -1)
                 {
                     pos = srcLength;
                 }
-                if (sosuu == index)
+                if (fieldIndex == index)
                 {
-                    return source.Substring(nextseachPos);
+                    return source.Substring(nextSearchPos);
                 }
-                sosuu++;
-                nextseachPos = pos + 1;
+                fieldIndex++;
+                nextSearchPos = pos + 1;
 
-            } while (nextseachPos < srcLength);
+            } while (nextSearchPos < srcLength);
             return "";
         }
 
@@ -160,9 +160,9 @@ namespace AltaVex
 */
         public static string ShiftJisMemoryToUnicode(byte[] bbb)
         {
-            System.Text.Encoding bbbsjis = System.Text.Encoding.GetEncoding(932); // Shift_JIS
-            char[] outchr_buffer = new char[bbbsjis.GetCharCount(bbb, 0, bbb.Length)];
-            bbbsjis.GetChars(bbb, 0, bbb.Length, outchr_buffer, 0);
+            System.Text.Encoding shiftJis = System.Text.Encoding.GetEncoding(932); // Shift_JIS
+            char[] outchr_buffer = new char[shiftJis.GetCharCount(bbb, 0, bbb.Length)];
+            shiftJis.GetChars(bbb, 0, bbb.Length, outchr_buffer, 0);
 
             return new string(outchr_buffer);
         }
@@ -174,11 +174,11 @@ namespace AltaVex
 */
         public static byte[] UnicodeToShiftJisMemory(string targetString)
         {
-            System.Text.Encoding tbbbsjis = System.Text.Encoding.GetEncoding(932);
-            tbbbsjis.GetByteCount(targetString); // Shift_JIS
-            byte[] real_outdata_buffer = tbbbsjis.GetBytes(targetString);
+            System.Text.Encoding shiftJis = System.Text.Encoding.GetEncoding(932);
+            shiftJis.GetByteCount(targetString); // Shift_JIS
+            byte[] bytes = shiftJis.GetBytes(targetString);
 
-            return real_outdata_buffer;
+            return bytes;
         }
 
 //! シフトJISの全テキストファイルを書き込む
@@ -190,13 +190,13 @@ namespace AltaVex
 */
         public static bool SaveTextFileAll(string outpath, System.Collections.Generic.List<string> datas)
         {
-            using (System.IO.FileStream AAA = new System.IO.FileStream(outpath, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite))
+            using (System.IO.FileStream fileStream = new System.IO.FileStream(outpath, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite))
             {
-                System.IO.BinaryWriter writer = new System.IO.BinaryWriter(AAA);
+                System.IO.BinaryWriter writer = new System.IO.BinaryWriter(fileStream);
 
-                for (int iii = 0, end = datas.Count; iii < end; iii++)
+                for (int i = 0, end = datas.Count; i < end; i++)
                 {
-                    byte[] data = UnicodeToShiftJisMemory(datas[iii]);
+                    byte[] data = UnicodeToShiftJisMemory(datas[i]);
                     writer.Write(data);
                 }
             }
@@ -212,13 +212,13 @@ namespace AltaVex
 */
         public static bool SaveTextFileAll(string outpath, string[] datas)
         {
-            using (System.IO.FileStream AAA = new System.IO.FileStream(outpath, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite))
+            using (System.IO.FileStream fileStream = new System.IO.FileStream(outpath, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite))
             {
-                System.IO.BinaryWriter writer = new System.IO.BinaryWriter(AAA);
+                System.IO.BinaryWriter writer = new System.IO.BinaryWriter(fileStream);
 
-                for (int iii = 0, end = datas.Length; iii < end; iii++)
+                for (int i = 0, end = datas.Length; i < end; i++)
                 {
-                    byte[] data = UnicodeToShiftJisMemory(datas[iii]);
+                    byte[] data = UnicodeToShiftJisMemory(datas[i]);
                     writer.Write(data);
                 }
             }
@@ -235,16 +235,16 @@ namespace AltaVex
         {
             try
             {
-                using (System.IO.FileStream nBBB = new System.IO.FileStream(inpath, System.IO.FileMode.Open, System.IO.FileAccess.Read))
+                using (System.IO.FileStream fileStream = new System.IO.FileStream(inpath, System.IO.FileMode.Open, System.IO.FileAccess.Read))
                 {
 
-                    long fileLength = nBBB.Length;
+                    long fileLength = fileStream.Length;
                     byte[] data = new byte[fileLength];
-                    nBBB.Read(data, 0, (int)fileLength);
+                    fileStream.Read(data, 0, (int)fileLength);
 
-                    string bbbtext = ShiftJisMemoryToUnicode(data);
+                    string text = ShiftJisMemoryToUnicode(data);
 
-                    modori = new System.Text.StringBuilder(bbbtext);
+                    modori = new System.Text.StringBuilder(text);
                 }
                 return true;
             }
@@ -264,12 +264,12 @@ namespace AltaVex
         {
             try
             {
-                using (System.IO.FileStream nBBB = new System.IO.FileStream(inpath, System.IO.FileMode.Open, System.IO.FileAccess.Read))
+                using (System.IO.FileStream fileStream = new System.IO.FileStream(inpath, System.IO.FileMode.Open, System.IO.FileAccess.Read))
                 {
 
-                    long fileLength = nBBB.Length;
+                    long fileLength = fileStream.Length;
                     byte[] data = new byte[fileLength];
-                    nBBB.Read(data, 0, (int)fileLength);
+                    fileStream.Read(data, 0, (int)fileLength);
 
                     modori = data;
                     return true;
@@ -330,11 +330,11 @@ namespace AltaVex
         {
             try
             {
-                using (System.IO.FileStream nBBB = new System.IO.FileStream(inpath, System.IO.FileMode.Open, System.IO.FileAccess.Read))
+                using (System.IO.FileStream fileStream = new System.IO.FileStream(inpath, System.IO.FileMode.Open, System.IO.FileAccess.Read))
                 {
-                    long fileLength = nBBB.Length;
+                    long fileLength = fileStream.Length;
                     byte[] data = new byte[fileLength];
-                    nBBB.Read(data, 0, (int)fileLength);
+                    fileStream.Read(data, 0, (int)fileLength);
                     return data;
                 }
             }
@@ -356,31 +356,31 @@ namespace AltaVex
         {
             string scripts = ShiftJisMemoryToUnicode(sinniti).Replace("\r\n", "\n");
 
-            string[] wayout = scripts.Split('\n');
+            string[] lines = scripts.Split('\n');
 
             System.Collections.Generic.List<string> rst = new System.Collections.Generic.List<string>();
 
-            int nnn, soutline = wayout.Length;
-            bool modoriswitch = false;
+            int lineIndex, lineCount = lines.Length;
+            bool started = false;
 
             //startFlagがnullのときは、すぐに
             if( startFlag==null )
             {
-                modoriswitch = true;
+                started = true;
             }
 
-            for (nnn = 0; nnn < soutline; nnn++)
+            for (lineIndex = 0; lineIndex < lineCount; lineIndex++)
             {
-                if (modoriswitch == false)
+                if (started == false)
                 {
-                    if (wayout[nnn].CompareTo(startFlag) == 0)
+                    if (lines[lineIndex].CompareTo(startFlag) == 0)
                     {
-                        modoriswitch = true;
+                        started = true;
                     }
                 }
                 else
                 {
-                    rst.Add(wayout[nnn]);
+                    rst.Add(lines[lineIndex]);
                 }
 
             }
@@ -396,11 +396,11 @@ namespace AltaVex
 */
         public static string[] LoadTextFileAllToArray(string inpath, string startFlag)
         {
-            byte[] AAA = null;
-            if (LoadTextFileAll(inpath, ref AAA) == false)
+            byte[] bytes = null;
+            if (LoadTextFileAll(inpath, ref bytes) == false)
                 return null;
 
-            return ToArray(AAA, startFlag);
+            return ToArray(bytes, startFlag);
         }
 
 //! バイナリのファイルを読み込む
@@ -414,19 +414,19 @@ namespace AltaVex
         {
             try
             {
-                using (System.IO.FileStream nBBB = new System.IO.FileStream(inpath, System.IO.FileMode.Open, System.IO.FileAccess.Read))
+                using (System.IO.FileStream fileStream = new System.IO.FileStream(inpath, System.IO.FileMode.Open, System.IO.FileAccess.Read))
                 {
-                    long nBBBStartPos = 0;
-                    long fileLength = nBBB.Length;
+                    long readPos = 0;
+                    long fileLength = fileStream.Length;
                     byte[] data = new byte[fileLength];
                     while (true)
                     {
-                        int SS = nBBB.Read(data, (int)nBBBStartPos, (int)(fileLength - nBBBStartPos));
-                        if (SS == 0)
+                        int readCount = fileStream.Read(data, (int)readPos, (int)(fileLength - readPos));
+                        if (readCount == 0)
                         {
                             break;
                         }
-                        nBBBStartPos += SS;
+                        readPos += readCount;
                     }
                     ByteData = data;
                 }
