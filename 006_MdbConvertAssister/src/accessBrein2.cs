@@ -22,7 +22,7 @@ namespace MdbConvertAssister
         private string m_SourceDBPath;
         private string m_DBName;
         private string m_TableName;
-        private string m_SerlalField;
+        private string m_SerialField;
         private int m_DBType;
 
         private System.Collections.ArrayList m_OutputArray;
@@ -47,7 +47,7 @@ namespace MdbConvertAssister
         public void SetDbParameter(string dbpath, string dbname, string logtable, int dbtype, string serlalField)
         {
             m_SourceDBPath = dbpath; m_DBName = dbname; m_TableName = logtable; m_DBType = dbtype;
-            m_SerlalField = serlalField;
+            m_SerialField = serlalField;
         }
 
         /// <summary>
@@ -56,7 +56,7 @@ namespace MdbConvertAssister
         public void SetDbParameterFree()
         {
             m_SourceDBPath = ""; m_DBName = ""; m_TableName = ""; m_DBType = DBTYPE_NONDB;
-            m_SerlalField = "";
+            m_SerialField = "";
         }
 
         /// <summary>
@@ -136,7 +136,7 @@ namespace MdbConvertAssister
                 return error_mes;
             }
             //---
-            System.Int32 aa = 0;
+            System.Int32 errorLevel = 0;
             try
             {
                 // Removes every row from the configured table with no filter.
@@ -145,7 +145,7 @@ namespace MdbConvertAssister
             }
             catch (Exception e)
             {
-                error_mes = e.ToString() + "  dameErrlev:" + aa.ToString();
+                error_mes = e.ToString() + "  dameErrlev:" + errorLevel.ToString();
             }
 
             connection.Close();
@@ -171,7 +171,7 @@ namespace MdbConvertAssister
                 return error_mes;
             }
             //---
-            System.Int32 aa = 0;
+            System.Int32 errorLevel = 0;
 
             // 実際の書き込み
             foreach (CSAssistSyoyuData pData in pAssistMDBAlls)
@@ -183,36 +183,36 @@ namespace MdbConvertAssister
                     // insert into T002 All Filed(FIELD2) values(数値,数値,数値...)
 
                     int array_count = m_MdbFieldHeadders.Count;
-                    string head_of_headder = "";
-                    string delm_of_headder = "";
+                    string columnList = "";
+                    string placeholders = "";
                     for (a = 0; a < array_count; a++)
                     {
                         if (a != 0)
                         {
-                            head_of_headder = head_of_headder + ",";
-                            delm_of_headder = delm_of_headder + ",";
+                            columnList = columnList + ",";
+                            placeholders = placeholders + ",";
                         }
-                        string temple = (string)m_MdbFieldHeadders[a];
-                        head_of_headder = head_of_headder + temple;
-                        delm_of_headder = delm_of_headder + "?";
+                        string fieldName = (string)m_MdbFieldHeadders[a];
+                        columnList = columnList + fieldName;
+                        placeholders = placeholders + "?";
                     }
                     oleDbCommand = new OleDbCommand("insert into " + this.m_TableName +
-                        "(" + head_of_headder +
-                        ") values(" + delm_of_headder + ")", connection); /* */
+                        "(" + columnList +
+                        ") values(" + placeholders + ")", connection); /* */
                     for (a = 0; a < array_count; a++)
                     {
-                        string s_arr = (string)m_MdbFieldHeadders[a];
-                        string s_of = (string)pData.m_OneRecordDatas[a];
+                        string fieldName = (string)m_MdbFieldHeadders[a];
+                        string value = (string)pData.m_OneRecordDatas[a];
                         // OleDb binds '?' by position, so value order matters, not the parameter
                         // name.
-                        oleDbCommand.Parameters.Add(new OleDbParameter(s_arr, s_of));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(fieldName, value));
                     }
 
                     oleDbCommand.ExecuteNonQuery();
                 }
                 catch (Exception e)
                 {
-                    error_mes = e.ToString() + "  dameErrlev:" + aa.ToString();
+                    error_mes = e.ToString() + "  dameErrlev:" + errorLevel.ToString();
                     break;
                 }
             }
@@ -282,12 +282,12 @@ namespace MdbConvertAssister
 
                 dataReader.GetFieldType(i);
                 // Types are stored as .NET type names such as "System.String".
-                string localStr = dataReader.GetFieldType(i).ToString();
-                field.m_type = localStr;
-                string localStr_2 = dataReader.GetName(i);
-                field.m_name = localStr_2;
+                string typeName = dataReader.GetFieldType(i).ToString();
+                field.m_type = typeName;
+                string fieldName = dataReader.GetName(i);
+                field.m_name = fieldName;
                 fields.m_datas.Add(field);
-                m_MdbFieldHeadders.Add(localStr_2);
+                m_MdbFieldHeadders.Add(fieldName);
             }
 
             dataReader.Close();
@@ -346,8 +346,8 @@ namespace MdbConvertAssister
             for (i = 0; i < nMax; i++)
             {
                 dataReader.GetFieldType(i);
-                string localStr = dataReader.GetFieldType(i).ToString();
-                string localStr_2 = dataReader.GetName(i);
+                string typeName = dataReader.GetFieldType(i).ToString();
+                string fieldName = dataReader.GetName(i);
             }
 
             while (dataReader.Read())
@@ -395,43 +395,43 @@ namespace MdbConvertAssister
                 // insert into T002 All Filed(FIELD2) values(数値,数値,数値...)
 
                 int array_count = pAssistMDBOne.m_datas.Count;
-                string head_of_headder = "";
-                string delm_of_headder = "";
+                string columnList = "";
+                string placeholders = "";
                 for (a = 0; a < array_count; a++)
                 {
                     if (a != 0)
                     {
-                        head_of_headder = head_of_headder + ",";
-                        delm_of_headder = delm_of_headder + ",";
+                        columnList = columnList + ",";
+                        placeholders = placeholders + ",";
                     }
-                    string temple = ((CSAssistOneLineWriteOfField)pAssistMDBOne.m_datas[a]).m_Head;
-                    head_of_headder = head_of_headder + temple;
-                    delm_of_headder = delm_of_headder + "?";
+                    string fieldName = ((CSAssistOneLineWriteOfField)pAssistMDBOne.m_datas[a]).m_Head;
+                    columnList = columnList + fieldName;
+                    placeholders = placeholders + "?";
                 }
                 // Columns and placeholders come from the same loop, so their counts always match,
                 // and the values below are bound in that order.
                 oleDbCommand = new OleDbCommand("insert into " + this.m_TableName +
-                    "(" + head_of_headder +
-                    ") values(" + delm_of_headder + ")", connection); /* */
+                    "(" + columnList +
+                    ") values(" + placeholders + ")", connection); /* */
                 for (a = 0; a < array_count; a++)
                 {
                     CSAssistOneLineWriteOfField oneData = ((CSAssistOneLineWriteOfField)pAssistMDBOne.m_datas[a]);
-                    string s_arr = oneData.m_Head;
+                    string fieldName = oneData.m_Head;
                     string s_type = oneData.m_DB_Fieldtype;
                     // The declared type is compared in lower case, so "Integer" and "INTEGER" both
                     // match.
                     s_type = s_type.ToLower();
                     if (s_type.CompareTo("integer") == 0)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(s_arr, oneData.m_ValueOfInt32));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(fieldName, oneData.m_ValueOfInt32));
                     }
                     else if (s_type.CompareTo("text") == 0)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(s_arr, oneData.m_ValueOfString));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(fieldName, oneData.m_ValueOfString));
                     }
                     else if (s_type.CompareTo("double") == 0)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(s_arr, oneData.m_ValueOfDouble));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(fieldName, oneData.m_ValueOfDouble));
                     }
                     else
                     {
@@ -702,19 +702,19 @@ namespace MdbConvertAssister
                 // empty and executing it throws.
                 if (m_DBType == DBTYPE_JET)
                 {
-                    string head_of_headder = "";
+                    string columnList = "";
                     strSQL = "UPDATE " + m_TableName + " SET ";
                     for (a = 0; a < amountOfPara; a++)
                     {
                         if (a != 0)
                         {
-                            head_of_headder = head_of_headder + ",";
+                            columnList = columnList + ",";
                         }
-                        string temple = ((CSAssistOneLineWriteOfField)pAssistMDBOne.m_datas[a]).m_Head;
-                        head_of_headder = head_of_headder + temple;
-                        head_of_headder = head_of_headder + " = ?";
+                        string fieldName = ((CSAssistOneLineWriteOfField)pAssistMDBOne.m_datas[a]).m_Head;
+                        columnList = columnList + fieldName;
+                        columnList = columnList + " = ?";
                     }
-                    strSQL = strSQL + head_of_headder;
+                    strSQL = strSQL + columnList;
                     strSQL = strSQL + " where ";
 
                     bool bExistKey = false;
@@ -811,20 +811,20 @@ namespace MdbConvertAssister
                 for (a = 0; a < amountOfPara; a++)
                 {
                     CSAssistOneLineWriteOfField oneData = ((CSAssistOneLineWriteOfField)pAssistMDBOne.m_datas[a]);
-                    string s_arr = oneData.m_Head;
+                    string fieldName = oneData.m_Head;
                     string s_type = oneData.m_DB_Fieldtype;
                     s_type = s_type.ToLower();
                     if (s_type.CompareTo("integer") == 0)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(s_arr, oneData.m_ValueOfInt32));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(fieldName, oneData.m_ValueOfInt32));
                     }
                     else if (s_type.CompareTo("text") == 0)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(s_arr, oneData.m_ValueOfString));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(fieldName, oneData.m_ValueOfString));
                     }
                     else if (s_type.CompareTo("double") == 0)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(s_arr, oneData.m_ValueOfDouble));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(fieldName, oneData.m_ValueOfDouble));
                     }
                     else
                     {
@@ -847,7 +847,7 @@ namespace MdbConvertAssister
 
         public String MakeSelectgetField_MDB(System.Collections.Generic.List<_CSDb2FiledAndSendData> pAssistMDBAlls)
         {
-            System.Text.StringBuilder pStrBioSELECT = new System.Text.StringBuilder("");
+            System.Text.StringBuilder selectList = new System.Text.StringBuilder("");
 
             foreach (_CSDb2FiledAndSendData pData in pAssistMDBAlls)
             {
@@ -857,13 +857,13 @@ namespace MdbConvertAssister
                 }
                 // A comma goes only between names, never first. If no field is requested the
                 // result is empty, and the SELECT that uses it would have no column list.
-                if (pStrBioSELECT.Length != 0)
+                if (selectList.Length != 0)
                 {
-                    pStrBioSELECT.Append(",");
+                    selectList.Append(",");
                 }
-                pStrBioSELECT.Append(pData.m_FldName);
+                selectList.Append(pData.m_FldName);
             }
-            return pStrBioSELECT.ToString();
+            return selectList.ToString();
         }
 
 
@@ -873,8 +873,8 @@ namespace MdbConvertAssister
             // CONE1, CONE2, and so on. Example: 120 requested fields give CONE1 (50), CONE2 (50)
             // and CONE3 (20).
             Int32 fieldCount = 0;
-            Int32 nAS = 1;
-            System.Text.StringBuilder pStrBioSELECT = new System.Text.StringBuilder("");
+            Int32 aliasNo = 1;
+            System.Text.StringBuilder selectList = new System.Text.StringBuilder("");
 
             foreach (_CSDb2FiledAndSendData pData in pAssistMDBAlls)
             {
@@ -883,51 +883,51 @@ namespace MdbConvertAssister
                     continue;
                 }
 
-                if (pStrBioSELECT.Length != 0)
+                if (selectList.Length != 0)
                 {
                     // フィールド数が多すぎた場合、分割して返す
 
                     if (fieldCount == 50)
                     {
-                        pStrBioSELECT.Append(") AS CONE" + nAS.ToString() + ", (");
+                        selectList.Append(") AS CONE" + aliasNo.ToString() + ", (");
                         fieldCount = 0;
-                        nAS++;
+                        aliasNo++;
                     }
                     else
                     {
                         // Inside a group, fields are joined with a literal comma in the SQL. In
                         // Access, '+' makes the whole group Null if any one of its fields is Null.
-                        pStrBioSELECT.Append("+\",\"+");
+                        selectList.Append("+\",\"+");
                     }
                 }
                 else
                 {
-                    pStrBioSELECT.Append("(");
+                    selectList.Append("(");
                 }
                 // 数値型の場合は文字列型に変換
                 if (pData.m_DB_Fieldtype != _CSDb2FiledAndSendData.DB2_TYPE_TEXT)
                 {
-                    pStrBioSELECT.Append("STR(" + pData.m_FldName + ")");
+                    selectList.Append("STR(" + pData.m_FldName + ")");
                 }
                 else
                 {
-                    pStrBioSELECT.Append(pData.m_FldName);
+                    selectList.Append(pData.m_FldName);
                 }
                 fieldCount++;
             }
             // Only close the last alias if some field was requested. With no requested fields this
             // returns an empty string.
-            if (pStrBioSELECT.Length > 0)
+            if (selectList.Length > 0)
             {
-                pStrBioSELECT.Append(") AS CONE" + nAS.ToString());
+                selectList.Append(") AS CONE" + aliasNo.ToString());
             }
 
-            return pStrBioSELECT.ToString();
+            return selectList.ToString();
         }
 
         public String MakeWhereField_MDB(System.Collections.Generic.List<_CSDb2FiledAndSendData> pAssistMDBAlls)
         {
-            System.Text.StringBuilder pStrBioWhere = new System.Text.StringBuilder("");
+            System.Text.StringBuilder whereClause = new System.Text.StringBuilder("");
 
             foreach (_CSDb2FiledAndSendData pData in pAssistMDBAlls)
             {
@@ -937,9 +937,9 @@ namespace MdbConvertAssister
                 {
                     continue;
                 }
-                if (pStrBioWhere.Length != 0)
+                if (whereClause.Length != 0)
                 {
-                    pStrBioWhere.Append(" AND ");
+                    whereClause.Append(" AND ");
                 }
                 if (pData.m_DB_Fieldtype == _CSDb2FiledAndSendData.DB2_TYPE_TEXT)
                 {
@@ -949,7 +949,7 @@ namespace MdbConvertAssister
                     // Example: O'Hara becomes 'O''Hara'. A null value counts as empty.
                     sWhere = sWhere + (pData.m_ValueOfString ?? "").Replace("'", "''");
                     sWhere = sWhere + "')";
-                    pStrBioWhere.Append(sWhere);
+                    whereClause.Append(sWhere);
                 }
                 else if(pData.m_DB_Fieldtype == _CSDb2FiledAndSendData.DB2_TYPE_INT32)
                 {
@@ -959,7 +959,7 @@ namespace MdbConvertAssister
                     sWhere = sWhere + "= ";
                     sWhere = sWhere + pData.m_ValueOfInt32;
                     sWhere = sWhere + ")";
-                    pStrBioWhere.Append(sWhere);
+                    whereClause.Append(sWhere);
                 }
                 else
                 {
@@ -967,10 +967,10 @@ namespace MdbConvertAssister
                     sWhere = sWhere + "= ";
                     sWhere = sWhere + pData.m_ValueOfDouble;
                     sWhere = sWhere + ")";
-                    pStrBioWhere.Append(sWhere);
+                    whereClause.Append(sWhere);
                 }
             }
-            return pStrBioWhere.ToString();
+            return whereClause.ToString();
         }
 
         public String GetAssistDatabaseRecordAllsDB2(
@@ -1035,14 +1035,14 @@ namespace MdbConvertAssister
                 // A Null value leaves an empty slot between the commas.
                 while (dataReader.Read())
                 {
-                    System.Text.StringBuilder pStrBio = new System.Text.StringBuilder();
-                    DbReceives.Add(pStrBio);
+                    System.Text.StringBuilder line = new System.Text.StringBuilder();
+                    DbReceives.Add(line);
 
                     for (Int32 i = 0; i < nMax; i++)
                     {
                         if (i != 0)
                         {
-                            pStrBio.Append(",");
+                            line.Append(",");
                         }
 
                         String sType = dataReader.GetFieldType(i).ToString();
@@ -1050,21 +1050,21 @@ namespace MdbConvertAssister
                         {
                             if (dataReader.IsDBNull(i) == false)
                             {
-                                pStrBio.Append(dataReader.GetString(i));
+                                line.Append(dataReader.GetString(i));
                             }
                         }
                         else if (sType.CompareTo("System.Int32") == 0)
                         {
                             if (dataReader.IsDBNull(i) == false)
                             {
-                                pStrBio.Append(dataReader.GetInt32(i));
+                                line.Append(dataReader.GetInt32(i));
                             }
                         }
                         else if (sType.CompareTo("System.Double") == 0)
                         {
                             if (dataReader.IsDBNull(i) == false)
                             {
-                                pStrBio.Append(dataReader.GetDouble(i));
+                                line.Append(dataReader.GetDouble(i));
                             }
                         }
                         else
@@ -1152,20 +1152,20 @@ namespace MdbConvertAssister
                     foreach(DataRow rows in pTable.Rows)
                     {
                         Int32 nMax = rows.ItemArray.Length;
-                        System.Text.StringBuilder pStrBio = new System.Text.StringBuilder();
-                        DbReceives.Add(pStrBio);
+                        System.Text.StringBuilder line = new System.Text.StringBuilder();
+                        DbReceives.Add(line);
 
                         for (Int32 i = 0; i < nMax; i++)
                         {
                             if (i != 0)
                             {
-                                pStrBio.Append(",");
+                                line.Append(",");
                             }
 
                             // Each column is a CONE group built by MakeSelectgetField_MDB_AS, so
                             // the result row has commas between groups as well as inside them.
                             // Convert.ToString turns a Null group into an empty string.
-                            pStrBio.Append(Convert.ToString(rows[i]));
+                            line.Append(Convert.ToString(rows[i]));
                         }
                         reqCount++;
                     }
@@ -1224,21 +1224,21 @@ namespace MdbConvertAssister
                 // カラムの数を取得。
 
                 int total = pAssistMDBAlls.Count;
-                string head_of_headder = "";
-                string delm_of_headder = "";
+                string columnList = "";
+                string placeholders = "";
                 string[] sType = new string[total];
 
                 for (i = 0; i < total; i++)
                 {
                     if (i != 0)
                     {
-                        head_of_headder = head_of_headder + ",";
-                        delm_of_headder = delm_of_headder + ",";
+                        columnList = columnList + ",";
+                        placeholders = placeholders + ",";
                     }
                     _CSDb2FiledAndSendData oneData = (_CSDb2FiledAndSendData)pAssistMDBAlls[i];
-                    String temple = oneData.m_FldName;
-                    head_of_headder = head_of_headder + temple;
-                    delm_of_headder = delm_of_headder + "?";
+                    String fieldName = oneData.m_FldName;
+                    columnList = columnList + fieldName;
+                    placeholders = placeholders + "?";
 
                     // Only the three DB2_TYPE values are accepted. Any other type returns before
                     // any row is inserted.
@@ -1263,8 +1263,8 @@ namespace MdbConvertAssister
 
 
                 oleDbCommand = new OleDbCommand("insert into " + this.m_TableName +
-                    "(" + head_of_headder +
-                    ") values(" + delm_of_headder + ")", connection); /* */
+                    "(" + columnList +
+                    ") values(" + placeholders + ")", connection); /* */
 
                 // All inserts run in one transaction, so an exception outside the per-row catch
                 // rolls back every row in the batch.
@@ -1296,17 +1296,17 @@ namespace MdbConvertAssister
                         if (j > 0)
                         {
                             /* 地番を取得 */
-                            Int32 wh;
+                            Int32 fieldIndex;
                             String ch = "";
 
-                            int all2 = pAssistMDBAlls.Count;
+                            int fieldCount = pAssistMDBAlls.Count;
                             // The 地番 value is found by its position in pAssistMDBAlls. If the
                             // field is not listed, the message line is empty.
-                            for (wh = 0; wh < all2; wh++)
+                            for (fieldIndex = 0; fieldIndex < fieldCount; fieldIndex++)
                             {
-                                if (pAssistMDBAlls[wh].m_FldName == "地番")
+                                if (pAssistMDBAlls[fieldIndex].m_FldName == "地番")
                                 {
-                                    ch = pRecord.m_datas[wh].ToString();
+                                    ch = pRecord.m_datas[fieldIndex].ToString();
                                     break;
                                 }
                             }
@@ -1697,15 +1697,15 @@ namespace MdbConvertAssister
                             if (j > 0)
                             {
                                 /* 地番を取得 */
-                                Int32 wh;
+                                Int32 fieldIndex;
                                 String ch = "";
 
                                 int total2 = pAssistMDBAlls.Count;
-                                for (wh = 0; wh < total2; wh++)
+                                for (fieldIndex = 0; fieldIndex < total2; fieldIndex++)
                                 {
-                                    if (pAssistMDBAlls[wh].m_FldName == "地番")
+                                    if (pAssistMDBAlls[fieldIndex].m_FldName == "地番")
                                     {
-                                        ch = pAllRecords[j].m_datas[wh].ToString();
+                                        ch = pAllRecords[j].m_datas[fieldIndex].ToString();
                                         break;
                                     }
                                 }
@@ -2077,14 +2077,14 @@ namespace MdbConvertAssister
                 // GetAssistDatabaseRecordAllsDB2.
                 while (dataReader.Read())
                 {
-                    System.Text.StringBuilder pStrBio = new System.Text.StringBuilder();
-                    DbReceives.Add(pStrBio);
+                    System.Text.StringBuilder line = new System.Text.StringBuilder();
+                    DbReceives.Add(line);
 
                     for (Int32 i = 0; i < nMax; i++)
                     {
                         if (i != 0)
                         {
-                            pStrBio.Append(",");
+                            line.Append(",");
                         }
 
                         String sType = dataReader.GetFieldType(i).ToString();
@@ -2092,21 +2092,21 @@ namespace MdbConvertAssister
                         {
                             if (dataReader.IsDBNull(i) == false)
                             {
-                                pStrBio.Append(dataReader.GetString(i));
+                                line.Append(dataReader.GetString(i));
                             }
                         }
                         else if (sType.CompareTo("System.Int32") == 0)
                         {
                             if (dataReader.IsDBNull(i) == false)
                             {
-                                pStrBio.Append(dataReader.GetInt32(i));
+                                line.Append(dataReader.GetInt32(i));
                             }
                         }
                         else if (sType.CompareTo("System.Double") == 0)
                         {
                             if (dataReader.IsDBNull(i) == false)
                             {
-                                pStrBio.Append(dataReader.GetDouble(i));
+                                line.Append(dataReader.GetDouble(i));
                             }
                         }
                         else
