@@ -59,7 +59,7 @@ namespace BeVersCS
 
             // The int is cast to CompressionLevel unchecked; values outside 0 to 2 are not checked
             // here.
-            var clvl = (CompressionLevel)nCompressionLevel;
+            var compressionLevel = (CompressionLevel)nCompressionLevel;
             try
             {
                 if (File.Exists(destinationArchiveFileName))
@@ -97,7 +97,7 @@ namespace BeVersCS
                         }
                         // This intermediate zip is what gets gzipped, so a ".gz" made from a
                         // folder must be restored as ".gz" and then unzipped.
-                        ZipFile.CreateFromDirectory(sourceDirectoryName, tmpgzFilename, clvl, includeBaseDirectory);
+                        ZipFile.CreateFromDirectory(sourceDirectoryName, tmpgzFilename, compressionLevel, includeBaseDirectory);
                     }
                     else
                     {
@@ -127,7 +127,7 @@ namespace BeVersCS
                 }
                 else
                 {
-                    ZipFile.CreateFromDirectory(sourceDirectoryName, destinationArchiveFileName, clvl, includeBaseDirectory);
+                    ZipFile.CreateFromDirectory(sourceDirectoryName, destinationArchiveFileName, compressionLevel, includeBaseDirectory);
                 }
             }
             catch (ArgumentNullException ex)

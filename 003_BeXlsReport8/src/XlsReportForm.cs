@@ -1478,13 +1478,13 @@ namespace BeXlsReport8
                 g.ReleaseHdc();
                 g.Dispose();
                 
-                Graphics tmpg = System.Drawing.Graphics.FromImage(mf);
+                Graphics graphics = System.Drawing.Graphics.FromImage(mf);
                 // The picture is drawn at its own size from the origin. sx, sy, width and height
                 // only place the finished metafile in the cell.
-                tmpg.DrawImage(img, 0, 0);
+                graphics.DrawImage(img, 0, 0);
                 // GDI+ finishes recording a metafile only when the Graphics drawing into it is
                 // disposed. That is why this must come before the metafile is handed to AddImage.
-                tmpg.Dispose();
+                graphics.Dispose();
 
                 //-----------------------------------------
                 //  セルのメタファイル(ベクトル型)として設置
@@ -1510,13 +1510,13 @@ namespace BeXlsReport8
                 g.ReleaseHdc();
                 g.Dispose();
 
-                Graphics tmpg = System.Drawing.Graphics.FromImage(mf);
+                Graphics graphics = System.Drawing.Graphics.FromImage(mf);
                 System.Drawing.Image img = System.Drawing.Image.FromFile(strFileName);
-                tmpg.DrawImage(img, 0, 0);
+                graphics.DrawImage(img, 0, 0);
                 // The recording Graphics has to be disposed before AddImage so the metafile is
                 // complete. The image loaded from the file is disposed next, which releases the
                 // file.
-                tmpg.Dispose();
+                graphics.Dispose();
                 img.Dispose();
 
                 //-----------------------------------------

@@ -337,9 +337,9 @@ namespace JalvoRia.VBReport8
 			// held one is updated and returned.
 			if (cells == null)
 			{
-				Cells cll = new Cells();
-				cll.BookInfo = this.GetCellInfo(this.treeView.Nodes[0]);
-				return cll;
+				Cells newCells = new Cells();
+				newCells.BookInfo = this.GetCellInfo(this.treeView.Nodes[0]);
+				return newCells;
 			}
 
 			cells.BookInfo = this.GetCellInfo(this.treeView.Nodes[0]);

@@ -19,7 +19,7 @@ namespace JalvoRia.VBReport8
         private Type excelApplication;
         private Object excelInstance;
         //use two excel task
-        private Object excelInstancedmy;
+        private Object secondExcelInstance;
         private bool useTwoExcelTasks;
         private Workbooks workBooks;
         private double version;
@@ -89,7 +89,7 @@ namespace JalvoRia.VBReport8
             if (this.useTwoExcelTasks)
             {
                 //create instance for delete temporary
-                this.excelInstancedmy = Activator.CreateInstance(this.excelApplication);
+                this.secondExcelInstance = Activator.CreateInstance(this.excelApplication);
             }
             this.excelInstance = Activator.CreateInstance(this.excelApplication);
             if (this.excelInstance == null)
@@ -414,14 +414,14 @@ namespace JalvoRia.VBReport8
                             //release excel X2
                             try
                             {
-                                releaseExcel = Marshal.ReleaseComObject(this.excelInstancedmy);
+                                releaseExcel = Marshal.ReleaseComObject(this.secondExcelInstance);
                             }
                             catch
                             {
                             }
                             if (releaseExcel == 0)
                             {
-                                this.excelInstancedmy = null;
+                                this.secondExcelInstance = null;
                             }
                         }
                         // Forces finalization of runtime callable wrappers that are still

@@ -316,9 +316,9 @@ namespace JalvoRia.VBReport8
 		static Image CreateImage(string fileName)
 		{
 			System.IO.FileStream fs = new System.IO.FileStream(fileName, System.IO.FileMode.Open, System.IO.FileAccess.Read);
-			System.Drawing.Image imgGrh = System.Drawing.Image.FromStream(fs);
+			System.Drawing.Image image = System.Drawing.Image.FromStream(fs);
 			fs.Close();
-			return imgGrh;
+			return image;
 		}
 		/// <summary>
 		/// 指定したExcelフォーマットでファイルを保存します
@@ -473,7 +473,7 @@ namespace JalvoRia.VBReport8
 					}
 				}
 				Int32 sheetCount = workbook.Sheets().Count;
-				Worksheet worksheetx = workbook.Sheets(sheetCount);
+				Worksheet lastSheet = workbook.Sheets(sheetCount);
 				Worksheet bookSheet = (Worksheet)book.Sheets(info.sheetName);
 				Int32 nIndex = -1;
 				Int32 nCount = 0;
@@ -504,7 +504,7 @@ namespace JalvoRia.VBReport8
 				// name is recorded in sheetNames, and after the loop that copy gets its plain name
 				// back.
 				bookSheet.Name = GetCopySheetName(info.sheetName, nCount);
-				if (!bookSheet.Copy(worksheetx, false))
+				if (!bookSheet.Copy(lastSheet, false))
 				{
 					errorNo = ErrorNo.CantUpdateNewExcelFile;
 					goto FINALY;
@@ -762,7 +762,7 @@ namespace JalvoRia.VBReport8
 						}
 					}
 					Int32 sheetCount = workbook.Sheets().Count;
-					Worksheet worksheetx = (Worksheet)workbook.Sheets(sheetCount);
+					Worksheet lastSheet = (Worksheet)workbook.Sheets(sheetCount);
 					Worksheet bookSheet = (Worksheet)books[count].Sheets(info.sheetName);
 					Int32 nIndex = -1;
 					Int32 nCount = 0;
@@ -788,7 +788,7 @@ namespace JalvoRia.VBReport8
 						sheetList[nIndex] = sheetNameInfo;
 					}
 					bookSheet.Name = GetCopySheetName(info.sheetName, nCount);
-					if (!bookSheet.Copy(worksheetx, false))
+					if (!bookSheet.Copy(lastSheet, false))
 					{
 						errorNo = ErrorNo.CantUpdateNewExcelFile;
 						goto FINALY;

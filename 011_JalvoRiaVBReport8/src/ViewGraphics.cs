@@ -44,7 +44,7 @@ namespace JalvoRia.VBReport8 {
         /// A single range starting at 0. Its length is set on each measurement to cover the whole
         /// string.
         /// </summary>
-        private System.Drawing.CharacterRange[] charactorRanges = new System.Drawing.CharacterRange[1] { new System.Drawing.CharacterRange(0, 1) };
+        private System.Drawing.CharacterRange[] characterRanges = new System.Drawing.CharacterRange[1] { new System.Drawing.CharacterRange(0, 1) };
         /// <summary>
         /// Trailing spaces are counted, so text ending in spaces measures wider.
         /// </summary>
@@ -1337,8 +1337,8 @@ namespace JalvoRia.VBReport8 {
             // The single range spans the whole string after selectors are removed, so one region
             // covers all the text. The array and format are shared fields, so each call overwrites
             // them. Concurrent calls on one instance would therefore interfere.
-            charactorRanges[0].Length = str.Length;
-            stringFormat.SetMeasurableCharacterRanges(charactorRanges);
+            characterRanges[0].Length = str.Length;
+            stringFormat.SetMeasurableCharacterRanges(characterRanges);
             // Measures within a 65536 by 65536 layout rectangle at the origin, which is
             // effectively unbounded. The result is relative to 0,0.
             Region[] regions = viewGraphics.MeasureCharacterRanges(

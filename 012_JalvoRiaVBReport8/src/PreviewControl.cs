@@ -96,8 +96,8 @@ namespace JalvoRia.VBReport8 {
       }
       // The last reachable position under the old Maximum and LargeChange. It must be computed
       // before either one is updated below.
-      int vCurrent1 = vScrollBar.Maximum - vScrollBar.LargeChange + 1;
-      int hCurrent1 = hScrollBar.Maximum - hScrollBar.LargeChange + 1;
+      int vOldEnd = vScrollBar.Maximum - vScrollBar.LargeChange + 1;
+      int hOldEnd = hScrollBar.Maximum - hScrollBar.LargeChange + 1;
       this.vScrollBar.Maximum = size.Height;
       this.hScrollBar.Maximum = size.Width;
       // LargeChange is the visible extent along that axis, clamped at 0 because the control can be
@@ -117,14 +117,14 @@ namespace JalvoRia.VBReport8 {
       // The check for a LargeChange of 0 skips the move, because Maximum + 1 would be outside the
       // range ScrollBar.Value accepts.
       if (vCurrent != 0) {
-        if (vCurrent1 <= vCurrent) {
+        if (vOldEnd <= vCurrent) {
           if (vScrollBar.LargeChange != 0) {
             vScrollBar.Value = vScrollBar.Maximum - vScrollBar.LargeChange + 1;
           }
         }
       }
       if (hCurrent != 0) {
-        if (hCurrent1 <= hCurrent) {
+        if (hOldEnd <= hCurrent) {
           if (hScrollBar.LargeChange != 0) {
             hScrollBar.Value = hScrollBar.Maximum - hScrollBar.LargeChange + 1;
           }

@@ -72,14 +72,14 @@ static class Program
                 mes = mdb.DeleteDBRecord(new List<CSAstDataKeyIO> { Key(pairs) }, ref err);
                 break;
             case "import":
-                var syoyu = new System.Collections.ArrayList();
+                var owners = new System.Collections.ArrayList();
                 foreach (var line in csv.Skip(1))
                 {
                     var data = new CSAssistSyoyuData();
                     foreach (CSAssistFieldInfoOne f in fields.m_datas) data.m_OneRecordDatas.Add(line[Array.IndexOf(csv[0], f.m_name)]);
-                    syoyu.Add(data);
+                    owners.Add(data);
                 }
-                mes = mdb.SetAssistDatabaseRecord(syoyu);
+                mes = mdb.SetAssistDatabaseRecord(owners);
                 break;
             case "batch-insert":
             case "batch-update":
