@@ -624,15 +624,15 @@ Public Class UcCalendar
             _eventCancelFlg = True
 
             ' Formの非表示デザイナーからのイベントをまとめてあるため、受け取ったらsenderをキャストして日付を取得できるよう一工夫
-            Const cDCst As String = "yyyy/MM/"
+            Const yearMonthFormat As String = "yyyy/MM/"
             Dim btn As Button = TryCast(sender, Button)
-            Dim booDDC As Boolean = False
+            Dim isDoubleClick As Boolean = False
 
             If btn IsNot Nothing Then
                 ' The date is rebuilt from the displayed year and month plus the button's day
                 ' number, so the button text must stay the bare day. Only cells of the displayed
                 ' month are enabled, which keeps the month part right.
-                Dim dt1 As String = _displayDate.ToString(cDCst) & btn.Text
+                Dim dt1 As String = _displayDate.ToString(yearMonthFormat) & btn.Text
                 If IsDate(dt1) Then
                     ' A double click needs two counted presses within the double-click time on the
                     ' same day. The first click of the pair has already raised DayClick, so a
@@ -640,7 +640,7 @@ Public Class UcCalendar
                     ' makes a third press start over.
                     If (_numClicks >= 2 AndAlso _clickDate = dt1) Then
                         _numClicks = 0
-                        booDDC = True
+                        isDoubleClick = True
                     End If
                     _clickDate = dt1
                     ' SelectedDateChanged is raised inside this call, before DayClick or
@@ -648,7 +648,7 @@ Public Class UcCalendar
                     SetSelectedDate(dt1)
                 End If
             End If
-            If booDDC Then
+            If isDoubleClick Then
                 RaiseEvent DayDoubleClick(Me, e)
             Else
                 RaiseEvent DayClick(Me, e)
@@ -994,41 +994,41 @@ Public Class UcCalendar
 
             ' Width and height are both split into seven: seven weekday columns across, and one
             ' weekday-label row plus six week rows down.
-            Const yoyuubunwari As Integer = 7       ' フレームの上下左右の調整空間確保用分割数
+            Const gridDivisions As Integer = 7       ' フレームの上下左右の調整空間確保用分割数
 
             ' Centres the header when it is narrower than the control; with a 300-wide control and
             ' a 204-wide header it starts at 48. A wider header gives a negative offset and
             ' overhangs both sides.
-            Dim yof As Integer = Size.Width - pnlHeader.Size.Width
-            Dim yofhalf As Integer = Int(yof / 2)
+            Dim headerSpare As Integer = Size.Width - pnlHeader.Size.Width
+            Dim headerLeft As Integer = Int(headerSpare / 2)
 
             Dim pnlhdrTop As Integer = 0
-            Dim btnmovewidth As Integer = 0
-            Dim btnmovetop As Integer = 0
+            Dim arrowSize As Integer = 0
+            Dim arrowTop As Integer = 0
             Dim lblymLeft As Integer = 0
             Dim lblymWidth As Integer = 0
             Dim lblymHeight As Integer = 0
             ' Arrow buttons are square, sized to the smaller of a fifth of the header width and
             ' the header height. For 204 x 25, 204 / 5 is 40.8, stored as 41, so the side is 25
             ' and the buttons fill the height.
-            Dim w2m_1 As Integer = pnlHeader.Size.Width / 5
-            Dim h1 As Integer = pnlHeader.Size.Height
+            Dim fifthWidth As Integer = pnlHeader.Size.Width / 5
+            Dim headerHeight As Integer = pnlHeader.Size.Height
 
-            Dim ycmhemp As Integer = 0
+            Dim spareHeight As Integer = 0
 
-            If w2m_1 < h1 Then
-                btnmovewidth = w2m_1
+            If fifthWidth < headerHeight Then
+                arrowSize = fifthWidth
                 ' When the fifth is smaller, the spare height is split to centre the buttons
                 ' vertically; a 30-high header with a side of 20 gives a top of 5.
-                ycmhemp = pnlHeader.Size.Height - btnmovewidth
-                btnmovetop = Int(ycmhemp / 2)
+                spareHeight = pnlHeader.Size.Height - arrowSize
+                arrowTop = Int(spareHeight / 2)
             Else
-                btnmovewidth = h1
+                arrowSize = headerHeight
             End If
 
             lblymWidth = 0
             lblymHeight = pnlHeader.Size.Height
-            lblymLeft = btnmovewidth
+            lblymLeft = arrowSize
 
             ' With both arrows hidden the title takes the whole header width; otherwise it sits
             ' between two button-wide gaps, 204 - 2 x 25 = 154 in the default layout.
@@ -1037,72 +1037,72 @@ Public Class UcCalendar
                 lblymLeft = 0
             Else
                 If btnPrevMonth.Visible = False Then
-                    lblymWidth = pnlHeader.Size.Width - btnmovewidth * 2
+                    lblymWidth = pnlHeader.Size.Width - arrowSize * 2
                 Else
-                    lblymWidth = pnlHeader.Size.Width - btnmovewidth * 2
+                    lblymWidth = pnlHeader.Size.Width - arrowSize * 2
                 End If
             End If
 
             ' Leaves a 9-pixel gap between the header and the weekday row. With the header hidden
             ' the grid starts at 0 and gets the full height.
-            Dim ymheight_plus As Integer = pnlHeader.Size.Height + 9
+            Dim headerSpace As Integer = pnlHeader.Size.Height + 9
 
-            Dim outerwidth As Integer = Size.Width
-            Dim outerheight As Integer = Size.Height
+            Dim areaWidth As Integer = Size.Width
+            Dim areaHeight As Integer = Size.Height
             If pnlHeader.Visible Then
-                outerheight = outerheight - ymheight_plus
+                areaHeight = areaHeight - headerSpace
             End If
 
             ' Cutting the remainders gives every cell the same whole-pixel size. For 204 x 205
             ' with a 25-high header: 204 mod 7 = 1, so the area is 203 wide with 29-wide cells;
             ' the height left is 205 - 34 = 171, and 171 mod 7 = 3, so 168 high with 24-high
             ' cells.
-            Dim ooverwidth As Integer = outerwidth Mod yoyuubunwari
-            Dim ooverheight As Integer = outerheight Mod yoyuubunwari
+            Dim widthRemainder As Integer = areaWidth Mod gridDivisions
+            Dim heightRemainder As Integer = areaHeight Mod gridDivisions
             ' Half of the width remainder becomes the left margin that centres the grid; the
             ' height remainder stays below the grid.
-            Dim yoyuuleft As Integer = Int(ooverwidth / 2)
+            Dim gridLeft As Integer = Int(widthRemainder / 2)
 
-            Dim yoyuutop As Integer = 0
-            If pnlHeader.Visible Then yoyuutop = ymheight_plus
+            Dim gridTop As Integer = 0
+            If pnlHeader.Visible Then gridTop = headerSpace
 
-            Dim dayareaw As Integer = outerwidth - ooverwidth
-            Dim dayareah As Integer = outerheight - ooverheight
+            Dim gridWidth As Integer = areaWidth - widthRemainder
+            Dim gridHeight As Integer = areaHeight - heightRemainder
             ' Exact division, since the remainder was removed first.
-            Dim daywidth As Integer = dayareaw / yoyuubunwari
-            Dim dayheight As Integer = dayareah / yoyuubunwari
+            Dim daywidth As Integer = gridWidth / gridDivisions
+            Dim dayheight As Integer = gridHeight / gridDivisions
 
-            pnlHeader.Location = New Drawing.Point(yofhalf, pnlhdrTop)
-            pnlWeekDay.Location = New Drawing.Point(yoyuuleft, yoyuutop)
-            pnlWeekDay.Size = New Drawing.Size(dayareaw, dayheight)
-            pnlDays.Location = New Drawing.Point(yoyuuleft, yoyuutop + pnlWeekDay.Size.Height)
+            pnlHeader.Location = New Drawing.Point(headerLeft, pnlhdrTop)
+            pnlWeekDay.Location = New Drawing.Point(gridLeft, gridTop)
+            pnlWeekDay.Size = New Drawing.Size(gridWidth, dayheight)
+            pnlDays.Location = New Drawing.Point(gridLeft, gridTop + pnlWeekDay.Size.Height)
             ' Six week rows below the weekday row, each one seventh of the area.
-            pnlDays.Size = New Drawing.Size(dayareaw, dayheight * (yoyuubunwari - 1))
+            pnlDays.Size = New Drawing.Size(gridWidth, dayheight * (gridDivisions - 1))
 
-            btnPrevMonth.Location = New Drawing.Point(0, btnmovetop)
-            btnPrevMonth.Size = New Drawing.Size(btnmovewidth, btnmovewidth)
+            btnPrevMonth.Location = New Drawing.Point(0, arrowTop)
+            btnPrevMonth.Size = New Drawing.Size(arrowSize, arrowSize)
             lblYM.Location = New Drawing.Point(lblymLeft, 0)
             lblYM.Size = New Drawing.Size(lblymWidth, lblymHeight)
             ' Placed after the previous button's width plus the title, even when the previous
             ' button is hidden, so the next button keeps its right-hand place.
-            btnNextMonth.Location = New Drawing.Point(btnPrevMonth.Size.Width + lblYM.Size.Width, btnmovetop)
-            btnNextMonth.Size = New Drawing.Size(btnmovewidth, btnmovewidth)
+            btnNextMonth.Location = New Drawing.Point(btnPrevMonth.Size.Width + lblYM.Size.Width, arrowTop)
+            btnNextMonth.Size = New Drawing.Size(arrowSize, arrowSize)
 
 
             ' The column index equals DayOfWeek, so each weekday label shares its left edge with
             ' the buttons of its column.
             For week As Integer = 0 To 6
-                Dim wkleft As Integer = daywidth * week
+                Dim cellLeft As Integer = daywidth * week
                 Dim _weekDay As Label = _lblWeekDay(week)
-                _weekDay.Location = New System.Drawing.Point(wkleft, 0)
+                _weekDay.Location = New System.Drawing.Point(cellLeft, 0)
                 _weekDay.Size = New Drawing.Size(daywidth, dayheight)
 
                 For line As Integer = 0 To 5
 
-                    Dim wktop As Integer = dayheight * line
+                    Dim cellTop As Integer = dayheight * line
                     ' _btnDay is indexed (row, column), the reverse of this loop's nesting.
                     Dim dayButton As Button = _btnDay(line, week)
-                    dayButton.Location = New System.Drawing.Point(wkleft, wktop)
+                    dayButton.Location = New System.Drawing.Point(cellLeft, cellTop)
                     dayButton.Size = New Drawing.Size(daywidth, dayheight)
                 Next
             Next
@@ -1118,12 +1118,12 @@ Public Class UcCalendar
         lblYM.Font = newFont
         ' The arrow glyphs get 1.2 times the title size, rounded up: a 12-point title gives
         ' 15-point arrows. newFont must not be Nothing, since its properties are read here.
-        Dim fnt2 As New Drawing.Font(newFont.FontFamily, Math.Ceiling(newFont.Size * 1.2),
+        Dim arrowFont As New Drawing.Font(newFont.FontFamily, Math.Ceiling(newFont.Size * 1.2),
                                      newFont.Style, newFont.Unit,
                                      newFont.GdiCharSet, newFont.GdiVerticalFont)
         ' 以下ボタン用
-        btnPrevMonth.Font = fnt2
-        btnNextMonth.Font = fnt2
+        btnPrevMonth.Font = arrowFont
+        btnNextMonth.Font = arrowFont
     End Sub
 
     ''' <summary>
