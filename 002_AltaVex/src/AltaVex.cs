@@ -174,11 +174,8 @@ namespace AltaVex
 */
         public static byte[] UnicodeToShiftJisMemory(string targetString)
         {
-            System.Text.Encoding shiftJis = System.Text.Encoding.GetEncoding(932);
-            shiftJis.GetByteCount(targetString); // Shift_JIS
-            byte[] bytes = shiftJis.GetBytes(targetString);
-
-            return bytes;
+            System.Text.Encoding shiftJis = System.Text.Encoding.GetEncoding(932); // Shift_JIS
+            return shiftJis.GetBytes(targetString);
         }
 
 //! シフトJISの全テキストファイルを書き込む

@@ -391,19 +391,19 @@ namespace BeXlsReport8
             switch (cellReport1.ScaleMode)
             {
                 case ScaleMode.unit_PERCENT:
-                    return (int)1;
+                    return 1;
                 case ScaleMode.unit_PAGE:
-                    return (int)2;
+                    return 2;
                 case ScaleMode.unit_ORGSIZE:
-                    return (int)3;
+                    return 3;
                 case ScaleMode.unit_MMORSIZE:
-                    return (int)5;
+                    return 5;
                 case ScaleMode.unit_CMORSIZE:
-                    return (int)6;
+                    return 6;
                 case ScaleMode.unit_INCHORSIZE:
-                    return (int)7;
+                    return 7;
                 default:
-                    return (int)-1;
+                    return -1;
             }
         }
 
@@ -416,22 +416,22 @@ namespace BeXlsReport8
             // back. Unknown codes, including 4 and -1, leave the scale mode unchanged.
             switch (nScaleMode)
             {
-                case (int)1:
+                case 1:
                     cellReport1.ScaleMode = ScaleMode.unit_PERCENT;
                     break;
-                case (int)2:
+                case 2:
                     cellReport1.ScaleMode = ScaleMode.unit_PAGE;
                     break;
-                case (int)3:
+                case 3:
                     cellReport1.ScaleMode = ScaleMode.unit_ORGSIZE;
                     break;
-                case (int)5:
+                case 5:
                     cellReport1.ScaleMode = ScaleMode.unit_MMORSIZE;
                     break;
-                case (int)6:
+                case 6:
                     cellReport1.ScaleMode = ScaleMode.unit_CMORSIZE;
                     break;
-                case (int)7:
+                case 7:
                     cellReport1.ScaleMode = ScaleMode.unit_INCHORSIZE;
                     break;
             }

@@ -998,7 +998,7 @@ namespace JalvoRia.VBReport8 {
                 case GraphicsMode.Pdf:
                     return pdfGraphics.GetTextSize(text, font);
             }
-            return (float)0;
+            return 0;
         }
 
         /// <summary>
