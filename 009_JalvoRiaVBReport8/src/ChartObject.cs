@@ -179,14 +179,14 @@ namespace JalvoRia.VBReport8
                     return new Point();
                 }
                 // The returned cell object is never released here.
-                object obj1 = typeChartObject.InvokeMember("TopLeftCell", BindingFlags.GetProperty, null, chartObject, null);
-                Type t = obj1.GetType();
-                object obj2 = t.InvokeMember("Column", BindingFlags.GetProperty, null, obj1, null);
-                object obj3 = t.InvokeMember("Row", BindingFlags.GetProperty, null, obj1, null);
+                object cell = typeChartObject.InvokeMember("TopLeftCell", BindingFlags.GetProperty, null, chartObject, null);
+                Type cellType = cell.GetType();
+                object column = cellType.InvokeMember("Column", BindingFlags.GetProperty, null, cell, null);
+                object row = cellType.InvokeMember("Row", BindingFlags.GetProperty, null, cell, null);
                 // Column and Row are 1-based in automation, while the Point is 0-based; cell C5
                 // gives column 3 and row 5, so the Point is (2, 4).
-                int x = (int)obj2 - 1;
-                int y = (int)obj3 - 1;
+                int x = (int)column - 1;
+                int y = (int)row - 1;
                 return new Point(x, y);
             }
         }
@@ -202,14 +202,14 @@ namespace JalvoRia.VBReport8
                 {
                     return new Point();
                 }
-                object obj1 = typeChartObject.InvokeMember("BottomRightCell", BindingFlags.GetProperty, null, chartObject, null);
-                Type t = obj1.GetType();
-                object obj2 = t.InvokeMember("Column", BindingFlags.GetProperty, null, obj1, null);
-                object obj3 = t.InvokeMember("Row", BindingFlags.GetProperty, null, obj1, null);
+                object cell = typeChartObject.InvokeMember("BottomRightCell", BindingFlags.GetProperty, null, chartObject, null);
+                Type cellType = cell.GetType();
+                object column = cellType.InvokeMember("Column", BindingFlags.GetProperty, null, cell, null);
+                object row = cellType.InvokeMember("Row", BindingFlags.GetProperty, null, cell, null);
                 // The same 1-to-0 shift applies, so both corners use one origin and the span in
                 // cells is the difference plus one.
-                int x = (int)obj2 - 1;
-                int y = (int)obj3 - 1;
+                int x = (int)column - 1;
+                int y = (int)row - 1;
                 return new Point(x, y);
             }
         }

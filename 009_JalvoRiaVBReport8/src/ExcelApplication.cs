@@ -763,11 +763,11 @@ namespace JalvoRia.VBReport8
             }
             // Only stops tracking the wrapper. Its COM reference is not released here. Returns
             // true even when wb was not found.
-            for (int intCnt = 0; intCnt < this.workBookArray.Count; intCnt++)
+            for (int i = 0; i < this.workBookArray.Count; i++)
             {
-                if (wb.Equals(this.workBookArray[intCnt]))
+                if (wb.Equals(this.workBookArray[i]))
                 {
-                    this.workBookArray.RemoveAt(intCnt);
+                    this.workBookArray.RemoveAt(i);
                     // The collect and short sleep give the runtime a moment to finalize wrappers
                     // that are no longer referenced.
                     GC.Collect();

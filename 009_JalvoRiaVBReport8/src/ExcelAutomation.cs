@@ -186,13 +186,13 @@ namespace JalvoRia.VBReport8
 				Point topLeftCell = chartObject.TopLeftCell;
 				// グラフ部分を描画するためセルを選択するとグラフは最小化される
 				worksheet.Cells(topLeftCell.Y + 1, topLeftCell.X + 1).Activate();
-				string tmpName2 = Document.TemporaryPath;
-				if (string.IsNullOrEmpty(tmpName2))
+				string tempFolder = Document.TemporaryPath;
+				if (string.IsNullOrEmpty(tempFolder))
 				{
-					tmpName2 = Path.GetTempPath();
+					tempFolder = Path.GetTempPath();
 				}
 				String tempPng = "";
-				Tools.GetRandomFileName(tmpName2, "", "png", out tempPng);
+				Tools.GetRandomFileName(tempFolder, "", "png", out tempPng);
 				// グラフをPNGファイルに出力
 				chart.Export(tempPng, "PNG", false);
 				worksheet.Cells(pos.Y, pos.X).Activate();
@@ -208,10 +208,10 @@ namespace JalvoRia.VBReport8
 						ChartArea chartArea = chart.ChartArea;
 						Clipboard.Clear();
 						chartArea.Copy();
-						IDataObject dataObject2 = Clipboard.GetDataObject();
-						if (dataObject2.GetDataPresent("PNG"))
+						IDataObject dataObject = Clipboard.GetDataObject();
+						if (dataObject.GetDataPresent("PNG"))
 						{
-							MemoryStream serverClipboardData = (MemoryStream)(dataObject2.GetData("PNG"));
+							MemoryStream serverClipboardData = (MemoryStream)(dataObject.GetData("PNG"));
 							if (serverClipboardData == null)
 							{
 								System.IO.File.Delete(tempPng);
@@ -222,13 +222,13 @@ namespace JalvoRia.VBReport8
 						}
 						else
 						{
-							Bitmap _picture = dataObject2.GetData(typeof(System.Drawing.Bitmap)) as Bitmap;
-							if (_picture == null)
+							Bitmap bitmap = dataObject.GetData(typeof(System.Drawing.Bitmap)) as Bitmap;
+							if (bitmap == null)
 							{
 								System.IO.File.Delete(tempPng);
 								continue;
 							}
-							_picture.Save(tempPng);
+							bitmap.Save(tempPng);
 						}
 						byte[] buffer = System.IO.File.ReadAllBytes(tempPng);
 						shapeInfo.graphImage = buffer;
@@ -387,8 +387,8 @@ namespace JalvoRia.VBReport8
 				workbook = workbooks.Open(tempFileName);
 				if (document.ReportType != ReportType.Create)
 				{
-					Boolean flag = workbook.Sheets(1).Select(true);
-					if (!flag)
+					Boolean selected = workbook.Sheets(1).Select(true);
+					if (!selected)
 					{
 						errorNo = ErrorNo.CantUpdateNewExcelFile;
 						goto FINALY;
@@ -413,11 +413,11 @@ namespace JalvoRia.VBReport8
 				{
 					// インポートの時も同じ問題があった
 					// テンプレートを複数読み込むと(Mergeを使った時)、テンプレートに作成された名前同士が衝突してしまうので、重複名のリネームを行う
-					String nb = "__NAME_Modify__";
+					String uniqueName = "__NAME_Modify__";
 					Name name = workbook.Names.Item(n);
-					nb += n.ToString();
+					uniqueName += n.ToString();
 					name.RefersToR1C1 = "=R1";
-					name.NameValue = nb;
+					name.NameValue = uniqueName;
 					name.Delete();
 					name.Release();
 				}
@@ -536,35 +536,35 @@ namespace JalvoRia.VBReport8
 			{
 				nDefaultSheet = reportInfo.Count;
 			}
-			Worksheet worksheet2 = workbook.Worksheets(nDefaultSheet + 1);
-			worksheet2.Select(true);
+			Worksheet defaultSheet = workbook.Worksheets(nDefaultSheet + 1);
+			defaultSheet.Select(true);
 			Point cellPos = this.GetCellPos(document.DefaultCell);
-			worksheet2.Cells(cellPos.Y + 1, cellPos.X + 1).Activate();
+			defaultSheet.Cells(cellPos.Y + 1, cellPos.X + 1).Activate();
 			if (!worksheet.Delete())
 			{
 				errorNo = ErrorNo.CantUpdateNewExcelFile;
 				goto FINALY;
 			}
 			// 指定されたファイル名にExcelファイルを保存する
-			Boolean flag2;
+			Boolean saved;
 			// Applications older than 12 can only write the old binary format. Excel2003 output
 			// asks for xlExcel8.
 			if (excelApplication.Version < 12)
 			{
-				flag2 = workbook.SaveAs(fileName, xlWorkbookNormal);
+				saved = workbook.SaveAs(fileName, xlWorkbookNormal);
 			}
 			else
 			{
 				if (document.ExcelFileType == ExcelFileType.Excel2003)
 				{
-					flag2 = workbook.SaveAs(fileName, xlExcel8);
+					saved = workbook.SaveAs(fileName, xlExcel8);
 				}
 				else
 				{
-					flag2 = workbook.SaveAs(fileName);
+					saved = workbook.SaveAs(fileName);
 				}
 			}
-			if (!flag2)
+			if (!saved)
 			{
 				errorNo = ErrorNo.CantUpdateNewExcelFile;
 			}
@@ -670,8 +670,8 @@ namespace JalvoRia.VBReport8
 				workbook = workbooks.Open(tempFileName);
 				if (document.ReportType != ReportType.Create)
 				{
-					Boolean flag = workbook.Sheets(1).Select(true);
-					if (!flag)
+					Boolean selected = workbook.Sheets(1).Select(true);
+					if (!selected)
 					{
 						errorNo = ErrorNo.CantUpdateNewExcelFile;
 						goto FINALY;
@@ -694,11 +694,11 @@ namespace JalvoRia.VBReport8
 					// テンプレートを複数読み込むと(Merge を使った時)、
 					// テンプレートに作成された名前同士が衝突してしまうので、
 					// 重複名のリネームを行う
-					String nb = "__NAME_Modify__";
+					String uniqueName = "__NAME_Modify__";
 					Name name = workbook.Names.Item(n);
-					nb += n.ToString();
+					uniqueName += n.ToString();
 					name.RefersToR1C1 = "=R1";
-					name.NameValue = nb;
+					name.NameValue = uniqueName;
 					name.Delete();
 					name.Release();
 				}
@@ -711,13 +711,13 @@ namespace JalvoRia.VBReport8
 				Int32 count = workbook.Sheets().Count;
 				for (Int32 i = 2; i <= count; i++)
 				{
-					Worksheet worksheet2 = (Worksheet)workbook.Sheets(2);
+					Worksheet oldSheet = (Worksheet)workbook.Sheets(2);
 					// 完全に非表示のシートは削除できないので状態を変更する
-					if (worksheet2.Visible == 2)
+					if (oldSheet.Visible == 2)
 					{
-						worksheet2.Visible = 0;
+						oldSheet.Visible = 0;
 					}
-					if (!worksheet2.Delete())
+					if (!oldSheet.Delete())
 					{
 						errorNo = ErrorNo.CantUpdateNewExcelFile;
 						goto FINALY;
@@ -858,33 +858,33 @@ namespace JalvoRia.VBReport8
 				{
 					nDefaultSheet = reportInfo.Count;
 				}
-				Worksheet worksheet2 = (Worksheet)workbook.Worksheets(nDefaultSheet + 1);
-				worksheet2.Select(true);
+				Worksheet defaultSheet = (Worksheet)workbook.Worksheets(nDefaultSheet + 1);
+				defaultSheet.Select(true);
 				Point cellPos = GetCellPos(document.DefaultCell);
-				worksheet2.Cells(cellPos.Y + 1, cellPos.X + 1).Activate();
+				defaultSheet.Cells(cellPos.Y + 1, cellPos.X + 1).Activate();
 				if (!workbook.Sheets("__WorkSheet66234__").Delete())
 				{
 					errorNo = ErrorNo.CantUpdateNewExcelFile;
 					goto FINALY;
 				}
 				// 指定されたファイル名にExcelファイルを保存する
-				Boolean flag2;
+				Boolean saved;
 				if (excelApplication.Version < 12)
 				{
-					flag2 = workbook.SaveAs(fileName, xlWorkbookNormal);
+					saved = workbook.SaveAs(fileName, xlWorkbookNormal);
 				}
 				else
 				{
 					if (document.ExcelFileType == ExcelFileType.Excel2003)
 					{
-						flag2 = workbook.SaveAs(fileName, xlExcel8);
+						saved = workbook.SaveAs(fileName, xlExcel8);
 					}
 					else
 					{
-						flag2 = workbook.SaveAs(fileName);
+						saved = workbook.SaveAs(fileName);
 					}
 				}
-				if (!flag2)
+				if (!saved)
 				{
 					errorNo = ErrorNo.CantUpdateNewExcelFile;
 				}
@@ -953,8 +953,8 @@ namespace JalvoRia.VBReport8
 			}
 			bool isStop = false;
 			int n;
-			int count1 = 1;
-			int count2 = 1;
+			int firstPageNumber = 1;
+			int pageNo = 1;
 			int from = 1;
 			int to = 1;
 			int total = 0;
@@ -979,7 +979,7 @@ namespace JalvoRia.VBReport8
 			}
 			for (n = 0; n < reportInfo.Count; n++)
 			{
-				count2 = total + 1;
+				pageNo = total + 1;
 				ReportInfo info = reportInfo[n];
 				AutomationProgressEventArgs printExcelEventResult = new AutomationProgressEventArgs(ProgressType.Print, printCount, printAllCount, isStop);
 				this.OnAutomationProgress(printExcelEventResult);
@@ -993,7 +993,7 @@ namespace JalvoRia.VBReport8
 				// First checks whether this report has any selected page at all. A report with
 				// none is never opened, and its pages are still added to total so later reports
 				// keep their global offsets.
-				if (!GetPrintPage(n, ref count2, ref count1, ref from, ref to, total, printPageInfo, document.AllPage))
+				if (!GetPrintPage(n, ref pageNo, ref firstPageNumber, ref from, ref to, total, printPageInfo, document.AllPage))
 				{
 					total += info.realPageCount;
 					continue;
@@ -1014,17 +1014,17 @@ namespace JalvoRia.VBReport8
 				// 印刷対象のシートを取得
 				Worksheet worksheet = (Worksheet)workbook.Sheets(info.sheetName);
 				// シートを選択する
-				Boolean flag = worksheet.Select(true);
-				if (!flag)
+				Boolean selected = worksheet.Select(true);
+				if (!selected)
 				{
 					errorNo = ErrorNo.PrintFailed;
 					break;
 				}
-				// Prints one page per pass. GetPrintPage moves count2 to the next selected page;
+				// Prints one page per pass. GetPrintPage moves pageNo to the next selected page;
 				// the increment below steps past the page just printed.
-				while (GetPrintPage(n, ref count2, ref count1, ref from, ref to, total, printPageInfo, document.AllPage))
+				while (GetPrintPage(n, ref pageNo, ref firstPageNumber, ref from, ref to, total, printPageInfo, document.AllPage))
 				{
-					count2 = count2 + 1;
+					pageNo = pageNo + 1;
 					// 印刷中の表示の処理を行う
 					AutomationProgressEventArgs printCurrentExcelEventResult = new AutomationProgressEventArgs(ProgressType.PrintCurrent, printCount, printAllCount, isStop);
 					this.OnAutomationProgress(printCurrentExcelEventResult);
@@ -1036,7 +1036,7 @@ namespace JalvoRia.VBReport8
 						goto FINALLY;
 					}
 					PageSetup pageSetup = worksheet.PageSetup;
-					pageSetup.FirstPageNumber = count1;
+					pageSetup.FirstPageNumber = firstPageNumber;
 					string LH = "";
 					string CH = "";
 					string RH = "";
@@ -1085,20 +1085,20 @@ namespace JalvoRia.VBReport8
 			excelApplication.DisplayAlerts = true;
 			return errorNo;
 		}
-		internal bool GetPrintPage(int count1, ref int count2, ref int startNo, ref int from, ref int to, int total, string printPageInfo, int allPage)
+		internal bool GetPrintPage(int reportIndex, ref int pageNo, ref int startNo, ref int from, ref int to, int total, string printPageInfo, int allPage)
 		{
 			bool isPrint = false;
-			// Walks the global page number count2 forward, staying within this report's span
+			// Walks the global page number pageNo forward, staying within this report's span
 			// (total + realPageCount) and the document's page count. It stops at the first page
 			// the requested range selects.
-			while (count2 <= allPage && document.ReportInfo[count1].realPageCount + total >= count2)
+			while (pageNo <= allPage && document.ReportInfo[reportIndex].realPageCount + total >= pageNo)
 			{
-				isPrint = new FromTo(printPageInfo).Check(count2);
+				isPrint = new FromTo(printPageInfo).Check(pageNo);
 				if (isPrint)
 				{
 					break;
 				}
-				count2 = count2 + 1;
+				pageNo = pageNo + 1;
 			}
 			if (isPrint)
 			{
@@ -1106,27 +1106,27 @@ namespace JalvoRia.VBReport8
 				// s-th sheet page that this report's own pageInfo selects, so hidden or skipped
 				// sheet pages are not counted. Example: pageInfo "1,3-5" with s=2 gives from=3. If
 				// pageInfo never selects s pages, this loop never ends.
-				Int32 s = count2;
+				Int32 s = pageNo;
 				s -= total;
-				FromTo fromTo = new FromTo(document.ReportInfo[count1].pageInfo);
-				int cnt = 0;
+				FromTo fromTo = new FromTo(document.ReportInfo[reportIndex].pageInfo);
+				int selectedCount = 0;
 				from = 1;
 				while (true)
 				{
 					if (fromTo.Check(from))
 					{
-						cnt++;
+						selectedCount++;
 					}
-					if (cnt == s)
+					if (selectedCount == s)
 					{
 						break;
 					}
 					from = from + 1;
 				}
 				// startNo becomes the number printed on the physical page "from", so the page
-				// numbers follow the global sequence. Example: count2=12 and from=3 give a
+				// numbers follow the global sequence. Example: pageNo=12 and from=3 give a
 				// FirstPageNumber of 10.
-				startNo = count2 - from + 1;
+				startNo = pageNo - from + 1;
 				to = from;
 			}
 			return isPrint;

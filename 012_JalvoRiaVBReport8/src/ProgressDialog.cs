@@ -54,9 +54,9 @@ namespace JalvoRia.VBReport8
 			labelPageNumber.Text = String.Format("{0}/{1}", now, max);
 		}
 
-		internal void ShowDescription(string[] progrssMassage)
+		internal void ShowDescription(string[] messages)
 		{
-			if (progrssMassage == null)
+			if (messages == null)
 			{
 				return;
 			}
@@ -67,7 +67,7 @@ namespace JalvoRia.VBReport8
 				return;
 			}
 
-			int count = progrssMassage.Length;
+			int count = messages.Length;
 			if (count > 0)
 			{
 				this.messageLabels = new List<Label>();
@@ -77,18 +77,18 @@ namespace JalvoRia.VBReport8
 			int labelHeight = 15;
 			for (int i = 0; i < count; i++)
 			{
-				if (!String.IsNullOrEmpty(progrssMassage[i]))
+				if (!String.IsNullOrEmpty(messages[i]))
 				{
-					Label c1 = new Label();
-					c1.Location = new Point(4, 16 + y);
-					c1.Size = new Size(288, labelHeight);
+					Label label = new Label();
+					label.Location = new Point(4, 16 + y);
+					label.Size = new Size(288, labelHeight);
 					// Each label takes 16 pixels, so three non-empty messages grow the form and
 					// push the panel down by 48. Empty entries add nothing.
 					y += labelHeight + 1;
-					c1.TextAlign = ContentAlignment.MiddleCenter;
-					c1.Text = progrssMassage[i];
-					this.messageLabels.Add(c1);
-					this.Controls.Add(c1);
+					label.TextAlign = ContentAlignment.MiddleCenter;
+					label.Text = messages[i];
+					this.messageLabels.Add(label);
+					this.Controls.Add(label);
 				}
 			}
 			this.Height += y;
@@ -109,8 +109,8 @@ namespace JalvoRia.VBReport8
 				{
 					if (Screen.AllScreens[0].Bounds.Width != 0)
 					{
-						Screen scr = Screen.AllScreens[0];
-						this.Location = new Point((scr.Bounds.Width - this.Width) / 2, (scr.Bounds.Height - this.Height) / 2);
+						Screen screen = Screen.AllScreens[0];
+						this.Location = new Point((screen.Bounds.Width - this.Width) / 2, (screen.Bounds.Height - this.Height) / 2);
 					}
 				}
 			}
