@@ -745,11 +745,11 @@ namespace JalvoRia.VBReport8
 			{
 				return;
 			}
-			int work = this.OutputSheetNo - 1;
-			this.coreComponent.SheetNo = work;
-			this.coreComponent.RowCopyEx(work + 1, 0, this.RowOffset, this.repeatRows);
+			int workSheetNo = this.OutputSheetNo - 1;
+			this.coreComponent.SheetNo = workSheetNo;
+			this.coreComponent.RowCopyEx(workSheetNo + 1, 0, this.RowOffset, this.repeatRows);
 			ErrorNo copyError = this.coreComponent.ErrorNo;
-			this.coreComponent.DeleteSheet(work, 1);
+			this.coreComponent.DeleteSheet(workSheetNo, 1);
 			this.inRepeatNext = false;
 			this.coreComponent.SheetNo = this.OutputSheetNo;
 			this.SetError(copyError);

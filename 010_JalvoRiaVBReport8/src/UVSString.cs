@@ -37,17 +37,17 @@ namespace JalvoRia.VBReport8
             // Bits 22 to 29 hold the selector number. MekeCodeWithUvs stores 0x100 plus the low
             // byte for the E0100 range, so the eight bits read back 0 to 239; for FE00 to FE0F it
             // stores 0x1F0 plus the low byte, which reads back 240 to 255.
-            uint axUvs = (ch & 0x3FC00000) >> 22;
+            uint selectorField = (ch & 0x3FC00000) >> 22;
             uint Uvs = 0;
 			
-            if (axUvs >= 0 && axUvs <= 239)
+            if (selectorField >= 0 && selectorField <= 239)
             {
-                Uvs = 0xe0100 | axUvs;
+                Uvs = 0xe0100 | selectorField;
             }
             else
             {
                 // Only the low four bits are kept, so a field of 0xF3 gives back FE03.
-                Uvs = 0xfe00 | (axUvs & 0xF);
+                Uvs = 0xfe00 | (selectorField & 0xF);
             }
 			
             return new uint[] { GetBaseCodePoint(ch), Uvs };
@@ -463,15 +463,15 @@ namespace JalvoRia.VBReport8
             {
                 // For example E0101 becomes (0x01 | 0x100) << 22, which sets bit 30 as the flag
                 // and puts 1 in the selector field.
-                long lv = ((nextCodepoint & 0xFF) | 0x100) << 22;
-                codepoint |= lv;
+                long selectorBits = ((nextCodepoint & 0xFF) | 0x100) << 22;
+                codepoint |= selectorBits;
             }
             else if (nextCodepoint >= 0xFE00 && nextCodepoint <= 0xFE0F)
             {
                 // For example FE0F becomes (0x0F | 0x1F0) << 22, which puts 0xFF in the selector
                 // field.
-                long lv = ((nextCodepoint & 0xFF) | 0x1F0) << 22;
-                codepoint |= lv;
+                long selectorBits = ((nextCodepoint & 0xFF) | 0x1F0) << 22;
+                codepoint |= selectorBits;
             }
             return codepoint;
         }
