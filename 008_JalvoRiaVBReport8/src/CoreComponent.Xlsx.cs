@@ -1063,7 +1063,7 @@ namespace JalvoRia.VBReport8
 		{
 			this.Restyle("font|" + key, style =>
 			{
-				XSSFFont old = (XSSFFont)style.GetFont();
+				XSSFFont old = style.GetFont();
 				XSSFFont font = (XSSFFont)this.book.CreateFont();
 				font.FontName = old.FontName;
 				font.FontHeight = old.FontHeight;

@@ -401,7 +401,7 @@ namespace JalvoRia.VBReport8
 			{
 				workbooks = excelApplication.Workbooks();
 				workbook = workbooks.Add();
-				worksheet = (Worksheet)workbook.Sheets("Sheet1");
+				worksheet = workbook.Sheets("Sheet1");
 			}
 			{
 				// Every defined name is pointed at a throwaway target, given a unique name and
@@ -474,7 +474,7 @@ namespace JalvoRia.VBReport8
 				}
 				Int32 sheetCount = workbook.Sheets().Count;
 				Worksheet lastSheet = workbook.Sheets(sheetCount);
-				Worksheet bookSheet = (Worksheet)book.Sheets(info.sheetName);
+				Worksheet bookSheet = book.Sheets(info.sheetName);
 				Int32 nIndex = -1;
 				Int32 nCount = 0;
 				// 重複するシート名の数を調べる
@@ -684,7 +684,7 @@ namespace JalvoRia.VBReport8
 			{
 				workbooks = excelApplication.Workbooks();
 				workbook = workbooks.Add();
-				worksheet = (Worksheet)workbook.Sheets("Sheet1");
+				worksheet = workbook.Sheets("Sheet1");
 			}
 			{
 				Int32 n = workbook.Names.Count;
@@ -711,7 +711,7 @@ namespace JalvoRia.VBReport8
 				Int32 count = workbook.Sheets().Count;
 				for (Int32 i = 2; i <= count; i++)
 				{
-					Worksheet oldSheet = (Worksheet)workbook.Sheets(2);
+					Worksheet oldSheet = workbook.Sheets(2);
 					// 完全に非表示のシートは削除できないので状態を変更する
 					if (oldSheet.Visible == 2)
 					{
@@ -762,8 +762,8 @@ namespace JalvoRia.VBReport8
 						}
 					}
 					Int32 sheetCount = workbook.Sheets().Count;
-					Worksheet lastSheet = (Worksheet)workbook.Sheets(sheetCount);
-					Worksheet bookSheet = (Worksheet)books[count].Sheets(info.sheetName);
+					Worksheet lastSheet = workbook.Sheets(sheetCount);
+					Worksheet bookSheet = books[count].Sheets(info.sheetName);
 					Int32 nIndex = -1;
 					Int32 nCount = 0;
 					// 重複するシート名の数を調べる
@@ -858,7 +858,7 @@ namespace JalvoRia.VBReport8
 				{
 					nDefaultSheet = reportInfo.Count;
 				}
-				Worksheet defaultSheet = (Worksheet)workbook.Worksheets(nDefaultSheet + 1);
+				Worksheet defaultSheet = workbook.Worksheets(nDefaultSheet + 1);
 				defaultSheet.Select(true);
 				Point cellPos = GetCellPos(document.DefaultCell);
 				defaultSheet.Cells(cellPos.Y + 1, cellPos.X + 1).Activate();
@@ -1012,7 +1012,7 @@ namespace JalvoRia.VBReport8
 				// ブック全体を計算
 				excelApplication.CalculateFull();
 				// 印刷対象のシートを取得
-				Worksheet worksheet = (Worksheet)workbook.Sheets(info.sheetName);
+				Worksheet worksheet = workbook.Sheets(info.sheetName);
 				// シートを選択する
 				Boolean selected = worksheet.Select(true);
 				if (!selected)

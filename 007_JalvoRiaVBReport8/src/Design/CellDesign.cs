@@ -67,7 +67,7 @@ namespace JalvoRia.VBReport8.Design
 		public ExcelFileType ExcelFileType
 		{
 			get { return cells.FileType;}
-			set { cells.FileType = (ExcelFileType)value ;
+			set { cells.FileType = value ;
 			}
 		}
 
@@ -173,7 +173,7 @@ namespace JalvoRia.VBReport8.Design
 			}
 			if(designerForm.DialogResult == DialogResult.OK){
                 
-				value = (Cells)designerForm.Cells;
+				value = designerForm.Cells;
 				(value as Cells).Modify = true;
 				context.OnComponentChanged();
 			}

@@ -575,7 +575,7 @@ namespace JalvoRia.VBReport8.Design
 				m = cell.IndexOf('C');
 				if (m == 0)
 				{
-					value = (string)cell.Substring(m + 1, cell.Length - 1);
+					value = cell.Substring(m + 1, cell.Length - 1);
 					x = int.Parse(value);
 					y = -1;
 					return true;
@@ -584,15 +584,15 @@ namespace JalvoRia.VBReport8.Design
 				if (m < 0)
 				{
 					m = cell.IndexOf('R');
-					value = (string)cell.Substring(m + 1, cell.Length - 1);
+					value = cell.Substring(m + 1, cell.Length - 1);
 					y = int.Parse(value);
 					x = -1;
 					return true;
 				}
 
 				n = cell.IndexOf('R');
-				value = (string)cell.Substring(n + 1, m - 1);
-				string w = (string)cell.Substring(m + 1, cell.Length - m - 1);
+				value = cell.Substring(n + 1, m - 1);
+				string w = cell.Substring(m + 1, cell.Length - m - 1);
 
 				y = int.Parse(value);
 				x = int.Parse(w);
@@ -628,7 +628,7 @@ namespace JalvoRia.VBReport8.Design
 				id[i++] = (char)('A' + x % 26);
 			}
 
-			string value = (string)(new String(id, 0, i));
+			string value = new String(id, 0, i);
 			if (y >= 0)
 			{
 				value += (y + 1).ToString();
