@@ -5,14 +5,12 @@ Public Module Utilitys
         Dim fileNm = "Setting.ini"
         ' The settings file is looked up in the application's own folder, not in the working
         ' directory.
-        Dim path As String = My.Application.Info.DirectoryPath & "\" & fileNm
-        Return path
+        Return My.Application.Info.DirectoryPath & "\" & fileNm
     End Function
 
     Public Function GetZipExePath() As String
         Dim fileNm = "ffmpeg\bin\ffmpeg.exe"
-        Dim path As String = "C:\" & fileNm
-        Return path
+        Return "C:\" & fileNm
     End Function
 
     Public Function GetMyDocumenttFolderPath() As String
@@ -25,8 +23,7 @@ Public Module Utilitys
     End Function
 
     Public Function GetAppPath() As String
-        Dim path As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
-        Return path
+        Return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
     End Function
 
     Public Function GetNenrei(birthDay As Date, baseDate As Date) As Integer
