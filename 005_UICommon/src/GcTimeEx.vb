@@ -59,11 +59,11 @@ Public Class GcTimeEx
             Return Hm.ToString("0000")
         End Get
         Set(value As String)
-            Dim hms_i As Integer
+            Dim hhmm As Integer
             ' Val reads only the leading number, so "0930" gives 930. Text it cannot read gives 0
             ' and sets midnight rather than Nothing.
-            hms_i = Val(value)
-            Hm = hms_i
+            hhmm = Val(value)
+            Hm = hhmm
 
         End Set
     End Property
@@ -73,10 +73,10 @@ Public Class GcTimeEx
             Return Hms.ToString("000000")
         End Get
         Set(value As String)
-            Dim hms_i As Integer
+            Dim hhmmss As Integer
             Try
-                hms_i = Val(value)
-                Hms = hms_i
+                hhmmss = Val(value)
+                Hms = hhmmss
             Catch ex As Exception
                 Me.Value = Nothing
             End Try
