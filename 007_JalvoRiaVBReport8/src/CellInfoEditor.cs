@@ -229,7 +229,7 @@ namespace JalvoRia.VBReport8
 			excelSheetName = "";
 			CellInfo sheetCellInfo = new CellInfo();
 			sheetCellInfo.ID = "新しいシート";
-			sheetCellInfo.InfoKind = 1;
+			sheetCellInfo.InfoKind = InfoKind.RootCell;
 			TreeNode sheetTreeNode = new TreeNode();
 			sheetTreeNode.Text = sheetCellInfo.ID;
 			sheetTreeNode.ImageIndex = sheetTreeNode.SelectedImageIndex = sheetCellInfo.InfoKind;
@@ -239,7 +239,7 @@ namespace JalvoRia.VBReport8
 			CellInfo bookCellInfo = new CellInfo();
 			bookCellInfo.ID = "新しいブック";
 			// The book keeps InfoKind 0 only for a simple grid. Other report types get -1.
-			bookCellInfo.InfoKind = this.cells.ReportType == ReportType.SimpleGrid ? 0 : -1;
+			bookCellInfo.InfoKind = this.cells.ReportType == ReportType.SimpleGrid ? InfoKind.ReportInfo : InfoKind.Page;
 			bookCellInfo.CellValue.DataSource = this.cells.DataSource;
 			TreeNode bookTreeNode = new TreeNode();
 			bookTreeNode.Text = bookCellInfo.ID;
@@ -258,7 +258,7 @@ namespace JalvoRia.VBReport8
 				headerInfo.CellPosition.EndRowIndex = 0;
 				headerInfo.CellPosition.EndColumnIndex = 1;
 				headerInfo.CellPosition.RangeCell = true;
-				headerInfo.InfoKind = 3;
+				headerInfo.InfoKind = InfoKind.SectionHeaderCell;
 				TreeNode headerNode = new TreeNode();
 				headerNode.Text = headerInfo.ID;
 				headerNode.ImageIndex = headerNode.SelectedImageIndex = 2;
@@ -272,7 +272,7 @@ namespace JalvoRia.VBReport8
 				detailInfo.CellPosition.EndRowIndex = 1;
 				detailInfo.CellPosition.EndColumnIndex = 1;
 				detailInfo.CellPosition.RangeCell = true;
-				detailInfo.InfoKind = 2;
+				detailInfo.InfoKind = InfoKind.Cell;
 				TreeNode detailNode = new TreeNode();
 				detailNode.Text = detailInfo.ID;
 				detailNode.ImageIndex = detailNode.SelectedImageIndex = 2;
@@ -286,7 +286,7 @@ namespace JalvoRia.VBReport8
 				footerInfo.CellPosition.EndRowIndex = 2;
 				footerInfo.CellPosition.EndColumnIndex = 1;
 				footerInfo.CellPosition.RangeCell = true;
-				footerInfo.InfoKind = 4;
+				footerInfo.InfoKind = InfoKind.SectionFooterCell;
 				TreeNode footerNode = new TreeNode();
 				footerNode.Text = footerInfo.ID;
 				footerNode.ImageIndex = footerNode.SelectedImageIndex = 2;
@@ -565,7 +565,7 @@ namespace JalvoRia.VBReport8
 				TreeNode treeNode = this.treeView.SelectedNode;
 				// Only data and section items (InfoKind above 1) are deleted by key, so the book
 				// and sheets stay. removeButton_Click has no such kind check.
-				if (treeNode.Parent != null && ((CellInfo)treeNode.Tag).InfoKind > 1)
+				if (treeNode.Parent != null && ((CellInfo)treeNode.Tag).InfoKind > InfoKind.RootCell)
 					this.RemoveNode(treeNode.Parent, treeNode.Index, treeNode);
 			}
 		}
@@ -607,7 +607,7 @@ namespace JalvoRia.VBReport8
 						else
 						{
 							CellInfo dropCellInfo = (CellInfo)this.dropTreeNode.Tag;
-							if (dropCellInfo.InfoKind == 1)
+							if (dropCellInfo.InfoKind == InfoKind.RootCell)
 							{
 								dropCellInfo.ID = this.excelSheetName;
 								dropCellInfo.SheetName = this.excelSheetName;
@@ -617,7 +617,7 @@ namespace JalvoRia.VBReport8
 							// A single data cell cannot hold children, so items dropped onto it go
 							// to its parent.
 							if (!((CellInfo)sheetTreeNode.Tag).CellPosition.RangeCell &&
-								((CellInfo)sheetTreeNode.Tag).InfoKind == 2)
+								((CellInfo)sheetTreeNode.Tag).InfoKind == InfoKind.Cell)
 							{
 								sheetTreeNode = this.dropTreeNode.Parent;
 							}
@@ -671,9 +671,9 @@ namespace JalvoRia.VBReport8
 			// Under a book the new child is a sheet (kind 1), elsewhere it is a data item (kind
 			// 2). Only data items get the data source.
 			cellInfo.ID = (selectNode.ImageIndex == 0) ? "新しいシート" : "新しい項目";
-			cellInfo.InfoKind = (selectNode.ImageIndex == 0) ? 1 : 2;
+			cellInfo.InfoKind = (selectNode.ImageIndex == 0) ? InfoKind.RootCell : InfoKind.Cell;
 
-			if (cellInfo.InfoKind == 2)
+			if (cellInfo.InfoKind == InfoKind.Cell)
 				cellInfo.CellValue.DataSource = this.cells.DataSource;
 
 			TreeNode treeNode = new TreeNode();
@@ -731,7 +731,7 @@ namespace JalvoRia.VBReport8
 			cellInfo.CellPosition.RangeCell = true;
 			cellInfo.InfoKind = kind;
 
-			if (cellInfo.InfoKind == 2)
+			if (cellInfo.InfoKind == InfoKind.Cell)
 				cellInfo.CellValue.DataSource = this.cells.DataSource;
 
 			TreeNode treeNode = new TreeNode();
@@ -1279,7 +1279,7 @@ namespace JalvoRia.VBReport8
 					if (!this.insertMode)
 					{
 						CellInfo dropCellInfo = (CellInfo)this.dropTreeNode.Tag;
-						if (dropCellInfo.InfoKind == 1)
+						if (dropCellInfo.InfoKind == InfoKind.RootCell)
 						{
 							dropCellInfo.ID = this.excelSheetName;
 							dropCellInfo.SheetName = this.excelSheetName;
@@ -1297,7 +1297,7 @@ namespace JalvoRia.VBReport8
 						cellInfo.CellPosition.StartRowIndex = cellInfo.CellPosition.EndRowIndex = data.y - 1;
 						cellInfo.CellValue.DataType = 0;
 						cellInfo.CellType = (CellType)2;
-						cellInfo.InfoKind = 2;
+						cellInfo.InfoKind = InfoKind.Cell;
 						cellInfo.CellValue.DataSource = this.cells.DataSource;
 						TreeNode treeNode = GetNode(cellInfo, 2);
 						if (insertMode == true)
@@ -1310,7 +1310,7 @@ namespace JalvoRia.VBReport8
 							TreeNode sheetTreeNode = this.dropTreeNode;
 							// 親がシートでなく、データの場合は、親を優先する
 							if (!((CellInfo)sheetTreeNode.Tag).CellPosition.RangeCell &&
-								((CellInfo)sheetTreeNode.Tag).InfoKind == 2)
+								((CellInfo)sheetTreeNode.Tag).InfoKind == InfoKind.Cell)
 							{
 								sheetTreeNode = this.dropTreeNode.Parent;
 							}
@@ -1386,7 +1386,7 @@ namespace JalvoRia.VBReport8
 				else
 				{
 					CellInfo dropCellInfo = (CellInfo)this.dropTreeNode.Tag;
-					if (dropCellInfo.InfoKind == 1)
+					if (dropCellInfo.InfoKind == InfoKind.RootCell)
 					{
 						dropCellInfo.ID = this.excelSheetName;
 						dropCellInfo.SheetName = this.excelSheetName;
@@ -1394,7 +1394,7 @@ namespace JalvoRia.VBReport8
 					}
 					TreeNode sheetTreeNode = this.dropTreeNode;
 					if (!((CellInfo)sheetTreeNode.Tag).CellPosition.RangeCell &&
-						((CellInfo)sheetTreeNode.Tag).InfoKind == 2)
+						((CellInfo)sheetTreeNode.Tag).InfoKind == InfoKind.Cell)
 					{
 						sheetTreeNode = this.dropTreeNode.Parent;
 					}
@@ -1421,9 +1421,9 @@ namespace JalvoRia.VBReport8
 			if (cellInfo != null)
 			{
 				// A range dropped onto a single data cell in a section report adds nothing.
-				if (cellInfo.InfoKind == 2 &&
+				if (cellInfo.InfoKind == InfoKind.Cell &&
 					cellInfo.CellPosition.RangeCell &&
-					dropCellInfo.InfoKind == 2 &&
+					dropCellInfo.InfoKind == InfoKind.Cell &&
 					!dropCellInfo.CellPosition.RangeCell)
 				{
 					return;
@@ -1449,7 +1449,7 @@ namespace JalvoRia.VBReport8
 				else
 				{
 					CellInfo dropCellInfo1 = (CellInfo)this.dropTreeNode.Tag;
-					if (dropCellInfo1.InfoKind == 1)
+					if (dropCellInfo1.InfoKind == InfoKind.RootCell)
 					{
 						dropCellInfo1.ID = this.excelSheetName;
 						dropCellInfo1.SheetName = this.excelSheetName;
@@ -1502,7 +1502,7 @@ namespace JalvoRia.VBReport8
 			// When a range is dropped on a node other than a sheet, the drop node itself is reused
 			// and its text, image and tag are overwritten in place. Otherwise a new node is built.
 			// Children from cellInfo are added after any the reused node already had.
-			TreeNode treeNode = ((CellInfo)dropTreeNode.Tag).InfoKind == 1 || !cellInfo.CellPosition.RangeCell ? 
+			TreeNode treeNode = ((CellInfo)dropTreeNode.Tag).InfoKind == InfoKind.RootCell || !cellInfo.CellPosition.RangeCell ? 
 				new TreeNode() : dropTreeNode;
 
 			treeNode.Text = cellInfo.ID;
@@ -1551,7 +1551,7 @@ namespace JalvoRia.VBReport8
 				cellInfo.CellPosition.EndRowIndex = dropData.sy - 1;
 				cellInfo.CellValue.DataType = dropData.dataType;
 				cellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-				cellInfo.InfoKind = 2;
+				cellInfo.InfoKind = InfoKind.Cell;
 				cellInfo.SheetName = dropData.sheetName;
 				cellInfo.CellValue.DataSource = this.cells.DataSource;
 				return cellInfo;
@@ -1574,7 +1574,7 @@ namespace JalvoRia.VBReport8
 				cellInfo.CellPosition.EndRowIndex = dropData.sy == 0 ? maxRow : dropData.ey - 1;
 				cellInfo.CellValue.DataType = dropData.dataType;
 				cellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-				cellInfo.InfoKind = 2;
+				cellInfo.InfoKind = InfoKind.Cell;
 				cellInfo.SheetName = dropData.sheetName;
 				cellInfo.CellValue.DataSource = this.cells.DataSource;
 				return cellInfo;
@@ -1593,7 +1593,7 @@ namespace JalvoRia.VBReport8
 				cellInfo.CellPosition.RangeCell = true;
 				cellInfo.CellValue.DataType = dropData.dataType;
 				cellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-				cellInfo.InfoKind = 2;
+				cellInfo.InfoKind = InfoKind.Cell;
 				cellInfo.SheetName = dropData.sheetName;
 				cellInfo.CellValue.DataSource = this.cells.DataSource;
 				// One child per cell of the strip, leaving out cells hidden under a merge.
@@ -1612,7 +1612,7 @@ namespace JalvoRia.VBReport8
 							childCellInfo.ID = childCellInfo.CellPosition.ToString();
 							childCellInfo.CellValue.DataType = dropData.dataType;
 							childCellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-							childCellInfo.InfoKind = 2;
+							childCellInfo.InfoKind = InfoKind.Cell;
 							childCellInfo.SheetName = dropData.sheetName;
 							childCellInfo.CellValue.DataSource = this.cells.DataSource;
 							cellInfo.CellInfoes.Add(childCellInfo);
@@ -1647,7 +1647,7 @@ namespace JalvoRia.VBReport8
 					// The repeat length is the number of selected rows, or 0 for whole columns.
 					// Example: rows 3 to 5 give 5 - 3 + 1 = 3.
 					cellInfo.RepeatInfo.RepeatLength = dropData.sy == 0 ? 0 : dropData.ey - dropData.sy + 1; 
-					cellInfo.InfoKind = 2;
+					cellInfo.InfoKind = InfoKind.Cell;
 					cellInfo.SheetName = dropData.sheetName;
 					cellInfo.CellValue.DataSource = this.cells.DataSource;
 					if (dropData.sx == dropData.ex)
@@ -1669,7 +1669,7 @@ namespace JalvoRia.VBReport8
 							childCellInfo.ID = childCellInfo.CellPosition.ToString();
 							childCellInfo.CellValue.DataType = dropData.dataType;
 							childCellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-							childCellInfo.InfoKind = 2;
+							childCellInfo.InfoKind = InfoKind.Cell;
 							childCellInfo.SheetName = dropData.sheetName;
 							childCellInfo.CellValue.DataSource = this.cells.DataSource;
 							cellInfo.CellInfoes.Add(childCellInfo);
@@ -1687,7 +1687,7 @@ namespace JalvoRia.VBReport8
 					cellInfo.RepeatInfo.RepeatType = RepeatType.Verticaly;
 					// The length is the number of selected columns. Columns 2 to 4 give 3.
 					cellInfo.RepeatInfo.RepeatLength = dropData.sx == 0 ? 0 : dropData.ex - dropData.sx + 1; 
-					cellInfo.InfoKind = 2;
+					cellInfo.InfoKind = InfoKind.Cell;
 					cellInfo.SheetName = dropData.sheetName;
 					cellInfo.CellValue.DataSource = this.cells.DataSource;
 					if (dropData.sy == dropData.ey)
@@ -1709,7 +1709,7 @@ namespace JalvoRia.VBReport8
 							childCellInfo.ID = childCellInfo.CellPosition.ToString();
 							childCellInfo.CellValue.DataType = dropData.dataType;
 							childCellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-							childCellInfo.InfoKind = 2;
+							childCellInfo.InfoKind = InfoKind.Cell;
 							childCellInfo.SheetName = dropData.sheetName;
 							childCellInfo.CellValue.DataSource = this.cells.DataSource;
 							cellInfo.CellInfoes.Add(childCellInfo);
@@ -1726,7 +1726,7 @@ namespace JalvoRia.VBReport8
 					cellInfo.CellValue.DataType = DataType.MultiCell;
 					cellInfo.CellPosition.RangeCell = true;
 					cellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-					cellInfo.InfoKind = 2;
+					cellInfo.InfoKind = InfoKind.Cell;
 					cellInfo.SheetName = dropData.sheetName;
 					cellInfo.CellValue.DataSource = this.cells.DataSource;
 					for (int row = dropData.sy; row <= dropData.ey; row++)
@@ -1743,7 +1743,7 @@ namespace JalvoRia.VBReport8
 								childCellInfo.ID = childCellInfo.CellPosition.ToString();
 								childCellInfo.CellValue.DataType = dropData.dataType;
 								childCellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-								childCellInfo.InfoKind = 2;
+								childCellInfo.InfoKind = InfoKind.Cell;
 								childCellInfo.SheetName = dropData.sheetName;
 								childCellInfo.CellValue.DataSource = this.cells.DataSource;
 								cellInfo.CellInfoes.Add(childCellInfo);
@@ -1760,7 +1760,7 @@ namespace JalvoRia.VBReport8
 					cellInfo.CellPosition.EndRowIndex = dropData.sy - 1;
 					cellInfo.CellValue.DataType = dropData.dataType;
 					cellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-					cellInfo.InfoKind = 2;
+					cellInfo.InfoKind = InfoKind.Cell;
 					cellInfo.SheetName = dropData.sheetName;
 					cellInfo.CellValue.DataSource = this.cells.DataSource;
 					break;
@@ -1790,7 +1790,7 @@ namespace JalvoRia.VBReport8
 				cellInfo.CellPosition.EndRowIndex = dropData.sy - 1;
 				cellInfo.CellValue.DataType = dropData.dataType;
 				cellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-				cellInfo.InfoKind = 2;
+				cellInfo.InfoKind = InfoKind.Cell;
 				cellInfo.SheetName = dropData.sheetName;
 				cellInfo.CellValue.DataSource = this.cells.DataSource;
 				return cellInfo;
@@ -1877,7 +1877,7 @@ namespace JalvoRia.VBReport8
 					childCellInfo.ID = childCellInfo.CellPosition.ToString();
 					childCellInfo.CellValue.DataType = dropData.dataType;
 					childCellInfo.RepeatInfo.RepeatType = RepeatType.Default;
-					childCellInfo.InfoKind = 2;
+					childCellInfo.InfoKind = InfoKind.Cell;
 					childCellInfo.SheetName = dropData.sheetName;
 					childCellInfo.CellValue.DataSource = this.cells.DataSource;
 					cellInfo.CellInfoes.Add(childCellInfo);
