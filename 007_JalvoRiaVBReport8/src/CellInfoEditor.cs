@@ -1336,7 +1336,7 @@ namespace JalvoRia.VBReport8
 					{
 						// 不正な範囲
 					}
-					else if (dropData.sx == 0 && dropData.ey >= 1048576)
+					else if (dropData.sx == 0 && dropData.ey >= ExcelDrop.XLSX_MAX_ROW)
 					{
 						// 列単位で範囲選択
 					}
