@@ -306,12 +306,12 @@ namespace JalvoRia.Xls
 
 								// Parentheses are added only when the argument text is not already
 								// enclosed, so "(A1:B2)" stays as it is.
-								string vale = stack.Pop();
-								if (vale[0] != '(' || vale[vale.Length - 1] != ')')
+								string arg = stack.Pop();
+								if (arg[0] != '(' || arg[arg.Length - 1] != ')')
 								{
-									vale = "(" + vale + ")";
+									arg = "(" + arg + ")";
 								}
-								stack.Push(formulaData.name + vale);
+								stack.Push(formulaData.name + arg);
 							}
 
 							break;
@@ -335,10 +335,10 @@ namespace JalvoRia.Xls
 									break;
 								}
 
-								string marge = "";
+								string args = "";
 								if (stack.Count > 0)
 								{
-									marge = stack.Pop();
+									args = stack.Pop();
 								}
 
 								// PtgFunc has a fixed argument count, so the table's max is used.
@@ -346,14 +346,14 @@ namespace JalvoRia.Xls
 								// prepended to keep the original order.
 								for (int j = 0; j < formulaData.max - 1; j++)
 								{
-									marge = stack.Pop() + "," + marge;
+									args = stack.Pop() + "," + args;
 								}
 
-								if (marge.Length == 0 || marge[0] != '(' || marge[marge.Length - 1] != ')')
+								if (args.Length == 0 || args[0] != '(' || args[args.Length - 1] != ')')
 								{
-									marge = "(" + marge + ")";
+									args = "(" + args + ")";
 								}
-								stack.Push(formulaData.name + marge);
+								stack.Push(formulaData.name + args);
 							}
 
 							break;
@@ -900,9 +900,9 @@ namespace JalvoRia.Xls
 			FormulaRefConvert(this.formulaDataList, 0, ref refPos, this.formulaCount, 0, 0);
 
 			int en;
-			int num2;
-			int num3;
-			int num4;
+			int codeSize;
+			int tokenSize;
+			int depth;
 
 			for (en = 0; en < this.formulaCount; en++)
 			{
@@ -996,9 +996,9 @@ namespace JalvoRia.Xls
 			}
 
 			// ステップ値の設定
-			num2 = 0;
-			num3 = 0;
-			num4 = 0;
+			codeSize = 0;
+			tokenSize = 0;
+			depth = 0;
 			this.operatorCount = 0;
 			FORMULADATA[] ws = new FORMULADATA[ParseFormula._MAX_DATALIST];
 			bool toBool = false;
@@ -1009,15 +1009,15 @@ namespace JalvoRia.Xls
 			{
 				if (IsType(this.formulaDataList[en].type) != TYPE_COMMA && IsType(this.formulaDataList[en].type) != 0)
 				{
-					num3 = 0;
+					tokenSize = 0;
 
 					if (IsStep(this.formulaDataList[en].type) != 0)
 					{
 						toBool = true;
 
-						if (num4 != 0 && IsFormula(this.formulaDataList[en].type) == 0)
+						if (depth != 0 && IsFormula(this.formulaDataList[en].type) == 0)
 						{
-							num4--;
+							depth--;
 						}
 
 						// ステップ値は0スタート
@@ -1025,20 +1025,20 @@ namespace JalvoRia.Xls
 
 						// The step entry goes on ws so that the byte sizes of the tokens that
 						// follow are added to it.
-						ws[num4] = this.formulaDataList[en];
-						num4++;
+						ws[depth] = this.formulaDataList[en];
+						depth++;
 
 						// 引数の終わり？
 						if (IsType(this.formulaDataList[en].type) == (FLAG_STEP | TYPE_ARGEND))
 						{
-							num4--;
+							depth--;
 							this.operatorCount--;
-							if (num4 != 0)
+							if (depth != 0)
 							{
 								// On an argument-list end, the closed function's byte total is
 								// added to the enclosing argument and to the enclosing function's
 								// total.
-								ws[num4 - 1].dataCount += unchecked((int)this.operatorData[this.operatorCount]);
+								ws[depth - 1].dataCount += unchecked((int)this.operatorData[this.operatorCount]);
 								this.operatorData[this.operatorCount - 1] += this.operatorData[this.operatorCount];
 							}
 							else
@@ -1071,74 +1071,74 @@ namespace JalvoRia.Xls
 							// others are sized as 4-byte variable-argument tokens.
 							if (ParseFormula.formulaList[m].max == 1)
 							{
-								num3 += 3;
+								tokenSize += 3;
 							}
 							else
 							{
-								num3 += 4;
+								tokenSize += 4;
 							}
 						}
 						else
 						{
-							num3++;
+							tokenSize++;
 						}
 
 						// データ長を計算
 						switch (IsType(this.formulaDataList[en].type))
 						{
 							case ptgInt:			// 整数
-								num3 += 2;
+								tokenSize += 2;
 								break;
 
 							case ptgNum:			// 実数
-								num3 += 8;
+								tokenSize += 8;
 								break;
 
 							case ptgStr:			// 文字列
 								// A string takes a length byte, a flag byte and its characters,
 								// with the count capped at 255.
-								num3 += ((byte)System.Math.Min(this.formulaDataList[en].data.Length, _MAX_FORMULASTRING)) + 1 + 1;
+								tokenSize += ((byte)System.Math.Min(this.formulaDataList[en].data.Length, _MAX_FORMULASTRING)) + 1 + 1;
 								break;
 
 							case ptgErr:
 							case ptgBool:
 							case ptgArrayA:
-								num3++;
+								tokenSize++;
 								break;
 
 							case ptgRef:
 							case ptgRefV:
 							case ptgRefA:
-								num3 += 4;
+								tokenSize += 4;
 								break;
 
 							case ptgArea:
 							case ptgAreaV:
 							case ptgAreaA:
-								num3 += 8;
+								tokenSize += 8;
 								break;
 
 							case ptgRef3d:
 							case ptgRef3dV:
-								num3 += 6;
+								tokenSize += 6;
 								break;
 
 							case ptgArea3d:
-								num3 += 10;
+								tokenSize += 10;
 								break;
 						}
 
 						if (toBool)
 						{
-							this.operatorData[this.operatorCount - 1] += unchecked((uint)num3);
-							ws[num4 - 1].dataCount += num3;
+							this.operatorData[this.operatorCount - 1] += unchecked((uint)tokenSize);
+							ws[depth - 1].dataCount += tokenSize;
 						}
 					}
 				}
 			}
 
 			// 関数の引数にある参照の種別を設定する
-			num4 = 0;
+			depth = 0;
 			// This pass sets the reference class from the enclosing function's value column. A
 			// reference in an argument that holds more items, such as an expression, turns every
 			// ptgRef in that argument into ptgRefV (+0x20).
@@ -1148,21 +1148,21 @@ namespace JalvoRia.Xls
 				{
 					if (IsFormula(this.formulaDataList[en].type) != 0)
 					{
-						ws[num4] = this.formulaDataList[en];
+						ws[depth] = this.formulaDataList[en];
 						this.formulaDataList[en].x1 = 0;
-						num4++;
+						depth++;
 					}
 					else if (IsType(this.formulaDataList[en].type) == (FLAG_STEP | TYPE_ARGEND))
 					{
-						num4--;
+						depth--;
 					}
 				}
 				else
 				{
 					//一つ上のデータを取得
-					if (num4 > 0)
+					if (depth > 0)
 					{
-						num3 = num4 - 1;
+						tokenSize = depth - 1;
 
 						//ポインタまたはエリアの場合
 						while (IsType(this.formulaDataList[en].type) == ptgRef ||
@@ -1172,7 +1172,7 @@ namespace JalvoRia.Xls
 							int m;
 							for (m = 0; m < ParseFormula.formulaList.Length; m++)
 							{
-								if (ParseFormula.formulaList[m].cd == IsFormula(ws[num3].type))
+								if (ParseFormula.formulaList[m].cd == IsFormula(ws[tokenSize].type))
 								{
 									break;
 								}
@@ -1273,7 +1273,7 @@ namespace JalvoRia.Xls
 
 							this.buffer[pos] = ptgMissArg;
 							pos++;
-							num2++;
+							codeSize++;
 						}
 					}
 					else
@@ -1308,7 +1308,7 @@ namespace JalvoRia.Xls
 								this.buffer[pos] = ptgFuncVarV;
 								this.buffer[pos + 1] = ((byte)this.formulaDataList[en].dataCount);
 								System.Array.Copy(System.BitConverter.GetBytes(IsFormula(this.formulaDataList[en].type)), 0, this.buffer, pos + 2, 2);
-								num3 = 4;
+								tokenSize = 4;
 
 								// COUNT は関数番号0
 								if (IsFormula(this.formulaDataList[en].type) == 0xFFFF)
@@ -1322,7 +1322,7 @@ namespace JalvoRia.Xls
 							{
 								this.buffer[pos] = ptgFuncV;
 								System.Array.Copy(System.BitConverter.GetBytes(IsFormula(this.formulaDataList[en].type)), 0, this.buffer, pos + 1, 2);
-								num3 = 3;
+								tokenSize = 3;
 							}
 							// infunc was set in CheckData for some functions nested in another
 							// function. It is added to the token byte written here.
@@ -1334,23 +1334,23 @@ namespace JalvoRia.Xls
 						else
 						{
 							this.buffer[pos] = (byte)IsType(this.formulaDataList[en].type);
-							num3 = 1;
+							tokenSize = 1;
 						}
-						num2 += num3;
-						pos += num3;
-						num3 = 0;
+						codeSize += tokenSize;
+						pos += tokenSize;
+						tokenSize = 0;
 
 						//データ長分確保
 						switch (IsType(this.formulaDataList[en].type))
 						{
 							case ptgInt:			// Int型(s) >> 2byte変換
 								System.Array.Copy(ParseFormula.ConvertCharsToBytes(this.formulaDataList[en].data), 0, this.buffer, pos, 2);
-								num3 += 2;
+								tokenSize += 2;
 								break;
 
 							case ptgNum:			// Real型(s) >> 8byte変換
 								System.Array.Copy(ParseFormula.ConvertCharsToBytes(this.formulaDataList[en].data), 0, this.buffer, pos, 8);
-								num3 += 8;
+								tokenSize += 8;
 								break;
 
 							case ptgStr:
@@ -1367,12 +1367,12 @@ namespace JalvoRia.Xls
 								this.buffer[pos] = ((byte)System.Math.Min(leng, 0x7FFF));
 								this.buffer[pos + 1] = bstr.grbit;
 								System.Array.Copy(tbytes, 0, this.buffer, pos + 2, tbytes.Length);
-								num3 += tbytes.Length + 1 + 1;
+								tokenSize += tbytes.Length + 1 + 1;
 								break;
 
 							case ptgBool:
 								this.buffer[pos] = (byte)this.formulaDataList[en].data[0];
-								num3 = 1;
+								tokenSize = 1;
 								break;
 
 							case ptgErr:
@@ -1385,12 +1385,12 @@ namespace JalvoRia.Xls
 									pos--;	// 前につける！
 									this.buffer[pos] = ptgRefErrV;
 									XlsShared.Fill<byte>(ref this.buffer, 0x00, 1, 3);
-									num3 = 1 + 3;
+									tokenSize = 1 + 3;
 								}
 								else
 								{
 									this.buffer[pos] = ((byte)this.formulaDataList[en].data[0]);
-									num3 = 1;
+									tokenSize = 1;
 								}
 								break;
 
@@ -1399,7 +1399,7 @@ namespace JalvoRia.Xls
 							case ptgRefA:
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].y1), 0, this.buffer, pos, 2);
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].x1), 0, this.buffer, pos + 2, 2);
-								num3 = 4;
+								tokenSize = 4;
 								break;
 
 							case ptgRef3d:
@@ -1432,7 +1432,7 @@ namespace JalvoRia.Xls
 								System.Array.Copy(System.BitConverter.GetBytes((ushort)xtiIndex), 0, this.buffer, pos, 2);
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].y1), 0, this.buffer, pos + 2, 2);
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].x1), 0, this.buffer, pos + 4, 2);
-								num3 = 2 + 2 + 2;
+								tokenSize = 2 + 2 + 2;
 								ss[xtiIndex] = (ushort)this.formulaDataList[en].ss;
 								es[xtiIndex] = (ushort)this.formulaDataList[en].se;
 								xtiIndex++;
@@ -1461,7 +1461,7 @@ namespace JalvoRia.Xls
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].y2), 0, this.buffer, pos + 2, 2);
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].x1), 0, this.buffer, pos + 4, 2);
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].x2), 0, this.buffer, pos + 6, 2);
-								num3 = 8;
+								tokenSize = 8;
 								break;
 
 							case ptgArea3d:
@@ -1494,7 +1494,7 @@ namespace JalvoRia.Xls
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].x2), 0, this.buffer, pos + 8, 2);
 								ss[xtiIndex] = (ushort)this.formulaDataList[en].ss;
 								es[xtiIndex] = (ushort)this.formulaDataList[en].se;
-								num3 = (2 + 2 + 2 + 2 + 2);
+								tokenSize = (2 + 2 + 2 + 2 + 2);
 								xtiIndex++;
 								if (xtiCount < xtiIndex)
 								{
@@ -1520,24 +1520,24 @@ namespace JalvoRia.Xls
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].y1), 0, this.buffer, pos + 1, 2);
 
 								XlsShared.Fill<byte>(ref this.buffer, 0x00, 3, 4);
-								num3 = 7;
+								tokenSize = 7;
 								break;
 
 							case ptgAttr:
 								this.buffer[0] = ((byte)this.formulaDataList[en].x1);
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].dataCount), 0, this.buffer, pos + 1, 2);
-								num3 = 3;
+								tokenSize = 3;
 								break;
 						}
 
-						num2 += num3;
-						pos += num3;
+						codeSize += tokenSize;
+						pos += tokenSize;
 					}
 				}
 			}
 
 			// 設定
-			this.formulaSize = num2;
+			this.formulaSize = codeSize;
 
 			// 配列定数の値を格納
 			this.tableCount = 0;
@@ -1548,26 +1548,26 @@ namespace JalvoRia.Xls
 				{
 					this.buffer[0] = ((byte)this.formulaDataList[en].x1);
 					System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].y1), 0, this.buffer, 1, 2);
-					num3 = 1 + 2;
+					tokenSize = 1 + 2;
 
-					num2 += num3;
-					pos += num3;
+					codeSize += tokenSize;
+					pos += tokenSize;
 
 					this.formulaDataList[en].x1++;
 					this.formulaDataList[en].y1++;
 
 					// The loop runs over every element, row by row. Each element is written as a
 					// type byte followed by its value.
-					for (int cnt = 0; cnt < (this.formulaDataList[en].x1 * this.formulaDataList[en].y1); num2 += num3, pos += num3, cnt++, this.tableCount++)
+					for (int cnt = 0; cnt < (this.formulaDataList[en].x1 * this.formulaDataList[en].y1); codeSize += tokenSize, pos += tokenSize, cnt++, this.tableCount++)
 					{
 						this.buffer[0] = this.tableDataList[this.tableCount].type;
-						num2++;
+						codeSize++;
 						pos++;
 						switch ((TableType)this.tableDataList[this.tableCount].type)
 						{
 							case TableType.Number:
 								System.Array.Copy(ParseFormula.ConvertCharsToBytes(this.tableDataList[this.tableCount].data), 0, this.buffer, pos, 8);
-								num3 = 8;
+								tokenSize = 8;
 								break;
 
 							case TableType.String:
@@ -1577,13 +1577,13 @@ namespace JalvoRia.Xls
 								System.Array.Copy(System.BitConverter.GetBytes(bstr.cch), 0, this.buffer, 0, 2);
 								this.buffer[2] = bstr.grbit;	//grbit
 								System.Array.Copy(tempString, 0, this.buffer, 3, (int)bstr.cch);
-								num3 += (int)bstr.cch + 1 + 2;
+								tokenSize += (int)bstr.cch + 1 + 2;
 								break;
 
 							case TableType.Bool:
 								this.buffer[0] = ((byte)this.tableDataList[this.tableCount].data[0]);
 								XlsShared.Fill<byte>(ref this.buffer, 0x00, 1, 7);
-								num3 = 8;
+								tokenSize = 8;
 								break;
 						}
 					}
@@ -1592,13 +1592,13 @@ namespace JalvoRia.Xls
 
 			// size is the caller's limit, and MAX_FORMULACODE is the overall limit. Exceeding
 			// either fails with ERROR_FORMULADATAOVER.
-			if (num2 > size)
+			if (codeSize > size)
 			{
 				this.error = ParseFormula.ERROR_FORMULADATAOVER;
 				return -1;
 			}
 
-			if (num2 > ParseFormula.MAX_FORMULACODE)
+			if (codeSize > ParseFormula.MAX_FORMULACODE)
 			{
 				this.error = ParseFormula.ERROR_FORMULADATAOVER;
 				return -1;
@@ -1606,10 +1606,10 @@ namespace JalvoRia.Xls
 
 			if (data != null && data.Length > this.buffer.Length - copyPos)
 			{
-				System.Array.Copy(this.buffer, 0, data, copyPos, num2);
+				System.Array.Copy(this.buffer, 0, data, copyPos, codeSize);
 			}
 
-			return num2;
+			return codeSize;
 		}
 
 		// -------------------------------
@@ -2236,19 +2236,19 @@ namespace JalvoRia.Xls
 						// 整数
 						case ptgInt:
 							str = new string(result.data, 0, result.dataCount);
-							ushort num6;
-							ushort.TryParse(str, out num6);
-							result.data = ConvertBytesToChars(System.BitConverter.GetBytes(num6));
+							ushort intValue;
+							ushort.TryParse(str, out intValue);
+							result.data = ConvertBytesToChars(System.BitConverter.GetBytes(intValue));
 							result.type = IsType(result.type) | PHASE_FIXED;
 							break;
 
 						// 実数
 						case ptgNum:
 							str = new string(result.data, 0, result.dataCount);
-							double num7;
+							double numValue;
 
-							double.TryParse(str, out num7);
-							result.data = ParseFormula.ConvertBytesToChars(System.BitConverter.GetBytes(num7));
+							double.TryParse(str, out numValue);
+							result.data = ParseFormula.ConvertBytesToChars(System.BitConverter.GetBytes(numValue));
 							result.type = IsType(result.type) | PHASE_FIXED;
 							break;
 
@@ -2264,15 +2264,15 @@ namespace JalvoRia.Xls
 							{
 								str = str.ToUpper();
 
-								int num8 = this.GetSheetNo(str);             //該当の位置を取得
-								int num9 = this.GetRefSheetNo(str);          //参照シート番号を取得する
-								if (num8 != 0 && num9 != 0)
+								int sheetNo = this.GetSheetNo(str);             //該当の位置を取得
+								int refSheetNo = this.GetRefSheetNo(str);          //参照シート番号を取得する
+								if (sheetNo != 0 && refSheetNo != 0)
 								{
 									type = ptgRef3d;
 									isTemp = true;
 
-									result.se = num8 - 1;
-									result.xs = num9;
+									result.se = sheetNo - 1;
+									result.xs = refSheetNo;
 									result.dataCount = 0;
 								}
 								else
@@ -2775,13 +2775,13 @@ namespace JalvoRia.Xls
 			char[] array = new char[num];
 			for (int i = 0; i < num; i++)
 			{
-				ushort num2 = (ushort)bytes[i * 2];
+				ushort code = (ushort)bytes[i * 2];
 				if (i * 2 + 1 < length)
 				{
-					num2 += (ushort)(bytes[i * 2 + 1] << 8);
+					code += (ushort)(bytes[i * 2 + 1] << 8);
 				}
 
-				array[i] = (char)num2;
+				array[i] = (char)code;
 			}
 			return array;
 		}
@@ -2795,9 +2795,9 @@ namespace JalvoRia.Xls
 			byte[] array = new byte[num * 2];
 			for (int i = 0; i < num; i++)
 			{
-				ushort num2 = chrs[i];
-				array[i * 2] = (byte)(num2 & 255);
-				array[i * 2 + 1] = (byte)(num2 >> 8);
+				ushort code = chrs[i];
+				array[i * 2] = (byte)(code & 255);
+				array[i * 2 + 1] = (byte)(code >> 8);
 			}
 			return array;
 		}
@@ -2808,79 +2808,79 @@ namespace JalvoRia.Xls
 			// Levels: ')' 0, '&' 1, comparisons 2, '+' '-' 3, '*' '/' 4, '^' 5, '(' 6. A result of
 			// 0 or less means the stacked operator type2 is emitted first. Unlisted types count as
 			// 0.
-			int num = 0;
-			int num2 = 0;
+			int priority1 = 0;
+			int priority2 = 0;
 			if (type1 == ptgParen)
 			{
-				num = 0;
+				priority1 = 0;
 			}
 
 			if (type1 == ptgConcat)
 			{
-				num = 1;
+				priority1 = 1;
 			}
 
 			if (type1 == ptgEQ || type1 == ptgLT || type1 == ptgGT || type1 == ptgGE || type1 == ptgLE || type1 == ptgNE)
 			{
-				num = 2;
+				priority1 = 2;
 			}
 
 			if (type1 == ptgAdd || type1 == ptgSub)
 			{
-				num = 3;
+				priority1 = 3;
 			}
 
 			if (type1 == ptgMul || type1 == ptgDiv)
 			{
-				num = 4;
+				priority1 = 4;
 			}
 
 			if (type1 == ptgPower)
 			{
-				num = 5;
+				priority1 = 5;
 			}
 
 			if (type1 == TYPE_OPEN)
 			{
-				num = 6;
+				priority1 = 6;
 			}
 
 			if (type2 == ptgParen)
 			{
-				num2 = 0;
+				priority2 = 0;
 			}
 
 			if (type2 == ptgConcat)
 			{
-				num2 = 1;
+				priority2 = 1;
 			}
 
 			if (type2 == ptgEQ || type2 == ptgLT || type2 == ptgGT || type2 == ptgGE || type2 == ptgLE || type2 == ptgNE)
 			{
-				num2 = 2;
+				priority2 = 2;
 			}
 
 			if (type2 == ptgAdd || type2 == ptgSub)
 			{
-				num2 = 3;
+				priority2 = 3;
 			}
 
 			if (type2 == ptgMul || type2 == ptgDiv)
 			{
-				num2 = 4;
+				priority2 = 4;
 			}
 
 			if (type2 == ptgPower)
 			{
-				num2 = 5;
+				priority2 = 5;
 			}
 
 			if (type2 == TYPE_OPEN)
 			{
-				num2 = 6;
+				priority2 = 6;
 			}
 
-			return num - num2;
+			return priority1 - priority2;
 		}
 
 		// 参照先シート番号を取得する
@@ -2896,27 +2896,27 @@ namespace JalvoRia.Xls
 
 			char[] array = new char[32];
 			int num = 0;
-			int num2 = 0;
-			while (num2 < this.sheetRefTable.Length)
+			int pos = 0;
+			while (pos < this.sheetRefTable.Length)
 			{
-				int num3 = 0;
-				while (this.sheetRefTable.Length > num2)
+				int nameLength = 0;
+				while (this.sheetRefTable.Length > pos)
 				{
-					if (this.sheetRefTable[num2] == '/')
+					if (this.sheetRefTable[pos] == '/')
 					{
-						num2++;
+						pos++;
 						break;
 					}
 
-					array[num3++] = this.sheetRefTable[num2++];
+					array[nameLength++] = this.sheetRefTable[pos++];
 				}
 
-				if (num3 == 0 || num3 > 0x1f)
+				if (nameLength == 0 || nameLength > 0x1f)
 				{
 					return 0;
 				}
 
-				if (string.Compare(new string(array, 0, num3), sheetName, true) == 0)
+				if (string.Compare(new string(array, 0, nameLength), sheetName, true) == 0)
 				{
 					int cnt;
 					for (cnt = 0; cnt < this.refSheetTableList.Count; cnt++)
@@ -2962,16 +2962,16 @@ namespace JalvoRia.Xls
 		private int GetAreaX(string col)
 		{
 			int num = 0;
-			bool flag = false;
-			bool flag2 = false;
+			bool found = false;
+			bool isAbsolute = false;
 			int i = 0;
-			int num2 = 0;
+			int letterCount = 0;
 			// Letters form a base-26 column with A = 0. The increment on the second letter makes
 			// "AB" = (0+1)*26+1 = 27. A '$' sets 0x100000, and more than 255 or no letters returns
 			// 0x400000.
 			if (col[i] == '$')
 			{
-				flag2 = true;
+				isAbsolute = true;
 				i++;
 			}
 
@@ -2994,19 +2994,19 @@ namespace JalvoRia.Xls
 					break;
 				}
 
-				flag = true;
-				if (num2 == 1)
+				found = true;
+				if (letterCount == 1)
 				{
 					num++;
 				}
 
-				num2++;
+				letterCount++;
 				num *= 26;
 				num += (int)(c2 - 'A');
 				i++;
 			}
 
-			if (!flag)
+			if (!found)
 			{
 				return 0x400000;
 			}
@@ -3016,7 +3016,7 @@ namespace JalvoRia.Xls
 				return 0x400000;
 			}
 
-			if (flag2)
+			if (isAbsolute)
 			{
 				num |= 0x100000;
 			}
@@ -3028,12 +3028,12 @@ namespace JalvoRia.Xls
 		private int GetAreaY(string row)
 		{
 			int num = 0;
-			bool flag = false;
-			bool flag2 = false;
+			bool found = false;
+			bool isAbsolute = false;
 			int i = 0;
 			if (row[i] == '$')
 			{
-				flag2 = true;
+				isAbsolute = true;
 				i++;
 			}
 
@@ -3057,13 +3057,13 @@ namespace JalvoRia.Xls
 					break;
 				}
 
-				flag = true;
+				found = true;
 				num *= 10;
 				num += (int)(c2 - '0');
 				i++;
 			}
 
-			if (!flag)
+			if (!found)
 			{
 				return 0x800000;
 			}
@@ -3076,7 +3076,7 @@ namespace JalvoRia.Xls
 			// Rows are 1-based in text and 0-based in the result, and '$' sets 0x200000. For
 			// example, "$3" gives 2 | 0x200000. No digits or more than 65536 returns 0x800000.
 			num--;
-			if (flag2)
+			if (isAbsolute)
 			{
 				num |= 0x200000;
 			}

@@ -1038,20 +1038,20 @@ namespace JalvoRia.Xls
                                     // is found, it returns true with no value set.
                                     if (size >= nodePos2 + 6)
                                     {
-                                            Int16 ido = XlsBitConverter.ToInt16(buff, nodePos2);
-                                            Int16 ishuu = XlsBitConverter.ToInt16(buff, nodePos2 + 2);
+                                            Int16 nextId = XlsBitConverter.ToInt16(buff, nodePos2);
+                                            Int16 nextLen = XlsBitConverter.ToInt16(buff, nodePos2 + 2);
                                             Int16 len2 = 0;
-                                            while ((ido == 0x221) || (ido == 0x236))
+                                            while ((nextId == 0x221) || (nextId == 0x236))
                                             {
                                                 // Each skip moves past the record's payload plus its
                                                 // 4-byte header.
-                                                len2 += (Int16)(ishuu + 4);
+                                                len2 += (Int16)(nextLen + 4);
                                                 if (buff.Length <= nodePos2 + len2) { break; }
-                                                ido = XlsBitConverter.ToInt16(buff, nodePos2 + len2);
-                                                ishuu = XlsBitConverter.ToInt16(buff, nodePos2 + len2 + 2);
+                                                nextId = XlsBitConverter.ToInt16(buff, nodePos2 + len2);
+                                                nextLen = XlsBitConverter.ToInt16(buff, nodePos2 + len2 + 2);
                                             }
 
-                                            if (ido == 0x0207)
+                                            if (nextId == 0x0207)
                                             {
                                             STRING str = new STRING(buff, nodePos2 + len2 +4);
                                             type = 1;

@@ -1320,11 +1320,11 @@ namespace JalvoRia.Xls
             int[]   col
                         = {1 , 0 , 1 , 1 , 2 , 3};
 
-            int zro = (int)((fontPoint + 1) * 2.0f / 3.0f);
-            int hsu = (int)(fontPoint - 6) % 6;
-            int num = (int)((fontPoint - 6) / 6) * 2 + col[hsu];
+            int zeroWidth = (int)((fontPoint + 1) * 2.0f / 3.0f);
+            int remainder = (int)(fontPoint - 6) % 6;
+            int num = (int)((fontPoint - 6) / 6) * 2 + col[remainder];
             return (ushort)((double)width / 100 * 256 +
-                            256 - 1 - (256 * num) / zro);
+                            256 - 1 - (256 * num) / zeroWidth);
         }
     }
 }

@@ -108,10 +108,10 @@ namespace JalvoRia.Xls
 
             Int16 recordID = -1;
             Int16 recordSize = -1;
-            bool found1 = false;
-            bool found2 = false;
-            bool found3 = false;
-            bool found5 = false;
+            bool foundLeft = false;
+            bool foundTop = false;
+            bool foundRight = false;
+            bool foundBottom = false;
 
             // Reading starts at the current sheet's first record. Margin records count only if
             // they come before the 0xA1 page-setup record, where the method returns.
@@ -131,25 +131,25 @@ namespace JalvoRia.Xls
                     if (recordID == 0x26)
                     {
                         rect.X = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
-                        found1 = true;
+                        foundLeft = true;
                     }
 
                     if (recordID == 0x27)
                     {
                         rect.Width = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
-                        found3 = true;
+                        foundRight = true;
                     }
 
                     if (recordID == 0x28)
                     {
                         rect.Y = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
-                        found2 = true;
+                        foundTop = true;
                     }
 
                     if (recordID == 0x29)
                     {
                         rect.Height = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
-                        found5 = true;
+                        foundBottom = true;
                     }
 
                     if (recordID == 0xA1)
@@ -159,16 +159,16 @@ namespace JalvoRia.Xls
 
                         // Margins with no record of their own get the same defaults that SetMargin
                         // uses.
-                        if (found1 == false)
+                        if (foundLeft == false)
                             rect.X = 20;
 
-                        if (found3 == false)
+                        if (foundRight == false)
                             rect.Width = 20;
 
-                        if (found2 == false)
+                        if (foundTop == false)
                             rect.Y = 25;
 
-                        if (found5 == false)
+                        if (foundBottom == false)
                             rect.Height = 25;
 
                         
@@ -345,10 +345,10 @@ namespace JalvoRia.Xls
 
             Int16 recordID = -1;
             Int16 recordSize = -1;
-            bool found1 = false;
-            bool found2 = false;
-            bool found3 = false;
-            bool found5 = false;
+            bool foundLeft = false;
+            bool foundTop = false;
+            bool foundRight = false;
+            bool foundBottom = false;
 
             int startPos = (int)this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
             
@@ -366,25 +366,25 @@ namespace JalvoRia.Xls
                     if (recordID == 0x26)
                     {
                         rect.X = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
-                        found1 = true;
+                        foundLeft = true;
                     }
 
                     if (recordID == 0x27)
                     {
                         rect.Width = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
-                        found3 = true;
+                        foundRight = true;
                     }
 
                     if (recordID == 0x28)
                     {
                         rect.Y = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
-                        found2 = true;
+                        foundTop = true;
                     }
 
                     if (recordID == 0x29)
                     {
                         rect.Height = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
-                        found5 = true;
+                        foundBottom = true;
                     }
 
                     if (recordID == 0xa1)
@@ -407,16 +407,16 @@ namespace JalvoRia.Xls
                         // Only bit 0x02 is kept, so orientation comes back as 0 or 2.
                         orientation = (Int16)(orientation & 0x02);
 
-                        if (found1 == false)
+                        if (foundLeft == false)
                             rect.X = 20;
 
-                        if (found3 == false)
+                        if (foundRight == false)
                             rect.Width = 20;
 
-                        if (found2 == false)
+                        if (foundTop == false)
                             rect.Y = 25;
 
-                        if (found5 == false)
+                        if (foundBottom == false)
                             rect.Height = 25;
 
                         return 0;

@@ -706,7 +706,7 @@ namespace JalvoRia.Xls
 			byte[] buf8 = null;
 			COLINFO colinfo = new COLINFO();
 			COLINFO colinfo2 = new COLINFO();
-			short port, epxt;
+			short oldFirst, oldLast;
 			short ixfe, grbit;
 			ushort dx;
 
@@ -750,8 +750,8 @@ namespace JalvoRia.Xls
 				if (colinfo.colFirst <= sx && colinfo.colLast >= ex)
 				{
 
-					port = (short)colinfo.colFirst;
-					epxt = (short)colinfo.colLast;
+					oldFirst = (short)colinfo.colFirst;
+					oldLast = (short)colinfo.colLast;
 					dx = colinfo.coldx;
 					ixfe = colinfo.ixfe;
 					grbit = (short)colinfo.grbit;
@@ -759,7 +759,7 @@ namespace JalvoRia.Xls
 					// The existing COLINFO range fully covers sx..ex. Four cases follow: an exact
 					// match updates in place; a shared start or a shared end splits the range into
 					// two; otherwise the range splits into three.
-					if (port == sx && epxt == ex)
+					if (oldFirst == sx && oldLast == ex)
 					{
 						SetColWidth(sx, ex, width, colinfo);
 
@@ -770,7 +770,7 @@ namespace JalvoRia.Xls
 						}
 						return 0;
 					}
-					else if (port == sx)
+					else if (oldFirst == sx)
 					{
 						colinfo.colFirst = (ushort)sx;
 						colinfo.colLast = (ushort)ex;
@@ -783,12 +783,12 @@ namespace JalvoRia.Xls
 						}
 						colinfo2.SetBytes(colinfo.GetBytes());
 						colinfo2.colFirst = (ushort)(ex + 1);
-						colinfo2.colLast = (ushort)epxt;
+						colinfo2.colLast = (ushort)oldLast;
 						colinfo2.ixfe = ixfe;
 						colinfo2.coldx = dx;
 						colinfo2.grbit = (ushort)grbit;
 					}
-					else if (epxt == ex)
+					else if (oldLast == ex)
 					{
 						colinfo.colLast = (ushort)(sx - 1);
 						colinfo.Update();
@@ -813,7 +813,7 @@ namespace JalvoRia.Xls
 
 						colinfo2.SetBytes(colinfo.GetBytes());
 						colinfo2.colFirst = (ushort)(ex + 1);
-						colinfo2.colLast = (ushort)epxt;
+						colinfo2.colLast = (ushort)oldLast;
 						colinfo2.ixfe = ixfe;
 						colinfo2.coldx = dx;
 						colinfo2.grbit = (ushort)grbit;
@@ -1588,7 +1588,7 @@ namespace JalvoRia.Xls
 			// Divisors are tried largest first, so the first exact divisor gives the most reduced
 			// fraction. For example, zoom 150 is divisible by 50, so nscl=3 and dscl=2. Zoom 37
 			// divides only by 1, so it becomes 37/100.
-			int[] tbl1 = new int[] {100, // numerator/1
+			int[] divisors = new int[] {100, // numerator/1
 									50,  // numerator/2
 									25,  // numerator/4
 									20,  // numerator/5
@@ -1600,12 +1600,12 @@ namespace JalvoRia.Xls
 									0 };
 			// Every zoom in the accepted 10..400 range divides evenly by 1, so the loop returns
 			// before it reaches the trailing 0 entry and never divides by it.
-			for (int i = 0, n = tbl1.Length; i < n; i++)
+			for (int i = 0, n = divisors.Length; i < n; i++)
 			{
-				if ((zoomScale / tbl1[i]) * tbl1[i] == zoomScale)
+				if ((zoomScale / divisors[i]) * divisors[i] == zoomScale)
 				{
-					SCL.nscl = (ushort)(zoomScale / tbl1[i]);
-					SCL.dscl = (ushort)(numerator / tbl1[i]);
+					SCL.nscl = (ushort)(zoomScale / divisors[i]);
+					SCL.dscl = (ushort)(numerator / divisors[i]);
 					return 0;
 				}
 			}

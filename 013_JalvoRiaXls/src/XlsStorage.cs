@@ -449,9 +449,9 @@ namespace JalvoRia.Xls {
 						}
 						break;
 					case 0x06:
-						FORMULA fomula;
-						fomula = new FORMULA(buffer);
-						if (x == fomula.col && y == fomula.rw) {
+						FORMULA formula;
+						formula = new FORMULA(buffer);
+						if (x == formula.col && y == formula.rw) {
 							cellStatus = (int)CellStatus.CELL_NUMERIC;
 
 							if(XlsBitConverter.ToInt16(buffer,12) == -1)
@@ -515,8 +515,8 @@ namespace JalvoRia.Xls {
 										s = "";
 										return(0);
 									default:
-										X = fomula.col;
-										Y = fomula.rw;
+										X = formula.col;
+										Y = formula.rw;
 										break;
 								}
 							}
@@ -524,7 +524,7 @@ namespace JalvoRia.Xls {
 							else
 							{
 								cellStatus = (int)CellStatus.CELL_NUMERIC;
-								dbl = fomula.num;
+								dbl = formula.num;
 								return(0);
 							}
 						}
@@ -790,11 +790,11 @@ namespace JalvoRia.Xls {
 						return (readOffset);
 					case 0x06:
 						formulaString = ParseFormula.FormulaToString(id, buffer, null);
-						FORMULA fomula;
-						fomula = new FORMULA(buffer);
-						x = fomula.col;
-						y = fomula.rw;
-						xf = fomula.ixfe;
+						FORMULA formula;
+						formula = new FORMULA(buffer);
+						x = formula.col;
+						y = formula.rw;
+						xf = formula.ixfe;
 						if (XlsBitConverter.ToInt16(buffer, 12) == -1) {
 							short val = buffer[6];
 							short val2 = buffer[8];
@@ -853,7 +853,7 @@ namespace JalvoRia.Xls {
 						}
 						else {
 							type = (int)CELL_TYPE.NUMERIC;
-							dbl = fomula.num;
+							dbl = formula.num;
 							readOffset = readOffset + len + 4;
 							return (readOffset);
 						}
