@@ -316,8 +316,8 @@ namespace JalvoRia.Xls
                                 // bytes.
                                 var cb = XlsBitConverter.ToInt32(buff, position) * 2;
                                 // Steps past the length field, the first string and the fixed
-                                // DC_PAPERNAMES span to reach the next length field.
-                                position += 4 + cb + DC_PAPERNAMES;
+                                // 16-byte span to reach the next length field.
+                                position += 4 + cb + 16;
                                 cb = (XlsBitConverter.ToInt32(buff, position) - 48) * 2;
                                 position += 4;
                                 hyper.hyperlink = System.Text.Encoding.Unicode.GetString(buff, position, cb);

@@ -1001,7 +1001,7 @@ namespace JalvoRia.Xls
                 }
             }
 
-            i += DC_PAPERNAMES;
+            i += 16;
 
             id1 = bytes[i + 4];	// Attributes Figure header
             shapeData.arrowDirect = (ushort)((id1 >> 6) & 3);
@@ -1011,7 +1011,7 @@ namespace JalvoRia.Xls
 
             ushort opIdBack = 0;
             ushort opId = 0;
-            i += DC_PAPERNAMES;
+            i += 16;
             for (; i < (len - 34); i += 6)
             {
                 if (stopFlag) { break; }

@@ -201,10 +201,10 @@ namespace JalvoRia.Xls
                     }
 
                     // record[0] must equal 0x20 exactly, so any other flag bit in that byte
-                    // excludes the record. Token parsing then starts at DC_PAPERNAMES.
+                    // excludes the record. Token parsing then starts at offset 16.
                     if (record[0] == 0x20 && record[15]==opt)
                     {
-                        int addrStart = DC_PAPERNAMES;
+                        int addrStart = 16;
                         if (addrStart < recSize && record[addrStart] == 0x29)
                         {
                             addrStart += 3;

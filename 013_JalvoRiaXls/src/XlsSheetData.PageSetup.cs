@@ -154,7 +154,7 @@ namespace JalvoRia.Xls
 
                     if (recordID == 0xA1)
                     {
-                        header = (Int16)((double)BitConverter.ToDouble(xlsStorage.buffer, DC_PAPERNAMES) * 25.4 + 0.5);
+                        header = (Int16)((double)BitConverter.ToDouble(xlsStorage.buffer, 16) * 25.4 + 0.5);
                         footer = (Int16)((double)BitConverter.ToDouble(xlsStorage.buffer, 24) * 25.4 + 0.5);
 
                         // Margins with no record of their own get the same defaults that SetMargin

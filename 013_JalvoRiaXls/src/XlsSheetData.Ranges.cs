@@ -126,7 +126,7 @@ namespace JalvoRia.Xls
             else
             {
                 // Layout is 0x29, 0x17, one byte left as allocated, two 11-byte 0x3B areas at
-                // ptr+3 and ptr+14, then DC_PAPERNAMES. That makes 1+2+11+11+1 = 26 bytes.
+                // ptr+3 and ptr+14, then 0x10 (ptgUnion). That makes 1+2+11+11+1 = 26 bytes.
                 name0.cce = 26;
                 name0.rgch[ptr] = (byte)0x29;
                 name0.rgch[ptr+1] = (byte)0x17;
@@ -142,7 +142,7 @@ namespace JalvoRia.Xls
                 Array.Copy(BitConverter.GetBytes((ushort)ey2), 0, name0.rgch, ptr + 19, 2);
                 Array.Copy(BitConverter.GetBytes((ushort)sx2), 0, name0.rgch, ptr + 21, 2);
                 Array.Copy(BitConverter.GetBytes((ushort)ex2), 0, name0.rgch, ptr + 23, 2);
-                name0.rgch[ptr + 25] = DC_PAPERNAMES;
+                name0.rgch[ptr + 25] = 0x10;
             }
 
             // Size is 14 fixed bytes + the option byte + the name + the formula. For example, a

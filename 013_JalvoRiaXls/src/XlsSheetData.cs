@@ -1156,9 +1156,9 @@ namespace JalvoRia.Xls
 					break;
 				}
 			}
-			// DC_PAPERNAMES is used only as the value 16, the record length passed to
-			// SortedAppend. The append keyed by row number replaces or inserts the row entry.
-			return rowHeight.SortedAppend((short)0x0208, (short)DC_PAPERNAMES, row1.GetBytes(), row1.rw, 0, 0);
+			// 16 is the ROW record length passed to SortedAppend. The append keyed by row
+			// number replaces or inserts the row entry.
+			return rowHeight.SortedAppend((short)0x0208, 16, row1.GetBytes(), row1.rw, 0, 0);
 		}
 
 		/// <summary>
@@ -1278,9 +1278,8 @@ namespace JalvoRia.Xls
 					{
 						return xlsBookData.rowHeight;
 					}
-					// Reuses DC_PAPERNAMES only as the number 16, the byte offset of the first
-					// row-block position. It has nothing to do with printer paper names here.
-					temp = DC_PAPERNAMES;
+					// 16 is the byte offset of the first row-block position.
+					temp = 16;
 					break;
 				}
 			}
