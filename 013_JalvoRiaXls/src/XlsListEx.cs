@@ -282,7 +282,7 @@ namespace JalvoRia.Xls
 			{
 				uint readPos = readNode.pos;
 
-				if (sy == readNode.sy && (readNode.id == 0x00bd || readNode.id == 0x00be))
+				if (sy == readNode.sy && (readNode.id == XlsRecordId.RECORD_MULRK || readNode.id == XlsRecordId.RECORD_MULBLANK))
 				{
 					// The pos of a run record carries its first column in bits 8..15 and its last
 					// column in bits 0..7.
@@ -359,7 +359,7 @@ namespace JalvoRia.Xls
 					}
 				}
 
-				if(id == 0xbe)
+				if(id == XlsRecordId.RECORD_MULBLANK)
 				{
 					xIndex = XlsBitConverter.ToUInt16(recordData, 2);
 					// MULBLANK holds 2 bytes per cell after row, first column and a 2-byte
@@ -379,7 +379,7 @@ namespace JalvoRia.Xls
 					}
 				}
 
-				if(id == 0xbd)
+				if(id == XlsRecordId.RECORD_MULRK)
 				{
 					xIndex = XlsBitConverter.ToUInt16(recordData, 2);
 					// MULRK holds 6 bytes per cell, an xf followed by a 4-byte RK. A len of 18
@@ -424,15 +424,15 @@ namespace JalvoRia.Xls
 			if(CellDataGet( sx, sy, ref id, ref recordData, ref xf, ref rk) != 0)	// No data
 				return FORMULATE_CONVERT_ERROR;
 
-			if(id == 0x201 || id == 0xbe)	// BLANK, MULBLANK
+			if(id == XlsRecordId.RECORD_BLANK || id == XlsRecordId.RECORD_MULBLANK)
 				return FORMULATE_NO_CONVERT;
 
 			// A single RK keeps its value after the row, column and xf fields. MULRK already
 			// supplied rk from CellDataGet.
-			if(id == 0x27e)	// RK
+			if(id == XlsRecordId.RECORD_RK)
 				rk = XlsBitConverter.ToInt32(recordData, 6);
 
-			if(id == 0x27e || id == 0xbd)	// RK or MULRK
+			if(id == XlsRecordId.RECORD_RK || id == XlsRecordId.RECORD_MULRK)
 			{
 				bool isRKDouble = false;
 				dbl = XlsStorage.RKToDouble(rk, ref isRKDouble);
@@ -447,14 +447,14 @@ namespace JalvoRia.Xls
 				}
 			}
 			
-			if(id == 0x203)	// NUMBER
+			if(id == XlsRecordId.RECORD_NUMBER)
 			{
 				NUMBER num0 = new NUMBER(recordData);
 				dbl = num0.num;
 				return FORMULATE_INVALIDADDRESS;	// Of double type
 			}
 		
-			if(id == 0xfd)	// LABELSST
+			if(id == XlsRecordId.RECORD_LABELSST)
 			{
 				data = new byte[4];
 				Array.Copy(recordData, 6, data, 0, 4);
@@ -501,7 +501,7 @@ namespace JalvoRia.Xls
 				return FORMULATE_CONVERT_ERROR;
 			}
 		
-			if(id == 0x06)	// FORMULA
+			if(id == XlsRecordId.RECORD_FORMULA)
 			{
 				formulaString = ParseFormula.FormulaToString(id, recordData, bookData);
 				int baseIndex = 6;	// id:2 row:2 col:2 xf:2
@@ -2510,9 +2510,9 @@ namespace JalvoRia.Xls
 		private bool MulToSgl(ref short id, byte[] mul, int pos, int count, byte[] bytes, ref short len)
 		{
 			int lenBase;		//length per cell
-			if (id == 0x0be)
+			if (id == XlsRecordId.RECORD_MULBLANK)
 				lenBase = 2;	
-			else if (id == 0x0bd)
+			else if (id == XlsRecordId.RECORD_MULRK)
 				lenBase = 6;
 			else
 				return false;
@@ -2534,7 +2534,7 @@ namespace JalvoRia.Xls
 
 			if (count == 1)
 			{
-				if (id == 0x0be)
+				if (id == XlsRecordId.RECORD_MULBLANK)
 				{
 					len = 6;
 					id = 0x201; // BLANK

@@ -886,7 +886,7 @@ namespace JalvoRia.Xls
                         }
                         return true;
 
-                    case 0xBE: // MULBLANK
+                    case XlsRecordId.RECORD_MULBLANK:
                         MULBLANK ml = new MULBLANK(buff);
                         crc.rkCount = 0;
                         crc.sx = ml.colFirst;
@@ -921,7 +921,7 @@ namespace JalvoRia.Xls
 
                         return true;
 
-                    case 0xFD: // LABELSST
+                    case XlsRecordId.RECORD_LABELSST:
                         LABELSST ls = new LABELSST(buff);
                         x = ls.col;
                         y = ls.rw;
@@ -949,7 +949,7 @@ namespace JalvoRia.Xls
                         dbl = XlsStorage.RKToDouble(rk.rkrec.rk, ref rkMode);
                         return true;
 
-                    case 0xBD: // MULRK
+                    case XlsRecordId.RECORD_MULRK:
                         rk = new RK(buff);
                         crc.rkCount = 0;
                         crc.sx = rk.col;
@@ -986,7 +986,7 @@ namespace JalvoRia.Xls
 
                         return true;
 
-                    case 0x06: // FORMULA
+                    case XlsRecordId.RECORD_FORMULA:
                         formulaString = ParseFormula.FormulaToString(id, buff, xlsBookData);
                         FORMULA fm = new FORMULA(buff);
 

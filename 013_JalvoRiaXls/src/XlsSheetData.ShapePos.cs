@@ -243,7 +243,7 @@ namespace JalvoRia.Xls {
 				// nothing matches.
 				if (i != capabilityCount) {
 					buf = Marshal.AllocHGlobal(capabilityCount * 2);
-					DeviceCapabilities(printerName, "", 2, buf, IntPtr.Zero);
+					DeviceCapabilities(printerName, "", DC_PAPERS, buf, IntPtr.Zero);
 					bufVal = buf.ToInt64();
 					paperKind = Marshal.ReadInt16(new IntPtr(bufVal + (i * 2)));
 					Marshal.FreeHGlobal(buf);
