@@ -328,7 +328,7 @@ namespace JalvoRia.Xls
 						// PtgFunc
 						case ptgFunc:
 							{
-								formulaData = GetFormulaList((int)XlsBitConverter.ToInt16(bytes, index + i));	//要素番号
+								formulaData = GetFormulaList(XlsBitConverter.ToInt16(bytes, index + i));	//要素番号
 
 								if (formulaData == null)
 								{
@@ -365,7 +365,7 @@ namespace JalvoRia.Xls
 								// PtgFuncVar carries its own argument count in the first byte and
 								// the function number in the next two bytes.
 								byte num = bytes[index + i];
-								formulaData = GetFormulaList((int)XlsBitConverter.ToInt16(bytes, index + i + 1));	//要素番号
+								formulaData = GetFormulaList(XlsBitConverter.ToInt16(bytes, index + i + 1));	//要素番号
 
 								if (formulaData == null)
 								{
@@ -401,7 +401,7 @@ namespace JalvoRia.Xls
 									break;
 								}
 
-								int nameNo = (int)XlsBitConverter.ToInt16(bytes, index + i);
+								int nameNo = XlsBitConverter.ToInt16(bytes, index + i);
 								workString = bookData.GetName(nameNo);
 								stack.Push(workString);
 								break;
@@ -496,10 +496,10 @@ namespace JalvoRia.Xls
 								break;
 							}
 
-							sheetNo = (int)XlsBitConverter.ToInt16(bytes, index + i);
+							sheetNo = XlsBitConverter.ToInt16(bytes, index + i);
 							xy = new FormulateXY(bytes, index + i + 2);
 
-							sheetNo = (int)XlsBitConverter.ToInt16(bytes, index + i);
+							sheetNo = XlsBitConverter.ToInt16(bytes, index + i);
 							workString = string.Format("'{0}'!{1}", bookData.GetSheetNameFromIndex(sheetNo), new XlsShared.Cells((int)xy.x, (int)xy.y, (xy.abs >> 6)).GetName());
 
 							stack.Push(workString);
@@ -513,7 +513,7 @@ namespace JalvoRia.Xls
 								break;
 							}
 
-							sheetNo = (int)XlsBitConverter.ToInt16(bytes, index + i);
+							sheetNo = XlsBitConverter.ToInt16(bytes, index + i);
 							xyw = new FormulateXYW(bytes, index + i + 2);
 
 							workString = string.Format("'{0}'!{1}:{2}", bookData.GetSheetNameFromIndex(sheetNo), new XlsShared.Cells((int)xyw.x1, (int)xyw.y1, (xyw.abs1 >> 6)).GetName(), new XlsShared.Cells((int)xyw.x2, (int)xyw.y2, (xyw.abs2 >> 6)).GetName());

@@ -130,32 +130,32 @@ namespace JalvoRia.Xls
 
                     if (recordID == 0x26)
                     {
-                        rect.X = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
+                        rect.X = (int)(BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
                         foundLeft = true;
                     }
 
                     if (recordID == 0x27)
                     {
-                        rect.Width = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
+                        rect.Width = (int)(BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
                         foundRight = true;
                     }
 
                     if (recordID == 0x28)
                     {
-                        rect.Y = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
+                        rect.Y = (int)(BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
                         foundTop = true;
                     }
 
                     if (recordID == 0x29)
                     {
-                        rect.Height = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
+                        rect.Height = (int)(BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
                         foundBottom = true;
                     }
 
                     if (recordID == 0xA1)
                     {
-                        header = (Int16)((double)BitConverter.ToDouble(xlsStorage.buffer, 16) * 25.4 + 0.5);
-                        footer = (Int16)((double)BitConverter.ToDouble(xlsStorage.buffer, 24) * 25.4 + 0.5);
+                        header = (Int16)(BitConverter.ToDouble(xlsStorage.buffer, 16) * 25.4 + 0.5);
+                        footer = (Int16)(BitConverter.ToDouble(xlsStorage.buffer, 24) * 25.4 + 0.5);
 
                         // Margins with no record of their own get the same defaults that SetMargin
                         // uses.
@@ -365,25 +365,25 @@ namespace JalvoRia.Xls
 
                     if (recordID == 0x26)
                     {
-                        rect.X = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
+                        rect.X = (int)(BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
                         foundLeft = true;
                     }
 
                     if (recordID == 0x27)
                     {
-                        rect.Width = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
+                        rect.Width = (int)(BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
                         foundRight = true;
                     }
 
                     if (recordID == 0x28)
                     {
-                        rect.Y = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
+                        rect.Y = (int)(BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
                         foundTop = true;
                     }
 
                     if (recordID == 0x29)
                     {
-                        rect.Height = (int)((double)BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
+                        rect.Height = (int)(BitConverter.ToDouble(xlsStorage.buffer, 0) * 25.4 + 0.5);
                         foundBottom = true;
                     }
 
@@ -400,8 +400,8 @@ namespace JalvoRia.Xls
                         }
                         else
                         {
-                            paperSize = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
-                            scale = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 2);
+                            paperSize = XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
+                            scale = XlsBitConverter.ToInt16(xlsStorage.buffer, 2);
                         }
 
                         // Only bit 0x02 is kept, so orientation comes back as 0 or 2.
@@ -482,7 +482,7 @@ namespace JalvoRia.Xls
                     // Record 0x81 holds the fit bit in bit 8 of its first word.
                     if (recordID == 0x81)
                     {
-                        temp = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
+                        temp = XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
                         fit = (Int16)((temp >> 8) & 0x01);
                         temp = (Int16)0;
                     }
@@ -500,17 +500,17 @@ namespace JalvoRia.Xls
                         }
                         else
                         {
-                            paperSize = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
-                            scale = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 2);
-                            resolution = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 12);
+                            paperSize = XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
+                            scale = XlsBitConverter.ToInt16(xlsStorage.buffer, 2);
+                            resolution = XlsBitConverter.ToInt16(xlsStorage.buffer, 12);
                             orientation = (Int16)(temp & 0x02);
                         }
 
                         // Start page and fit counts are read even when bit 0x04 replaced the other
                         // values with defaults.
-                        start = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 4);
-                        fitWidth = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 6);
-                        fitHeight = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 8);
+                        start = XlsBitConverter.ToInt16(xlsStorage.buffer, 4);
+                        fitWidth = XlsBitConverter.ToInt16(xlsStorage.buffer, 6);
+                        fitHeight = XlsBitConverter.ToInt16(xlsStorage.buffer, 8);
 
                         return 0;
                     }
@@ -632,22 +632,22 @@ namespace JalvoRia.Xls
                     recordID == 0x2A || recordID == 0x2B)
                 {
                     if (recordID == 0x2A)
-                        headNo = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
+                        headNo = XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
 
                     if (recordID == 0x2B)
-                        gridLine = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
+                        gridLine = XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
 
                     // Centering accumulates: horizontal adds its stored value (1 when on) and
                     // vertical adds 2. Both on gives 3, the same codes PrintCenter takes.
                     if (recordID == 0x83)
-                        centerValue += (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
+                        centerValue += XlsBitConverter.ToInt16(xlsStorage.buffer, 0);
 
                     if (recordID == 0x84 && XlsBitConverter.ToInt16(xlsStorage.buffer, 0) != 0)
                         centerValue += (Int16)2;
 
                     if (recordID == 0xA1)
                     {
-                        temp = (Int16)XlsBitConverter.ToInt16(xlsStorage.buffer, 10);
+                        temp = XlsBitConverter.ToInt16(xlsStorage.buffer, 10);
                         order = (Int16)(temp & 0x01);
                         blackWhite = (Int16)((temp >> 3) & 0x01);
                         draft = (Int16)((temp >> 4) & 0x01);

@@ -797,7 +797,7 @@ namespace JalvoRia.Xls
                     {
                         int sy = XlsBitConverter.ToInt16(xbuf, p);
                         int ey = XlsBitConverter.ToInt16(xbuf, p + 2);
-                        int sx = (int)XlsBitConverter.ToInt16(xbuf, p + 4);
+                        int sx = XlsBitConverter.ToInt16(xbuf, p + 4);
                         int ex = XlsBitConverter.ToInt16(xbuf, p + 6);
                         CellPosition ps = new CellPosition(sx, sy, ex, ey);
                         dv.cellPositions.Add(ps);
