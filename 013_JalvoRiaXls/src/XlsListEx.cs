@@ -1069,16 +1069,14 @@ namespace JalvoRia.Xls
 		///</summary>
 		internal int RowDataGet(int sy)
 		{
-			int iRet = this.BlockDataGet(0, sy, 0x100, 1);
-			return iRet;
+			return this.BlockDataGet(0, sy, 0x100, 1);
 		}
 		///<summary>
 		/// Clear a single line.
 		///</summary>
 		internal int RowClear(int sy)
 		{
-			int iRet = this.RowDelete(sy, false);
-			return iRet;
+			return this.RowDelete(sy, false);
 		}
 		///<summary>
 		/// Cut line of single line.
@@ -1569,16 +1567,14 @@ namespace JalvoRia.Xls
 		internal int ColumnDataGet(int sx)
 		{
 			// 65536 rows covers the whole column.
-			int iRet = this.BlockDataGet(sx, 0, 1, 65536);
-			return iRet;
+			return this.BlockDataGet(sx, 0, 1, 65536);
 		}
 		///<summary>
 		/// Clear a table.
 		///</summary>
 		internal int ColumnClear(int sx, int dxCount)
 		{
-			int iRet = this.BlockClear(sx, 0, dxCount, 65536);
-			return iRet;
+			return this.BlockClear(sx, 0, dxCount, 65536);
 		}
 
 

@@ -4645,8 +4645,7 @@ namespace JalvoRia.VBReport8.Xls
 			if (this.defaultCharWidth > 0) { return this.defaultCharWidth; }
 
 			// With the 15-pixel default this gives 8.
-			int chX = (int)(defaultFontPixel / 2.0 + 0.5);
-			return chX;
+			return (int)(defaultFontPixel / 2.0 + 0.5);
 		}
 
 		private void SetDefaultRowHeight() {
