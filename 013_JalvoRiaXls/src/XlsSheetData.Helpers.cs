@@ -9,7 +9,7 @@ namespace JalvoRia.Xls
 {
     partial class XlsSheetData : XlsDisposable
     {
-#region Hyperlink Hyper Resulting Node Cell Position 
+#region Cell record lookup
         // Specified cell and obtains the address cell attribute information
         internal byte[] GetXfAddr(int x, int y, ref int index)
         {
@@ -167,7 +167,7 @@ namespace JalvoRia.Xls
         }
 #endregion
 
-#region stand - -
+#region Standard column width
 
         internal int GetStandWidth()
         {
