@@ -141,9 +141,9 @@ namespace JalvoRia.Xls {
 
 			while (ReadHeader(ref id, ref len) == 4) {
 				if (len < 0 || len > 8224) break;
-				if (id != 0x3C) xfid = id;
+				if (id != XlsRecordId.RECORD_CONTINUE) xfid = id;
 				if (ReadStream(buffer, len) != len) break;
-				if (id == 0x0A) break;
+				if (id == XlsRecordId.RECORD_EOF) break;
 #region 暗号化
 				if ( id == 0x2F ) 
 					{
@@ -172,7 +172,7 @@ namespace JalvoRia.Xls {
 					}
 #endregion 暗号化
 #region 拡張 xf レコード
-				if (id == 0xE0 && sysXfTable[0].fStyle == 0) {
+				if (id == (short)FileFormat.RecName.XF && sysXfTable[0].fStyle == 0) {
 					int no3 = len / 20;
 					for (int i = 0; i < no3 && i < sysXfTable.Length; i++) {
 						XF xf;
@@ -182,8 +182,8 @@ namespace JalvoRia.Xls {
 				}
 #endregion
 #region 共有文字列レコード
-				if (id == 0xFC || (id == 0x3C && xfid == 0xFC)) {
-					if (id == 0xFC && len == temp.Length) {
+				if (id == XlsRecordId.RECORD_SST || (id == XlsRecordId.RECORD_CONTINUE && xfid == XlsRecordId.RECORD_SST)) {
+					if (id == XlsRecordId.RECORD_SST && len == temp.Length) {
 						Array.Copy(buffer, temp, temp.Length);
 						isContinue = true;
 						continue;
@@ -251,7 +251,7 @@ namespace JalvoRia.Xls {
 					DIMENSIONS dims = new DIMENSIONS();
 
 					while (ReadRecord(ref id, ref len) == 0) {
-						if (id == 0x0A) break;
+						if (id == XlsRecordId.RECORD_EOF) break;
 						if (id == 0x200) {
 							dims.SetBytes(buffer);
 
@@ -530,7 +530,7 @@ namespace JalvoRia.Xls {
 						}
 						break;
 					case 0x07:
-						if (x == X && y == Y && id == 0x207) {
+						if (x == X && y == Y && id == (short)FileFormat.RecName.STRING) {
 							cellStatus = (int)CellStatus.CELL_STRING;
 							int len2 = XlsBitConverter.ToInt16(buffer, 0);
 							if ((buffer[2] & 0x01) != 0) len2 *= 2;
@@ -859,7 +859,7 @@ namespace JalvoRia.Xls {
 						}
 						break;
 					case 0x07:
-						if (id == 0x207) {
+						if (id == (short)FileFormat.RecName.STRING) {
 							type = (int)CELL_TYPE.STRING;
 							int len2 = XlsBitConverter.ToInt16(buffer, 0);
 							if ((buffer[2] & 0x01) != 0) len2 *= 2;
@@ -945,12 +945,12 @@ namespace JalvoRia.Xls {
 
 		internal static bool IsValidDataId_SGL(int id) {
 			switch (id) {
-				case 0x201:
-				case 0x203:
+				case XlsRecordId.RECORD_BLANK:
+				case XlsRecordId.RECORD_NUMBER:
 				case 0x204:
-				case 0xFD:
-				case 0x27E:
-				case 0x06:
+				case XlsRecordId.RECORD_LABELSST:
+				case XlsRecordId.RECORD_RK:
+				case XlsRecordId.RECORD_FORMULA:
 				case 0x205:
 					return true;
 			}
@@ -958,7 +958,7 @@ namespace JalvoRia.Xls {
 		}
 
 		internal static bool IsValidDataId_MUL(int id) {
-			if (id == 0xBE || id == 0xBD) {
+			if (id == XlsRecordId.RECORD_MULBLANK || id == XlsRecordId.RECORD_MULRK) {
 				return true;
 			}
 			return false;
