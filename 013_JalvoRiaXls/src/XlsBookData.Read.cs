@@ -65,39 +65,39 @@ namespace JalvoRia.Xls
                 XlsList target;
                 switch ((ushort)id)
                 {
-                    case 0x000A: // EOF
+                    case (ushort)XlsRecordId.RECORD_EOF:
                         return;
                     case 0x002F: // FILEPASS: the book is written back without encryption
                     case 0x0085: // BOUNDSHEET: made again from the sheets
                     case 0x013D: // TABID
-                    case 0x00FC: // SST: read by XlsStorage.LoadSheetList
+                    case (ushort)XlsRecordId.RECORD_SST: // SST: read by XlsStorage.LoadSheetList
                     case 0x00FF: // EXTSST
                         last = null;
                         if (id == 0x85) phase = Math.Max(phase, 7);
-                        if (id == 0xFC || id == 0xFF) phase = 12;
+                        if (id == XlsRecordId.RECORD_SST || id == 0xFF) phase = 12;
                         continue;
                     case 0x0031: target = font; phase = Math.Max(phase, 1); break;
                     case 0x041E: target = fmt; phase = Math.Max(phase, 2); break;
-                    case 0x00E0: target = xf; phase = Math.Max(phase, 3); break;
-                    case 0x0293: target = style; phase = Math.Max(phase, 4); break;
+                    case (ushort)FileFormat.RecName.XF: target = xf; phase = Math.Max(phase, 3); break;
+                    case (ushort)FileFormat.RecName.STYLE: target = style; phase = Math.Max(phase, 4); break;
                     case 0x0092: target = palette; phase = Math.Max(phase, 5); break;
                     case 0x008C: target = country; phase = Math.Max(phase, 8); break;
                     case 0x01AE: case 0x0023: case 0x0059: case 0x005A:
                         target = nameEx; phase = Math.Max(phase, 9); break;
-                    case 0x0018: target = name; phase = Math.Max(phase, 10); break;
-                    case 0x00EB: target = image97; phase = Math.Max(phase, 11); break;
-                    case 0x0017: // EXTERNSHEET: one node per XTI
+                    case (ushort)RecordId.Name: target = name; phase = Math.Max(phase, 10); break;
+                    case (ushort)XlsRecordId.RECORD_MSODRAWINGGROUP: target = image97; phase = Math.Max(phase, 11); break;
+                    case (ushort)FileFormat.RecName.EXTERNSHEET: // EXTERNSHEET: one node per XTI
                         phase = Math.Max(phase, 9);
                         int count = XlsBitConverter.ToUInt16(st.buffer, 0);
                         for (int i = 0; i < count && 2 + i * 6 + 6 <= len; i++)
                         {
-                            nameXTI.Append(0x17, 6, st.buffer, 2 + i * 6);
+                            nameXTI.Append((short)FileFormat.RecName.EXTERNSHEET, 6, st.buffer, 2 + i * 6);
                         }
                         Array.Copy(st.buffer, externSheet, Math.Min((int)len, externSheet.Length));
                         xtiCount = count;
                         last = null;
                         continue;
-                    case 0x003C: // CONTINUE stays with the record it continues
+                    case (ushort)XlsRecordId.RECORD_CONTINUE: // CONTINUE stays with the record it continues
                         if (last == null) continue;
                         target = last;
                         break;
@@ -131,7 +131,7 @@ namespace JalvoRia.Xls
                 while (st.ReadRecord(ref id, ref len) == 0)
                 {
                     sd.init.Append(id, len, st.buffer);
-                    if (id == 0x0A) break;
+                    if (id == XlsRecordId.RECORD_EOF) break;
                 }
                 return;
             }
@@ -152,7 +152,7 @@ namespace JalvoRia.Xls
                 if (formula != null)
                 {
                     // The records after a FORMULA that belong to it are kept in the same node.
-                    if (rid == 0x04BC || rid == 0x0221 || rid == 0x0236 || rid == 0x0207)
+                    if (rid == 0x04BC || rid == 0x0221 || rid == 0x0236 || rid == (ushort)FileFormat.RecName.STRING)
                     {
                         formula.Write(BitConverter.GetBytes(id), 0, 2);
                         formula.Write(BitConverter.GetBytes(len), 0, 2);
@@ -160,7 +160,7 @@ namespace JalvoRia.Xls
                         continue;
                     }
                     byte[] fdata = formula.ToArray();
-                    sd.data.SortedAppend(0x06, (short)formulaLen, fdata, (ushort)formulaRow, (short)formulaCol, (short)formulaCol, 1, (short)fdata.Length);
+                    sd.data.SortedAppend(XlsRecordId.RECORD_FORMULA, (short)formulaLen, fdata, (ushort)formulaRow, (short)formulaCol, (short)formulaCol, 1, (short)fdata.Length);
                     formula = null;
                 }
 
@@ -169,13 +169,13 @@ namespace JalvoRia.Xls
                     // An embedded chart substream stays with the drawing records.
                     sd.chart.Append(id, len, b);
                     if (rid == 0x0809) depth++;
-                    if (rid == 0x000A) depth--;
+                    if (rid == XlsRecordId.RECORD_EOF) depth--;
                     continue;
                 }
 
                 switch (rid)
                 {
-                    case 0x000A: // EOF
+                    case (ushort)XlsRecordId.RECORD_EOF:
                         SetUsedRange(sd);
                         RegisterVarNames(sd);
                         return;
@@ -224,27 +224,27 @@ namespace JalvoRia.Xls
                     case 0x0055: sd.DEFCOLWIDTH.SetBytes(Copy(b, len)); phase = Math.Max(phase, 1); continue;
                     case 0x0099: sd.standWidth = XlsBitConverter.ToInt16(b, 0); continue;
                     case 0x00AB: sd.GCW.SetBytes(Copy(b, len)); continue;
-                    case 0x007D: // COLINFO
+                    case (ushort)RecordID.COLINFO:
                         byte[] ci = new byte[12];
                         Array.Copy(b, ci, Math.Min((int)len, 12));
-                        sd.colWidth.SortedAppend(0x7D, 12, ci, 0, (short)XlsBitConverter.ToUInt16(b, 0), (short)XlsBitConverter.ToUInt16(b, 2), 1, 0);
+                        sd.colWidth.SortedAppend((short)RecordID.COLINFO, 12, ci, 0, (short)XlsBitConverter.ToUInt16(b, 0), (short)XlsBitConverter.ToUInt16(b, 2), 1, 0);
                         phase = Math.Max(phase, 1);
                         continue;
                     case 0x0090: sd.sort.Append(id, len, b); continue;
-                    case 0x0208: // ROW
-                        sd.rowHeight.SortedAppend(0x0208, 16, Copy(b, 16), XlsBitConverter.ToUInt16(b, 0), 1, 0);
+                    case (ushort)RecordID.ROW:
+                        sd.rowHeight.SortedAppend((short)RecordID.ROW, 16, Copy(b, 16), XlsBitConverter.ToUInt16(b, 0), 1, 0);
                         block = AddToBlock(blocks, block, recPos, XlsBitConverter.ToUInt16(b, 0));
                         phase = 2;
                         continue;
-                    case 0x0201: case 0x0203: case 0x0204: case 0x027E: case 0x00BD: case 0x00BE:
-                    case 0x00FD: case 0x0205: case 0x00D6: case 0x0006:
+                    case (ushort)XlsRecordId.RECORD_BLANK: case (ushort)XlsRecordId.RECORD_NUMBER: case 0x0204: case (ushort)XlsRecordId.RECORD_RK: case (ushort)XlsRecordId.RECORD_MULRK: case (ushort)XlsRecordId.RECORD_MULBLANK:
+                    case (ushort)XlsRecordId.RECORD_LABELSST: case 0x0205: case 0x00D6: case (ushort)XlsRecordId.RECORD_FORMULA:
                         {
                             int row = XlsBitConverter.ToUInt16(b, 0);
                             int col = XlsBitConverter.ToUInt16(b, 2);
-                            int colLast = (rid == 0xBD || rid == 0xBE) ? XlsBitConverter.ToUInt16(b, len - 2) : col;
+                            int colLast = (rid == XlsRecordId.RECORD_MULRK || rid == XlsRecordId.RECORD_MULBLANK) ? XlsBitConverter.ToUInt16(b, len - 2) : col;
                             block = AddToBlock(blocks, block, recPos, row);
                             phase = 2;
-                            if (rid == 0x0006)
+                            if (rid == XlsRecordId.RECORD_FORMULA)
                             {
                                 formula = new MemoryStream();
                                 formula.Write(b, 0, len);
@@ -256,7 +256,7 @@ namespace JalvoRia.Xls
                             sd.data.SortedAppend(id, len, b, (ushort)row, (short)col, (short)colLast, 1, 0);
                         }
                         continue;
-                    case 0x00EC: case 0x005D: case 0x01B6: case 0x00ED: case 0x007F:
+                    case (ushort)XlsRecordId.RECORD_MSODRAWING: case (ushort)XlsRecordId.RECORD_OBJ: case (ushort)XlsRecordId.RECORD_TXO: case 0x00ED: case 0x007F:
                         block = null;
                         phase = 3;
                         sd.chart.Append(id, len, b);
@@ -288,7 +288,7 @@ namespace JalvoRia.Xls
                         continue;
                     case 0x01B2: case 0x01BE: sd.dv.Append(id, len, b); last = sd.dv; continue;
                     case 0x01BA: sd.codeName = Copy(b, len); continue;
-                    case 0x003C:
+                    case (ushort)XlsRecordId.RECORD_CONTINUE:
                         if (last != null) last.Append(id, len, b);
                         continue;
                 }
@@ -373,7 +373,7 @@ namespace JalvoRia.Xls
             for (XlsListNode node = sd.data.firstNode; node != null; node = node.nextNode)
             {
                 string s = null;
-                if (node.id == 0x00FD)
+                if (node.id == XlsRecordId.RECORD_LABELSST)
                 {
                     s = baseXlsStorage.sharedString.GetString(XlsBitConverter.ToInt32(node.data, 6));
                 }
