@@ -248,7 +248,7 @@ namespace JalvoRia.Xls
             {
                 // Only the first drawing-group record (235) and its continuations (60) belong to
                 // this stream; anything else ends it.
-                if (t != 235 && t != 060)
+                if (t != XlsRecordId.RECORD_MSODRAWINGGROUP && t != XlsRecordId.RECORD_CONTINUE)
                 {
                     break;
                 }
@@ -311,7 +311,7 @@ namespace JalvoRia.Xls
                 // type 0x00EB and the rest as continuation 0x003C. For example, 20000 bytes become
                 // 8224, 8224 and 3552.
                 readbytes = Math.Min((uint)(blockSize - recbytes), 8224u);
-                list.Append(recbytes == 0 ? (Int16)0x00eb : (Int16)0x003c, (Int16)(readbytes), buffer, (int)recbytes);
+                list.Append(recbytes == 0 ? XlsRecordId.RECORD_MSODRAWINGGROUP : XlsRecordId.RECORD_CONTINUE, (Int16)(readbytes), buffer, (int)recbytes);
                 recbytes += readbytes;
             }
         }
@@ -330,7 +330,7 @@ namespace JalvoRia.Xls
             while (recbytes < blockSize)
             {
                 readbytes = Math.Min((uint)(blockSize - recbytes), 8224u);
-                list.Append(recbytes == 0 ? (Int16)0x00eb : (Int16)0x003c, (Int16)(readbytes), buffer, (int)recbytes);
+                list.Append(recbytes == 0 ? XlsRecordId.RECORD_MSODRAWINGGROUP : XlsRecordId.RECORD_CONTINUE, (Int16)(readbytes), buffer, (int)recbytes);
                 recbytes += readbytes;
             }
         }
@@ -845,7 +845,7 @@ namespace JalvoRia.Xls
             while (list.SortedRead(ref rt, ref rd, ref rb, 0) == 0)
             {
                 /* CONTINUEレコードのチェック */
-                if (rt == 0x003c)
+                if (rt == XlsRecordId.RECORD_CONTINUE)
                 {
                     // A continuation counts as part of the drawing only when the record before it
                     // was shorter than the full 8224 bytes.
@@ -856,7 +856,7 @@ namespace JalvoRia.Xls
                     isBTRecord = false;
                 }
                 /* シートのDRAWINGルール */
-                if (rt == 0x005d)
+                if (rt == XlsRecordId.RECORD_OBJ)
                 {
                     UInt16 sp = XlsBitConverter.ToUInt16(rb, 6);
                     if (sp > maxsh)
@@ -877,7 +877,7 @@ namespace JalvoRia.Xls
                         list.appendNode = prevnode;
                     }
                 }
-                if (rt == 0x00ec)
+                if (rt == XlsRecordId.RECORD_MSODRAWING)
                 {
                     imgnum = 0;
                     for (; imgnum < rd; imgnum += 8)
@@ -970,7 +970,7 @@ namespace JalvoRia.Xls
             }
             // The last drawing record is removed here and appended again at the end, so that the
             // new shape records come before it; a record that opens the drawing container stays first.
-            if ((rt == 0x00ec || isBTRecord) && !(rd >= 4 && (XlsBitConverter.ToUInt32(rb, 0) & 0xFFFF000F) == 0xF002000F))
+            if ((rt == XlsRecordId.RECORD_MSODRAWING || isBTRecord) && !(rd >= 4 && (XlsBitConverter.ToUInt32(rb, 0) & 0xFFFF000F) == 0xF002000F))
             {
                 temp = new byte[rd];
                 Array.Copy(rb, temp, rd);
@@ -1032,7 +1032,7 @@ namespace JalvoRia.Xls
             listEC.DrawBlockWrite((UInt32)listEC2.GetDataLength(), MSOsp.GetBytes());
 
             /* 描画用情報の挿入 */
-            Int16 recType = (rt == 0x003c) ? rt : (Int16)0x00ec;
+            Int16 recType = (rt == XlsRecordId.RECORD_CONTINUE) ? rt : XlsRecordId.RECORD_MSODRAWING;
             list.SortedAppend(recType, (Int16)listEC.GetDataLength(), listEC.GetBlockData(), 0, 0, 0, 1, -1);
             if (isFileMode)
             {
@@ -1057,7 +1057,7 @@ namespace JalvoRia.Xls
                     Array.Copy(BitConverter.GetBytes(u), 0, bt, imgnum, 2);
                     imgnum += 2;
                 }
-                list.SortedAppend(0x005d, (Int16)(2 * us.Length), bt, 0, 0, 0, 1, -1);
+                list.SortedAppend(XlsRecordId.RECORD_OBJ, (Int16)(2 * us.Length), bt, 0, 0, 0, 1, -1);
             }
             else
             {
@@ -1076,7 +1076,7 @@ namespace JalvoRia.Xls
                     Array.Copy(BitConverter.GetBytes(u), 0, bt, imgnum, 2);
                     imgnum += 2;
                 }
-                list.SortedAppend(0x005d, (Int16)(2 * us.Length), bt, 0, 0, 0, 1, -1);
+                list.SortedAppend(XlsRecordId.RECORD_OBJ, (Int16)(2 * us.Length), bt, 0, 0, 0, 1, -1);
             }
 
             if (TextLen > 0)
@@ -1091,7 +1091,7 @@ namespace JalvoRia.Xls
                 listEC2.DrawFmtWrite((UInt16)0xF00D, (UInt16)((Int16)0 << 4 | (Int16)0x00), 0, null, false); /* CLIENTTEXTBOX */
                 MSOsp = new MSOFBH(listEC2.GetBlockData());
                 listEC.DrawBlockWrite((UInt32)listEC2.GetDataLength(), MSOsp.GetBytes());
-                recType = (rt == 0x003c) ? rt : (Int16)0x00ec;
+                recType = (rt == XlsRecordId.RECORD_CONTINUE) ? rt : XlsRecordId.RECORD_MSODRAWING;
                 list.SortedAppend(recType, (Int16)listEC.GetDataLength(), listEC.GetBlockData(), 0, 0, 0, 1, -1);
 
                 TXO txo = new TXO();
@@ -1110,7 +1110,7 @@ namespace JalvoRia.Xls
 			        (UInt16)TextLen, 
 			        0, 0, 0 
 			    };
-                list.SortedAppend(0x01b6, (Int16)18, txo.GetBytes(), 0, 0, 0, 1, -1);
+                list.SortedAppend(XlsRecordId.RECORD_TXO, (Int16)18, txo.GetBytes(), 0, 0, 0, 1, -1);
                 {
                     Int32 textlength = (rb.Length - 1), counter = 0;
                     Byte[] temp2 = null;
@@ -1138,7 +1138,7 @@ namespace JalvoRia.Xls
                             Array.Copy(Encoding.Unicode.GetBytes(prop.textBoxStr), counter, temp2, 1, diff);
                             counter += diff;
                         }
-                        list.SortedAppend(0x003c, (Int16)temp2.Length, temp2, 0, 0, 0, 1, -1);
+                        list.SortedAppend(XlsRecordId.RECORD_CONTINUE, (Int16)temp2.Length, temp2, 0, 0, 0, 1, -1);
                     }
                 }
 
@@ -1149,13 +1149,13 @@ namespace JalvoRia.Xls
                     Array.Copy(BitConverter.GetBytes(u), 0, rb, imgnum, 2);
                     imgnum += 2;
                 }
-                list.SortedAppend(0x003c, (Int16)rb.Length, rb, 0, 0, 0, 1, -1);
+                list.SortedAppend(XlsRecordId.RECORD_CONTINUE, (Int16)rb.Length, rb, 0, 0, 0, 1, -1);
             }
 
             if (temp != null)
             {
                 // The drawing record removed earlier is put back after the new shape records.
-                list.SortedAppend(0x00ec, rd, temp, 0, 0, 0, 1, -1);
+                list.SortedAppend(XlsRecordId.RECORD_MSODRAWING, rd, temp, 0, 0, 0, 1, -1);
             }
         }
 
