@@ -49,11 +49,11 @@ namespace JalvoRia.Xls
                 // Data here will be specified cell
                 switch (chk)
                 {
-                    case 0x0201:
-                    case 0x0203:
-                    case 0x00fd:
-                    case 0x027e:
-                    case 0x0006:
+                    case XlsRecordId.RECORD_BLANK:
+                    case XlsRecordId.RECORD_NUMBER:
+                    case XlsRecordId.RECORD_LABELSST:
+                    case XlsRecordId.RECORD_RK:
+                    case XlsRecordId.RECORD_FORMULA:
                     case 0x0205:
                         col = XlsBitConverter.ToUInt16(bytes, 2);
                         if ((row == y) && (col == x))
@@ -62,7 +62,7 @@ namespace JalvoRia.Xls
                             index = 4;
                         }
                         break;
-                    case 190:
+                    case XlsRecordId.RECORD_MULBLANK:
                         if (row == y)
                         {
                             // Data here will be specified cell
@@ -78,7 +78,7 @@ namespace JalvoRia.Xls
                             }
                         }
                         break;
-                    case 189:
+                    case XlsRecordId.RECORD_MULRK:
                         if (row == y)
                         {
                             // Data here will be specified cell
@@ -186,8 +186,8 @@ namespace JalvoRia.Xls
                 xlsBookData.baseXlsStorage.Seek(pos);
                 while (xlsBookData.baseXlsStorage.ReadRecord(ref chk, ref id) == 0)
                 {
-                    if (chk == 0x0a)
-                    {										// EOF
+                    if (chk == XlsRecordId.RECORD_EOF)
+                    {
                         return width;
                     }
                     else if (chk == 0x020b)
@@ -400,7 +400,7 @@ namespace JalvoRia.Xls
 
                 BLANK blank = new BLANK((UInt16)sy, (UInt16)sx, (Int16)xf);
 
-                rcode = data.SortedAppend((short)513, (short)6, blank.GetBytes(), (ushort)sy, (short)sx, (short)sx, 0, 0);
+                rcode = data.SortedAppend(XlsRecordId.RECORD_BLANK, (short)6, blank.GetBytes(), (ushort)sy, (short)sx, (short)sx, 0, 0);
 
                 return rcode;
             }
@@ -547,15 +547,15 @@ namespace JalvoRia.Xls
                             switch (chk)
                             {
 
-                                case 0x0201:
-                                case 0x0203:
-                                case 0x00fd:
-                                case 0x027e:
-                                case 0x0006:
+                                case XlsRecordId.RECORD_BLANK:
+                                case XlsRecordId.RECORD_NUMBER:
+                                case XlsRecordId.RECORD_LABELSST:
+                                case XlsRecordId.RECORD_RK:
+                                case XlsRecordId.RECORD_FORMULA:
                                 case 0x0205:
                                     bytes3[blank.col] = bytes2;
                                     break;
-                                case 190:
+                                case XlsRecordId.RECORD_MULBLANK:
                                     int height = (id - 6) / sizeof(Int16);
 
                                     for (c = 0; c < height; c++)
@@ -564,7 +564,7 @@ namespace JalvoRia.Xls
                                         index[blank.col + c] = (c) * sizeof(Int16);
                                     }
                                     break;
-                                case 189:
+                                case XlsRecordId.RECORD_MULRK:
                                     height = (id - 6) / sizeof(Int16) / 3;
 
                                     for (c = 0; c < height; c++)
@@ -640,7 +640,7 @@ namespace JalvoRia.Xls
                             mulblank.colFirst = (ushort)c;
                             mulblank.rgixfe[xfCnt] = (Int16)(c + xfCnt - 1);
 
-                            rcode = data.SortedAppend((short)190, (short)(addlen + 6), mulblank.GetBytes(), (ushort)sy, (short)c, (short)(c + xfCnt - 1), 0, 0);
+                            rcode = data.SortedAppend(XlsRecordId.RECORD_MULBLANK, (short)(addlen + 6), mulblank.GetBytes(), (ushort)sy, (short)c, (short)(c + xfCnt - 1), 0, 0);
                             if (rcode != 0)
                             {
                                 ey = -1;
@@ -658,11 +658,11 @@ namespace JalvoRia.Xls
                     // The row holds no data yet: write the whole range as one record
                     if (sx == ex)
                     {
-                        rcode = data.SortedAppend((short)513, (short)6, mulblank.GetBytes(), (ushort)sy, (short)sx, (short)ex, 0, 0);
+                        rcode = data.SortedAppend(XlsRecordId.RECORD_BLANK, (short)6, mulblank.GetBytes(), (ushort)sy, (short)sx, (short)ex, 0, 0);
                     }
                     else
                     {
-                        rcode = data.SortedAppend((short)190, (short)(blanksize + 6), mulblank.GetBytes(), (ushort)sy, (short)sx, (short)ex, 0, 0);
+                        rcode = data.SortedAppend(XlsRecordId.RECORD_MULBLANK, (short)(blanksize + 6), mulblank.GetBytes(), (ushort)sy, (short)sx, (short)ex, 0, 0);
                     }
                     if (rcode != 0)
                     {
