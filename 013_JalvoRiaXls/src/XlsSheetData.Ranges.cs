@@ -160,7 +160,7 @@ namespace JalvoRia.Xls
             // is set.
             while (xl.Read(ref rid, ref srid, ref buf) == 0)
             {
-                if (rid != 0x18)
+                if (rid != (short)RecordId.Name)
                 {
                     continue;
                 }
@@ -186,11 +186,11 @@ namespace JalvoRia.Xls
                 // are just deleted. If nothing matched, the record is appended at the end.
                 if (flg)
                 {
-                    xl.Add(xl.nowNode, 0x18, sz, name0.GetBytes());
+                    xl.Add(xl.nowNode, (short)RecordId.Name, sz, name0.GetBytes());
                     flg = false;
                 }
             }
-            if (flg) xl.Append(0x18, sz, name0.GetBytes());
+            if (flg) xl.Append((short)RecordId.Name, sz, name0.GetBytes());
 
             return 0;
         }
@@ -292,7 +292,7 @@ namespace JalvoRia.Xls
 
             while (xls.ReadRecord(ref rid, ref srid) == 0)
             {
-                if (rid == 0x14 || rid == 0x0A)
+                if (rid == 0x14 || rid == XlsRecordId.RECORD_EOF)
                     break;
                 if (rid == 0x1A || rid == 0x1B)
                 {
@@ -333,7 +333,7 @@ namespace JalvoRia.Xls
             xls.Seek(xlsPos);
             while (xls.ReadRecord(ref rid, ref srid) == 0)
             {
-                if (rid == 0x14 || rid == 0x0A)
+                if (rid == 0x14 || rid == XlsRecordId.RECORD_EOF)
                     break;
                 if (rid != 0x1A)
                     continue;
@@ -376,7 +376,7 @@ namespace JalvoRia.Xls
 
             while (xls.ReadRecord(ref rid, ref srid) == 0)
             {
-                if (rid == 0x14 || rid == 0x0A)
+                if (rid == 0x14 || rid == XlsRecordId.RECORD_EOF)
                     break;
                 if (rid != 0x1B)
                     continue;
@@ -419,17 +419,17 @@ namespace JalvoRia.Xls
             {
                 if (flg)
                 {
-                    if (rid == 0x0A)
+                    if (rid == XlsRecordId.RECORD_EOF)
                         flg = false;
                     continue;
                 }
-                else if (rid == 0x5D)
+                else if (rid == XlsRecordId.RECORD_OBJ)
                 {
                     if (XlsBitConverter.ToUInt16(xls.buffer, 4) == 5)
                         flg = true;
                     continue;
                 }
-                else if(rid==0x0A)
+                else if(rid==XlsRecordId.RECORD_EOF)
                     break;
 
                 if (rid == 0xE5)
@@ -479,17 +479,17 @@ namespace JalvoRia.Xls
             {
                 if (flg)
                 {
-                    if (rid == 0x0A)
+                    if (rid == XlsRecordId.RECORD_EOF)
                         flg = false;
                     continue;
                 }
-                else if (rid == 0x5D)
+                else if (rid == XlsRecordId.RECORD_OBJ)
                 {
                     if (XlsBitConverter.ToUInt16(xls.buffer, 4) == 5)
                         flg = true;
                     continue;
                 }
-                else if(rid==0x0A)
+                else if(rid==XlsRecordId.RECORD_EOF)
                     break;
 
                 if (rid == 0xE5 && rid == 0xE5)
