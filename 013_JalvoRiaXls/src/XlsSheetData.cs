@@ -819,7 +819,7 @@ namespace JalvoRia.Xls
 						colinfo2.grbit = (ushort)grbit;
 						// The tail piece ex+1..old end is appended here. The middle piece sx..ex
 						// is appended by the return below, so a three-way split adds two records.
-						colWidth.SortedAppend((short)0x7d, (short)12, colinfo2.GetBytes(), 0, (short)colinfo2.colFirst, (short)colinfo2.colLast, 0, 0);
+						colWidth.SortedAppend((short)RecordID.COLINFO, (short)12, colinfo2.GetBytes(), 0, (short)colinfo2.colFirst, (short)colinfo2.colLast, 0, 0);
 
 						colinfo2.SetBytes(colinfo.GetBytes());
 						colinfo2.colFirst = (ushort)sx;
@@ -831,7 +831,7 @@ namespace JalvoRia.Xls
 							colinfo2.coldx = 0;
 						}
 					}
-					return colWidth.SortedAppend((short)0x7d, (short)12, colinfo2.GetBytes(), 0, (short)colinfo2.colFirst, (short)colinfo2.colLast, 0, 0);
+					return colWidth.SortedAppend((short)RecordID.COLINFO, (short)12, colinfo2.GetBytes(), 0, (short)colinfo2.colFirst, (short)colinfo2.colLast, 0, 0);
 				}
 				else if (colinfo.colFirst >= sx && colinfo.colLast <= ex)
 				{
@@ -853,7 +853,7 @@ namespace JalvoRia.Xls
 			colinfo.rsv = 4;
 			SetColWidth(sx, ex, width, colinfo);
 
-			return colWidth.SortedAppend((short)0x7d, (short)12, colinfo.GetBytes(), 0, (short)colinfo.colFirst, (short)colinfo.colLast, 0, 0);
+			return colWidth.SortedAppend((short)RecordID.COLINFO, (short)12, colinfo.GetBytes(), 0, (short)colinfo.colFirst, (short)colinfo.colLast, 0, 0);
 		}
 
 		/// <summary>
@@ -957,12 +957,12 @@ namespace JalvoRia.Xls
 					// The scan stops at EOF (0x0a), or at the first ROW record (0x0208) once a
 					// standard width is known, because column records come before rows. A
 					// DEFCOLWIDTH record (0x0099) found first becomes the standard width.
-					if (rid == 0x0a ||
-						(rid == 0x0208 && standWidth != 0))
+					if (rid == XlsRecordId.RECORD_EOF ||
+						(rid == (short)RecordID.ROW && standWidth != 0))
 					{
 						break;
 					}
-					else if (rid == 0x007d)
+					else if (rid == (short)RecordID.COLINFO)
 					{
 						int colFirst = XlsBitConverter.ToInt16(storage.buffer, 0);
 						int colLast = XlsBitConverter.ToInt16(storage.buffer, 2);
@@ -1158,7 +1158,7 @@ namespace JalvoRia.Xls
 			}
 			// 16 is the ROW record length passed to SortedAppend. The append keyed by row
 			// number replaces or inserts the row entry.
-			return rowHeight.SortedAppend((short)0x0208, 16, row1.GetBytes(), row1.rw, 0, 0);
+			return rowHeight.SortedAppend((short)RecordID.ROW, 16, row1.GetBytes(), row1.rw, 0, 0);
 		}
 
 		/// <summary>
@@ -1351,11 +1351,11 @@ namespace JalvoRia.Xls
 			int rowNo;
 			while (storage.ReadRecord(ref rid, ref rsiz) == 0)
 			{
-				if (rid != 0x0208)
+				if (rid != (short)RecordID.ROW)
 				{
 					break;
 				}
-				else if (rid == 0x0208)
+				else if (rid == (short)RecordID.ROW)
 				{
 					rowNo = (int)XlsBitConverter.ToUInt16(storage.buffer, 0);
 					if (row == rowNo)
@@ -1477,7 +1477,7 @@ namespace JalvoRia.Xls
 			XlsStorage storage = xlsBookData.baseXlsStorage;
 			while (storage.ReadRecord(ref rid, ref rsiz) == 0)
 			{
-				if (rid == 0x0a)
+				if (rid == XlsRecordId.RECORD_EOF)
 				{
 					break;
 				}
