@@ -390,7 +390,7 @@ namespace JalvoRia.Xls
                     case XlsDefine.XLS_RECORD_EOF://Sheet“起終端
                     // COLINFO records come before the row records, so the first ROW or EOF ends
                     // the search.
-                    case 0x208: // ROW
+                    case (short)RecordID.ROW:
                         return -1;
                     default: break;
                 }
@@ -1051,7 +1051,7 @@ namespace JalvoRia.Xls
                                                 nextLen = XlsBitConverter.ToInt16(buff, nodePos2 + len2 + 2);
                                             }
 
-                                            if (nextId == 0x0207)
+                                            if (nextId == (short)FileFormat.RecName.STRING)
                                             {
                                             STRING str = new STRING(buff, nodePos2 + len2 +4);
                                             type = 1;

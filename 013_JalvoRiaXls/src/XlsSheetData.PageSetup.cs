@@ -125,7 +125,7 @@ namespace JalvoRia.Xls
             {
                 if (recordID >= 0x26 && recordID <= 0x29 || recordID == 0xA1)
                 {
-                    if (recordID == 0x55 || recordID == 0x7D)
+                    if (recordID == 0x55 || recordID == (short)RecordID.COLINFO)
                         break;
 
                     if (recordID == 0x26)
@@ -360,7 +360,7 @@ namespace JalvoRia.Xls
             {
                 if (recordID >= 0x26 && recordID <= 0x29 || recordID == 0xa1)
                 {
-                    if (recordID == 0x55 || recordID == 0x7d)
+                    if (recordID == 0x55 || recordID == (short)RecordID.COLINFO)
                         break;
 
                     if (recordID == 0x26)
@@ -802,7 +802,7 @@ namespace JalvoRia.Xls
                         byte[] bytes = new byte[issize];
 
                         Array.Copy(dmbyte, srcOffset, bytes, 0, issize);
-                        printerEnv3c.Append((Int16)0x3C, (Int16)issize, bytes);
+                        printerEnv3c.Append(XlsRecordId.RECORD_CONTINUE, (Int16)issize, bytes);
                     }
                     while (tempSize > 0);
                 }
