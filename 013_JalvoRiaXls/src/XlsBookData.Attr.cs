@@ -118,7 +118,7 @@ namespace JalvoRia.Xls
             }
             if (xf.dataCount >= MAX_XF) return -(int)ErrorNo.WriteFailed;
             FillCellAttrs();
-            xf.Append(0x00E0, 20, bytes);
+            xf.Append((short)FileFormat.RecName.XF, 20, bytes);
             cellAttrs.Add(XlsSheetData.SetXfToAttr(bytes));
             return xf.dataCount - 1;
         }

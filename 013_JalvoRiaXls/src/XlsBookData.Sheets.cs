@@ -58,7 +58,7 @@ namespace JalvoRia.Xls
             }
             foreach (XF sysXf in baseXlsStorage.sysXfTable)
             {
-                xf.Append(0x00E0, 20, sysXf.GetBytes());
+                xf.Append((short)FileFormat.RecName.XF, 20, sysXf.GetBytes());
             }
             // Normal, Comma, Comma [0], Currency, Currency [0] and Percent.
             byte[][] styles =
@@ -66,7 +66,7 @@ namespace JalvoRia.Xls
                 new byte[] { 0x00, 0x80, 0x00, 0xFF }, new byte[] { 0x10, 0x80, 0x03, 0xFF }, new byte[] { 0x11, 0x80, 0x06, 0xFF },
                 new byte[] { 0x12, 0x80, 0x04, 0xFF }, new byte[] { 0x13, 0x80, 0x07, 0xFF }, new byte[] { 0x14, 0x80, 0x05, 0xFF },
             };
-            foreach (byte[] s in styles) style.Append(0x0293, 4, s);
+            foreach (byte[] s in styles) style.Append((short)FileFormat.RecName.STYLE, 4, s);
             useselfs.Append(0x0160, 2, BitConverter.GetBytes((ushort)1));
             country.Append(0x008C, 4, new byte[] { 0x51, 0x00, 0x51, 0x00 });
         }

@@ -51,7 +51,7 @@ namespace JalvoRia.Xls
             WriteList(w, image97);
             baseXlsStorage.sharedString.WriteRecords(w);
             WriteList(w, frts);
-            WriteHeader(w, 0x000A, 0);
+            WriteHeader(w, XlsRecordId.RECORD_EOF, 0);
 
             for (int i = 0; i < maxSheet; i++)
             {
@@ -154,7 +154,7 @@ namespace JalvoRia.Xls
             WriteList(w, nameEx);
             if (nameXTI.dataCount > 0)
             {
-                WriteHeader(w, 0x0017, 2 + nameXTI.dataCount * 6);
+                WriteHeader(w, (int)FileFormat.RecName.EXTERNSHEET, 2 + nameXTI.dataCount * 6);
                 w.Write((ushort)nameXTI.dataCount);
                 for (XlsListNode node = nameXTI.firstNode; node != null; node = node.nextNode)
                 {
@@ -261,7 +261,7 @@ namespace JalvoRia.Xls
                 long firstRowPos = ms.Position;
                 for (int i = 0; i < count; i++)
                 {
-                    WriteRecord(w, 0x0208, rows[rowNos[start + i]].row.GetBytes());
+                    WriteRecord(w, (int)RecordID.ROW, rows[rowNos[start + i]].row.GetBytes());
                 }
                 long[] firstCells = new long[count];
                 for (int i = 0; i < count; i++)
@@ -300,7 +300,7 @@ namespace JalvoRia.Xls
             WriteList(w, sd.end);
             WriteList(w, sd.dv);
             if (sd.codeName != null) WriteRecord(w, 0x01BA, sd.codeName);
-            WriteHeader(w, 0x000A, 0);
+            WriteHeader(w, XlsRecordId.RECORD_EOF, 0);
 
             // INDEX: rows in use and the position of each DBCELL.
             long endPos = ms.Position;
