@@ -551,7 +551,7 @@ namespace JalvoRia.Xls
 						num1 = XlsBitConverter.ToInt16(recordData, baseIndex);
 					}
 
-					if(num1 == 0x207)	// String
+					if(num1 == (short)FileFormat.RecName.STRING)
 					{
 						num0 = recordData.Length - (baseIndex + 4);
 						// data is reused when it is large enough. Only num0 bytes are written, so
@@ -640,7 +640,7 @@ namespace JalvoRia.Xls
 							0);
 							// 2000.3.7  When writing a ROW record, the writing does not pass through this part, so the slen of RecListNode of clipList may be different.
 							// Standardize to format slen. Although the size calculation is based on slen, there is no problem for output data only because rw is replaced here.
-							if (newId == 0x06 && 
+							if (newId == XlsRecordId.RECORD_FORMULA && 
 								clipList.nowNode.slen != nowNode.slen)
 									clipList.nowNode.slen = nowNode.slen;
 					}
@@ -958,7 +958,7 @@ namespace JalvoRia.Xls
 					colSpan = colTmp;
 				}
 
-				if (id == 0x006)
+				if (id == XlsRecordId.RECORD_FORMULA)
 				{
 					FormulateAddressChange(0, 0, 0, 0, rx, ry, wData, false, true);
 				}
@@ -979,7 +979,7 @@ namespace JalvoRia.Xls
 				// 2000.3.7 Within SortedAppend, the slen for the FORMULA record is generated from len only when it is output with the row record, and both are consolidated to the same length.
 				// The slen of RecListNode is different between the original node and the newly added node.
 				// If this is the case, the formatting may be shifted when you scroll up and down the screen, so standardize the formatting.
-				if (id == 0x06 && this.nowNode.slen != fromList.nowNode.slen)
+				if (id == XlsRecordId.RECORD_FORMULA && this.nowNode.slen != fromList.nowNode.slen)
 					this.nowNode.slen = fromList.nowNode.slen;
 			}
 
@@ -1132,7 +1132,7 @@ namespace JalvoRia.Xls
 					break;
 				row.rw = (ushort)dy;
 
-				wList.SortedAppend((short)0x208, 16, row.GetBytes(), row.rw, 0, 0);
+				wList.SortedAppend((short)RecordID.ROW, 16, row.GetBytes(), row.rw, 0, 0);
 			}
 
 			return 0;
@@ -1237,7 +1237,7 @@ namespace JalvoRia.Xls
 				// 40, row 12 becomes 42.
 				newRow.rw = (ushort)(newRow.rw - clipArea.Top + dy);
 				newRow.Update();
-				destination.sheetDataList.list0208.SortedAppend((short)0x208, 16, newRow.GetBytes(), newRow.rw, 0, 0);
+				destination.sheetDataList.list0208.SortedAppend((short)RecordID.ROW, 16, newRow.GetBytes(), newRow.rw, 0, 0);
 			}
 
 			return 0;
@@ -1293,7 +1293,7 @@ namespace JalvoRia.Xls
 			this.Top();
 			while(this.SortedRead(ref id, ref len, ref data, 0) == 0)
 			{
-				if(id != 0x006)
+				if(id != XlsRecordId.RECORD_FORMULA)
 					continue;
 				
 				FormulateAddressChange(0, sy, 0, 0, 0, ny, data, false, false);
@@ -1519,7 +1519,7 @@ namespace JalvoRia.Xls
 			this.Top();
 			while(this.SortedRead(ref id, ref len, ref data, 0) == 0)
 			{
-				if(id != 0x006)
+				if(id != XlsRecordId.RECORD_FORMULA)
 					continue;
 
 				FormulateAddressChange(0, sy, 0, 1, 0, 0, data, false, false);
@@ -1713,7 +1713,7 @@ namespace JalvoRia.Xls
 
 				PointReGeneration(blank.col, blank.rw, sxMerge, blank.rw);
 
-				if(id == 0x06)	// Formula
+				if(id == XlsRecordId.RECORD_FORMULA)
 				{
 					FormulateAddressChange(sx, 0, 0, 0, dxCount, 0, data, false, false);
 				}
@@ -1791,7 +1791,7 @@ namespace JalvoRia.Xls
 				if(colinfo.colLast > 0xff)
 					colinfo.colLast = 0xff;
 
-				wList.SortedAppend( (short)0x7d, 12, colinfo.GetBytes(), 0, (short)colinfo.colFirst, (short)colinfo.colLast, 0, 0 );
+				wList.SortedAppend( (short)RecordID.COLINFO, 12, colinfo.GetBytes(), 0, (short)colinfo.colFirst, (short)colinfo.colLast, 0, 0 );
 			}
 
 
@@ -1925,7 +1925,7 @@ namespace JalvoRia.Xls
 					nowNode.sx = blank.col;
 				}
 
-				if(id == 0x06)	// Formula
+				if(id == XlsRecordId.RECORD_FORMULA)
 				{
 					FormulateAddressChange(sx, 0, dxCount, 0, 0, 0, data, false, false);
 				}
@@ -2533,12 +2533,12 @@ namespace JalvoRia.Xls
 				if (id == XlsRecordId.RECORD_MULBLANK)
 				{
 					len = 6;
-					id = 0x201; // BLANK
+					id = XlsRecordId.RECORD_BLANK;
 				}
 				else
 				{
 					len = 10;
-					id = 0x27e; // RK
+					id = XlsRecordId.RECORD_RK;
 				}
 				return true;
 			}
@@ -2611,7 +2611,7 @@ namespace JalvoRia.Xls
 						return LEX_Y_LIMIT_ERROR;
 				}
 
-				if(id != 0x006)	// If not a formula
+				if(id != XlsRecordId.RECORD_FORMULA)
 					continue;		//formula
 
 				if(FormulateAddressChange(sx, sy, dxCount, dyCount, rx, ry, data, true, false) == XlsListEx.FORMULATE_CONVERT_ERROR)
