@@ -161,7 +161,7 @@ namespace JalvoRia.Xls {
 			// 決まったらお仕事
 			// いや、もしも順不同だったら、大問題の予感・・・
 
-			this.list0017.Append( (short)0x17, (short)data.Length, data );
+			this.list0017.Append( (short)FileFormat.RecName.EXTERNSHEET, (short)data.Length, data );
 
 			return index;
 		} // SheetNoToIndex

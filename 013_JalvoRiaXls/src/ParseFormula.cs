@@ -1448,7 +1448,7 @@ namespace JalvoRia.Xls
 									tempXTI.itabFirst = (ushort)ss[xtiIndex - 1];
 									tempXTI.itabLast = (ushort)es[xtiIndex - 1];
 									byte[] list0017Bytes = tempXTI.GetBytes();
-									list0017.Append((short)0x0017, (short)list0017Bytes.Length, list0017Bytes);
+									list0017.Append((short)FileFormat.RecName.EXTERNSHEET, (short)list0017Bytes.Length, list0017Bytes);
 								}
 								break;
 
@@ -1505,7 +1505,7 @@ namespace JalvoRia.Xls
 									tempXTI.itabFirst = (ushort)ss[xtiIndex - 1];
 									tempXTI.itabLast = (ushort)es[xtiIndex - 1];
 									byte[] list0017Btes = tempXTI.GetBytes();
-									list0017.Append((short)0x0017, (short)list0017Btes.Length, list0017Btes);
+									list0017.Append((short)FileFormat.RecName.EXTERNSHEET, (short)list0017Btes.Length, list0017Btes);
 
 								}
 								break;
