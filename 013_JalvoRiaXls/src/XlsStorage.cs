@@ -349,7 +349,7 @@ namespace JalvoRia.Xls {
 			while (ReadRecord(ref id, ref len) == 0) {
 				int id2 = id;
 				switch (id2 & 0xFF) {
-					case 0x0A:
+					case XlsRecordId.RECORD_EOF:
 					case 0xD7:
 						return (-1);
 					case 0x04:
@@ -364,7 +364,7 @@ namespace JalvoRia.Xls {
 							return (0);
 						}
 						break;
-					case 0xFD:
+					case XlsRecordId.RECORD_LABELSST:
 						LABELSST labelSst;
 						labelSst = new LABELSST(buffer);
 						if (x == labelSst.col && y == labelSst.rw) {
@@ -373,7 +373,7 @@ namespace JalvoRia.Xls {
 							return (0);
 						}
 						break;
-					case 0xBD:
+					case XlsRecordId.RECORD_MULRK:
 						rk = new RK(buffer);
 						cellReadCtrl.rkCount = 0;
 						cellReadCtrl.sx = rk.col;
@@ -405,7 +405,7 @@ namespace JalvoRia.Xls {
 							return (0);
 						}
 						break;
-					case 0xBE:
+					case XlsRecordId.RECORD_MULBLANK:
 						MULBLANK blank;
 						blank = new MULBLANK(buffer);
 						ef = blank.colFirst;
@@ -448,7 +448,7 @@ namespace JalvoRia.Xls {
 							return (0);
 						}
 						break;
-					case 0x06:
+					case XlsRecordId.RECORD_FORMULA:
 						FORMULA formula;
 						formula = new FORMULA(buffer);
 						if (x == formula.col && y == formula.rw) {
@@ -669,11 +669,11 @@ namespace JalvoRia.Xls {
 
 				int id2 = id;
 				switch (id2 & 0xFF) {
-					case 0x5D:
+					case XlsRecordId.RECORD_OBJ:
 					case 0x7F:
-					case 0xEC:
+					case XlsRecordId.RECORD_MSODRAWING:
 						return (-1);
-					case 0x0A:
+					case XlsRecordId.RECORD_EOF:
 						readOffset = 0;
 						readLength = 0;
 						return (0);
@@ -699,7 +699,7 @@ namespace JalvoRia.Xls {
 						}
 						readOffset = readOffset + len + 4;
 						return (readOffset);
-					case 0xBE:
+					case XlsRecordId.RECORD_MULBLANK:
 						MULBLANK mulblank;
 						mulblank = new MULBLANK(buffer);
 						cellReadCtrl.rkCount = 0;
@@ -725,7 +725,7 @@ namespace JalvoRia.Xls {
 						cellReadCtrl.multiRKCount--;
 						readLength = len + 4;
 						return (readOffset);
-					case 0xFD:
+					case XlsRecordId.RECORD_LABELSST:
 						LABELSST labelSst;
 						labelSst = new LABELSST(buffer);
 						x = labelSst.col;
@@ -754,7 +754,7 @@ namespace JalvoRia.Xls {
 						dbl = RKToDouble(rk.rkrec.rk, ref isCanConvertLong);
 						readOffset = readOffset + len + 4;
 						return (readOffset);
-					case 0xBD:
+					case XlsRecordId.RECORD_MULRK:
 						rk = new RK(buffer);
 						cellReadCtrl.rkCount = 0;
 						cellReadCtrl.sx = rk.col;
@@ -788,7 +788,7 @@ namespace JalvoRia.Xls {
 
 						readLength = len + 4;
 						return (readOffset);
-					case 0x06:
+					case XlsRecordId.RECORD_FORMULA:
 						formulaString = ParseFormula.FormulaToString(id, buffer, null);
 						FORMULA formula;
 						formula = new FORMULA(buffer);
