@@ -368,13 +368,13 @@ namespace BeXlsReport8
             // is used unless ToolSize is set.
             switch (m_nToolSize) {
                 case 0:
-                    viewerControl1.ToolBarIcon = (JalvoRia.VBReport8.ToolBarIcon)JalvoRia.VBReport8.ToolBarIcon.Small;
+                    viewerControl1.ToolBarIcon = JalvoRia.VBReport8.ToolBarIcon.Small;
                     break;
                 case 1:
-                    viewerControl1.ToolBarIcon = (JalvoRia.VBReport8.ToolBarIcon)JalvoRia.VBReport8.ToolBarIcon.Medium;
+                    viewerControl1.ToolBarIcon = JalvoRia.VBReport8.ToolBarIcon.Medium;
                     break;
                 case 2:
-                    viewerControl1.ToolBarIcon = (JalvoRia.VBReport8.ToolBarIcon)JalvoRia.VBReport8.ToolBarIcon.Large;
+                    viewerControl1.ToolBarIcon = JalvoRia.VBReport8.ToolBarIcon.Large;
                     break;
             }
 
@@ -576,7 +576,7 @@ namespace BeXlsReport8
 		//----------------------------------------------
         public string GetErrorMessage()
         {
-            return (string)cellReport1.ErrorMessage;
+            return cellReport1.ErrorMessage;
         }
         
         //----------------------------------------------
@@ -824,7 +824,7 @@ namespace BeXlsReport8
             // dropped and nothing is reported.
             if (m_bPageStart)
             {
-                cellReport1.Cell(strCell, nXpos, nYpos).Value = (string)strValue;
+                cellReport1.Cell(strCell, nXpos, nYpos).Value = strValue;
             }
         }
 
@@ -1004,7 +1004,7 @@ namespace BeXlsReport8
         {
             if (m_bPageStart)
             {
-                cellReport1.Cell(strCell, nXpos, nYpos).Value = (int)nValue;
+                cellReport1.Cell(strCell, nXpos, nYpos).Value = nValue;
             }
         }
 
@@ -1015,7 +1015,7 @@ namespace BeXlsReport8
         {
             if (m_bPageStart)
             {
-                cellReport1.Cell(strCell, nXpos, nYpos).Value = (double)dbValue;
+                cellReport1.Cell(strCell, nXpos, nYpos).Value = dbValue;
             }
         }
 
@@ -1026,7 +1026,7 @@ namespace BeXlsReport8
         {
             if (m_bPageStart)
             {
-                cellReport1.Cell(strCell, nXpos, nYpos).Value = (DateTime)dtValue;
+                cellReport1.Cell(strCell, nXpos, nYpos).Value = dtValue;
             }
         }
 
