@@ -1469,7 +1469,7 @@ namespace MdbConvertAssister
 
                 for (i = 0; i < total; i++)
                 {
-                    _CSDb2FiledAndSendData oneData = (_CSDb2FiledAndSendData)pAssistMDBAlls[i];
+                    _CSDb2FiledAndSendData oneData = pAssistMDBAlls[i];
 
 
                     if (oneData.m_DB_Fieldtype == _CSDb2FiledAndSendData.DB2_TYPE_TEXT)
@@ -2155,7 +2155,7 @@ namespace MdbConvertAssister
             int i, iMax = pAssistMDBAlls.Count;
             for (i = 0; i < iMax; i++)
             {
-                _CSDb2FiledAndSendData pData = (_CSDb2FiledAndSendData)pAssistMDBAlls[i];
+                _CSDb2FiledAndSendData pData = pAssistMDBAlls[i];
                 // The name comparison is ordinal and case-sensitive.
                 if (pData.m_FldName.CompareTo(strName) == 0)
                 {
