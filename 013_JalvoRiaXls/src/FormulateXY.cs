@@ -84,7 +84,7 @@ namespace JalvoRia.Xls
             {
                 // Layout is row (2 bytes, little-endian), column (1), absolute flags (1); a buffer
                 // shorter than 4 bytes after index returns false.
-                this.y = XlsBitConverter.ToUInt16(bytes, (int)index);
+                this.y = XlsBitConverter.ToUInt16(bytes, index);
                 index += 2;
                 this.x = bytes[index++];
                 this.abs = bytes[index];

@@ -95,9 +95,9 @@ namespace JalvoRia.Xls
             {
                 // Layout is first row (2), last row (2), then first column, its flags, last
                 // column, its flags one byte each; fewer than 8 bytes after index return false.
-                this.y1 = XlsBitConverter.ToUInt16(bytes, (int)index);
+                this.y1 = XlsBitConverter.ToUInt16(bytes, index);
                 index += 2;
-                this.y2 = XlsBitConverter.ToUInt16(bytes, (int)index);
+                this.y2 = XlsBitConverter.ToUInt16(bytes, index);
                 index += 2;
                 this.x1 = bytes[index++];
                 this.abs1 = bytes[index++];

@@ -97,7 +97,7 @@ namespace JalvoRia.Xls {
 				index = count;
 			}
 
-			oneArea = (OneArea)this.oneAreaList[index];
+			oneArea = this.oneAreaList[index];
 
 			// With ex and ey both -1 the area is a single cell (type 0x3A, 7 bytes); otherwise it
 			// is a range (type 0x3B, 11 bytes).

@@ -3002,7 +3002,7 @@ namespace JalvoRia.Xls
 
 				letterCount++;
 				num *= 26;
-				num += (int)(c2 - 'A');
+				num += (c2 - 'A');
 				i++;
 			}
 
@@ -3059,7 +3059,7 @@ namespace JalvoRia.Xls
 
 				found = true;
 				num *= 10;
-				num += (int)(c2 - '0');
+				num += (c2 - '0');
 				i++;
 			}
 

@@ -30,7 +30,7 @@ namespace JalvoRia.Xls
         /// </summary>
         internal void BlockAreaCopy(byte[] bytes, int len)
         {
-            sharedStrings.Append((short)(sharedStrings.dataCount == 0 ? XlsRecordId.RECORD_SST : XlsRecordId.RECORD_CONTINUE), (short)len, bytes);
+            sharedStrings.Append((sharedStrings.dataCount == 0 ? XlsRecordId.RECORD_SST : XlsRecordId.RECORD_CONTINUE), (short)len, bytes);
             strings = null;
         }
 

@@ -694,7 +694,7 @@ namespace JalvoRia.Xls
                 {
                     // Dash style 3 is written as 2; style 3 also switches the line end cap to 0
                     // further down.
-                    listEC5.DrawShapeFmtWrite((UInt16)SHAPE_PID_lineDashing, false, false, (UInt32)(prop.lineDash != 3 ? prop.lineDash : prop.lineDash - 1)); /* lineDashing */
+                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineDashing, false, false, (UInt32)(prop.lineDash != 3 ? prop.lineDash : prop.lineDash - 1)); /* lineDashing */
                 }
                 // The default width of 9525 is left unwritten.
                 if (prop.lineWidth > 0 && prop.lineWidth != 9525)
@@ -779,7 +779,7 @@ namespace JalvoRia.Xls
                 }
                 if (prop.lineDash > 0)
                 {
-                    listEC5.DrawShapeFmtWrite((UInt16)SHAPE_PID_lineDashing, false, false, (UInt32)(prop.lineDash != 3 ? prop.lineDash : prop.lineDash - 1)); /* lineDashing */
+                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineDashing, false, false, (UInt32)(prop.lineDash != 3 ? prop.lineDash : prop.lineDash - 1)); /* lineDashing */
                 }
                 if (prop.lineWidth > 0 && prop.lineWidth != 9525)
                 {
@@ -1105,7 +1105,7 @@ namespace JalvoRia.Xls
                 Array.Copy(Encoding.Unicode.GetBytes(prop.textBoxStr), 0, rb, 1, TextLen * 2);
                 UInt16[] runs = new UInt16[] { 
 			        0x0000, 
-			        (UInt16)prop.textFontNo, 
+			        prop.textFontNo, 
 			        0, 0, 
 			        (UInt16)TextLen, 
 			        0, 0, 0 

@@ -1212,7 +1212,7 @@ namespace JalvoRia.Xls
             if (xlsBookData == null || xlsBookData.baseXlsStorage == null)
             { return -3; }
 
-            return (int)xlsVarName.varNameList.Count;
+            return xlsVarName.varNameList.Count;
         }
 
         internal int GetAllVarNames(ref string[] s, ref int[] x, ref int[] y)

@@ -460,7 +460,7 @@ namespace JalvoRia.Xls
             while (pNode != null)
             {
                 row = XlsBitConverter.ToUInt16(pNode.data, 0);
-                buffer[row >> 3] |= (byte)(1 << (Int32)(row & 0x07));
+                buffer[row >> 3] |= (byte)(1 << (row & 0x07));
 
                 pNode = pNode.nextNode;
             }
@@ -591,7 +591,7 @@ namespace JalvoRia.Xls
                         if (bytes3[c] != null)
                         {
                             short xf;
-                            xf = (short)blankXf;
+                            xf = blankXf;
                             if (isOr)
                             {
                                 CELLATTR cptr2 = xlsBookData.GetXfPtr(XlsBitConverter.ToInt16(bytes3[c], sizeof(UInt16) + sizeof(UInt16) + index[c]));

@@ -94,14 +94,14 @@ namespace JalvoRia.Xls
             {
                 // Inches are converted back to millimetres, rounded by adding 0.5 before
                 // truncating. For example, 0.75 in gives 19.05 + 0.5 = 19.55, which becomes 19 mm.
-                header = (Int16)((double)SETUP.numHdr * 25.4 + 0.5);
-                footer = (Int16)((double)SETUP.numFtr * 25.4 + 0.5);
+                header = (Int16)(SETUP.numHdr * 25.4 + 0.5);
+                footer = (Int16)(SETUP.numFtr * 25.4 + 0.5);
 
                 // A stored -1 means the margin was never set, and the default is returned.
-                rect.X = MARGIN.Left.num == -1 ? 20 : (int)((double)MARGIN.Left.num * 25.4 + 0.5);
-                rect.Y = MARGIN.Top.num == -1 ? 25 : (int)((double)MARGIN.Top.num * 25.4 + 0.5);
-                rect.Width = MARGIN.Right.num == -1 ? 20 : (int)((double)MARGIN.Right.num * 25.4 + 0.5);
-                rect.Height = MARGIN.Bottom.num == -1 ? 25 : (int)((double)MARGIN.Bottom.num * 25.4 + 0.5);
+                rect.X = MARGIN.Left.num == -1 ? 20 : (int)(MARGIN.Left.num * 25.4 + 0.5);
+                rect.Y = MARGIN.Top.num == -1 ? 25 : (int)(MARGIN.Top.num * 25.4 + 0.5);
+                rect.Width = MARGIN.Right.num == -1 ? 20 : (int)(MARGIN.Right.num * 25.4 + 0.5);
+                rect.Height = MARGIN.Bottom.num == -1 ? 25 : (int)(MARGIN.Bottom.num * 25.4 + 0.5);
 
                 return 0;
             }
@@ -115,7 +115,7 @@ namespace JalvoRia.Xls
 
             // Reading starts at the current sheet's first record. Margin records count only if
             // they come before the 0xA1 page-setup record, where the method returns.
-            int startPos = (int)this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
+            int startPos = this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
             
             // 位置調整
             XlsStorage xlsStorage = this.xlsBookData.baseXlsStorage;
@@ -328,7 +328,7 @@ namespace JalvoRia.Xls
             // The stored resolution is the mapped code negated. For example, resolution 1 maps to
             // 3 and is stored as -3.
             if (result != -2)
-                SETUP.iRes = (Int16)((Int16)result * (-1));
+                SETUP.iRes = (Int16)(result * (-1));
 
             // Clearing bit 0x04 makes the paper size and scale written above visible to
             // GetPageMode.
@@ -350,7 +350,7 @@ namespace JalvoRia.Xls
             bool foundRight = false;
             bool foundBottom = false;
 
-            int startPos = (int)this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
+            int startPos = this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
             
             // 位置調整
             XlsStorage xlsStorage = this.xlsBookData.baseXlsStorage;
@@ -455,9 +455,9 @@ namespace JalvoRia.Xls
                     orientation = this.SETUP2.fLandscape;
                 }
 
-                start = (Int16)this.SETUP.iPageStart;
-                fitWidth = (Int16)this.SETUP.iFitWidth;
-                fitHeight = (Int16)this.SETUP.iFitHeight;
+                start = this.SETUP.iPageStart;
+                fitWidth = this.SETUP.iFitWidth;
+                fitHeight = this.SETUP.iFitHeight;
 
                 return 0;
             }
@@ -466,7 +466,7 @@ namespace JalvoRia.Xls
             Int16 recordSize = -1;
             Int16 temp;
 
-            int startPos = (int)this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
+            int startPos = this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
 
             // 位置調整
             XlsStorage xlsStorage = this.xlsBookData.baseXlsStorage;
@@ -616,7 +616,7 @@ namespace JalvoRia.Xls
             Int16 temp;
             Int16 centerValue = 0;
 
-            int startPos = (int)this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
+            int startPos = this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
 
             // 位置調整
             XlsStorage xlsStorage = this.xlsBookData.baseXlsStorage;
@@ -904,7 +904,7 @@ namespace JalvoRia.Xls
             Int16 recordID = -1;
             Int16 recordSize = -1;
 
-            int startPos = (int)this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
+            int startPos = this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
 
             // 位置調整
             XlsStorage xlsStorage = this.xlsBookData.baseXlsStorage;
@@ -1073,7 +1073,7 @@ namespace JalvoRia.Xls
             Int16 recordID = -1;
             Int16 recordSize = -1;
 
-            int startPos = (int)this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
+            int startPos = this.xlsBookData.GetStartPos(this.xlsBookData.currentSheetNo);
 
             // 位置調整
             XlsStorage xlsStorage = this.xlsBookData.baseXlsStorage;

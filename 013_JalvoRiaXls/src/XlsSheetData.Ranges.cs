@@ -437,7 +437,7 @@ namespace JalvoRia.Xls
                     mergeCount += XlsBitConverter.ToUInt16(xls.buffer, 0);
                 }
             }
-            return (int)mergeCount;
+            return mergeCount;
         }
 
         internal System.Drawing.Rectangle[] GetMergeCellScope(int mergeCellCount)

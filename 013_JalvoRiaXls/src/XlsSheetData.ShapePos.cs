@@ -46,8 +46,8 @@ namespace JalvoRia.Xls {
 				if (shapeGroup.isGroupFirst) {
 					// 元のオブジェクトサイズを計算する
 					GetColWidth(-1);
-					int maxX = (int)(shapePosition.sx == shapePosition.ex ? (shapePosition.ex + 1) : shapePosition.ex);
-					maxX = (shapePosition.exh > 0 ? (int)(shapePosition.ex + 1) : (int)shapePosition.ex);
+					int maxX = (shapePosition.sx == shapePosition.ex ? (shapePosition.ex + 1) : shapePosition.ex);
+					maxX = (shapePosition.exh > 0 ? (shapePosition.ex + 1) : (int)shapePosition.ex);
 					int i, k;
 					int j = shapePosition.sx;
 					// Walks the columns the group's anchor spans and sums their widths into
@@ -70,8 +70,8 @@ namespace JalvoRia.Xls {
 					}
 					shapeGroup.maxX = (short)k;
 					GetRowHeight(-1);
-					maxX = (int)(shapePosition.sy == shapePosition.ey ? (shapePosition.ey + 1) : shapePosition.ey);
-					maxX = (shapePosition.eyv > 0 ? (int)(shapePosition.ey + 1) : (int)shapePosition.ey);
+					maxX = (shapePosition.sy == shapePosition.ey ? (shapePosition.ey + 1) : shapePosition.ey);
+					maxX = (shapePosition.eyv > 0 ? (shapePosition.ey + 1) : (int)shapePosition.ey);
 					j = shapePosition.sy;
 					// Same walk for rows, with heights scaled by 20 and 256 offset units per row.
 					// A row of 300 with syv 64 contributes (int)(300 * 192 / 256 + 0.5) = 225.

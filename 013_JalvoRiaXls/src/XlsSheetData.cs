@@ -498,13 +498,13 @@ namespace JalvoRia.Xls
 					{
 						// Bit 4 of the WINDOW2 (0x023e) flags is the show-zeros setting. If no
 						// WINDOW2 record is found, the value 1 is returned.
-						return (int)((new WINDOW2(storage.buffer).grbit >> 4) & 0x0001);
+						return ((new WINDOW2(storage.buffer).grbit >> 4) & 0x0001);
 					}
 				}
 			}
 			else
 			{
-				return (int)((WINDOW2.grbit >> 4) & 0x0001);
+				return ((WINDOW2.grbit >> 4) & 0x0001);
 			}
 			return 1;
 		}

@@ -971,7 +971,7 @@ namespace JalvoRia.Xls {
 			}
 			else {
 				byte[] dblBuffer = new byte[8];
-				Array.Copy(BitConverter.GetBytes((int)0), 0, dblBuffer, 0, 4);
+				Array.Copy(BitConverter.GetBytes(0), 0, dblBuffer, 0, 4);
 				Array.Copy(BitConverter.GetBytes(((long)rk & 0xfffffffc)), 0, dblBuffer, 4, 4);
 				dbl = BitConverter.ToDouble(dblBuffer, 0);
 			}

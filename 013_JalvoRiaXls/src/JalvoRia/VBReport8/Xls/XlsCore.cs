@@ -4863,11 +4863,11 @@ namespace JalvoRia.VBReport8.Xls
 				//入力位置が逆方向の場合（右から左）
 				t = imageProperties.pos.sx_cellno;
 				imageProperties.pos.sx_cellno = imageProperties.pos.ex_cellno;
-				imageProperties.pos.ex_cellno = (ushort)t;
+				imageProperties.pos.ex_cellno = t;
 
 				t = imageProperties.pos.sx_ofs_per1024;
 				imageProperties.pos.sx_ofs_per1024 = imageProperties.pos.ex_ofs_per1024;
-				imageProperties.pos.ex_ofs_per1024 = (ushort)t;
+				imageProperties.pos.ex_ofs_per1024 = t;
 
 				imageProperties.grfPersistent |= 0x00000040;
 			}
@@ -4876,7 +4876,7 @@ namespace JalvoRia.VBReport8.Xls
 					ushort t;
 					t = imageProperties.pos.sx_ofs_per1024;
 					imageProperties.pos.sx_ofs_per1024 = imageProperties.pos.ex_ofs_per1024;
-					imageProperties.pos.ex_ofs_per1024 = (ushort)t;
+					imageProperties.pos.ex_ofs_per1024 = t;
 					imageProperties.grfPersistent |= 0x00000040;
 				}
 			}
@@ -4887,11 +4887,11 @@ namespace JalvoRia.VBReport8.Xls
 				//入力位置が逆方向の場合（下から上）
 				t = imageProperties.pos.sy_cellno;
 				imageProperties.pos.sy_cellno = imageProperties.pos.ey_cellno;
-				imageProperties.pos.ey_cellno = (ushort)t;
+				imageProperties.pos.ey_cellno = t;
 
 				t = imageProperties.pos.sy_ofs_per256;
 				imageProperties.pos.sy_ofs_per256 = imageProperties.pos.ey_ofs_per256;
-				imageProperties.pos.ey_ofs_per256 = (ushort)t;
+				imageProperties.pos.ey_ofs_per256 = t;
 
 				imageProperties.grfPersistent |= 0x00000080;
 			}
@@ -4900,7 +4900,7 @@ namespace JalvoRia.VBReport8.Xls
 					ushort t;
 					t = imageProperties.pos.sy_ofs_per256;
 					imageProperties.pos.sy_ofs_per256 = imageProperties.pos.ey_ofs_per256;
-					imageProperties.pos.ey_ofs_per256 = (ushort)t;
+					imageProperties.pos.ey_ofs_per256 = t;
 					imageProperties.grfPersistent |= 0x00000080;
 				}
 			}
