@@ -1235,7 +1235,7 @@ namespace MdbConvertAssister
                         columnList = columnList + ",";
                         placeholders = placeholders + ",";
                     }
-                    _CSDb2FiledAndSendData oneData = (_CSDb2FiledAndSendData)pAssistMDBAlls[i];
+                    _CSDb2FiledAndSendData oneData = pAssistMDBAlls[i];
                     String fieldName = oneData.m_FldName;
                     columnList = columnList + fieldName;
                     placeholders = placeholders + "?";
