@@ -105,19 +105,19 @@ namespace JalvoRia.VBReport8
                 //get Excel version
                 o = this.excelApplication.InvokeMember("Version",
                     BindingFlags.GetProperty, null, this.excelInstance, null);
-                string rs1 = "";
-                string rs = o.ToString();
-                for (int index = 0; index < rs.Length; index++)
+                string versionDigits = "";
+                string versionText = o.ToString();
+                for (int index = 0; index < versionText.Length; index++)
                 {
-                    Char rc = rs[index];
+                    Char rc = versionText[index];
                     if (Char.IsDigit(rc) || rc == '.')
                     {
-                        rs1 += rc.ToString();
+                        versionDigits += rc.ToString();
                     }
                 }
-                if (rs1.Length > 0)
+                if (versionDigits.Length > 0)
                 {
-                    this.version = Convert.ToDouble(rs1, System.Globalization.CultureInfo.InvariantCulture);
+                    this.version = Convert.ToDouble(versionDigits, System.Globalization.CultureInfo.InvariantCulture);
                 }
             }
             this.isValid = true;
