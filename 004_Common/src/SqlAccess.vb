@@ -321,8 +321,15 @@ Public Class SqlAccess
 
         Try
             '' 初出のデータソースであればpingを送る
+            '' プロトコル接頭辞・インスタンス名・ポート番号を除いたホスト名を取得する
+            Dim pingHost As String = connectDataSource.Trim()
+            Dim colonIdx As Integer = pingHost.IndexOf(":"c)
+            If colonIdx > 0 AndAlso Array.IndexOf(New String() {"TCP", "NP", "LPC", "ADMIN"}, pingHost.Substring(0, colonIdx).Trim().ToUpper) >= 0 Then
+                pingHost = pingHost.Substring(colonIdx + 1)
+            End If
+            pingHost = pingHost.TrimStart("\"c).Split("\"c, ","c)(0).Trim()
             Dim p As New Ping
-            Dim r As PingReply = p.Send(connectDataSource)
+            Dim r As PingReply = p.Send(pingHost)
             If r.Status = IPStatus.Success Then
                 '' 接続先である場合初回用のリストに載せる
                 canConnectionDataSources.Add(connectDataSource)

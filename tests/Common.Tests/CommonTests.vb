@@ -50,6 +50,8 @@ Public Class CommonTests
     <Fact>
     Public Sub DataSourceThatAnswersAndOneThatDoesNot()
         Assert.True(SqlAccess.chkDataSource("Data Source=127.0.0.1;User ID=sa"))
+        ' A protocol prefix, an instance name or a port is not part of the host that is pinged.
+        Assert.True(SqlAccess.chkDataSource("Data Source=tcp:localhost\SQLEXPRESS,1433;User ID=sa"))
         Assert.False(SqlAccess.chkDataSource("Data Source=nosuchhost.invalid;User ID=sa"))
     End Sub
 
