@@ -10,13 +10,13 @@ Public Partial Class ProgressForm
         ' 0x00A3 = WM_NCLBUTTONDBLCLK      'タイトルバーのダブルクリックを無効
         If m.Msg = &HA3 Then Return
 
-        ' Any exception from default message handling is discarded and never reaches the caller.
+        ' Any exception from default message handling is passed on to the caller.
         Try
 
             MyBase.WndProc(m)
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
