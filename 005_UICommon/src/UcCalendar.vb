@@ -758,11 +758,11 @@ Public Class UcCalendar
 
     ' 日付ボタンの背景色を設定
     Public Sub SetDateBackColor(ByVal color As System.Drawing.Color)
-        ' Only weekday entries still equal to the previous common colour follow the new one, so
-        ' weekdays given their own colour keep it.
+        ' Only weekday entries still equal to the previous common colour, or not yet set, follow
+        ' the new one, so weekdays given their own colour keep it.
         Dim i As System.Int32
         For i = 0 To _daysBackColor_DayOfWeek.Length - 1
-            If _daysBackColor = _daysBackColor_DayOfWeek(i) Then
+            If _daysBackColor = _daysBackColor_DayOfWeek(i) OrElse _daysBackColor_DayOfWeek(i).IsEmpty Then
                 _daysBackColor_DayOfWeek(i) = color
             End If
         Next
@@ -775,7 +775,7 @@ Public Class UcCalendar
         ' Same rule as SetDateBackColor, for the text colour.
         Dim i As System.Int32
         For i = 0 To _daysForeColor_DayOfWeek.Length - 1
-            If _daysForeColor = _daysForeColor_DayOfWeek(i) Then
+            If _daysForeColor = _daysForeColor_DayOfWeek(i) OrElse _daysForeColor_DayOfWeek(i).IsEmpty Then
                 _daysForeColor_DayOfWeek(i) = color
             End If
         Next
@@ -788,7 +788,7 @@ Public Class UcCalendar
         ' Same rule as SetDateBackColor, for the weekday label backgrounds.
         Dim i As System.Int32
         For i = 0 To _dayOfWeekBackColor_DayOfWeek.Length - 1
-            If _dayOfWeekBackColor = _dayOfWeekBackColor_DayOfWeek(i) Then
+            If _dayOfWeekBackColor = _dayOfWeekBackColor_DayOfWeek(i) OrElse _dayOfWeekBackColor_DayOfWeek(i).IsEmpty Then
                 _dayOfWeekBackColor_DayOfWeek(i) = color
             End If
         Next
@@ -800,7 +800,7 @@ Public Class UcCalendar
     Public Sub SetDayOfWeekForeColor(ByVal color As System.Drawing.Color)
         Dim i As System.Int32
         For i = 0 To _dayOfWeekForeColor_DayOfWeek.Length - 1
-            If _dayOfWeekForeColor = _dayOfWeekForeColor_DayOfWeek(i) Then
+            If _dayOfWeekForeColor = _dayOfWeekForeColor_DayOfWeek(i) OrElse _dayOfWeekForeColor_DayOfWeek(i).IsEmpty Then
                 _dayOfWeekForeColor_DayOfWeek(i) = color
             End If
         Next

@@ -252,6 +252,10 @@ Public Class UICommonTests
             ' March 2024 begins on a Friday: the grid starts on Sunday 25 February, greyed; Sundays red, Saturdays blue.
             cal.DisplayDate = #2024/03/15#
             Assert.Equal({"25", "False", "Red", "Blue"}, {day(0, 0).Text, day(0, 0).Enabled.ToString(), day(0, 0).ForeColor.Name, day(0, 6).ForeColor.Name})
+            ' The common colours reach the weekdays that have none of their own.
+            cal.DaysForeColor = Color.Green
+            cal.DaysBackColor = Color.Ivory
+            Assert.Equal({"Red", "Green", "Ivory"}, {day(0, 0).ForeColor.Name, day(0, 1).ForeColor.Name, day(0, 1).BackColor.Name})
             day(3, 3).PerformClick()
             MouseDown(day(3, 4))
             day(3, 4).PerformClick()
