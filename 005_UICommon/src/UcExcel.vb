@@ -206,9 +206,9 @@ Public Class UcExcel
     ''' <remarks></remarks>
     Private Function saveExcel(ByVal frm As Form, ByVal sheet As SheetView, ByVal fileNm As String, ByVal protect As Boolean) As Boolean
 
+        Dim oldProtect As Boolean = sheet.Protect
         Try
             Dim ret As Boolean
-            Dim oldProtect As Boolean = sheet.Protect
 
             ' シート保護設定
             sheet.Protect = protect
@@ -291,6 +291,7 @@ Public Class UcExcel
 
         Catch ex As Exception
             MsgUtility.ShowErrMessage(frm, "ファイルの保存に失敗しました。" & vbCrLf & vbCrLf & "ファイルが開かれていないかを確認してください" & vbCrLf & vbCrLf & "また、Windows7からCドライブの直下やProgram Filesへの" & vbCrLf & "アクセス権限がないため、保存ができない場合があります。", "Excelファイル出力エラー")
+            sheet.Protect = oldProtect
             Return False
         End Try
 
