@@ -449,8 +449,8 @@ namespace JalvoRia.Xls
 			
 			if(id == XlsRecordId.RECORD_NUMBER)
 			{
-				NUMBER num0 = new NUMBER(recordData);
-				dbl = num0.num;
+				NUMBER number = new NUMBER(recordData);
+				dbl = number.num;
 				return FORMULATE_INVALIDADDRESS;	// Of double type
 			}
 		
@@ -506,17 +506,17 @@ namespace JalvoRia.Xls
 				formulaString = ParseFormula.FormulaToString(id, recordData, bookData);
 				int baseIndex = 6;	// id:2 row:2 col:2 xf:2
 
-				int num0;
-				short num1;
+				int length;
+				short code;
 				// A result field of 0xffff means the cached result is not a number. Its first byte
 				// then gives the kind: 0 for a string, 1 for a boolean, 2 for an error.
 				if(XlsBitConverter.ToUInt16(recordData, baseIndex + 6) == 0xffff)
 				{
-					num1 = recordData[baseIndex + 2];
+					code = recordData[baseIndex + 2];
 
 					if(recordData[baseIndex] == 1 )	// Boolean
 					{
-						if(num1 != 0)
+						if(code != 0)
 							dbl = -1;
 						else
 							dbl = 0;
@@ -524,7 +524,7 @@ namespace JalvoRia.Xls
 					}
 					else if(recordData[baseIndex] == 2) // Others
 					{
-						switch(num1)
+						switch(code)
 						{
 							case 0x0: dbl = 1; break;
 							case 0x7: dbl = 2; break;
@@ -542,23 +542,23 @@ namespace JalvoRia.Xls
 					
 					// Character string type
 					baseIndex = new FORMULA(recordData).cce + 22;
-					num1 = XlsBitConverter.ToInt16(recordData, baseIndex);
-					while(num1 == 0x221 || num1 == 0x236)
+					code = XlsBitConverter.ToInt16(recordData, baseIndex);
+					while(code == 0x221 || code == 0x236)
 					{
 						baseIndex += XlsBitConverter.ToInt16(recordData, baseIndex+2) + 4;
 						if(recordData.Length <= baseIndex)
 							return FORMULATE_CONVERT_ERROR;
-						num1 = XlsBitConverter.ToInt16(recordData, baseIndex);
+						code = XlsBitConverter.ToInt16(recordData, baseIndex);
 					}
 
-					if(num1 == (short)FileFormat.RecName.STRING)
+					if(code == (short)FileFormat.RecName.STRING)
 					{
-						num0 = recordData.Length - (baseIndex + 4);
-						// data is reused when it is large enough. Only num0 bytes are written, so
-						// any bytes past num0 keep their old contents.
-						if(data == null || data.Length < num0)
-							data = new byte[num0];
-						Array.Copy(recordData, baseIndex + 4, data, 0, num0);
+						length = recordData.Length - (baseIndex + 4);
+						// data is reused when it is large enough. Only length bytes are written, so
+						// any bytes past length keep their old contents.
+						if(data == null || data.Length < length)
+							data = new byte[length];
+						Array.Copy(recordData, baseIndex + 4, data, 0, length);
 					}
 					return 5;
 				}
