@@ -317,6 +317,12 @@ Public Class UICommonTests
             Answer(Message(shown))
             Assert.False(excel.SaveListToExcel(frm, New SheetView()))
             Assert.Equal({"確認: 一覧の表示件数が0件です。"}, shown)
+            ' A save that fails shows the error and leaves the list's protection as it was.
+            Answer(SaveAs("/proc/members.xlsx", DialogOf(excel)), Message(shown))
+            Dim list As SheetView = MemberSheet()
+            Assert.False(excel.SaveListToExcel(frm, list))
+            Assert.Equal({"確認", "Excelファイル出力エラー"}, shown.Select(Function(m) m.Split(":"c)(0)))
+            Assert.True(list.Protect)
         End Using
     End Sub
 
