@@ -412,8 +412,8 @@ namespace JalvoRia.Xls
         {
 
             int rcode;
-			int cord1;
-			int cord2;
+			int startPoint;
+			int endPoint;
 			CELLATTR cptr;
 
             int c;
@@ -442,13 +442,13 @@ namespace JalvoRia.Xls
                 ey = work;
             }
 
-            cord1 = (sy << 8) | sx;
-            cord2 = (ey << 8) | ex;
+            startPoint = (sy << 8) | sx;
+            endPoint = (ey << 8) | ex;
 
 
-            short chk = -1;
-            short id = -1;
-            byte[] bytes2 = null;
+            short recordId = -1;
+            short recordLen = -1;
+            byte[] recordData = null;
             byte[] buffer = new byte[0x2000];
             ushort row = 0;
 
@@ -509,8 +509,8 @@ namespace JalvoRia.Xls
                 {
                     short	cellNo;
                     cellNo = (short)GetXfno(15, sx + c, sy);
-                    CELLATTR cptr2 = xlsBookData.GetXfPtr(cellNo);
-                    int xf = xlsBookData.GetXfor(ref cptr2, ref cell, isOr);		// Default attributes
+                    CELLATTR currentAttr = xlsBookData.GetXfPtr(cellNo);
+                    int xf = xlsBookData.GetXfor(ref currentAttr, ref cell, isOr);		// Default attributes
 
                     mulblank.rgixfe[c] = (Int16)xf;
                 }
@@ -519,17 +519,17 @@ namespace JalvoRia.Xls
                 mulblank.colFirst = (ushort)sx;
                 mulblank.rgixfe[max_col] = (Int16)ex;
 
-                int row2 = sy >> 3;
+                int rowByte = sy >> 3;
 			    int bit  = 1 << (sy & 0x07);
 
                 // Whether the row already holds cell data
-                if ((buffer[row2] & bit) != 0)
+                if ((buffer[rowByte] & bit) != 0)
                 {
 
                     // The row already holds data
                     // .. searching for the beginning of the cell of each
 
-                    byte[][] bytes3 = new byte[256][];			// Address management array 
+                    byte[][] cellRecords = new byte[256][];			// Address management array 
                     int[] index = new int[256];					// Address cell management array
                     BLANK	blank = new BLANK();
 
@@ -537,14 +537,14 @@ namespace JalvoRia.Xls
                     pNode = data.GetNode();
                     while (pNode != null)
                     {
-                        chk = pNode.id;
-                        id = pNode.len;
-                        bytes2 = pNode.data;
+                        recordId = pNode.id;
+                        recordLen = pNode.len;
+                        recordData = pNode.data;
 
-                        blank.SetBytes(bytes2);
+                        blank.SetBytes(recordData);
                         if (blank.rw == sy)
                         {
-                            switch (chk)
+                            switch (recordId)
                             {
 
                                 case XlsRecordId.RECORD_BLANK:
@@ -553,23 +553,23 @@ namespace JalvoRia.Xls
                                 case XlsRecordId.RECORD_RK:
                                 case XlsRecordId.RECORD_FORMULA:
                                 case 0x0205:
-                                    bytes3[blank.col] = bytes2;
+                                    cellRecords[blank.col] = recordData;
                                     break;
                                 case XlsRecordId.RECORD_MULBLANK:
-                                    int height = (id - 6) / sizeof(Int16);
+                                    int height = (recordLen - 6) / sizeof(Int16);
 
                                     for (c = 0; c < height; c++)
                                     {
-                                        bytes3[blank.col + c] = bytes2;
+                                        cellRecords[blank.col + c] = recordData;
                                         index[blank.col + c] = (c) * sizeof(Int16);
                                     }
                                     break;
                                 case XlsRecordId.RECORD_MULRK:
-                                    height = (id - 6) / sizeof(Int16) / 3;
+                                    height = (recordLen - 6) / sizeof(Int16) / 3;
 
                                     for (c = 0; c < height; c++)
                                     {
-                                        bytes3[blank.col + c] = bytes2;
+                                        cellRecords[blank.col + c] = recordData;
                                         index[blank.col + c] = (c) * sizeof(Int16) * 3;
                                     }
                                     break;
@@ -588,14 +588,14 @@ namespace JalvoRia.Xls
 
                         // Address of the same cell there attributes do not perform simultaneous input, a single data set here
 
-                        if (bytes3[c] != null)
+                        if (cellRecords[c] != null)
                         {
                             short xf;
                             xf = blankXf;
                             if (isOr)
                             {
-                                CELLATTR cptr2 = xlsBookData.GetXfPtr(XlsBitConverter.ToInt16(bytes3[c], sizeof(UInt16) + sizeof(UInt16) + index[c]));
-                                xf = (Int16)xlsBookData.GetXfor(ref cptr2, ref cell, isOr);
+                                CELLATTR currentAttr = xlsBookData.GetXfPtr(XlsBitConverter.ToInt16(cellRecords[c], sizeof(UInt16) + sizeof(UInt16) + index[c]));
+                                xf = (Int16)xlsBookData.GetXfor(ref currentAttr, ref cell, isOr);
                                 if (xf < 0)
                                 {
                                     ey = -2;
@@ -603,7 +603,7 @@ namespace JalvoRia.Xls
                                 }
                             }
 
-                            Array.Copy(BitConverter.GetBytes(xf), 0, bytes3[c], (sizeof(UInt16) + sizeof(UInt16) + index[c]), sizeof(Int16));
+                            Array.Copy(BitConverter.GetBytes(xf), 0, cellRecords[c], (sizeof(UInt16) + sizeof(UInt16) + index[c]), sizeof(Int16));
 
                             continue;
                         }
@@ -612,7 +612,7 @@ namespace JalvoRia.Xls
                         // Continuous for each cell of attribute value .. Numbers of cell attribute co Enough traverse to its evening
                         int tmpc = c;
                         int xfCnt = 0;
-                        while (tmpc <= ex && bytes3[tmpc] == null)
+                        while (tmpc <= ex && cellRecords[tmpc] == null)
                         {
                             ++tmpc;
                             ++xfCnt;
@@ -676,14 +676,14 @@ namespace JalvoRia.Xls
                 return -5;
             }
 
-            if (cord1 < sPoint.value)
-                sPoint.value = cord1;
-            if (cord1 > ePoint.value)
-                ePoint.value = cord1;
-            if (cord2 < sPoint.value)
-                sPoint.value = cord2;
-            if (cord2 > ePoint.value)
-                ePoint.value = cord2;
+            if (startPoint < sPoint.value)
+                sPoint.value = startPoint;
+            if (startPoint > ePoint.value)
+                ePoint.value = startPoint;
+            if (endPoint < sPoint.value)
+                sPoint.value = endPoint;
+            if (endPoint > ePoint.value)
+                ePoint.value = endPoint;
 
 
             return 0;
@@ -1404,7 +1404,7 @@ namespace JalvoRia.Xls
 
         }
         // Yellow dot handling
-        private void SetYellowPoint(short id, ref int value1, ref int value2)
+        private void SetYellowPoint(short id, ref int yellowPoint1, ref int yellowPoint2)
         {
             switch (id)
             {
@@ -1416,60 +1416,60 @@ namespace JalvoRia.Xls
                 case 0x0162:
                 case 0x0172:
                 case 0x0b72:
-                    value1 = 5400;
+                    yellowPoint1 = 5400;
                     break;
 
                 case 0x0022:
                 case 0x0152:
                 case 0x0b92:
-                    value1 = 3600;
+                    yellowPoint1 = 3600;
                     break;
 
                 case 0x00a2:
-                    value1 = 6326;
+                    yellowPoint1 = 6326;
                     break;
 
                 case 0x0052:
                 case 0x0b82:
-                    value1 = 10800;
+                    yellowPoint1 = 10800;
                     break;
 
                 case 0x0412:
-                    value1 = 18900;
+                    yellowPoint1 = 18900;
                     break;
                 case 0x0602:
-                    value1 = 17520;
+                    yellowPoint1 = 17520;
                     break;
                 case 0x0392:
                 case 0x0542:
-                    value1 = 2700;
+                    yellowPoint1 = 2700;
                     break;
                 case 0x0552:
                 case 0x0562:
                 case 0x0ba2:
-                    value1 = 1800;
+                    yellowPoint1 = 1800;
                     break;
 
                 case 0x0572:
                 case 0x0582:
-                    value1 = 1800;
-                    value2 = 10800;
+                    yellowPoint1 = 1800;
+                    yellowPoint2 = 10800;
                     break;
 
                 case 0x00d2:
-                    value1 = 16200;
-                    value2 = 5400;
+                    yellowPoint1 = 16200;
+                    yellowPoint2 = 5400;
                     break;
 
                 case 0x0422:
                 case 0x0442:
-                    value1 = 5400;
-                    value2 = 5400;
+                    yellowPoint1 = 5400;
+                    yellowPoint2 = 5400;
                     break;
 
                 case 0x0432:
-                    value1 = 18495;
-                    value2 = 5400;
+                    yellowPoint1 = 18495;
+                    yellowPoint2 = 5400;
                     break;
             }
         }
