@@ -36,24 +36,24 @@ namespace JalvoRia.Xls
                             XlsBitConverter.ToInt16(buff, 10),
                             XlsBitConverter.ToInt16(buff, 6));
 
-                        Int16 id2 = -1;
-                        Int16 size2 = -1;
-                        byte[] buff2 = null;
+                        Int16 cfId = -1;
+                        Int16 cfSize = -1;
+                        byte[] cfData = null;
                         int priority = 0;
                         // This reads on from where the outer loop stopped, so the CF records are
                         // consumed here and the outer loop resumes after them.
-                        while (end.Read(ref id2, ref size2, ref buff2) == 0)
+                        while (end.Read(ref cfId, ref cfSize, ref cfData) == 0)
                         {
-                            // The length check keeps buff2.Length - f1len - f2len at 12 or more.
+                            // The length check keeps cfData.Length - f1len - f2len at 12 or more.
                             // That holds every backward offset below inside the record. A CF
                             // record that fails the check is skipped without taking a priority
                             // number.
-                            if (id2 == 0x1B1 && HasValidFormulaLengths(buff2)) //433 CF  8.55
+                            if (cfId == 0x1B1 && HasValidFormulaLengths(cfData)) //433 CF  8.55
                             {
                                 ConditionalFormattingRule dataRule = new ConditionalFormattingRule();
-                                dataRule.type = buff2[0];
-                                dataRule._operator = buff2[1];
-                                int f2len = XlsBitConverter.ToInt16(buff2, 4);
+                                dataRule.type = cfData[0];
+                                dataRule._operator = cfData[1];
+                                int f2len = XlsBitConverter.ToInt16(cfData, 4);
                                 if (f2len != 0)
                                 {
                                     // The array has two slots only when a second formula exists,
@@ -63,25 +63,25 @@ namespace JalvoRia.Xls
                                     // Both formulas sit at the end of the record, with the second
                                     // one last. For example, with Length 40, f1len 6 and f2len 4,
                                     // the second formula starts at 36 and the first at 30.
-                                    dataRule.formula[1] = ParseFormula.FormulaToString(id, buff2, buff2.Length - f2len, f2len, xlsBookData, cf.cellPosition.sx, cf.cellPosition.sy);
+                                    dataRule.formula[1] = ParseFormula.FormulaToString(id, cfData, cfData.Length - f2len, f2len, xlsBookData, cf.cellPosition.sx, cf.cellPosition.sy);
                                 }
                                 else { dataRule.formula = new string[1]; }
 
-                                int f1len = XlsBitConverter.ToInt16(buff2, 2);
+                                int f1len = XlsBitConverter.ToInt16(cfData, 2);
                                 if (f1len != 0)
                                 {
-                                    dataRule.formula[0] = ParseFormula.FormulaToString(id, buff2, buff2.Length - f2len - f1len, f1len, xlsBookData, cf.cellPosition.sx, cf.cellPosition.sy);
+                                    dataRule.formula[0] = ParseFormula.FormulaToString(id, cfData, cfData.Length - f2len - f1len, f1len, xlsBookData, cf.cellPosition.sx, cf.cellPosition.sy);
                                 }
 
                                 Int16 flag = 0;
 
-                                Int16 grbit = XlsBitConverter.ToInt16(buff2, 8);
+                                Int16 grbit = XlsBitConverter.ToInt16(cfData, 8);
                                 int offset = 12;
                                 dataRule.dxf = new Formatting();
                                 // indflags
                                 if ((grbit & 0x200) > 0)
                                 {
-                                    dataRule.dxf.ifmt = XlsBitConverter.ToInt16(buff2, offset);
+                                    dataRule.dxf.ifmt = XlsBitConverter.ToInt16(cfData, offset);
                                     offset += 2;
                                 }
 
@@ -90,12 +90,12 @@ namespace JalvoRia.Xls
                                 // effect on this offset. Keep the block order protection, pattern,
                                 // border, alignment, font, because each one steps back past the
                                 // block read before it (2, 4, 8, 8 and 50 bytes).
-                                offset = buff2.Length - f2len - f1len;
+                                offset = cfData.Length - f2len - f1len;
                                 // protflags
                                 if ((grbit & 0x4000) > 0)
                                 {
                                     offset = offset - 2;
-                                    flag = XlsBitConverter.ToInt16(buff2, offset);
+                                    flag = XlsBitConverter.ToInt16(cfData, offset);
                                     dataRule.dxf.fLocked = (short)(flag & 0x1);
                                     dataRule.dxf.fHidden = (short)((flag & 0x2) >> 1);
                                 }
@@ -104,9 +104,9 @@ namespace JalvoRia.Xls
                                 if ((grbit & 0x2000) > 0)
                                 {
                                     offset = offset - 4;
-                                    flag = XlsBitConverter.ToInt16(buff2, offset);
+                                    flag = XlsBitConverter.ToInt16(cfData, offset);
                                     dataRule.dxf.fls = (short)((flag & 0xfc00) >> 10);
-                                    flag = XlsBitConverter.ToInt16(buff2, offset + 2);
+                                    flag = XlsBitConverter.ToInt16(cfData, offset + 2);
                                     dataRule.dxf.icvFore = (short)(flag & 0x007f);
                                     dataRule.dxf.icvBack = (short)((flag & 0x3f80) >> 7);
 
@@ -123,12 +123,12 @@ namespace JalvoRia.Xls
                                 if ((grbit & 0x1000) > 0)
                                 {
                                     offset -= 8;
-                                    flag = XlsBitConverter.ToInt16(buff2, offset);
+                                    flag = XlsBitConverter.ToInt16(cfData, offset);
                                     dataRule.dxf.dgTop = (short)((flag & 0x0f00) >> 8);
                                     dataRule.dxf.dgBottom = (short)((flag & 0xf000) >> 12);
                                     dataRule.dxf.dgLeft = (short)((flag & 0x000f));
                                     dataRule.dxf.dgRight = (short)((flag & 0x00f0) >> 4);
-                                    flag = XlsBitConverter.ToInt16(buff2, offset + 2);
+                                    flag = XlsBitConverter.ToInt16(cfData, offset + 2);
                                     dataRule.dxf.icvLeft = (short)((flag & 0x007f));
                                     dataRule.dxf.icvRight = (short)((flag & 0x3F80) >> 7);
                                     dataRule.dxf.grbitDiag = (short)((flag & 0xC000) >> 14);
@@ -136,7 +136,7 @@ namespace JalvoRia.Xls
                                     // This 32-bit read is the second half of the border block, after
                                     // the left and right colours read above. Top, bottom and
                                     // diagonal come from it.
-                                    int lflag = XlsBitConverter.ToInt32(buff2, offset + 4);
+                                    int lflag = XlsBitConverter.ToInt32(cfData, offset + 4);
 
                                     dataRule.dxf.icvTop = (short)((lflag & 0x007f));
                                     dataRule.dxf.icvBottom = (short)((lflag & 0x3F80) >> 7);
@@ -168,7 +168,7 @@ namespace JalvoRia.Xls
                                 if ((grbit & 0x800) > 0)
                                 {
                                     offset -= 8;
-                                    flag = XlsBitConverter.ToInt16(buff2, offset);
+                                    flag = XlsBitConverter.ToInt16(cfData, offset);
                                     dataRule.dxf.alc = (short)(flag & 0x0007);
                                     // Horizontal alignment 7 plus bit 7 of the flags becomes 8, a
                                     // value three bits alone cannot hold.
@@ -181,7 +181,7 @@ namespace JalvoRia.Xls
                                     dataRule.dxf.trot = (short)((flag & 0xff00) >> 8);
                                     // The indent is read at offset + 2, the word right after the
                                     // alignment word; the offset itself stays at the block start.
-                                    flag = XlsBitConverter.ToInt16(buff2, offset + 2);
+                                    flag = XlsBitConverter.ToInt16(cfData, offset + 2);
                                     dataRule.dxf.cIndent =(short)( flag & 0x00f);
                                 }
 
@@ -189,17 +189,17 @@ namespace JalvoRia.Xls
                                 if ((grbit & 0x400) > 0)
                                 {
                                     offset -= 50;
-                                    int lflag = XlsBitConverter.ToInt32(buff2, offset);
+                                    int lflag = XlsBitConverter.ToInt32(cfData, offset);
                                     dataRule.dxf.i = (lflag & 0x2) == 0 ? 0 : 1;
                                     dataRule.dxf.strike = (lflag & 0x80) == 0 ? 0 : 1;
                                     // Only a weight of exactly 0x2BC counts as bold; any other
                                     // weight reads as not bold.
-                                    dataRule.dxf.b = XlsBitConverter.ToInt16(buff2, offset + 4) == 0x2BC ? 1 : 0;
-                                    dataRule.dxf.u = XlsBitConverter.ToInt32(buff2, offset + 8);
+                                    dataRule.dxf.b = XlsBitConverter.ToInt16(cfData, offset + 4) == 0x2BC ? 1 : 0;
+                                    dataRule.dxf.u = XlsBitConverter.ToInt32(cfData, offset + 8);
                                     // Underline values of 0xFF or higher are stored as -1.
                                     if (dataRule.dxf.u >= 0xFF)
                                         dataRule.dxf.u = -1;
-                                    dataRule.dxf.indexed = XlsBitConverter.ToUInt32(buff2, offset + 12);
+                                    dataRule.dxf.indexed = XlsBitConverter.ToUInt32(cfData, offset + 12);
                                 }
 
                                 // Priorities start at 1 for each CONDFMT and follow record order.
@@ -764,37 +764,37 @@ namespace JalvoRia.Xls
 
 
             byte[] buff = null;
-            int type2 = data.CellDataGetEx(x, y, ref num, ref dbl, ref buff, ref xfno, ref formulaString, xlsBookData);
+            int cellType = data.CellDataGetEx(x, y, ref num, ref dbl, ref buff, ref xfno, ref formulaString, xlsBookData);
 
             // Type 4 holds a shared string index in the first 4 bytes.
-            if (type2 == 4) // SST
+            if (cellType == 4) // SST
             {
                 s = "";
                 if (buff == null) { return -1; }
                 s = xlsBookData.baseXlsStorage.sharedString.GetString(XlsBitConverter.ToInt32(buff, 0));
             }
-            if (type2 == 6) // BIFF8
+            if (cellType == 6) // BIFF8
             {
                 s = "";
                 if (buff == null) { return -1; }
-                type2 = 4;
+                cellType = 4;
                 s =XlsShared.GetUniString(buff, 0, 1);
             }
             // Type 5 text starts 2 bytes later than type 6 text.
-            if (type2 == 5) // BIFF7
+            if (cellType == 5) // BIFF7
             {
-                type2 = 4;
+                cellType = 4;
                 s = XlsShared.GetUniString(buff, 2, 1);
             }
 
             // A cell with a formula but no cached value reports as an empty string of type 4.
-            if (type2 == -1 && !string.IsNullOrEmpty(formulaString))
+            if (cellType == -1 && !string.IsNullOrEmpty(formulaString))
             {
-                type2 = 4;
+                cellType = 4;
                 s = "";
             }
 
-            return type2;
+            return cellType;
         }
 
         /// <summary>
@@ -1000,7 +1000,7 @@ namespace JalvoRia.Xls
                         {
                             Int16 tochar = buff[6];
                             Int16 numAlpha = buff[8];
-                            int nodePos2 = data.nowNode.slen;
+                            int nextPos = data.nowNode.slen;
 
                             switch (tochar)
                             {
@@ -1036,24 +1036,24 @@ namespace JalvoRia.Xls
                                     // Looks for the result's STRING record (0x207) after this
                                     // record, skipping records 0x221 and 0x236 on the way. If none
                                     // is found, it returns true with no value set.
-                                    if (size >= nodePos2 + 6)
+                                    if (size >= nextPos + 6)
                                     {
-                                            Int16 nextId = XlsBitConverter.ToInt16(buff, nodePos2);
-                                            Int16 nextLen = XlsBitConverter.ToInt16(buff, nodePos2 + 2);
-                                            Int16 len2 = 0;
+                                            Int16 nextId = XlsBitConverter.ToInt16(buff, nextPos);
+                                            Int16 nextLen = XlsBitConverter.ToInt16(buff, nextPos + 2);
+                                            Int16 skipped = 0;
                                             while ((nextId == 0x221) || (nextId == 0x236))
                                             {
                                                 // Each skip moves past the record's payload plus its
                                                 // 4-byte header.
-                                                len2 += (Int16)(nextLen + 4);
-                                                if (buff.Length <= nodePos2 + len2) { break; }
-                                                nextId = XlsBitConverter.ToInt16(buff, nodePos2 + len2);
-                                                nextLen = XlsBitConverter.ToInt16(buff, nodePos2 + len2 + 2);
+                                                skipped += (Int16)(nextLen + 4);
+                                                if (buff.Length <= nextPos + skipped) { break; }
+                                                nextId = XlsBitConverter.ToInt16(buff, nextPos + skipped);
+                                                nextLen = XlsBitConverter.ToInt16(buff, nextPos + skipped + 2);
                                             }
 
                                             if (nextId == (short)FileFormat.RecName.STRING)
                                             {
-                                            STRING str = new STRING(buff, nodePos2 + len2 +4);
+                                            STRING str = new STRING(buff, nextPos + skipped +4);
                                             type = 1;
                                             s = XlsShared.GetUniString(str.rgch, 0, str.grbit);
                                             return true;
