@@ -48,11 +48,11 @@ namespace JalvoRia.Xls
                     return -32;
             }
 
-            bool flg2 = true;
-            // The second range follows the same rules. If it is absent, flg2 stays false and the
-            // name covers only the first range.
+            bool hasSecondRange = true;
+            // The second range follows the same rules. If it is absent, hasSecondRange stays false
+            // and the name covers only the first range.
             if (sx2 == ex2 && sy2 == ey2 && sx2 == sy2 && sx2 == -1)
-                flg2 = false;
+                hasSecondRange = false;
             else
             {
                 if (ey2 == -1) ey2 = sy2;
@@ -67,7 +67,7 @@ namespace JalvoRia.Xls
 
             int refID = xlsBookData.RefTableAccess(xlsBookData.currentSheetNo);
 
-            NAME name0 = new NAME();
+            NAME newName = new NAME();
 
             int nameSz;
             int ptr;
@@ -77,12 +77,12 @@ namespace JalvoRia.Xls
             if (specialOption != 0)
             {
                 nameSz = 1;
-                name0.grbit = 0x20;
-                if (name0.rgch == null)
-                    name0.rgch = new byte[32];
-                name0.rgch[0] = 0;
-                name0.cch = 1;
-                name0.rgch[1] = (Byte)(specialOption & 0xFF);
+                newName.grbit = 0x20;
+                if (newName.rgch == null)
+                    newName.rgch = new byte[32];
+                newName.rgch[0] = 0;
+                newName.cch = 1;
+                newName.rgch[1] = (Byte)(specialOption & 0xFF);
             }
             else
             {
@@ -90,64 +90,64 @@ namespace JalvoRia.Xls
                 buf = XlsShared.SetString(name, ref s);
                 // The 32 spare bytes hold the formula, which is at most 26 bytes (cce 26). For
                 // example, a 5-byte name gives a 37-byte rgch with the formula in bytes 6..31.
-                if (name0.rgch == null || name0.rgch.Length < buf.Length)
-                    name0.rgch = new byte[buf.Length + 32];
-                name0.rgch[0] = s.grbit;
-                name0.cch = (byte)s.cch;
-                Array.Copy(buf, 0, name0.rgch, 1, buf.Length);
+                if (newName.rgch == null || newName.rgch.Length < buf.Length)
+                    newName.rgch = new byte[buf.Length + 32];
+                newName.rgch[0] = s.grbit;
+                newName.cch = (byte)s.cch;
+                Array.Copy(buf, 0, newName.rgch, 1, buf.Length);
                 nameSz = buf.Length;
             }
-            if (name0.cch > 0xFF)
+            if (newName.cch > 0xFF)
                 return -34;
 
-            name0.itab = (ushort)(xlsBookData.currentSheetNo + 1);
+            newName.itab = (ushort)(xlsBookData.currentSheetNo + 1);
             ptr = nameSz + 1;
             // A single-cell first range always gets the 7-byte form (0x3A, refID, row, column),
             // even when a second range is given.
             if (sx == ex && sy == ey)
             {
-                name0.cce = 7;
-                name0.rgch[ptr] = (byte)(0x3A);
-                Array.Copy(BitConverter.GetBytes((ushort)refID), 0, name0.rgch, ptr + 1, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)sy), 0, name0.rgch, ptr + 3, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)sx), 0, name0.rgch, ptr + 5, 2);
+                newName.cce = 7;
+                newName.rgch[ptr] = (byte)(0x3A);
+                Array.Copy(BitConverter.GetBytes((ushort)refID), 0, newName.rgch, ptr + 1, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)sy), 0, newName.rgch, ptr + 3, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)sx), 0, newName.rgch, ptr + 5, 2);
             }
-            else if(!flg2)
+            else if(!hasSecondRange)
             {
                 // The 11-byte form is 0x3B, refID, first row, last row, first column, last column.
-                name0.cce = 11;	//11 バイトに設定
-                name0.rgch[ptr] = (byte)(0x3B);	//Area3dF にタイプ変更
-                Array.Copy(BitConverter.GetBytes((ushort)refID), 0, name0.rgch, ptr + 1, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)sy), 0, name0.rgch, ptr + 3, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)ey), 0, name0.rgch, ptr + 5, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)sx), 0, name0.rgch, ptr + 7, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)ex), 0, name0.rgch, ptr + 9, 2);
+                newName.cce = 11;	//11 バイトに設定
+                newName.rgch[ptr] = (byte)(0x3B);	//Area3dF にタイプ変更
+                Array.Copy(BitConverter.GetBytes((ushort)refID), 0, newName.rgch, ptr + 1, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)sy), 0, newName.rgch, ptr + 3, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)ey), 0, newName.rgch, ptr + 5, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)sx), 0, newName.rgch, ptr + 7, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)ex), 0, newName.rgch, ptr + 9, 2);
             }
             else
             {
                 // Layout is 0x29, 0x17, one byte left as allocated, two 11-byte 0x3B areas at
                 // ptr+3 and ptr+14, then 0x10 (ptgUnion). That makes 1+2+11+11+1 = 26 bytes.
-                name0.cce = 26;
-                name0.rgch[ptr] = (byte)0x29;
-                name0.rgch[ptr+1] = (byte)0x17;
-                name0.rgch[ptr+3] = (byte)(0x3B);
-                Array.Copy(BitConverter.GetBytes((ushort)refID), 0, name0.rgch, ptr + 4, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)sy), 0, name0.rgch, ptr + 6, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)ey), 0, name0.rgch, ptr + 8, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)sx), 0, name0.rgch, ptr + 10, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)ex), 0, name0.rgch, ptr + 12, 2);
-                name0.rgch[ptr+14] = (byte)(0x3B);	//Area3dF にタイプ変更
-                Array.Copy(BitConverter.GetBytes((ushort)refID), 0, name0.rgch, ptr + 15, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)sy2), 0, name0.rgch, ptr + 17, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)ey2), 0, name0.rgch, ptr + 19, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)sx2), 0, name0.rgch, ptr + 21, 2);
-                Array.Copy(BitConverter.GetBytes((ushort)ex2), 0, name0.rgch, ptr + 23, 2);
-                name0.rgch[ptr + 25] = 0x10;
+                newName.cce = 26;
+                newName.rgch[ptr] = (byte)0x29;
+                newName.rgch[ptr+1] = (byte)0x17;
+                newName.rgch[ptr+3] = (byte)(0x3B);
+                Array.Copy(BitConverter.GetBytes((ushort)refID), 0, newName.rgch, ptr + 4, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)sy), 0, newName.rgch, ptr + 6, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)ey), 0, newName.rgch, ptr + 8, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)sx), 0, newName.rgch, ptr + 10, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)ex), 0, newName.rgch, ptr + 12, 2);
+                newName.rgch[ptr+14] = (byte)(0x3B);	//Area3dF にタイプ変更
+                Array.Copy(BitConverter.GetBytes((ushort)refID), 0, newName.rgch, ptr + 15, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)sy2), 0, newName.rgch, ptr + 17, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)ey2), 0, newName.rgch, ptr + 19, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)sx2), 0, newName.rgch, ptr + 21, 2);
+                Array.Copy(BitConverter.GetBytes((ushort)ex2), 0, newName.rgch, ptr + 23, 2);
+                newName.rgch[ptr + 25] = 0x10;
             }
 
             // Size is 14 fixed bytes + the option byte + the name + the formula. For example, a
             // 5-byte name with one area gives 14+1+5+11 = 31.
-            short sz = (short)(7 * 2 + 1 + nameSz + name0.cce);
+            short sz = (short)(7 * 2 + 1 + nameSz + newName.cce);
             short rid = -1;
             short srid = -1;
 
@@ -165,32 +165,32 @@ namespace JalvoRia.Xls
                     continue;
                 }
                 outName.SetBytes(buf);
-                if (outName.itab != name0.itab || outName.grbit != name0.grbit || outName.cch != name0.cch)
+                if (outName.itab != newName.itab || outName.grbit != newName.grbit || outName.cch != newName.cch)
                     continue;
                 nameSz = (outName.rgch[0] & 0x1) != 0 ? outName.cch * 2 : outName.cch;
-                if (XlsShared.ArrayEquals(outName.rgch, name0.rgch, nameSz + 1) == false)
+                if (XlsShared.ArrayEquals(outName.rgch, newName.rgch, nameSz + 1) == false)
                     continue;
 
                 // The nodes are captured before DeleteRecord. prevNode is passed unless the match
                 // is the first node. appendNode is moved off the deleted node onto the node that
                 // followed it.
-                XlsListNode temp = xl.nowNode;
-                XlsListNode temp2 = xl.nextNode;
-                XlsListNode temp3 = xl.firstNode;
+                XlsListNode matchNode = xl.nowNode;
+                XlsListNode nextNode = xl.nextNode;
+                XlsListNode firstNode = xl.firstNode;
 
-                xl.DeleteRecord(xl.nowNode, temp3 == temp ? null : xl.prevNode);
+                xl.DeleteRecord(xl.nowNode, firstNode == matchNode ? null : xl.prevNode);
 
-                if (xl.appendNode == temp)
-                    xl.appendNode = temp2;
+                if (xl.appendNode == matchNode)
+                    xl.appendNode = nextNode;
                 // The replacement goes in at the position of the first match only; later matches
                 // are just deleted. If nothing matched, the record is appended at the end.
                 if (flg)
                 {
-                    xl.Add(xl.nowNode, (short)RecordId.Name, sz, name0.GetBytes());
+                    xl.Add(xl.nowNode, (short)RecordId.Name, sz, newName.GetBytes());
                     flg = false;
                 }
             }
-            if (flg) xl.Append((short)RecordId.Name, sz, name0.GetBytes());
+            if (flg) xl.Append((short)RecordId.Name, sz, newName.GetBytes());
 
             return 0;
         }
@@ -210,8 +210,8 @@ namespace JalvoRia.Xls
             if (mode < 0 || mode > 2)
                 return -34;
 
-            bool flg0 = false;
-            bool flg1 = false;
+            bool colBreakFound = false;
+            bool rowBreakFound = false;
             int xIndex = -1;
             int yIndex = -1;
             // The cast to UInt16 maps -1 to 0xFFFF.
@@ -222,10 +222,10 @@ namespace JalvoRia.Xls
             // The index set by Search is reused by RemoveAt when removing and by Insert when
             // setting.
             if (mode == 1 || mode == 2)
-                flg1 = pageRowBreak.Search(y0, ref yIndex);
+                rowBreakFound = pageRowBreak.Search(y0, ref yIndex);
 
             if (mode == 0 || mode == 2)
-                flg0 = pageColBreak.Search(x0, ref xIndex);
+                colBreakFound = pageColBreak.Search(x0, ref xIndex);
 
             // Removal is never blocked by the count limits, and an absent break is ignored.
             if (flg == false)
@@ -233,11 +233,11 @@ namespace JalvoRia.Xls
                 //解除
                 if (mode == 1 || mode == 2)
                 {
-                    if (flg1) pageRowBreak.RemoveAt(yIndex);
+                    if (rowBreakFound) pageRowBreak.RemoveAt(yIndex);
                 }
                 if (mode == 0 || mode == 2)
                 {
-                    if (flg0) pageColBreak.RemoveAt(xIndex);
+                    if (colBreakFound) pageColBreak.RemoveAt(xIndex);
                 }
                 return 0;
             }
@@ -253,11 +253,11 @@ namespace JalvoRia.Xls
             }
 
             //設定
-            if ((mode == 1 || mode == 2) && !flg1 && y != 0)
+            if ((mode == 1 || mode == 2) && !rowBreakFound && y != 0)
             {
                 pageRowBreak.Insert(yIndex, y0);
             }
-            if ((mode == 0 || mode == 2) && !flg0 && x != 0)
+            if ((mode == 0 || mode == 2) && !colBreakFound && x != 0)
             {
                 pageColBreak.Insert(xIndex, x0);
             }
@@ -685,8 +685,8 @@ namespace JalvoRia.Xls
                                     // picks the first counted entry.
                                     int nameCount = XlsBitConverter.ToInt16(xbuf, p);
                                     List<Rectangle> lr = new List<Rectangle>();
-                                    int cnt0 = xlsBookData.nameInfo.nameAreas.Count;
-                                    for (int j = 0; j < cnt0; j++)
+                                    int nameAreaCount = xlsBookData.nameInfo.nameAreas.Count;
+                                    for (int j = 0; j < nameAreaCount; j++)
                                     {
                                         NameArea na = xlsBookData.nameInfo.nameAreas[j];
                                         NAME nm = new NAME(na.record);
@@ -694,8 +694,8 @@ namespace JalvoRia.Xls
                                         if (nm.cch == 1 && nm.rgch[0] == 0 && nm.rgch[1] <= 0x0D && (nm.grbit & 0x01) == 0x01) continue;
                                         nameCount--;
                                         if (nameCount > 0) continue;
-                                        int cnt1 = na.oneAreaList.Count;
-                                        for (int k = 0; k < cnt1; k++)
+                                        int areaCount = na.oneAreaList.Count;
+                                        for (int k = 0; k < areaCount; k++)
                                         {
                                             OneArea oa = na.oneAreaList[k];
                                             // Areas of type 0x3C or 0x3D are skipped. Any type
@@ -793,7 +793,7 @@ namespace JalvoRia.Xls
 
                     dv.cellPositions = new CellPositionCollection();
 
-                    for (int count2 = 0; count2 < len; count2++)
+                    for (int rangeIndex = 0; rangeIndex < len; rangeIndex++)
                     {
                         int sy = XlsBitConverter.ToInt16(xbuf, p);
                         int ey = XlsBitConverter.ToInt16(xbuf, p + 2);
