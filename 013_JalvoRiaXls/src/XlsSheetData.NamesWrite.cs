@@ -367,20 +367,20 @@ namespace JalvoRia.Xls
                     continue;
                 }
 
-                for (int i = 0, count2 = nameArea.oneAreaList.Count; i < count2; i++)
+                for (int i = 0, areaCount = nameArea.oneAreaList.Count; i < areaCount; i++)
                 {
                     OneArea nameOneArea = nameArea.oneAreaList[i];
 
                     // If the index cannot be mapped to a sheet, the stored value is used directly
                     // as the sheet number.
-                    int sheetNo2 = xlsBookData.nameInfo.IndexToSheetNo(nameOneArea.sheetNo);
-                    if (sheetNo2 < 0)
+                    int areaSheetNo = xlsBookData.nameInfo.IndexToSheetNo(nameOneArea.sheetNo);
+                    if (areaSheetNo < 0)
                     {
-                        sheetNo2 = nameOneArea.sheetNo;
+                        areaSheetNo = nameOneArea.sheetNo;
                     }
 
                     // Name types 0x3c and 0x3d are never returned.
-                    if (sheetNo2 == xlsBookData.currentSheetNo && nameOneArea.nameType != 0x3c && nameOneArea.nameType != 0x3d)
+                    if (areaSheetNo == xlsBookData.currentSheetNo && nameOneArea.nameType != 0x3c && nameOneArea.nameType != 0x3d)
                     {
                         int x = (int)nameOneArea.sx;
                         int y = (int)nameOneArea.sy;
@@ -431,20 +431,20 @@ namespace JalvoRia.Xls
                     }
                     else
                     {
-                        for (int i = 0, count2 = nameArea.oneAreaList.Count; i < count2; i++)
+                        for (int i = 0, areaCount = nameArea.oneAreaList.Count; i < areaCount; i++)
                         {
                             OneArea nameOneArea = nameArea.oneAreaList[i];
 
-                            int sheetNo2 = xlsBookData.nameInfo.IndexToSheetNo(nameOneArea.sheetNo);
-                            if (sheetNo2 < 0)
+                            int areaSheetNo = xlsBookData.nameInfo.IndexToSheetNo(nameOneArea.sheetNo);
+                            if (areaSheetNo < 0)
                             {
-                                sheetNo2 = nameOneArea.sheetNo;
+                                areaSheetNo = nameOneArea.sheetNo;
                             }
 
                             // Every matching area is replaced, not only the first. If the name
                             // exists but none matches, nothing changes and success is still
                             // returned.
-                            if (sheetNo2 == xlsBookData.currentSheetNo && oldArea.X == nameOneArea.sx && oldArea.Y == nameOneArea.sy && oldArea.Width == nameOneArea.ex && oldArea.Height == nameOneArea.ey)
+                            if (areaSheetNo == xlsBookData.currentSheetNo && oldArea.X == nameOneArea.sx && oldArea.Y == nameOneArea.sy && oldArea.Width == nameOneArea.ex && oldArea.Height == nameOneArea.ey)
                             {
                                 nameArea.SetOneArea(i, (short)xlsBookData.nameInfo.SheetNoToIndex(xlsBookData.currentSheetNo), (short)newArea.X, (short)newArea.Y, (short)newArea.Width, (short)newArea.Height);
                             }
