@@ -173,8 +173,8 @@ namespace JalvoRia.Xls {
 #endregion 暗号化
 #region 拡張 xf レコード
 				if (id == (short)FileFormat.RecName.XF && sysXfTable[0].fStyle == 0) {
-					int no3 = len / 20;
-					for (int i = 0; i < no3 && i < sysXfTable.Length; i++) {
+					int xfCount = len / 20;
+					for (int i = 0; i < xfCount && i < sysXfTable.Length; i++) {
 						XF xf;
 						xf = new XF(buffer, (i * 20));
 						sysXfTable[i] = xf;
@@ -192,12 +192,12 @@ namespace JalvoRia.Xls {
 						sharedString.BlockAreaCopy(buffer, len);
 					}
 					else {
-						byte[] temp2 = new byte[len + temp.Length];
-						Array.Copy(temp, temp2, temp.Length);
-						Array.Copy(buffer, 0, temp2, temp.Length, len);
-						sharedString.BlockAreaCopy(temp2, (int)len);
+						byte[] combined = new byte[len + temp.Length];
+						Array.Copy(temp, combined, temp.Length);
+						Array.Copy(buffer, 0, combined, temp.Length, len);
+						sharedString.BlockAreaCopy(combined, (int)len);
 						isContinue = false;
-						temp2 = null;
+						combined = null;
 					}
 				}
 				if (id == 0xFF) {
@@ -305,14 +305,14 @@ namespace JalvoRia.Xls {
 		}
 
 		internal int ReadRecord(ref short id, ref short len) {
-			short id2 = -1;
-			short len2 = -1;
+			short headerId = -1;
+			short headerLen = -1;
 
-			if (ReadHeader(ref id2, ref len2) != 4) {
+			if (ReadHeader(ref headerId, ref headerLen) != 4) {
 				return (-1);
 			}
-			id = id2;
-			len = len2;
+			id = headerId;
+			len = headerLen;
 			if (len < 0) {
 				return (-1);
 			}
@@ -420,9 +420,9 @@ namespace JalvoRia.Xls {
 						}
 						break;
 					case 0x01:
-						BLANK blank2;
-						blank2 = new BLANK(buffer);
-						if (x == blank2.col && y == blank2.rw) {
+						BLANK blankCell;
+						blankCell = new BLANK(buffer);
+						if (x == blankCell.col && y == blankCell.rw) {
 							cellStatus = (int)CellStatus.CELL_BLANK;
 							return (0);
 						}
@@ -456,14 +456,14 @@ namespace JalvoRia.Xls {
 
 							if(XlsBitConverter.ToInt16(buffer,12) == -1)
 							{
-								short val    = (short)buffer[6];
-								short val2   = (short)buffer[8];
+								short resultType    = (short)buffer[6];
+								short resultValue   = (short)buffer[8];
 
-								switch (val) 
+								switch (resultType) 
 								{
 									case (short)ERROR_FLAG.BOOLERROR: 
 										cellStatus = (int)CellStatus.CELL_LOGICAL;
-										if (val2 != 0) 
+										if (resultValue != 0) 
 										{
 											dbl = -1;
 										} 
@@ -474,7 +474,7 @@ namespace JalvoRia.Xls {
 										return(0);
 									case (short)ERROR_FLAG.FORMULAERROR: 
 										cellStatus = (int)CellStatus.CELL_LOGICAL;
-										switch (val2) 
+										switch (resultValue) 
 										{
 											case (short)ERROR_VALUE.NULL: 
 												s = "#NULL!";
@@ -532,9 +532,9 @@ namespace JalvoRia.Xls {
 					case 0x07:
 						if (x == X && y == Y && id == (short)FileFormat.RecName.STRING) {
 							cellStatus = (int)CellStatus.CELL_STRING;
-							int len2 = XlsBitConverter.ToInt16(buffer, 0);
-							if ((buffer[2] & 0x01) != 0) len2 *= 2;
-							s = XlsShared.GetString(buffer, 2, len2, true);
+							int textLen = XlsBitConverter.ToInt16(buffer, 0);
+							if ((buffer[2] & 0x01) != 0) textLen *= 2;
+							s = XlsShared.GetString(buffer, 2, textLen, true);
 							x = 0;
 							y = 0;
 							X = Y = 0xFFFF;
@@ -796,13 +796,13 @@ namespace JalvoRia.Xls {
 						y = formula.rw;
 						xf = formula.ixfe;
 						if (XlsBitConverter.ToInt16(buffer, 12) == -1) {
-							short val = buffer[6];
-							short val2 = buffer[8];
+							short resultType = buffer[6];
+							short resultValue = buffer[8];
 
-							switch (val) {
+							switch (resultType) {
 								case (short)ERROR_FLAG.BOOLERROR: 
 									type = (int)CELL_TYPE.STRING;
-									if (val2 != 0) {
+									if (resultValue != 0) {
 										s = "TRUE";
 									}
 									else {
@@ -813,7 +813,7 @@ namespace JalvoRia.Xls {
 
 								case (short)ERROR_FLAG.FORMULAERROR: 
 									type = (int)CELL_TYPE.STRING;
-									switch (val2) {
+									switch (resultValue) {
 										case (short)ERROR_VALUE.NULL: 
 											s = "#NULL!";
 											break;
@@ -861,9 +861,9 @@ namespace JalvoRia.Xls {
 					case 0x07:
 						if (id == (short)FileFormat.RecName.STRING) {
 							type = (int)CELL_TYPE.STRING;
-							int len2 = XlsBitConverter.ToInt16(buffer, 0);
-							if ((buffer[2] & 0x01) != 0) len2 *= 2;
-							s = XlsShared.GetString(buffer, 2, len2, true);
+							int textLen = XlsBitConverter.ToInt16(buffer, 0);
+							if ((buffer[2] & 0x01) != 0) textLen *= 2;
+							s = XlsShared.GetString(buffer, 2, textLen, true);
 							readOffset = readOffset + len + 4;
 							return (readOffset);
 						}
