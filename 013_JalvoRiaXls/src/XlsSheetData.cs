@@ -703,9 +703,9 @@ namespace JalvoRia.Xls
 		internal int SetColWidth(int sx, int ex, int width)
 		{
 			short rid = -1, rsiz = -1;
-			byte[] buf8 = null;
+			byte[] recordData = null;
 			COLINFO colinfo = new COLINFO();
-			COLINFO colinfo2 = new COLINFO();
+			COLINFO newColinfo = new COLINFO();
 			short oldFirst, oldLast;
 			short ixfe, grbit;
 			ushort dx;
@@ -744,9 +744,9 @@ namespace JalvoRia.Xls
 			}
 
 			colWidth.Top();
-			while (colWidth.SortedRead(ref rid, ref rsiz, ref buf8, 0) == 0)
+			while (colWidth.SortedRead(ref rid, ref rsiz, ref recordData, 0) == 0)
 			{
-				colinfo.SetBytes(buf8);
+				colinfo.SetBytes(recordData);
 				if (colinfo.colFirst <= sx && colinfo.colLast >= ex)
 				{
 
@@ -781,57 +781,57 @@ namespace JalvoRia.Xls
 							colinfo.coldx = 0;
 							colinfo.Update();
 						}
-						colinfo2.SetBytes(colinfo.GetBytes());
-						colinfo2.colFirst = (ushort)(ex + 1);
-						colinfo2.colLast = (ushort)oldLast;
-						colinfo2.ixfe = ixfe;
-						colinfo2.coldx = dx;
-						colinfo2.grbit = (ushort)grbit;
+						newColinfo.SetBytes(colinfo.GetBytes());
+						newColinfo.colFirst = (ushort)(ex + 1);
+						newColinfo.colLast = (ushort)oldLast;
+						newColinfo.ixfe = ixfe;
+						newColinfo.coldx = dx;
+						newColinfo.grbit = (ushort)grbit;
 					}
 					else if (oldLast == ex)
 					{
 						colinfo.colLast = (ushort)(sx - 1);
 						colinfo.Update();
 
-						colinfo2.SetBytes(colinfo.GetBytes());
-						colinfo2.colFirst = (ushort)sx;
-						colinfo2.colLast = (ushort)ex;
-						SetColWidth(sx, ex, width, colinfo2);
+						newColinfo.SetBytes(colinfo.GetBytes());
+						newColinfo.colFirst = (ushort)sx;
+						newColinfo.colLast = (ushort)ex;
+						SetColWidth(sx, ex, width, newColinfo);
 
-						if (colinfo2.grbit == 0x01 && IsBitOn(this.GCW.grbitGCW, sx) != 0)
+						if (newColinfo.grbit == 0x01 && IsBitOn(this.GCW.grbitGCW, sx) != 0)
 						{
-							colinfo2.coldx = 0;
+							newColinfo.coldx = 0;
 						}
 					}
 					else
 					{
 						// This value is overwritten by the SetBytes call below, so it has no
 						// effect on the appended records.
-						colinfo2.ixfe = (short)GetXfno(15, sx, -1);
+						newColinfo.ixfe = (short)GetXfno(15, sx, -1);
 						colinfo.colLast = (ushort)(sx - 1);
 						colinfo.Update();
 
-						colinfo2.SetBytes(colinfo.GetBytes());
-						colinfo2.colFirst = (ushort)(ex + 1);
-						colinfo2.colLast = (ushort)oldLast;
-						colinfo2.ixfe = ixfe;
-						colinfo2.coldx = dx;
-						colinfo2.grbit = (ushort)grbit;
+						newColinfo.SetBytes(colinfo.GetBytes());
+						newColinfo.colFirst = (ushort)(ex + 1);
+						newColinfo.colLast = (ushort)oldLast;
+						newColinfo.ixfe = ixfe;
+						newColinfo.coldx = dx;
+						newColinfo.grbit = (ushort)grbit;
 						// The tail piece ex+1..old end is appended here. The middle piece sx..ex
 						// is appended by the return below, so a three-way split adds two records.
-						colWidth.SortedAppend((short)RecordID.COLINFO, (short)12, colinfo2.GetBytes(), 0, (short)colinfo2.colFirst, (short)colinfo2.colLast, 0, 0);
+						colWidth.SortedAppend((short)RecordID.COLINFO, (short)12, newColinfo.GetBytes(), 0, (short)newColinfo.colFirst, (short)newColinfo.colLast, 0, 0);
 
-						colinfo2.SetBytes(colinfo.GetBytes());
-						colinfo2.colFirst = (ushort)sx;
-						colinfo2.colLast = (ushort)ex;
-						SetColWidth(sx, ex, width, colinfo2);
+						newColinfo.SetBytes(colinfo.GetBytes());
+						newColinfo.colFirst = (ushort)sx;
+						newColinfo.colLast = (ushort)ex;
+						SetColWidth(sx, ex, width, newColinfo);
 
-						if (colinfo2.grbit == 0x01 && IsBitOn(this.GCW.grbitGCW, sx) != 0)
+						if (newColinfo.grbit == 0x01 && IsBitOn(this.GCW.grbitGCW, sx) != 0)
 						{
-							colinfo2.coldx = 0;
+							newColinfo.coldx = 0;
 						}
 					}
-					return colWidth.SortedAppend((short)RecordID.COLINFO, (short)12, colinfo2.GetBytes(), 0, (short)colinfo2.colFirst, (short)colinfo2.colLast, 0, 0);
+					return colWidth.SortedAppend((short)RecordID.COLINFO, (short)12, newColinfo.GetBytes(), 0, (short)newColinfo.colFirst, (short)newColinfo.colLast, 0, 0);
 				}
 				else if (colinfo.colFirst >= sx && colinfo.colLast <= ex)
 				{
@@ -863,7 +863,7 @@ namespace JalvoRia.Xls
 		internal int GetColWidth(int col)
 		{
 			short rid = -1, rsiz = -1;
-			byte[] buf8 = null;
+			byte[] recordData = null;
 			int point, col1;
 			COLINFO colinfo;
 
@@ -892,9 +892,9 @@ namespace JalvoRia.Xls
 				}
 				colinfo = new COLINFO();
 				colWidth.Top();
-				while (colWidth.SortedRead(ref rid, ref rsiz, ref buf8, 0) == 0)
+				while (colWidth.SortedRead(ref rid, ref rsiz, ref recordData, 0) == 0)
 				{
-					colinfo.SetBytes(buf8);
+					colinfo.SetBytes(recordData);
 					if (colinfo.colLast >= col1)
 					{
 						if (colinfo.colFirst > col1)
@@ -942,10 +942,10 @@ namespace JalvoRia.Xls
 					return 0;
 				}
 
-				int pos1 = xlsBookData.GetStartPos(xlsBookData.currentSheetNo);
+				int sheetStart = xlsBookData.GetStartPos(xlsBookData.currentSheetNo);
 				if (xlsBookData.colOffset == 0)
 				{
-					xlsBookData.colOffset = pos1;
+					xlsBookData.colOffset = sheetStart;
 				}
 
 				XlsStorage storage = xlsBookData.baseXlsStorage;
@@ -1001,7 +1001,7 @@ namespace JalvoRia.Xls
 		internal int GetColWidthEx(ref int[] colWidth, int col)
 		{
 			short rid = -1, rsiz = -1;
-			byte[] buf8 = null;
+			byte[] recordData = null;
 
 			if (xlsBookData == null || xlsBookData.baseXlsStorage == null)
 			{
@@ -1028,7 +1028,7 @@ namespace JalvoRia.Xls
 				int pos = 0;
 				COLINFO colinfo = new COLINFO();
 				this.colWidth.Top();
-				while (this.colWidth.SortedRead(ref rid, ref rsiz, ref buf8, 0) == 0)
+				while (this.colWidth.SortedRead(ref rid, ref rsiz, ref recordData, 0) == 0)
 				{
 					// Only col entries are filled. The caller's array must hold at least col
 					// elements, and the indexes come from the stored column numbers.
@@ -1036,7 +1036,7 @@ namespace JalvoRia.Xls
 					{
 						break;
 					}
-					colinfo.SetBytes(buf8);
+					colinfo.SetBytes(recordData);
 					for (; pos < colinfo.colFirst && pos < col; pos++)
 					{
 						colWidth[pos] = point;
@@ -1093,9 +1093,9 @@ namespace JalvoRia.Xls
 		internal int SetRowHeight(int y, double height)
 		{
 			short rid = -1, rsiz = -1;
-			byte[] tmpchar = null;
+			byte[] recordData = null;
 			ROW row;
-			ROW row1;
+			ROW newRow;
 			int n;
 
 			if (xlsBookData == null || xlsBookData.baseXlsStorage == null)
@@ -1119,17 +1119,17 @@ namespace JalvoRia.Xls
 			// Row height is stored in twips, 20 per point. For example, 13.5 pt becomes 270. Flag
 			// 0x0140 is the starting value, and a height of 0 switches to 0x0120, the hidden-row
 			// bit 0x20.
-			row1 = new ROW((ushort)y, 0, 0, (short)(height * 20.0), 0, 0, 0x0140, 0);
+			newRow = new ROW((ushort)y, 0, 0, (short)(height * 20.0), 0, 0, 0x0140, 0);
 			if (height == 0.0)
 			{
-				row1.grbit = 0x0120;
+				newRow.grbit = 0x0120;
 			}
 
 			row = new ROW();
 			rowHeight.Top();
-			while ((n = rowHeight.SortedRead(ref rid, ref rsiz, ref tmpchar, 0x01)) == 0)
+			while ((n = rowHeight.SortedRead(ref rid, ref rsiz, ref recordData, 0x01)) == 0)
 			{
-				row.SetBytes(tmpchar);
+				row.SetBytes(recordData);
 
 				if (row.rw > y)
 				{
@@ -1141,24 +1141,24 @@ namespace JalvoRia.Xls
 					// keeps its old height, so un-hiding it later can restore that height.
 					if (height == 0.0)
 					{
-						row1.grbit |= (short)(row.grbit | 0x20);
-						row1.miyRw = row.miyRw;
+						newRow.grbit |= (short)(row.grbit | 0x20);
+						newRow.miyRw = row.miyRw;
 					}
 					else
 					{
-						row1.grbit |= (short)(row.grbit | 0x40);
+						newRow.grbit |= (short)(row.grbit | 0x40);
 						// A nonzero height clears the hidden bit 0x20 that may have been inherited
 						// from the existing row, so the row becomes visible again.
-						if ((height != 0.0) && ((row1.grbit & 0x20) != 0))
-							row1.grbit = (short)(row1.grbit & (~0x20));	/* マスク解除 */
+						if ((height != 0.0) && ((newRow.grbit & 0x20) != 0))
+							newRow.grbit = (short)(newRow.grbit & (~0x20));	/* マスク解除 */
 					}
-					row1.ixfe = row.ixfe;
+					newRow.ixfe = row.ixfe;
 					break;
 				}
 			}
 			// 16 is the ROW record length passed to SortedAppend. The append keyed by row
 			// number replaces or inserts the row entry.
-			return rowHeight.SortedAppend((short)RecordID.ROW, 16, row1.GetBytes(), row1.rw, 0, 0);
+			return rowHeight.SortedAppend((short)RecordID.ROW, 16, newRow.GetBytes(), newRow.rw, 0, 0);
 		}
 
 		/// <summary>
@@ -1168,7 +1168,7 @@ namespace JalvoRia.Xls
 		internal double GetRowHeight(int row)
 		{
 			short rid = -1, rsiz = -1;
-			byte[] buf8 = null;
+			byte[] recordData = null;
 
 			if (xlsBookData == null || xlsBookData.baseXlsStorage == null)
 			{
@@ -1188,21 +1188,21 @@ namespace JalvoRia.Xls
 				}
 
 				int n = row;
-				ROW row1 = new ROW();
+				ROW rowRecord = new ROW();
 				rowHeight.Top((uint)n);
-				while (rowHeight.SortedRead(ref rid, ref rsiz, ref buf8, 0x01) == 0)
+				while (rowHeight.SortedRead(ref rid, ref rsiz, ref recordData, 0x01) == 0)
 				{
-					row1.SetBytes(buf8);
-					if (row1.rw > n)
+					rowRecord.SetBytes(recordData);
+					if (rowRecord.rw > n)
 					{
 						break;
 					}
-					else if (row1.rw == n)
+					else if (rowRecord.rw == n)
 					{
-						temp = row1.miyRw;
+						temp = rowRecord.miyRw;
 						// A row whose hidden bit 0x20 is set reports 0 instead of its stored
 						// height.
-						if (!((row1.grbit & 0x20) != 0))
+						if (!((rowRecord.grbit & 0x20) != 0))
 						{
 							break;
 						}
@@ -1397,7 +1397,7 @@ namespace JalvoRia.Xls
 		internal int GetRowHeightEx(ref int[] rowHeight, int row)
 		{
 			short rid = -1, rsiz = -1;
-			byte[] buf8 = null;
+			byte[] recordData = null;
 
 			if (xlsBookData == null || xlsBookData.baseXlsStorage == null)
 			{
@@ -1414,33 +1414,33 @@ namespace JalvoRia.Xls
 				int temp = this.DEFAULTROWHEIGHT.miyRw;
 				int n = 0;
 				int pos = 0;
-				ROW row1 = new ROW();
+				ROW rowRecord = new ROW();
 				this.rowHeight.Top((uint)n);
-				while (this.rowHeight.SortedRead(ref rid, ref rsiz, ref buf8, 0x01) == 0)
+				while (this.rowHeight.SortedRead(ref rid, ref rsiz, ref recordData, 0x01) == 0)
 				{
 					if (pos == row)
 					{
 						break;
 					}
-					row1.SetBytes(buf8);
-					if ((row1.grbit & 0x20) != 0)
+					rowRecord.SetBytes(recordData);
+					if ((rowRecord.grbit & 0x20) != 0)
 					{
-						rowHeight[row1.rw] = 0;
+						rowHeight[rowRecord.rw] = 0;
 					}
 					else
 					{
 						// Heights are returned in hundredths of a point. For example, 270 twips
 						// becomes 13.5 pt, stored as 1350. Gaps between stored rows are filled
 						// with the default height.
-						rowHeight[row1.rw] = (int)((row1.miyRw / 20d) * 100d);
+						rowHeight[rowRecord.rw] = (int)((rowRecord.miyRw / 20d) * 100d);
 					}
 
-					if (row1.rw != pos)
+					if (rowRecord.rw != pos)
 					{
-						while (pos != row1.rw)
+						while (pos != rowRecord.rw)
 						{
 							rowHeight[pos++] = (int)((temp / 20d) * 100d);
-							if (pos == row1.rw)
+							if (pos == rowRecord.rw)
 							{
 								break;
 							}
