@@ -1248,8 +1248,8 @@ namespace JalvoRia.Xls
 			XlsList list = null;
 			int xtiIndex = 0;
 			int xs = 0;
-			short ws2 = 0;
-			short se2 = 0;
+			short listId = 0;
+			short listLen = 0;
 			byte[] listData = null;
 			int pos = 0;
 
@@ -1413,7 +1413,7 @@ namespace JalvoRia.Xls
 								listData = null;
 								list.Top();
 
-								while (list.Read(ref ws2, ref se2, ref listData) == 0)
+								while (list.Read(ref listId, ref listLen, ref listData) == 0)
 								{
 									XTI xti = new XTI(listData);
 									short wc = unchecked((short)xti.itabFirst);
@@ -1472,7 +1472,7 @@ namespace JalvoRia.Xls
 								listData = null;
 								list.Top();
 
-								while (list.Read(ref ws2, ref se2, ref listData) == 0)
+								while (list.Read(ref listId, ref listLen, ref listData) == 0)
 								{
 									XTI xti = new XTI(listData);
 									short wc = unchecked((short)xti.itabFirst);
@@ -2978,18 +2978,18 @@ namespace JalvoRia.Xls
 			while (i < col.Length)
 			{
 				char c = col[i];
-				char c2 = '\0';
+				char upper = '\0';
 				if (c >= 'a' && c <= 'z')
 				{
-					c2 = (char)(c - 'a' + 'A');
+					upper = (char)(c - 'a' + 'A');
 				}
 
 				if (c >= 'A' && c <= 'Z')
 				{
-					c2 = c;
+					upper = c;
 				}
 
-				if (c2 == '\0')
+				if (upper == '\0')
 				{
 					break;
 				}
@@ -3002,7 +3002,7 @@ namespace JalvoRia.Xls
 
 				letterCount++;
 				num *= 26;
-				num += (c2 - 'A');
+				num += (upper - 'A');
 				i++;
 			}
 
@@ -3046,20 +3046,20 @@ namespace JalvoRia.Xls
 			while (i < row.Length)
 			{
 				char c = row[i];
-				char c2 = '\0';
+				char digit = '\0';
 				if (c >= '0' && c <= '9')
 				{
-					c2 = c;
+					digit = c;
 				}
 
-				if (c2 == '\0')
+				if (digit == '\0')
 				{
 					break;
 				}
 
 				found = true;
 				num *= 10;
-				num += (c2 - '0');
+				num += (digit - '0');
 				i++;
 			}
 
@@ -3116,8 +3116,8 @@ namespace JalvoRia.Xls
 			{
 				uint data = fd[pos].type;
 				uint fm = data >> 16;
-				uint data2 = data & 0xff;
-				if ((data2 == ptgRef) || (data2 == ptgArea))
+				uint ptg = data & 0xff;
+				if ((ptg == ptgRef) || (ptg == ptgArea))
 				{
 					int refCode = pos + 1;
 					bool	inBracket = false;
@@ -3140,7 +3140,7 @@ namespace JalvoRia.Xls
 						if ((argPosMap & bp) > 0)
 						{
 							byte area = formulaRefConvertList[tableNo].area;
-							if ((data2 == ptgRef && (area & 1) > 0) || (data2 == ptgArea && (area & 2) > 0))
+							if ((ptg == ptgRef && (area & 1) > 0) || (ptg == ptgArea && (area & 2) > 0))
 							{
 								fd[pos].type += formulaRefConvertList[tableNo].append;
 								if ((formulaRefConvertList[tableNo].append > 0) && (parentCode == 228))
@@ -3153,7 +3153,7 @@ namespace JalvoRia.Xls
 				}
 
 				// OFFSET の第1引数
-				if ((formulaCode == 78) && (argPos == 0) && (data2 == ptgRef3dV))
+				if ((formulaCode == 78) && (argPos == 0) && (ptg == ptgRef3dV))
 				{
 					fd[pos].type -= 32;
 				}
