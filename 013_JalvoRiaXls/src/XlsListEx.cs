@@ -647,12 +647,12 @@ namespace JalvoRia.Xls
 				}
 				else
 				{
-					int colStart2 = blank.col;
-					int colEnd2 = blank.col;
+					int colStart = blank.col;
+					int colEnd = blank.col;
 				
 					if( XlsStorage.IsValidDataId_MUL(newId) )
 					{
-						colEnd2 = XlsBitConverter.ToInt16(newData, newLen - 2);	// Last column of the run
+						colEnd = XlsBitConverter.ToInt16(newData, newLen - 2);	// Last column of the run
 					}
 
 					if (dxCount == 0x100)
@@ -663,7 +663,7 @@ namespace JalvoRia.Xls
 							newData,
 							yIndex,
 							(short)blank.col,
-							(short)colEnd2,
+							(short)colEnd,
 							1,
 							0);
 						continue;
@@ -671,12 +671,12 @@ namespace JalvoRia.Xls
 
 					// Overlap of the run with [sx, sxw]. For example, a run over columns 2..9 with
 					// sx = 5 and sxw = 7 gives sxStart = 5, wlen = 3 and pos = 3.
-					int sxStart = Math.Max(sx, colStart2);
-					int wlen = Math.Min(sxw, colEnd2) - sxStart + 1;
+					int sxStart = Math.Max(sx, colStart);
+					int wlen = Math.Min(sxw, colEnd) - sxStart + 1;
 					if (wlen < 1)
 						continue;
 
-					int pos = Math.Max(sx - colStart2, 0);
+					int pos = Math.Max(sx - colStart, 0);
 
 					if (!MulToSgl(ref newId,
 						newData,
@@ -777,8 +777,8 @@ namespace JalvoRia.Xls
 				}
 				else
 				{
-					int	col2;
-					int	span2;
+					int	pieceCol;
+					int	pieceSpan;
 					int		clipx;
 					int		wlen;
 					XlsListNode nodeLeft	= null;
@@ -787,16 +787,16 @@ namespace JalvoRia.Xls
 					if( col < sx && span >= sx)
 					{
 						short leftId = id;
-						col2	= col;
+						pieceCol	= col;
 						// The left piece keeps columns col..sx-1, taken from the start of the run.
-						span2	= sx-1;
-						wlen	= (span2 - col2) + 1;
+						pieceSpan	= sx-1;
+						wlen	= (pieceSpan - pieceCol) + 1;
 						clipx	= 0;
 						if (!MulToSgl(ref leftId, data, clipx, wlen, newData, ref len))
 							continue;
 						blank.SetBytes(newData);
 
-						nodeLeft = CreateRecord(leftId, len, newData, blank.rw, (short)col2, (short)span2, len);
+						nodeLeft = CreateRecord(leftId, len, newData, blank.rw, (short)pieceCol, (short)pieceSpan, len);
 					}
 					
 					if(col <= sxw && span > sxw)
@@ -804,15 +804,15 @@ namespace JalvoRia.Xls
 						short rightId = id;
 						// The right piece keeps columns sxw+1..span. clipx is its offset within
 						// the original run.
-						col2	= sxw+1;
-						span2	= span;
-						wlen	= (span2 - col2) + 1;
-						clipx	= (col2 - col);
+						pieceCol	= sxw+1;
+						pieceSpan	= span;
+						wlen	= (pieceSpan - pieceCol) + 1;
+						clipx	= (pieceCol - col);
 						if (!MulToSgl(ref rightId, data, clipx, wlen, newData, ref len))
 							continue;
 						blank.SetBytes(newData);
 
-						nodeRight = CreateRecord(rightId, len, newData, blank.rw, (short)col2, (short)span2, len);
+						nodeRight = CreateRecord(rightId, len, newData, blank.rw, (short)pieceCol, (short)pieceSpan, len);
 					}
 					
 					// The original is deleted before the pieces are added, so that they take its
@@ -862,8 +862,8 @@ namespace JalvoRia.Xls
 			vn = sheetDataList.xlsVarName;
 			for(i = 0; i < vn.varNameList.Count; i++)
 			{
-				VarName vn0 = vn.varNameList[i];
-				if(vn0.sx >= sx && vn0.sx <= sxw && vn0.sy >= sy && vn0.sy <= syh)
+				VarName varName = vn.varNameList[i];
+				if(varName.sx >= sx && varName.sx <= sxw && varName.sy >= sy && varName.sy <= syh)
 				{
 					// i-- keeps the index on the element that moved into the removed slot.
 					vn.varNameList.RemoveAt(i--);
@@ -1370,10 +1370,10 @@ namespace JalvoRia.Xls
 			vn = this.sheetDataList.xlsVarName;
 			for(i = 0; i < vn.varNameList.Count; i++)
 			{
-				VarName vn0 = vn.varNameList[i];
-				if(vn0.sy >= sy)
+				VarName varName = vn.varNameList[i];
+				if(varName.sy >= sy)
 				{
-					vn0.sy = (ushort)(vn0.sy + newSY);
+					varName.sy = (ushort)(varName.sy + newSY);
 				}
 			}
 
@@ -1498,16 +1498,16 @@ namespace JalvoRia.Xls
 			vn = sheetDataList.xlsVarName;
 			for(i = 0; i < vn.varNameList.Count; i++)
 			{
-				VarName vn0 = vn.varNameList[i];
-				if(vn0.sy < sy)
+				VarName varName = vn.varNameList[i];
+				if(varName.sy < sy)
 					continue;
-				if(vn0.sy == sy)
+				if(varName.sy == sy)
 				{
 					vn.varNameList.RemoveAt(i--);
 				}
 				else if (isCondense)
 				{
-					vn0.sy -= (ushort)newSY;
+					varName.sy -= (ushort)newSY;
 				}
 			}
 
@@ -1527,13 +1527,13 @@ namespace JalvoRia.Xls
 		
 			
 			// Change the range of line(sy)Delete all line items within.
-			XlsListEs wList2;
-			wList2 = this.sheetDataList.list0208;
+			XlsListEs rowList;
+			rowList = this.sheetDataList.list0208;
 			data = null;
 			ROW row = new ROW();
 
-			wList2.Top((uint)sy);
-			while(wList2.SortedRead(ref id, ref len, ref data, 0) == 0)
+			rowList.Top((uint)sy);
+			while(rowList.SortedRead(ref id, ref len, ref data, 0) == 0)
 			{
 				row.SetBytes(data);
 				if(row.rw < sy)
@@ -1541,14 +1541,14 @@ namespace JalvoRia.Xls
 
 				if(row.rw == sy)
 				{
-					wList2.DeleteRecord();
+					rowList.DeleteRecord();
 				}
 				else
 				{
 					if(row.rw-newSY >= 0)
 						row.rw = (ushort)(row.rw - newSY);
 
-					wList2.nowNode.key -= (uint)newSY;
+					rowList.nowNode.key -= (uint)newSY;
 				}
 
 				row.Update ();
@@ -1829,9 +1829,9 @@ namespace JalvoRia.Xls
 			vn = sheetDataList.xlsVarName;
 			for(i = 0; i < vn.varNameList.Count; i++)
 			{
-				VarName vn0 = vn.varNameList[i];
-				if(vn0.sx >= sx)
-					vn0.sx    = (ushort)(vn0.sx + dxCount);
+				VarName varName = vn.varNameList[i];
+				if(varName.sx >= sx)
+					varName.sx    = (ushort)(varName.sx + dxCount);
 			}
 			return 0;
 		}
@@ -2032,14 +2032,14 @@ namespace JalvoRia.Xls
 			vn = sheetDataList.xlsVarName;
 			for(i = 0; i < vn.varNameList.Count; i++)
 			{
-				VarName vn0 = vn.varNameList[i];
+				VarName varName = vn.varNameList[i];
 				// Names in the first deleted column are removed. Names further right shift left. A
 				// name in a later deleted column shifts left without being removed.
-				if(vn0.sx < sx)
+				if(varName.sx < sx)
 					continue;
-				if(vn0.sx > sx)
+				if(varName.sx > sx)
 				{
-					vn0.sx    = (ushort)(vn0.sx - dxCount);
+					varName.sx    = (ushort)(varName.sx - dxCount);
 				}
 				else
 				{
@@ -2525,8 +2525,8 @@ namespace JalvoRia.Xls
 			blank.col += (ushort)pos;
 			blank.Update();
 
-			int len2 = count * lenBase;
-			Array.Copy(mul, srcIndex + pos * lenBase, bytes, dstIndex, len2);
+			int cellsLength = count * lenBase;
+			Array.Copy(mul, srcIndex + pos * lenBase, bytes, dstIndex, cellsLength);
 
 			if (count == 1)
 			{
@@ -2543,8 +2543,8 @@ namespace JalvoRia.Xls
 				return true;
 			}
 
-			Array.Copy(BitConverter.GetBytes((short)(blank.col+count-1)), 0, bytes, dstIndex + len2, 2);	// Write the ending column of MUL
-			len = (short)(len2 + 6);
+			Array.Copy(BitConverter.GetBytes((short)(blank.col+count-1)), 0, bytes, dstIndex + cellsLength, 2);	// Write the ending column of MUL
+			len = (short)(cellsLength + 6);
 			return true;
 		}
 
@@ -2754,13 +2754,13 @@ namespace JalvoRia.Xls
 			uint pos	= nowNode.pos;
 			uint posy	= pos>>16;
 			uint posx	= (pos>>8) & 0xff;
-			uint posx1	= pos & 0xff;
+			uint posxLast	= pos & 0xff;
 
 			posy	= posy + (uint)ry;
 			posx	= posx + (uint)rx ;
-			posx1	= posx1 + (uint)rx ;
+			posxLast	= posxLast + (uint)rx ;
 
-			nowNode.pos	= (posy<<16) | (posx <<8) | (posx1 & 0xff);
+			nowNode.pos	= (posy<<16) | (posx <<8) | (posxLast & 0xff);
 		}
 
 
