@@ -4726,7 +4726,7 @@ namespace JalvoRia.VBReport8.Xls
 				double len = 0;
 				int lxcel = 0;
 				double lchw = 0;
-				double len2 = 0;
+				double lenWithCell = 0;
 				int xcel = imageProperties.pos.sx_cellno;
 				// With a pixel width, columns are walked from the start column until the width is
 				// covered. The space before the start offset is excluded in the first column.
@@ -4738,14 +4738,14 @@ namespace JalvoRia.VBReport8.Xls
 						lchw = chw;
 					}
 					if ((xcel == imageProperties.pos.sx_cellno) && (sx > 0)) {
-						len2 = len + (chw - sx);
+						lenWithCell = len + (chw - sx);
 					}
 					else {
-						len2 = len + chw;
+						lenWithCell = len + chw;
 					}
 					// Past the last column, the shape ends at the last column that had a non-zero
 					// width.
-					if ((len2 >= w) || (xcel > _MAX_COLUMN)) {
+					if ((lenWithCell >= w) || (xcel > _MAX_COLUMN)) {
 						if (xcel > _MAX_COLUMN) {
 							xcel = lxcel;
 							w = (int)len;
@@ -4802,7 +4802,7 @@ namespace JalvoRia.VBReport8.Xls
 				int lycel = 0;
 				double unitHeight;
 				double lheight = 0;
-				double len2 = 0;
+				double lenWithCell = 0;
 				int ycel = imageProperties.pos.sy_cellno;
 				for (; len < h; ) {
 					unitHeight = xlsBookInfo.xlsSheetData.GetRowHeight(ycel);
@@ -4815,12 +4815,12 @@ namespace JalvoRia.VBReport8.Xls
 						lheight = unitHeight;
 					}
 					if ((ycel == imageProperties.pos.sy_cellno) && (sy > 0)) {
-						len2 = len + (unitHeight - sy);
+						lenWithCell = len + (unitHeight - sy);
 					}
 					else {
-						len2 = len + unitHeight;
+						lenWithCell = len + unitHeight;
 					}
-					if ((len2 >= h) || (ycel > _MAX_ROW)) {
+					if ((lenWithCell >= h) || (ycel > _MAX_ROW)) {
 						if (ycel > _MAX_ROW) {
 							ycel = lycel;
 							h = (int)len;
