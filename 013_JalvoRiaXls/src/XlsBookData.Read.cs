@@ -267,9 +267,9 @@ namespace JalvoRia.Xls
                         last = sd.comment;
                         continue;
                     case 0x023E:
-                        byte[] w2 = new byte[18];
-                        Array.Copy(b, w2, Math.Min((int)len, 18));
-                        sd.WINDOW2.SetBytes(w2);
+                        byte[] window2 = new byte[18];
+                        Array.Copy(b, window2, Math.Min((int)len, 18));
+                        sd.WINDOW2.SetBytes(window2);
                         sd.isTabSelected = (sd.WINDOW2.grbit & 0x0200) != 0;
                         phase = 4;
                         continue;
