@@ -383,11 +383,11 @@ namespace JalvoRia.Xls
         /// </summary>
         private static short Setup2ToGrbit(XlsSheetData sd)
         {
-            SETUP2 s2 = sd.SETUP2;
+            SETUP2 setup2 = sd.SETUP2;
             int grbit = sd.SETUP.grbit & ~(0x01 | 0x02 | 0x08 | 0x10 | 0x20 | 0x80 | 0x200);
-            grbit |= (s2.fLeftToRight & 0x01) | (s2.fLandscape & 0x02) | ((s2.fNoColor & 0x01) << 3) | ((s2.fDraft & 0x01) << 4) | ((s2.fUsePage & 0x01) << 7);
-            if (s2.fComment == 1) grbit |= 0x220;
-            else if (s2.fComment == 2 || s2.fNotes != 0) grbit |= 0x20;
+            grbit |= (setup2.fLeftToRight & 0x01) | (setup2.fLandscape & 0x02) | ((setup2.fNoColor & 0x01) << 3) | ((setup2.fDraft & 0x01) << 4) | ((setup2.fUsePage & 0x01) << 7);
+            if (setup2.fComment == 1) grbit |= 0x220;
+            else if (setup2.fComment == 2 || setup2.fNotes != 0) grbit |= 0x20;
             return (short)grbit;
         }
     }
