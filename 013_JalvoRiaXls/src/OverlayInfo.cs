@@ -27,7 +27,7 @@ namespace JalvoRia.Xls
             {
                 try
                 {
-                    byte[] wData2 = new byte[MAX_PATH];
+                    byte[] pathSlot = new byte[MAX_PATH];
                     byte[] wStr = null;
                     if (fileName != null)
                     {
@@ -35,20 +35,20 @@ namespace JalvoRia.Xls
                         // A path longer than 256 characters does not fit in the slot. The copy
                         // throws, and GetBytes returns null. Shorter paths are padded with zero
                         // bytes, and a null path writes an all-zero slot.
-                        Array.Copy(wStr, wData2, wStr.Length);
+                        Array.Copy(wStr, pathSlot, wStr.Length);
                         wStr = null;
                     }
-                    ms.Write(wData2, 0, wData2.Length);
-                    wData2 = null;
+                    ms.Write(pathSlot, 0, pathSlot.Length);
+                    pathSlot = null;
 
-                    wData2 = new byte[MAX_PATH];
+                    pathSlot = new byte[MAX_PATH];
                     if (templateFileName != null)
                     {
                         wStr = Encoding.Unicode.GetBytes(templateFileName);
-                        Array.Copy(wStr, wData2, wStr.Length);
+                        Array.Copy(wStr, pathSlot, wStr.Length);
                         wStr = null;
                     }
-                    ms.Write(wData2, 0, wData2.Length);
+                    ms.Write(pathSlot, 0, pathSlot.Length);
                     ms.Write(BitConverter.GetBytes(this.isOverWrite), 0, BitConverter.GetBytes(this.isOverWrite).Length);
                     // The stream here is expandable, so ToArray is used to return exactly the
                     // bytes written.
