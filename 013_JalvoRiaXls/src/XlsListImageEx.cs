@@ -438,13 +438,13 @@ namespace JalvoRia.Xls
             DrawFmtWrite((UInt16)0xF000, (UInt16)0x000F, 82, null, false); /* DGGCONTAINER */
                 DrawFmtWrite((UInt16)0xF006, (UInt16)0x0000, 24, dgg.GetBytes(), false); /* Dgg */
 
-            XlsListImage listEC3 = new XlsListImage();
-            listEC3.DrawShapeFmtWrite(0x00BF, false, false, (0x0008 << 16) | 0x0008); /* FOPT */
-            listEC3.DrawShapeFmtWrite(SHAPE_PID_fillColor, false, false, 0x08000041);
-            listEC3.DrawShapeFmtWrite(SHAPE_PID_lineColor, false, false, 0x08000040);
-            byte[] buff = listEC3.GetBlockData();
-            UInt32 size = (UInt32)listEC3.GetDataLength();
-            UInt32 count = (UInt32)listEC3.dataCount;
+            XlsListImage optProps = new XlsListImage();
+            optProps.DrawShapeFmtWrite(0x00BF, false, false, (0x0008 << 16) | 0x0008); /* FOPT */
+            optProps.DrawShapeFmtWrite(SHAPE_PID_fillColor, false, false, 0x08000041);
+            optProps.DrawShapeFmtWrite(SHAPE_PID_lineColor, false, false, 0x08000040);
+            byte[] buff = optProps.GetBlockData();
+            UInt32 size = (UInt32)optProps.GetDataLength();
+            UInt32 count = (UInt32)optProps.dataCount;
             // The instance field holds the number of properties and the low nibble holds version
             // 3.
             DrawFmtWrite((UInt16)0xF00B, (UInt16)((Int16)count << 4 | (Int16)0x03), size, buff, false); /* OPT */
@@ -666,17 +666,17 @@ namespace JalvoRia.Xls
             MSOFBH MSOspgr2 = null;
             MSOFBH MSOspgr = null;
             MSOFBH MSOsp3gr = null;                         /* 表のワークシートにある図形などに付く情報 */
-            XlsListImage listEC2 = new XlsListImage();      /* SP追加の際に付加される情報一つめ */
-            XlsListImage listEC3 = new XlsListImage();      /* SPGR追加の際に付加される情報 */
-            XlsListImage listEC4 = new XlsListImage();      /* DG追加の際に付加される情報 */
-            XlsListImage listEC5 = new XlsListImage();      /* 共通記録情報生成用 */
+            XlsListImage spRecords = new XlsListImage();    /* SP追加の際に付加される情報一つめ */
+            XlsListImage groupRecords = new XlsListImage(); /* SPGR追加の際に付加される情報 */
+            XlsListImage dgRecords = new XlsListImage();    /* DG追加の際に付加される情報 */
+            XlsListImage optProps = new XlsListImage();     /* 共通記録情報生成用 */
             FSP fsp = new FSP();
             {
                 fsp.spid = (UInt32)id; /* ID名 */
                 fsp.grfPersistent = 0x0A00; /* fHaveAnchor | fHaveSpt */
                 fsp.grfPersistent |= prop.grfPersistent; /* Chart.setDrawingImageAlignで変更された情報 */
             }
-            listEC2.DrawFmtWrite((UInt16)0xF004, (UInt16)0x000F, 0, null, false); /* SPCONTAINER */
+            spRecords.DrawFmtWrite((UInt16)0xF004, (UInt16)0x000F, 0, null, false); /* SPCONTAINER */
 
             if (isFileMode)
             {
@@ -684,44 +684,44 @@ namespace JalvoRia.Xls
                 // keep the default orientation.
                 if (prop.angle > 0 && prop.angle < 360)
                 {
-                    listEC5.DrawShapeFmtWrite(4, false, false, (UInt32)prop.angle << 16); /* Angle */
+                    optProps.DrawShapeFmtWrite(4, false, false, (UInt32)prop.angle << 16); /* Angle */
                 }
                 if (prop.lineStyle > 0 && prop.lineStyle < 11)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineStyle, false, false, (UInt32)prop.lineStyle); /* lineStyle(0x01cd0?) */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineStyle, false, false, (UInt32)prop.lineStyle); /* lineStyle(0x01cd0?) */
                 }
                 if (prop.lineDash > 0)
                 {
                     // Dash style 3 is written as 2; style 3 also switches the line end cap to 0
                     // further down.
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineDashing, false, false, (UInt32)(prop.lineDash != 3 ? prop.lineDash : prop.lineDash - 1)); /* lineDashing */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineDashing, false, false, (UInt32)(prop.lineDash != 3 ? prop.lineDash : prop.lineDash - 1)); /* lineDashing */
                 }
                 // The default width of 9525 is left unwritten.
                 if (prop.lineWidth > 0 && prop.lineWidth != 9525)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineWidth, false, false, prop.lineWidth); /* lineWidth(0x01cb0?) */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineWidth, false, false, prop.lineWidth); /* lineWidth(0x01cb0?) */
                 }
                 if (prop.lineForeColor > 0)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineColor, false, false, prop.lineForeColor); /* lineColor */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineColor, false, false, prop.lineForeColor); /* lineColor */
                 }
                 if (prop.foreColor > 0)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_fillColor, false, false, prop.foreColor); /* fillColor */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_fillColor, false, false, prop.foreColor); /* fillColor */
                 }
                 if (prop.lineDash == 3)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineEndCapStyle, false, false, 0);
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineEndCapStyle, false, false, 0);
                 }
 
                 String bstr = String.Format("ImageData{0:D5}", blipNo) + new String((char)0, 1); /* 元データはBlipを利用している */
-                listEC2.DrawFmtWrite((UInt16)0xF00A, (UInt16)(75 << 4 | 0x02), 8, fsp.GetBytes(), false); /* SP */
+                spRecords.DrawFmtWrite((UInt16)0xF00A, (UInt16)(75 << 4 | 0x02), 8, fsp.GetBytes(), false); /* SP */
 
                 // The picture is referenced by its 1-based blip number, and its name is a UTF-16
                 // string ending in a NUL.
-                listEC5.DrawShapeFmtWrite(SHAPE_PID_pib, true, false, (UInt32)blipNo); /* analog pib */
-                listEC5.DrawShapeFmtWrite(SHAPE_PID_pibName, true, true, (UInt32)(bstr.Length * 2)); /* analog pibName */
-                listEC5.DrawBlockWrite((UInt32)(bstr.Length * 2), Encoding.Unicode.GetBytes(bstr));
+                optProps.DrawShapeFmtWrite(SHAPE_PID_pib, true, false, (UInt32)blipNo); /* analog pib */
+                optProps.DrawShapeFmtWrite(SHAPE_PID_pibName, true, true, (UInt32)(bstr.Length * 2)); /* analog pibName */
+                optProps.DrawBlockWrite((UInt32)(bstr.Length * 2), Encoding.Unicode.GetBytes(bstr));
             }
             else
             {
@@ -733,86 +733,86 @@ namespace JalvoRia.Xls
                     nBlipType = nBlipType << 4 | 2;
                 }
 
-                listEC2.DrawFmtWrite((UInt16)0xF00A, (UInt16)(Int16)(nBlipType), 8, fsp.GetBytes(), false); /* SP */
+                spRecords.DrawFmtWrite((UInt16)0xF00A, (UInt16)(Int16)(nBlipType), 8, fsp.GetBytes(), false); /* SP */
 
                 if (TextLen > 0)
                 {
                     UInt16 lt_sid = (UInt16)(0x80), lt_op = 0x8B;
-                    listEC5.DrawShapeFmtWrite(lt_sid, false, false, 0x02662320);
-                    listEC5.DrawShapeFmtWrite(lt_op, false, false, 0x0002);
+                    optProps.DrawShapeFmtWrite(lt_sid, false, false, 0x02662320);
+                    optProps.DrawShapeFmtWrite(lt_op, false, false, 0x0002);
                 }
 
-                listEC5.DrawShapeFmtWrite(0x00BF, false, false, (0x0008 << 16) | 0x0008); /* FOPT */
-                listEC5.DrawShapeFmtWrite(SHAPE_PID_fillColor, false, false, 0x08000041);
-                listEC5.DrawShapeFmtWrite(SHAPE_PID_lineColor, false, false, 0x08000040);
+                optProps.DrawShapeFmtWrite(0x00BF, false, false, (0x0008 << 16) | 0x0008); /* FOPT */
+                optProps.DrawShapeFmtWrite(SHAPE_PID_fillColor, false, false, 0x08000041);
+                optProps.DrawShapeFmtWrite(SHAPE_PID_lineColor, false, false, 0x08000040);
 
                 // lineStyle 0 combined with lineDash 255 means no line; the dash is cleared so no
                 // dash property is written afterwards.
                 if (prop.lineStyle == 0 && prop.lineDash == 255)
                 {
-                    listEC5.DrawShapeFmtWrite(0x1FF, false, false, 0x180010);
+                    optProps.DrawShapeFmtWrite(0x1FF, false, false, 0x180010);
                     prop.lineDash = 0;
                 }
 
                 if (prop.arrowStyleS > 0)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineStartArrowhead, false, false, (UInt32)prop.arrowStyleS);
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineStartArrowhead, false, false, (UInt32)prop.arrowStyleS);
                 }
                 if (prop.arrowStyleE > 0)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineEndArrowhead, false, false, (UInt32)prop.arrowStyleE);
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineEndArrowhead, false, false, (UInt32)prop.arrowStyleE);
                 }
                 // Each arrow size packs width and length as size % 3 and size / 3; for example, 7
                 // gives width 1 and length 2.
-                listEC5.DrawShapeFmtWrite(SHAPE_PID_lineStartArrowWidth, false, false, (UInt32)(prop.arrowSizeS % 3));
-                listEC5.DrawShapeFmtWrite(SHAPE_PID_lineStartArrowLength, false, false, (UInt32)(prop.arrowSizeS / 3));
-                listEC5.DrawShapeFmtWrite(SHAPE_PID_lineEndArrowWidth, false, false, (UInt32)(prop.arrowSizeE % 3));
-                listEC5.DrawShapeFmtWrite(SHAPE_PID_lineEndArrowLength, false, false, (UInt32)(prop.arrowSizeE / 3));
+                optProps.DrawShapeFmtWrite(SHAPE_PID_lineStartArrowWidth, false, false, (UInt32)(prop.arrowSizeS % 3));
+                optProps.DrawShapeFmtWrite(SHAPE_PID_lineStartArrowLength, false, false, (UInt32)(prop.arrowSizeS / 3));
+                optProps.DrawShapeFmtWrite(SHAPE_PID_lineEndArrowWidth, false, false, (UInt32)(prop.arrowSizeE % 3));
+                optProps.DrawShapeFmtWrite(SHAPE_PID_lineEndArrowLength, false, false, (UInt32)(prop.arrowSizeE / 3));
 
                 if (prop.angle > 0 && prop.angle < 360)
                 {
-                    listEC5.DrawShapeFmtWrite(4, false, false, (UInt32)prop.angle << 16); /* Angle */
+                    optProps.DrawShapeFmtWrite(4, false, false, (UInt32)prop.angle << 16); /* Angle */
                 }
                 if (prop.lineStyle > 0 && prop.lineStyle < 11)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineStyle, false, false, (UInt32)prop.lineStyle); /* lineStyle(0x01cd0?) */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineStyle, false, false, (UInt32)prop.lineStyle); /* lineStyle(0x01cd0?) */
                 }
                 if (prop.lineDash > 0)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineDashing, false, false, (UInt32)(prop.lineDash != 3 ? prop.lineDash : prop.lineDash - 1)); /* lineDashing */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineDashing, false, false, (UInt32)(prop.lineDash != 3 ? prop.lineDash : prop.lineDash - 1)); /* lineDashing */
                 }
                 if (prop.lineWidth > 0 && prop.lineWidth != 9525)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineWidth, false, false, prop.lineWidth); /* lineWidth(0x01cb0?) */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineWidth, false, false, prop.lineWidth); /* lineWidth(0x01cb0?) */
                 }
                 if (prop.lineForeColor > 0)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineColor, false, false, prop.lineForeColor); /* lineColor */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineColor, false, false, prop.lineForeColor); /* lineColor */
                 }
                 if (prop.foreColor > 0)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_fillColor, false, false, prop.foreColor); /* fillColor */
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_fillColor, false, false, prop.foreColor); /* fillColor */
                 }
                 if (prop.isNoFill)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_NoFill, false, false, 0x00100000);
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_NoFill, false, false, 0x00100000);
                 }
                 if (prop.lineDash == 3)
                 {
-                    listEC5.DrawShapeFmtWrite(SHAPE_PID_lineEndCapStyle, false, false, 0);
+                    optProps.DrawShapeFmtWrite(SHAPE_PID_lineEndCapStyle, false, false, 0);
                 }
             }
 
-            byte[] buff = listEC5.GetBlockData();
-            UInt32 size = (UInt32)listEC5.GetDataLength();
-            UInt32 count = (UInt32)listEC5.dataCount;
+            byte[] buff = optProps.GetBlockData();
+            UInt32 size = (UInt32)optProps.GetDataLength();
+            UInt32 count = (UInt32)optProps.dataCount;
             // In file mode one property is left out of the count, since the picture-name entry
             // carries its data in the complex block.
             if (!!isFileMode)
             {
                 count--;
             }
-            listEC2.DrawFmtWrite((UInt16)0xF00B, (UInt16)((Int16)count << 4 | (Int16)0x03), size, buff, false); /* 画像描画情報(OPT) */
+            spRecords.DrawFmtWrite((UInt16)0xF00B, (UInt16)((Int16)count << 4 | (Int16)0x03), size, buff, false); /* 画像描画情報(OPT) */
 
             IMAGEPOSITION pos = new IMAGEPOSITION();
             {
@@ -820,12 +820,12 @@ namespace JalvoRia.Xls
                 // wRsv1 = 2 stops the shape from moving with the cells.
                 pos.wRsv1 = 2; /* 位置が変更されないようには2を設定しておく */
             }
-            listEC2.DrawFmtWrite((UInt16)0xF010, (UInt16)((Int16)0 << 4 | (Int16)0x00), 18, pos.GetBytes(), false); /* ANCHOR（図形の位置情報） */
-            listEC2.DrawFmtWrite((UInt16)0xF011, (UInt16)((Int16)0 << 4 | (Int16)0x00), 0, null, false); /* CLIENTDATA（ClientData） */
+            spRecords.DrawFmtWrite((UInt16)0xF010, (UInt16)((Int16)0 << 4 | (Int16)0x00), 18, pos.GetBytes(), false); /* ANCHOR（図形の位置情報） */
+            spRecords.DrawFmtWrite((UInt16)0xF011, (UInt16)((Int16)0 << 4 | (Int16)0x00), 0, null, false); /* CLIENTDATA（ClientData） */
 
-            MSOsp = new MSOFBH(listEC2.GetBlockData());
+            MSOsp = new MSOFBH(spRecords.GetBlockData());
             {
-                MSOsp.cbLength = (UInt32)listEC2.GetDataLength();
+                MSOsp.cbLength = (UInt32)spRecords.GetDataLength();
                 if (TextLen <= 0)
                 {
                     // Without text the container length leaves out 8 bytes of header.
@@ -909,17 +909,17 @@ namespace JalvoRia.Xls
                                         // The drawing counters are bumped in place, and the new
                                         // shape gets the next shape id; the SP body sits 16 bytes
                                         // into the shape block.
-                                        FDG fdg1 = new FDG(rb, imgnum + 8);
-                                        fdg1.csp++;
-                                        fdg1.spidCur++;
-                                        fdg1.Update();
-                                        nSP = (Int32)fdg1.csp;
-                                        id = (Int32)fdg1.spidCur;
-                                        FSP fsp1 = new FSP();
-                                        byte[] spBuff = listEC2.GetBlockData();
-                                        fsp1.SetBytes(spBuff, 16);
-                                        fsp1.spid = (UInt32)id;
-                                        fsp1.Update();
+                                        FDG existingFdg = new FDG(rb, imgnum + 8);
+                                        existingFdg.csp++;
+                                        existingFdg.spidCur++;
+                                        existingFdg.Update();
+                                        nSP = (Int32)existingFdg.csp;
+                                        id = (Int32)existingFdg.spidCur;
+                                        FSP newShapeFsp = new FSP();
+                                        byte[] spBuff = spRecords.GetBlockData();
+                                        newShapeFsp.SetBytes(spBuff, 16);
+                                        newShapeFsp.spid = (UInt32)id;
+                                        newShapeFsp.Update();
                                     }
                                 }
                                 break;
@@ -988,26 +988,26 @@ namespace JalvoRia.Xls
             // count also includes that group shape.
             if (MSOspgr == null) /* この場合はgroupがないので、情報を挿入する */
             {
-                listEC3.DrawFmtWrite((UInt16)0xF003, (UInt16)0x000F, 0, null, false); /* SPGRCONTAINER */
-                listEC3.DrawFmtWrite((UInt16)0xF004, (UInt16)0x000F, 0, null, false); /* SPCONTAINER */
+                groupRecords.DrawFmtWrite((UInt16)0xF003, (UInt16)0x000F, 0, null, false); /* SPGRCONTAINER */
+                groupRecords.DrawFmtWrite((UInt16)0xF004, (UInt16)0x000F, 0, null, false); /* SPCONTAINER */
                 {
                     nSP++;
                 }
                 FSPGR fspgr = new FSPGR();
-                listEC3.DrawFmtWrite((UInt16)0xF009, (UInt16)0x0001, 16, fspgr.GetBytes(), false); /* SPGR */
+                groupRecords.DrawFmtWrite((UInt16)0xF009, (UInt16)0x0001, 16, fspgr.GetBytes(), false); /* SPGR */
 
-                FSP fpg2 = new FSP();
-                fpg2.spid = (UInt32)(id - 1);
-                fpg2.grfPersistent = 0x05;
-                listEC3.DrawFmtWrite((UInt16)0xF00A, (UInt16)0x0002, 8, fpg2.GetBytes(), false); /* SP */
+                FSP groupFsp = new FSP();
+                groupFsp.spid = (UInt32)(id - 1);
+                groupFsp.grfPersistent = 0x05;
+                groupRecords.DrawFmtWrite((UInt16)0xF00A, (UInt16)0x0002, 8, groupFsp.GetBytes(), false); /* SP */
 
-                MSOspgr2 = new MSOFBH(listEC3.GetBlockData(), 8);
-                MSOspgr2.SetBytes(listEC3.GetBlockData(), 8);
-                MSOspgr2.cbLength = (UInt32)(listEC3.GetDataLength() - 16);
+                MSOspgr2 = new MSOFBH(groupRecords.GetBlockData(), 8);
+                MSOspgr2.SetBytes(groupRecords.GetBlockData(), 8);
+                MSOspgr2.cbLength = (UInt32)(groupRecords.GetDataLength() - 16);
                 MSOspgr2.Update();
                 MSOspgr2.SetBytes(MSOspgr2.data);
                 // The group container length covers its own body plus the new shape container.
-                MSOspgr2.cbLength = (UInt32)(listEC3.GetDataLength() + (long)MSOsp.cbLength);
+                MSOspgr2.cbLength = (UInt32)(groupRecords.GetDataLength() + (long)MSOsp.cbLength);
                 MSOspgr2.Update();
             }
 
@@ -1016,20 +1016,20 @@ namespace JalvoRia.Xls
             // together.
             if (MSOsp2 == null) /* 基本情報の挿入（これは一回だけ実行できる） */
             {
-                listEC4.DrawFmtWrite((UInt16)0xF002, (UInt16)0x000F, 0, null, false); /* DGCONTAINER */
+                dgRecords.DrawFmtWrite((UInt16)0xF002, (UInt16)0x000F, 0, null, false); /* DGCONTAINER */
                 FDG fdg = new FDG();
                 fdg.csp = (UInt32)nSP;
                 fdg.spidCur = (UInt32)id;
-                listEC4.DrawFmtWrite((UInt16)0xF008, (UInt16)((Int16)1 << 4 | (Int16)0x00), 8, fdg.GetBytes(), false); /* FDG */
+                dgRecords.DrawFmtWrite((UInt16)0xF008, (UInt16)((Int16)1 << 4 | (Int16)0x00), 8, fdg.GetBytes(), false); /* FDG */
 
                 MSOsp3 = new MSOFBH();
-                MSOsp3.SetBytes(listEC4.GetBlockData());
-                MSOsp3.cbLength = (UInt32)(listEC4.GetDataLength() + (long)MSOspgr2.cbLength);
+                MSOsp3.SetBytes(dgRecords.GetBlockData());
+                MSOsp3.cbLength = (UInt32)(dgRecords.GetDataLength() + (long)MSOspgr2.cbLength);
                 MSOsp3.Update();
-                listEC.DrawBlockWrite((UInt32)listEC4.GetDataLength(), MSOsp3.GetBytes());
-                listEC.DrawBlockWrite((UInt32)listEC3.GetDataLength(), MSOspgr2.GetBytes());
+                listEC.DrawBlockWrite((UInt32)dgRecords.GetDataLength(), MSOsp3.GetBytes());
+                listEC.DrawBlockWrite((UInt32)groupRecords.GetDataLength(), MSOspgr2.GetBytes());
             }
-            listEC.DrawBlockWrite((UInt32)listEC2.GetDataLength(), MSOsp.GetBytes());
+            listEC.DrawBlockWrite((UInt32)spRecords.GetDataLength(), MSOsp.GetBytes());
 
             /* 描画用情報の挿入 */
             Int16 recType = (rt == XlsRecordId.RECORD_CONTINUE) ? rt : XlsRecordId.RECORD_MSODRAWING;
@@ -1082,15 +1082,15 @@ namespace JalvoRia.Xls
             if (TextLen > 0)
             {
                 listEC = new XlsListImage();
-                listEC2 = new XlsListImage();
-                listEC3 = new XlsListImage();
-                listEC4 = new XlsListImage();
-                listEC5 = new XlsListImage();
+                spRecords = new XlsListImage();
+                groupRecords = new XlsListImage();
+                dgRecords = new XlsListImage();
+                optProps = new XlsListImage();
                 fsp.spid = (UInt32)id;
                 fsp.grfPersistent = 0x0A00;
-                listEC2.DrawFmtWrite((UInt16)0xF00D, (UInt16)((Int16)0 << 4 | (Int16)0x00), 0, null, false); /* CLIENTTEXTBOX */
-                MSOsp = new MSOFBH(listEC2.GetBlockData());
-                listEC.DrawBlockWrite((UInt32)listEC2.GetDataLength(), MSOsp.GetBytes());
+                spRecords.DrawFmtWrite((UInt16)0xF00D, (UInt16)((Int16)0 << 4 | (Int16)0x00), 0, null, false); /* CLIENTTEXTBOX */
+                MSOsp = new MSOFBH(spRecords.GetBlockData());
+                listEC.DrawBlockWrite((UInt32)spRecords.GetDataLength(), MSOsp.GetBytes());
                 recType = (rt == XlsRecordId.RECORD_CONTINUE) ? rt : XlsRecordId.RECORD_MSODRAWING;
                 list.SortedAppend(recType, (Int16)listEC.GetDataLength(), listEC.GetBlockData(), 0, 0, 0, 1, -1);
 
@@ -1113,7 +1113,7 @@ namespace JalvoRia.Xls
                 list.SortedAppend(XlsRecordId.RECORD_TXO, (Int16)18, txo.GetBytes(), 0, 0, 0, 1, -1);
                 {
                     Int32 textlength = (rb.Length - 1), counter = 0;
-                    Byte[] temp2 = null;
+                    Byte[] textChunk = null;
 
                     while (true)
                     {
@@ -1126,19 +1126,19 @@ namespace JalvoRia.Xls
                         }
                         else if (diff > 8224 - 1)
                         {
-                            temp2 = new Byte[8224 - 1];
-                            temp2[0] = 0x01;
-                            Array.Copy(Encoding.Unicode.GetBytes(prop.textBoxStr), counter, temp2, 1, 8224 - 2);
+                            textChunk = new Byte[8224 - 1];
+                            textChunk[0] = 0x01;
+                            Array.Copy(Encoding.Unicode.GetBytes(prop.textBoxStr), counter, textChunk, 1, 8224 - 2);
                             counter += 8224 - 2;
                         }
                         else
                         {
-                            temp2 = new Byte[diff + 1];
-                            temp2[0] = 0x01;
-                            Array.Copy(Encoding.Unicode.GetBytes(prop.textBoxStr), counter, temp2, 1, diff);
+                            textChunk = new Byte[diff + 1];
+                            textChunk[0] = 0x01;
+                            Array.Copy(Encoding.Unicode.GetBytes(prop.textBoxStr), counter, textChunk, 1, diff);
                             counter += diff;
                         }
-                        list.SortedAppend(XlsRecordId.RECORD_CONTINUE, (Int16)temp2.Length, temp2, 0, 0, 0, 1, -1);
+                        list.SortedAppend(XlsRecordId.RECORD_CONTINUE, (Int16)textChunk.Length, textChunk, 0, 0, 0, 1, -1);
                     }
                 }
 
