@@ -368,18 +368,18 @@ namespace JalvoRia.Xls
 			//---------------------------------	
 			for (int sheetNo = 0, posi  = 0; sheetNo < sheetCount; sheetNo++, posi += 76) {
 				XLBOUNDSHEET      XlBoundSheet = new XLBOUNDSHEET();
-				SheetListRecord   rec2         = new SheetListRecord(rec.data, posi);
+				SheetListRecord   sheetRecord  = new SheetListRecord(rec.data, posi);
 				//XLBoundSheetデータの作成
 				if (bookData.baseXlsStorage.sheetList == null) {
 					//シートリストの先頭登録
 					bookData.baseXlsStorage.sheetList = XlBoundSheet;
 				}
-				XlBoundSheet.lbPlyPos	= rec2.lbPlyPos;					// シート名データの開始位置
-				XlBoundSheet.grbit		= rec2.grbit;						// シート種別
-				XlBoundSheet.len		= rec2.len;							// シート名長
-				XlBoundSheet.isValidData= rec2.isValidData;					// データ書込みフラグ
-				XlBoundSheet.offsetPos	= rec2.offsetPos;					// 書込み位置
-				XlBoundSheet.sheetName 	= Encoding.Unicode.GetString(rec2.sheetName); // シート名
+				XlBoundSheet.lbPlyPos	= sheetRecord.lbPlyPos;				// シート名データの開始位置
+				XlBoundSheet.grbit		= sheetRecord.grbit;				// シート種別
+				XlBoundSheet.len		= sheetRecord.len;					// シート名長
+				XlBoundSheet.isValidData= sheetRecord.isValidData;			// データ書込みフラグ
+				XlBoundSheet.offsetPos	= sheetRecord.offsetPos;			// 書込み位置
+				XlBoundSheet.sheetName 	= Encoding.Unicode.GetString(sheetRecord.sheetName); // シート名
 				XlBoundSheet.next		= null;
 				if (lastPosition != null) {
 					lastPosition.next   = XlBoundSheet;						// 最新位置要素の拡張
