@@ -485,21 +485,21 @@ namespace JalvoRia.Xls
                 NameArea nameArea = xlsBookData.nameInfo.nameAreas[k];
                 if (string.Compare(name, nameArea.name, false) == 0)
                 {
-                    int count2 = nameArea.oneAreaList.Count;
-                    for (int i = count2 - 1; i >= 0; i--)
+                    int areaCount = nameArea.oneAreaList.Count;
+                    for (int i = areaCount - 1; i >= 0; i--)
                     {
                         OneArea nameOneArea = nameArea.oneAreaList[i];
 
-                        int sheetNo2 = xlsBookData.nameInfo.IndexToSheetNo(nameOneArea.sheetNo);
-                        if (sheetNo2 < 0)
+                        int areaSheetNo = xlsBookData.nameInfo.IndexToSheetNo(nameOneArea.sheetNo);
+                        if (areaSheetNo < 0)
                         {
-                            sheetNo2 = nameOneArea.sheetNo;
+                            areaSheetNo = nameOneArea.sheetNo;
                         }
 
-                        if (sheetNo2 == xlsBookData.currentSheetNo && rect.X == nameOneArea.sx && rect.Y == nameOneArea.sy && rect.Width == nameOneArea.ex && rect.Height == nameOneArea.ey)
+                        if (areaSheetNo == xlsBookData.currentSheetNo && rect.X == nameOneArea.sx && rect.Y == nameOneArea.sy && rect.Width == nameOneArea.ex && rect.Height == nameOneArea.ey)
                         {
                             // Deleting the only area removes the whole name entry.
-                            if (count2 == 1)
+                            if (areaCount == 1)
                             {
                                 xlsBookData.nameInfo.DeleteArea(k);
                             }
@@ -614,16 +614,16 @@ namespace JalvoRia.Xls
 
                 }
 
-                for (int i = 0, count2 = nameArea.oneAreaList.Count; i < count2; i++)
+                for (int i = 0, areaCount = nameArea.oneAreaList.Count; i < areaCount; i++)
                 {
                     OneArea nameOneArea = nameArea.oneAreaList[i];
-                    int sheetNo2 = xlsBookData.nameInfo.IndexToSheetNo(nameOneArea.sheetNo);
-                    if (sheetNo2 < 0)
+                    int areaSheetNo = xlsBookData.nameInfo.IndexToSheetNo(nameOneArea.sheetNo);
+                    if (areaSheetNo < 0)
                     {
-                        sheetNo2 = nameOneArea.sheetNo;
+                        areaSheetNo = nameOneArea.sheetNo;
                     }
 
-                    if (sheetNo2 == xlsBookData.currentSheetNo)
+                    if (areaSheetNo == xlsBookData.currentSheetNo)
                     {
                         nameList.Add(nameStr);
                         // One matching area is enough; break keeps a name from being listed twice.
@@ -1076,8 +1076,8 @@ namespace JalvoRia.Xls
             // cell's shared-string index. The record body is row 2 + column 2 + format 2 + index 4
             // = 10 bytes.
             xlsBookData.baseXlsStorage.sharedString.WriteString(s);
-            LABELSST data2 = new LABELSST((UInt16)y, (UInt16)x, (Int16)xfno, xlsBookData.baseXlsStorage.sharedString.stringNo);
-            return RecordWrite(x, y, (int)FileFormat.RecName.LABELSST, 10, data2.GetBytes(), writeOption);
+            LABELSST labelSst = new LABELSST((UInt16)y, (UInt16)x, (Int16)xfno, xlsBookData.baseXlsStorage.sharedString.stringNo);
+            return RecordWrite(x, y, (int)FileFormat.RecName.LABELSST, 10, labelSst.GetBytes(), writeOption);
         }
 
         /*---------------------------------------------------------------------*/
@@ -1520,8 +1520,8 @@ namespace JalvoRia.Xls
             {
                 for (i = xlsBookData.nameXTI.dataCount; i < refSheetLen; i++)
                 {
-                    XTI data2 = new XTI(0, (UInt16)sheet[i], (UInt16)links[i]);
-                    xlsBookData.nameXTI.Append((Int16)FileFormat.RecName.EXTERNSHEET, 6, data2.GetBytes());
+                    XTI xti = new XTI(0, (UInt16)sheet[i], (UInt16)links[i]);
+                    xlsBookData.nameXTI.Append((Int16)FileFormat.RecName.EXTERNSHEET, 6, xti.GetBytes());
                 }
             }
 
