@@ -233,15 +233,15 @@ namespace JalvoRia.Xls
 				if (divide == 0x05)
 				{
 					//VTYPE型配列（可変長）
-					UInt16 temp2 = (UInt16)bytes[index + i];
+					UInt16 payloadSize = (UInt16)bytes[index + i];
 
 					//	配列の場合の補正値追加
 					if (index + i + 1 < bytes.Length && (bytes[index + i + 1] & 0x0001) != 0)
 					{
-						temp2 *= 2;
+						payloadSize *= 2;
 					}
 
-					size += temp2;
+					size += payloadSize;
 				}
 
 				// Malformed token data that overruns the array or underflows the stack ends in the
