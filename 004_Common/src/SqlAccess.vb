@@ -147,11 +147,11 @@ Public Class SqlAccess
             ' case. A missing key or a failed decryption still appends the pair, with an empty
             ' value.
             IDret = ""
-            Dim tmp As String = ConfigOperation.AppConfigRead(key & "ID")
-            tmp = If(tmp, "")
-            If tmp <> "" Then
+            Dim encryptedId As String = ConfigOperation.AppConfigRead(key & "ID")
+            encryptedId = If(encryptedId, "")
+            If encryptedId <> "" Then
                 Try
-                    IDret = DESCrypt.DecryptString(tmp, cryptKey)
+                    IDret = DESCrypt.DecryptString(encryptedId, cryptKey)
                 Catch ex As Exception
                     ' 復号化失敗時
                 End Try
@@ -163,11 +163,11 @@ Public Class SqlAccess
 
         If ret.ToUpper.IndexOf("PASSWORD") < 0 Then
             PWret = ""
-            Dim tmp As String = ConfigOperation.AppConfigRead(key & "PW")
-            tmp = If(tmp, "")
-            If tmp <> "" Then
+            Dim encryptedPw As String = ConfigOperation.AppConfigRead(key & "PW")
+            encryptedPw = If(encryptedPw, "")
+            If encryptedPw <> "" Then
                 Try
-                    PWret = DESCrypt.DecryptString(tmp, cryptKey)
+                    PWret = DESCrypt.DecryptString(encryptedPw, cryptKey)
                 Catch ex As Exception
                     ' 復号化失敗時
                 End Try
@@ -213,15 +213,15 @@ Public Class SqlAccess
                 ' pair and encryptId stays empty. The cut removes everything from the key up to
                 ' and including the next ";". "Data Source=db;User ID=abc;Initial Catalog=x"
                 ' becomes "Data Source=db;Initial Catalog=x".
-                Dim str1 As String = conStr.Substring(0, idIdx)
-                Dim str2 As String = conStr.Substring(idIdx)
-                Dim semiclnIdx As Integer = str2.ToUpper.IndexOf(";")
+                Dim conStrBeforeId As String = conStr.Substring(0, idIdx)
+                Dim conStrFromId As String = conStr.Substring(idIdx)
+                Dim semiclnIdx As Integer = conStrFromId.ToUpper.IndexOf(";")
                 If semiclnIdx >= 0 Then
-                    conStr = str1 + str2.Substring(semiclnIdx + 1)
+                    conStr = conStrBeforeId + conStrFromId.Substring(semiclnIdx + 1)
                 Else
                     ' No ";" after the pair means it was the last one, so the separator left on
-                    ' str1 is trimmed. "Data Source=db;User ID=abc" becomes "Data Source=db".
-                    conStr = str1.TrimEnd(";"c)
+                    ' conStrBeforeId is trimmed. "Data Source=db;User ID=abc" becomes "Data Source=db".
+                    conStr = conStrBeforeId.TrimEnd(";"c)
                 End If
             Catch ex As Exception
                 encryptId = ""
@@ -234,13 +234,13 @@ Public Class SqlAccess
         If pwIdx >= 0 AndAlso conStr.Substring(pwIdx + 9, pw.Length) = pw Then
             Try
                 encryptPw = DESCrypt.EncryptString(pw, cryptKey)
-                Dim str1 As String = conStr.Substring(0, pwIdx)
-                Dim str2 As String = conStr.Substring(pwIdx)
-                Dim semiclnIdx As Integer = str2.ToUpper.IndexOf(";")
+                Dim conStrBeforePw As String = conStr.Substring(0, pwIdx)
+                Dim conStrFromPw As String = conStr.Substring(pwIdx)
+                Dim semiclnIdx As Integer = conStrFromPw.ToUpper.IndexOf(";")
                 If semiclnIdx >= 0 Then
-                    conStr = str1 + str2.Substring(semiclnIdx + 1)
+                    conStr = conStrBeforePw + conStrFromPw.Substring(semiclnIdx + 1)
                 Else
-                    conStr = str1.TrimEnd(";"c)
+                    conStr = conStrBeforePw.TrimEnd(";"c)
                 End If
             Catch ex As Exception
                 encryptPw = ""
@@ -328,9 +328,9 @@ Public Class SqlAccess
                 pingHost = pingHost.Substring(colonIdx + 1)
             End If
             pingHost = pingHost.TrimStart("\"c).Split("\"c, ","c)(0).Trim()
-            Dim p As New Ping
-            Dim r As PingReply = p.Send(pingHost)
-            If r.Status = IPStatus.Success Then
+            Dim pinger As New Ping
+            Dim reply As PingReply = pinger.Send(pingHost)
+            If reply.Status = IPStatus.Success Then
                 '' 接続先である場合初回用のリストに載せる
                 canConnectionDataSources.Add(connectDataSource)
             Else
@@ -435,7 +435,7 @@ Public Class SqlAccess
             ' close must come before the value is read.
             DataReader.Close()
 
-            Dim re As Boolean = False
+            Dim succeeded As Boolean = False
 
             Dim retPara As Integer = Command.Parameters("ReturnValue").Value
 
@@ -443,10 +443,10 @@ Public Class SqlAccess
             If retPara = 1 Then
                 ' Only a return value of exactly 1 counts as success. A return of 0, or any other
                 ' code, gives False.
-                re = True
+                succeeded = True
             End If
             Command.Dispose()
-            Return re
+            Return succeeded
         Catch ex As Exception
             Throw
         Finally
