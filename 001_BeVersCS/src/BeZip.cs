@@ -50,7 +50,7 @@ namespace BeVersCS
             // through OnCompressionFinished.
             if (Async)
             {
-                var da = Task.Run(() =>
+                var task = Task.Run(() =>
                 {
                     ZipCompressionAsyncRun(sourceDirectoryName, destinationArchiveFileName, nCompressionLevel, includeBaseDirectory);
                 });
@@ -216,7 +216,7 @@ namespace BeVersCS
             // OnDecompressionFinished.
             if (Async)
             {
-                var da = Task.Run(() =>
+                var task = Task.Run(() =>
                 {
                     ZipDeompressionAsyncRun(sourceArchiveFileName, destinationDirectoryName);
                 });
