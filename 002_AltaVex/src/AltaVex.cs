@@ -355,7 +355,7 @@ namespace AltaVex
 
             string[] lines = scripts.Split('\n');
 
-            System.Collections.Generic.List<string> rst = new System.Collections.Generic.List<string>();
+            System.Collections.Generic.List<string> linesAfterStart = new System.Collections.Generic.List<string>();
 
             int lineIndex, lineCount = lines.Length;
             bool started = false;
@@ -377,11 +377,11 @@ namespace AltaVex
                 }
                 else
                 {
-                    rst.Add(lines[lineIndex]);
+                    linesAfterStart.Add(lines[lineIndex]);
                 }
 
             }
-            return rst.ToArray();
+            return linesAfterStart.ToArray();
         }
 
 //! テキストファイルを読み込み、行ごとに区切る関数
@@ -594,9 +594,9 @@ namespace AltaVex
             }
             if (mode == csSZlib.FCCUT3_FILEONLY)
             {
-                string all = FileCutter(str, csSZlib.FCCUT3_FILEEXT);
+                string fileNameWithExt = FileCutter(str, csSZlib.FCCUT3_FILEEXT);
                 string exts = FileCutter(str, csSZlib.FCCUT3_EXTONLY);
-                ret = all.Substring(0, all.Length - exts.Length);
+                ret = fileNameWithExt.Substring(0, fileNameWithExt.Length - exts.Length);
                 return ret;
             }
             if (mode == csSZlib.FCCUT3_EXTONLY)
@@ -619,10 +619,10 @@ namespace AltaVex
             {
                 try
                 {
-                    string s = System.IO.Path.GetPathRoot(str);
-                    if (s.Length >= 2 && s.IndexOf(":") != -1)
+                    string pathRoot = System.IO.Path.GetPathRoot(str);
+                    if (pathRoot.Length >= 2 && pathRoot.IndexOf(":") != -1)
                     {
-                        ret = s.Substring(0, 2);
+                        ret = pathRoot.Substring(0, 2);
                     }
                 }
                 catch (System.Exception)
