@@ -475,8 +475,8 @@ namespace JalvoRia.VBReport8
 			// A move is stored as a Remove followed by an Insert, both flagged, so two records are
 			// undone together. The Insert is undone first, taking the node out of its new place,
 			// then the Remove, putting it back at its old index.
-			int n = this.undoList[this.undoList.Count - 1].Move ? 2 : 1;
-			for (int i = n; i > 0; i--)
+			int recordCount = this.undoList[this.undoList.Count - 1].Move ? 2 : 1;
+			for (int i = recordCount; i > 0; i--)
 			{
 				UndoRec undoRec = this.undoList[this.undoList.Count - 1];
 				switch (undoRec.Operation)
@@ -517,8 +517,8 @@ namespace JalvoRia.VBReport8
 			// Undo pushed a move's Insert record before its Remove record, so the top of this list
 			// is the Remove. Replaying from the top redoes the removal before the insertion, in
 			// the original order.
-			int n = this.redoList[this.redoList.Count - 1].Move ? 2 : 1;
-			for (int i = n; i > 0; --i)
+			int recordCount = this.redoList[this.redoList.Count - 1].Move ? 2 : 1;
+			for (int i = recordCount; i > 0; --i)
 			{
 				UndoRec undoRec = this.redoList[this.redoList.Count - 1];
 				switch (undoRec.Operation)
@@ -703,12 +703,12 @@ namespace JalvoRia.VBReport8
 					kind = dialog.SectionType;
 					break;
 				case 2:
-					int kind1 = ((CellInfo)selectNode.Nodes[0].Tag).InfoKind;
-					int kind2 = ((CellInfo)selectNode.Nodes[1].Tag).InfoKind;
+					int firstSectionKind = ((CellInfo)selectNode.Nodes[0].Tag).InfoKind;
+					int secondSectionKind = ((CellInfo)selectNode.Nodes[1].Tag).InfoKind;
 					// Section kinds are 2 (detail), 3 (header) and 4 (footer), which sum to 9, so
 					// the missing one is 9 minus the two present. Example: header 3 and detail 2
 					// leave 9 - 5 = 4, a footer.
-					kind = 9 - (kind1 + kind2);
+					kind = 9 - (firstSectionKind + secondSectionKind);
 					break;
 				default:
 					return;
@@ -1819,11 +1819,11 @@ namespace JalvoRia.VBReport8
 						kindValue = dialog.SectionType;
 						break;
 					case 2:
-						int kind1 = ((CellInfo)dropTreeNode.Nodes[0].Tag).InfoKind;
-						int kind2 = ((CellInfo)dropTreeNode.Nodes[1].Tag).InfoKind;
+						int firstSectionKind = ((CellInfo)dropTreeNode.Nodes[0].Tag).InfoKind;
+						int secondSectionKind = ((CellInfo)dropTreeNode.Nodes[1].Tag).InfoKind;
 						// Same rule as in AddSectionNode: with kinds 3 and 4 present, 9 - 7 = 2
 						// gives the detail section.
-						kindValue = 9 - (kind1 + kind2);
+						kindValue = 9 - (firstSectionKind + secondSectionKind);
 						break;
 					default:
 						return null;
