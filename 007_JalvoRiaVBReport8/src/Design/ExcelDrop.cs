@@ -67,18 +67,18 @@ namespace JalvoRia.VBReport8.Design
 			{
 				if (word[i] == 0)
 				{
-					string s = word.Substring(startPos, i - startPos);
-					if (s.Length == 5 && String.Compare(s, "Excel", true) == 0)
+					string linkField = word.Substring(startPos, i - startPos);
+					if (linkField.Length == 5 && String.Compare(linkField, "Excel", true) == 0)
 					{
 						startPos = i = i + 1;
 						continue;
 					}
 					// '[Book.xls]Sheet1
-					if (s.Contains("[") && s.Contains("]"))
+					if (linkField.Contains("[") && linkField.Contains("]"))
 					{
 						string file = "";
 						string sheet = "";
-						if (GetBookInfo(s, ref file, ref sheet))
+						if (GetBookInfo(linkField, ref file, ref sheet))
 						{
 							dropData.fileName = file;
 							dropData.bookName = Path.GetFileNameWithoutExtension(file);
@@ -87,9 +87,9 @@ namespace JalvoRia.VBReport8.Design
 					}
 					else
 					{
-						if (GetCellPos(s, ref dropData.sx, ref dropData.sy, ref dropData.ex, ref dropData.ey))
+						if (GetCellPos(linkField, ref dropData.sx, ref dropData.sy, ref dropData.ex, ref dropData.ey))
 						{
-							dropData.cellR1C1 = s;
+							dropData.cellR1C1 = linkField;
 							// sx and sy are 1-based R1C1 values, while GetA1String expects
 							// zero-based indexes.
 							dropData.cell = GetA1String(dropData.sx - 1, dropData.sy - 1);
@@ -258,8 +258,8 @@ namespace JalvoRia.VBReport8.Design
 				{
 					continue;
 				}
-				string sr2 = line.Substring(0, pos);
-				switch (sr2)
+				string recordType = line.Substring(0, pos);
+				switch (recordType)
 				{
 				case "B":
 					x = GetX(line, x);
@@ -322,19 +322,19 @@ namespace JalvoRia.VBReport8.Design
 				pos += 28;
 				length = BitConverter.ToInt32(data, pos);
 				pos += 6;
-				byte[] writeData = new byte[length];
-				Array.Copy(data, pos, writeData, 0, length);
+				byte[] fileNameBytes = new byte[length];
+				Array.Copy(data, pos, fileNameBytes, 0, length);
 				bookOrg = dropData.fileName;
-				dropData.fileName = System.Text.Encoding.Unicode.GetString(writeData);
+				dropData.fileName = System.Text.Encoding.Unicode.GetString(fileNameBytes);
 				dropData.bookName = Path.GetFileNameWithoutExtension(dropData.fileName);
 
 				pos += length;
 				length = BitConverter.ToInt32(data, pos);
 				pos += 4;
 				length *= 2;
-				byte[] postWriteData = new byte[length];
-				Array.Copy(data, pos, postWriteData, 0, length);
-				dropData.sheetName = System.Text.Encoding.Unicode.GetString(postWriteData);
+				byte[] targetBytes = new byte[length];
+				Array.Copy(data, pos, targetBytes, 0, length);
+				dropData.sheetName = System.Text.Encoding.Unicode.GetString(targetBytes);
 				// The stored target has the form Sheet!Range, so only the part before '!' is kept
 				// as the sheet name.
 				dropData.sheetName = dropData.sheetName.Substring(0, dropData.sheetName.IndexOf('!'));
@@ -373,7 +373,7 @@ namespace JalvoRia.VBReport8.Design
 			int x = 0;
 			int y = 0;
 			int pos;
-			string sr2;
+			string recordType;
 			while ((line = sr.ReadLine()) != null)
 			{
 				pos = line.IndexOf(';');
@@ -381,26 +381,26 @@ namespace JalvoRia.VBReport8.Design
 				{
 					continue;
 				}
-				sr2 = line.Substring(0, pos);
-				switch (sr2)
+				recordType = line.Substring(0, pos);
+				switch (recordType)
 				{
 				case "C":
 					x = GetX(line, x);
 					y = GetY(line, y);
-					string s = GetData(line);
-					if (s == null || String.Compare(s, 0, keyword, 0, keyword.Length) != 0)
+					string cellText = GetData(line);
+					if (cellText == null || String.Compare(cellText, 0, keyword, 0, keyword.Length) != 0)
 					{
 						continue;
 					}
-					VariableData v = new VariableData();
+					VariableData variable = new VariableData();
 					if (deleteKeyword)
 					{
-						s = s.Substring(keyword.Length);
+						cellText = cellText.Substring(keyword.Length);
 					}
-					v.name = s;
-					v.x = x;
-					v.y = y;
-					list.Add(v);
+					variable.name = cellText;
+					variable.x = x;
+					variable.y = y;
+					list.Add(variable);
 					continue;
 				// F records carry a position of their own. Following it keeps the X/Y values right
 				// for later C records that omit them.
@@ -416,10 +416,10 @@ namespace JalvoRia.VBReport8.Design
 			{
 				return null;
 			}
-			VariableData[] vd = new VariableData[list.Count];
-			list.CopyTo(vd);
+			VariableData[] variables = new VariableData[list.Count];
+			list.CopyTo(variables);
 
-			return vd;
+			return variables;
 		}
 		
 		/// <summary>
@@ -428,22 +428,22 @@ namespace JalvoRia.VBReport8.Design
 		/// </summary>
 		private static int GetX(string line, int x)
 		{
-			int r = GetPos(line, ";X");
-			if (r == -1)
+			int recordX = GetPos(line, ";X");
+			if (recordX == -1)
 			{
 				return x;
 			}
-			return r;
+			return recordX;
 		}
 
 		private static int GetY(string line, int y)
 		{
-			int r = GetPos(line, ";Y");
-			if (r == -1)
+			int recordY = GetPos(line, ";Y");
+			if (recordY == -1)
 			{
 				return y;
 			}
-			return r;
+			return recordY;
 		}
 		/// <summary>
 		/// Reads the run of digits that follows the two-character tag, e.g. ";X12;K5" gives 12.
@@ -516,9 +516,9 @@ namespace JalvoRia.VBReport8.Design
 		{
 			try
 			{
-				int n = link.IndexOf(']');
-				fileName = link.Substring(0, n);
-				sheetName = link.Substring(n + 1, link.Length - n - 1);
+				int closeBracketPos = link.IndexOf(']');
+				fileName = link.Substring(0, closeBracketPos);
+				sheetName = link.Substring(closeBracketPos + 1, link.Length - closeBracketPos - 1);
 				fileName = fileName.Replace("[", "");
 			}
 			catch
@@ -537,12 +537,12 @@ namespace JalvoRia.VBReport8.Design
 			string start = cell.Trim();
 			string end = "";
 
-			int n = 0;
+			int colonPos = 0;
 			if (cell.Contains(":"))
 			{
-				n = cell.IndexOf(':');
-				start = cell.Substring(0, n);
-				end = cell.Substring(n + 1, cell.Length - n - 1);
+				colonPos = cell.IndexOf(':');
+				start = cell.Substring(0, colonPos);
+				end = cell.Substring(colonPos + 1, cell.Length - colonPos - 1);
 			}
 			if (!GetXY(start, ref sx, ref sy))
 			{
@@ -592,10 +592,10 @@ namespace JalvoRia.VBReport8.Design
 
 				n = cell.IndexOf('R');
 				value = cell.Substring(n + 1, m - 1);
-				string w = cell.Substring(m + 1, cell.Length - m - 1);
+				string columnDigits = cell.Substring(m + 1, cell.Length - m - 1);
 
 				y = int.Parse(value);
-				x = int.Parse(w);
+				x = int.Parse(columnDigits);
 			}
 			catch
 			{
@@ -612,23 +612,23 @@ namespace JalvoRia.VBReport8.Design
 		private static string GetA1String(int x, int y)
 		{
 			int i = 0;
-			char[] id = new char[5];
+			char[] columnLetters = new char[5];
 
 			if (x >= 0 && x <= 16383)
 			{
 				if (x >= 26 + 26 * 26)
 				{
-					id[i++] = (char)('A' + (x - 26 - 26 * 26) / (26 * 26));
+					columnLetters[i++] = (char)('A' + (x - 26 - 26 * 26) / (26 * 26));
 				}
 
 				if (x >= 26)
 				{
-					id[i++] = (char)('A' + (x / 26 - 1) % 26);
+					columnLetters[i++] = (char)('A' + (x / 26 - 1) % 26);
 				}
-				id[i++] = (char)('A' + x % 26);
+				columnLetters[i++] = (char)('A' + x % 26);
 			}
 
-			string value = new String(id, 0, i);
+			string value = new String(columnLetters, 0, i);
 			if (y >= 0)
 			{
 				value += (y + 1).ToString();
