@@ -38,19 +38,19 @@ namespace JalvoRia.VBReport8
             // byte for the E0100 range, so the eight bits read back 0 to 239; for FE00 to FE0F it
             // stores 0x1F0 plus the low byte, which reads back 240 to 255.
             uint selectorField = (ch & 0x3FC00000) >> 22;
-            uint Uvs = 0;
+            uint selectorCodePoint = 0;
 			
             if (selectorField >= 0 && selectorField <= 239)
             {
-                Uvs = 0xe0100 | selectorField;
+                selectorCodePoint = 0xe0100 | selectorField;
             }
             else
             {
                 // Only the low four bits are kept, so a field of 0xF3 gives back FE03.
-                Uvs = 0xfe00 | (selectorField & 0xF);
+                selectorCodePoint = 0xfe00 | (selectorField & 0xF);
             }
 			
-            return new uint[] { GetBaseCodePoint(ch), Uvs };
+            return new uint[] { GetBaseCodePoint(ch), selectorCodePoint };
         }
 
         /// <summary>
@@ -398,7 +398,7 @@ namespace JalvoRia.VBReport8
         {
             // First pass: join surrogate pairs into code points, with -1 marking a dropped unit.
             // For example D842 followed by DFB7 gives (0x42 * 1024) + 0x3B7 + 0x10000 = 0x20BB7.
-            var tmp = new List<long>();
+            var codePoints = new List<long>();
             long last = -1;
             foreach (var ch in value)
             {
@@ -427,24 +427,24 @@ namespace JalvoRia.VBReport8
                     {
                         last = -1;
                     }
-                    tmp.Add(last);
+                    codePoints.Add(last);
                     last = -1;
                 }
             }
             // Second pass: a character of code point 32 or more absorbs a following variation
             // selector. A selector without a valid base before it is skipped and never stored.
-            for (int i = 0; i < tmp.Count; i++)
+            for (int i = 0; i < codePoints.Count; i++)
             {
-                last = tmp[i];
+                last = codePoints[i];
                 if (last == -1) continue;
                 if (last >= 0xE0100 && last <= 0xE01EF) continue; //If UVS char, skip
                 if (last >= 0xFE00 && last <= 0xFE0F) continue; //If UVS char, skip
-                if (last >= 32 && i+1 < tmp.Count)
+                if (last >= 32 && i+1 < codePoints.Count)
                 {
-                    long r = MekeCodeWithUvs(last, tmp[i + 1]);
-                    if (last != r)
+                    long packedCodePoint = MekeCodeWithUvs(last, codePoints[i + 1]);
+                    if (last != packedCodePoint)
                     {
-                        last = r;
+                        last = packedCodePoint;
                         // Skips the selector that was just packed into this entry.
                         i++;
                     }
