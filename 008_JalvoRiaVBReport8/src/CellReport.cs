@@ -27,13 +27,13 @@ namespace JalvoRia.VBReport8
 
         private static byte[] ReadAllFromStream(Stream stream)
         {
-            byte[] b = new byte[stream.Length - stream.Position];
-            int n = 0, r;
-            while (n < b.Length && (r = stream.Read(b, n, b.Length - n)) > 0)
-                n += r;
-            if (n < b.Length)
-                Array.Resize(ref b, n);
-            return b;
+            byte[] bytes = new byte[stream.Length - stream.Position];
+            int total = 0, read;
+            while (total < bytes.Length && (read = stream.Read(bytes, total, bytes.Length - total)) > 0)
+                total += read;
+            if (total < bytes.Length)
+                Array.Resize(ref bytes, total);
+            return bytes;
         }
 
         /// <summary>
@@ -94,17 +94,17 @@ namespace JalvoRia.VBReport8
         public void File(Stream stream)
         {
             // Reads from the stream's current position up to Length bytes. The stream must support
-            // Length, and an empty stream fails on b[0] below.
-            byte[] b = ReadAllFromStream(stream);
+            // Length, and an empty stream fails on bookBytes[0] below.
+            byte[] bookBytes = ReadAllFromStream(stream);
             // D0 CF are the first bytes of an OLE compound file, which is the container of the old
             // .xls format. Anything else is treated as .xlsx, with no further check.
-            if (b[0] == 0xD0 && b[1] == 0xCF)
+            if (bookBytes[0] == 0xD0 && bookBytes[1] == 0xCF)
                 parentComponent.ExcelFileType = ExcelFileType.xls;
             else
                 parentComponent.ExcelFileType = ExcelFileType.xlsx;
             // The file type must be set before the bytes are handed over, which is why detection
             // comes first.
-            parentComponent.ReportStream(b);
+            parentComponent.ReportStream(bookBytes);
         }
 
         /// <summary>
@@ -116,13 +116,13 @@ namespace JalvoRia.VBReport8
         {
             // Same as File(Stream): it reads the whole stream, detects the format, then passes on
             // the bytes.
-            byte[] b = ReadAllFromStream(stream);
+            byte[] bookBytes = ReadAllFromStream(stream);
             // The D0 CF prefix means xls; any other start means xlsx.
-            if (b[0] == 0xD0 && b[1] == 0xCF)
+            if (bookBytes[0] == 0xD0 && bookBytes[1] == 0xCF)
                 parentComponent.ExcelFileType = ExcelFileType.xls;
             else
                 parentComponent.ExcelFileType = ExcelFileType.xlsx;
-            parentComponent.ReportStream(b);
+            parentComponent.ReportStream(bookBytes);
         }
 
 
@@ -175,13 +175,13 @@ namespace JalvoRia.VBReport8
         {
             // Buffers the whole stream from its current position, then reuses the byte-array
             // detection logic.
-            byte[] b = ReadAllFromStream(stream);
-            if (b[0] == 0xD0 && b[1] == 0xCF)
+            byte[] bookBytes = ReadAllFromStream(stream);
+            if (bookBytes[0] == 0xD0 && bookBytes[1] == 0xCF)
                 parentComponent.ExcelFileType = ExcelFileType.xls;
             else
                 parentComponent.ExcelFileType = ExcelFileType.xlsx;
             // Called after the file type is chosen.
-            parentComponent.ReportEmbed(b);
+            parentComponent.ReportEmbed(bookBytes);
         }
 
 
