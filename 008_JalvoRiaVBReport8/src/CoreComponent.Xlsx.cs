@@ -558,12 +558,12 @@ namespace JalvoRia.VBReport8
 			return targets.Count > 0 ? targets : null;
 		}
 
-		private static readonly Regex a1 = new Regex(@"^\$?([A-Za-z]{1,3})\$?(\d{1,7})(?::\$?([A-Za-z]{1,3})\$?(\d{1,7}))?$");
+		private static readonly Regex a1Pattern = new Regex(@"^\$?([A-Za-z]{1,3})\$?(\d{1,7})(?::\$?([A-Za-z]{1,3})\$?(\d{1,7}))?$");
 
 		private static bool ParseA1(string text, out Rectangle rc)
 		{
 			rc = Rectangle.Empty;
-			Match m = a1.Match(text);
+			Match m = a1Pattern.Match(text);
 			if (!m.Success) { return false; }
 			int sx = CellReference.ConvertColStringToIndex(m.Groups[1].Value);
 			int sy = int.Parse(m.Groups[2].Value) - 1;
@@ -628,9 +628,9 @@ namespace JalvoRia.VBReport8
 			for (int i = list.Count - 1; i >= 0; i--)
 			{
 				Point p = list[i].Value;
-				int at = rows ? p.Y : p.X;
-				if (at < from) { continue; }
-				if (count < 0 && at < from - count)
+				int rowOrColumn = rows ? p.Y : p.X;
+				if (rowOrColumn < from) { continue; }
+				if (count < 0 && rowOrColumn < from - count)
 				{
 					list.RemoveAt(i);
 					continue;
@@ -1978,9 +1978,9 @@ namespace JalvoRia.VBReport8
 				return null;
 			}
 			Rectangle rc = targets[0];
-			XSSFSheet at = target;
-			Func<int, double> colWidth = x => at.GetColumnWidthInPixels(x);
-			Func<int, double> rowHeight = y => (at.GetRow(y) == null ? at.DefaultRowHeightInPoints : at.GetRow(y).HeightInPoints) * 96.0 / 72;
+			XSSFSheet xlsxSheet = target;
+			Func<int, double> colWidth = x => xlsxSheet.GetColumnWidthInPixels(x);
+			Func<int, double> rowHeight = y => (xlsxSheet.GetRow(y) == null ? xlsxSheet.DefaultRowHeightInPoints : xlsxSheet.GetRow(y).HeightInPoints) * 96.0 / 72;
 			int col1, col2, row1, row2;
 			double dx1, dx2, dy1, dy2;
 			Walk(colWidth, rc.X, Math.Max(sx, 0), out col1, out dx1);
@@ -2268,10 +2268,10 @@ namespace JalvoRia.VBReport8
 				return;
 			}
 			if (!this.XlsxValid()) { return; }
-			Func<MarginType, int> mm = type => (int)Math.Round(this.sheet.GetMargin(type) * 25.4);
-			margin = new Rectangle(mm(MarginType.LeftMargin), mm(MarginType.TopMargin), mm(MarginType.RightMargin), mm(MarginType.BottomMargin));
-			header = (short)mm(MarginType.HeaderMargin);
-			footer = (short)mm(MarginType.FooterMargin);
+			Func<MarginType, int> marginMm = type => (int)Math.Round(this.sheet.GetMargin(type) * 25.4);
+			margin = new Rectangle(marginMm(MarginType.LeftMargin), marginMm(MarginType.TopMargin), marginMm(MarginType.RightMargin), marginMm(MarginType.BottomMargin));
+			header = (short)marginMm(MarginType.HeaderMargin);
+			footer = (short)marginMm(MarginType.FooterMargin);
 		}
 
 		/// <summary>ヘッダーとフッター (Excel の &amp;L &amp;C &amp;R の形)</summary>
@@ -2605,9 +2605,9 @@ namespace JalvoRia.VBReport8
 			if (this.readShapes == null || this.readIndex >= this.readShapes.Count) { return; }
 			XSSFShape shape = this.readShapes[this.readIndex++];
 			XSSFClientAnchor anchor = (XSSFClientAnchor)shape.GetAnchor();
-			XSSFSheet at = (XSSFSheet)this.sheet;
-			Func<int, double> colEmu = col => Math.Max(1, at.GetColumnWidthInPixels(col) * 9525.0);
-			Func<int, double> rowEmu = row => Math.Max(1, (at.GetRow(row) == null ? at.DefaultRowHeightInPoints : at.GetRow(row).HeightInPoints) * 12700.0);
+			XSSFSheet xlsxSheet = (XSSFSheet)this.sheet;
+			Func<int, double> colEmu = col => Math.Max(1, xlsxSheet.GetColumnWidthInPixels(col) * 9525.0);
+			Func<int, double> rowEmu = row => Math.Max(1, (xlsxSheet.GetRow(row) == null ? xlsxSheet.DefaultRowHeightInPoints : xlsxSheet.GetRow(row).HeightInPoints) * 12700.0);
 			shapePosition.sx = (ushort)anchor.Col1;
 			shapePosition.sxh = (ushort)Math.Min(1023, anchor.Dx1 * 1024 / colEmu(anchor.Col1));
 			shapePosition.sy = (ushort)anchor.Row1;
