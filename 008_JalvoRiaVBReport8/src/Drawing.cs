@@ -43,12 +43,12 @@ namespace JalvoRia.VBReport8
 				}
 				else
 				{
-					int iValue = value.A << 24
+					int abgrColor = value.A << 24
 						| ((value.ToArgb() >> 16) & 255)
 						| (value.ToArgb() & 65280)
 						| ((value.ToArgb() << 16) & 16711680);
 
-					this.parentComponent.CoreComponent.LineColor = iValue;
+					this.parentComponent.CoreComponent.LineColor = abgrColor;
 				}
 			}
 		}
@@ -76,9 +76,9 @@ namespace JalvoRia.VBReport8
 
 					// Only the low 24 bits are kept, and bit 0x08000000 is set, for example
 					// 0x00000005 becomes 0x08000005.
-					int iValue = (int)value & 16777215 | 134217728;
+					int indexedColor = (int)value & 16777215 | 134217728;
 
-					this.parentComponent.CoreComponent.LineColor = iValue;
+					this.parentComponent.CoreComponent.LineColor = indexedColor;
 				}
 			}
 		}
@@ -100,9 +100,9 @@ namespace JalvoRia.VBReport8
 
 				// The weight is scaled by 12700 and truncated, so 1.5 becomes 19050; the maximum,
 				// 1584, gives 20116800, which fits in an int.
-				int iValue = (int)(value * 12700.0);
+				int weightEmu = (int)(value * 12700.0);
 
-				this.parentComponent.CoreComponent.LineWeight = iValue;
+				this.parentComponent.CoreComponent.LineWeight = weightEmu;
 			}
 		}
 
@@ -154,12 +154,12 @@ namespace JalvoRia.VBReport8
 				}
 				else
 				{
-					int iValue = value.A << 24
+					int abgrColor = value.A << 24
 						| ((value.ToArgb() >> 16) & 255)
 						| (value.ToArgb() & 65280)
 						| ((value.ToArgb() << 16) & 16711680);
 
-					this.parentComponent.CoreComponent.FillColor = iValue;
+					this.parentComponent.CoreComponent.FillColor = abgrColor;
 				}
 			}
 		}
@@ -184,9 +184,9 @@ namespace JalvoRia.VBReport8
 						value = value + 0x41;
 					}
 
-					int iValue = (int)value & 16777215 | 134217728;
+					int indexedColor = (int)value & 16777215 | 134217728;
 
-					this.parentComponent.CoreComponent.FillColor = iValue;
+					this.parentComponent.CoreComponent.FillColor = indexedColor;
 				}
 			}
 		}
@@ -261,9 +261,9 @@ namespace JalvoRia.VBReport8
 				{
 					// For Xls the colour is masked to 24 bits and bit 0x08000000 is set, as in
 					// LineColor2 but without the special case.
-					int iValue = (int)value & 16777215 | 134217728;
+					int indexedColor = (int)value & 16777215 | 134217728;
 
-					this.parentComponent.CoreComponent.TextBoxFontColor = iValue;
+					this.parentComponent.CoreComponent.TextBoxFontColor = indexedColor;
 				}
 			}
 		}
