@@ -21,13 +21,13 @@ namespace JalvoRia.VBReport8
         public int Compare(object data1, object data2)
         {
             //文字列として比較する
-            string s1 = ((SheetNameInfo)data1).sheetName.ToLower();
+            string infoName = ((SheetNameInfo)data1).sheetName.ToLower();
             // The second argument must be a plain string, not a SheetNameInfo, so the comparer
             // only fits lookups by name; the wrong type throws.
-            string s2 = ((string)data2).ToLower();
+            string wantedName = ((string)data2).ToLower();
 
             // 照合順序で検査に指定されているCultureの情報を使用する
-            return s1.CompareTo(s2);
+            return infoName.CompareTo(wantedName);
         }
     }
 }
