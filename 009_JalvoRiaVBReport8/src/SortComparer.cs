@@ -18,15 +18,15 @@ namespace JalvoRia.VBReport8
 		public int Compare(object data1, object data2)
 		{
 			// Both arguments must be SheetNameInfo, or the cast throws.
-			SheetNameInfo t1 = (SheetNameInfo)data1;
-			SheetNameInfo t2 = (SheetNameInfo)data2;
+			SheetNameInfo sheetInfo1 = (SheetNameInfo)data1;
+			SheetNameInfo sheetInfo2 = (SheetNameInfo)data2;
 
 			// シート名での比較とする。
-			string s1 = t1.sheetName.ToLower();
-			string s2 = t2.sheetName.ToLower();
+			string sheetName1 = sheetInfo1.sheetName.ToLower();
+			string sheetName2 = sheetInfo2.sheetName.ToLower();
 			// Lowercasing both names first makes the order ignore case, using the current culture
 			// for both the lowering and the comparison.
-			return s1.CompareTo(s2);
+			return sheetName1.CompareTo(sheetName2);
 		}
     }
 }
