@@ -166,15 +166,15 @@ namespace JalvoRia.VBReport8
 			Workbook workbook = workbooks.Open(fileName);
 			// ブック全体を計算
 			excelApplication.CalculateFull();
-			int n = 0;
+			int shapeIndex = 0;
 			Worksheet worksheet = workbook.Worksheets(viewData.sheetName);
 			// 選択セルの位置を調べる
 			Point pos = excelApplication.ActiveCellAddress;
 			double baseZoom = excelApplication.ActiveWindowZoom;
 			// グラフ描画時の倍率に設定する
 			excelApplication.ActiveWindowZoom = 100;
-			int cnt = worksheet.ChartObjects().Count;
-			for (int i = 1; i <= cnt; i++)
+			int chartCount = worksheet.ChartObjects().Count;
+			for (int i = 1; i <= chartCount; i++)
 			{
 				ChartObject chartObject = worksheet.ChartObjects(i);
 				Chart chart = chartObject.Chart;
@@ -258,11 +258,11 @@ namespace JalvoRia.VBReport8
 				// そうでなければ後ろに追加される
 				if (shapeInfo.graphImage.Length != 0)
 				{
-					// n is not reset for each chart, so every saved shape is matched at most once
-					// and in order. A chart with no match is appended, and n moves past it.
-					for (; n < viewData.shapeCount; n++)
+					// shapeIndex is not reset for each chart, so every saved shape is matched at most once
+					// and in order. A chart with no match is appended, and shapeIndex moves past it.
+					for (; shapeIndex < viewData.shapeCount; shapeIndex++)
 					{
-						ShapeInfo tempShapeInfo = viewData.shapeInfo[n];
+						ShapeInfo tempShapeInfo = viewData.shapeInfo[shapeIndex];
 						if (tempShapeInfo.drawType == 5)
 						{
 							if (tempShapeInfo.shapeType == 0)
@@ -274,20 +274,20 @@ namespace JalvoRia.VBReport8
 										tempShapeInfo.graphImage = shapeInfo.graphImage;
 										tempShapeInfo.graphArea = shapeInfo.graphArea;
 										shapeInfo = null;
-										n++;
+										shapeIndex++;
 										break;
 									}
 								}
 							}
 						}
 					}
-					if (n >= viewData.shapeCount)
+					if (shapeIndex >= viewData.shapeCount)
 					{
 						if (shapeInfo != null)
 						{
 							viewData.shapeInfo.Add(shapeInfo);
 							viewData.shapeCount++;
-							n++;
+							shapeIndex++;
 						}
 					}
 				}
@@ -408,14 +408,14 @@ namespace JalvoRia.VBReport8
 				// then deleted. This runs from the last index back to the first so deleting does
 				// not shift the indices still to come. It keeps names from clashing when report
 				// sheets are merged in.
-				Int32 n = workbook.Names.Count;
-				for (; n > 0; n--)
+				Int32 nameIndex = workbook.Names.Count;
+				for (; nameIndex > 0; nameIndex--)
 				{
 					// インポートの時も同じ問題があった
 					// テンプレートを複数読み込むと(Mergeを使った時)、テンプレートに作成された名前同士が衝突してしまうので、重複名のリネームを行う
 					String uniqueName = "__NAME_Modify__";
-					Name name = workbook.Names.Item(n);
-					uniqueName += n.ToString();
+					Name name = workbook.Names.Item(nameIndex);
+					uniqueName += nameIndex.ToString();
 					name.RefersToR1C1 = "=R1";
 					name.NameValue = uniqueName;
 					name.Delete();
@@ -687,16 +687,16 @@ namespace JalvoRia.VBReport8
 				worksheet = workbook.Sheets("Sheet1");
 			}
 			{
-				Int32 n = workbook.Names.Count;
-				for (; n > 0; n--)
+				Int32 nameIndex = workbook.Names.Count;
+				for (; nameIndex > 0; nameIndex--)
 				{
 					// インポートの時も同じ問題があった
 					// テンプレートを複数読み込むと(Merge を使った時)、
 					// テンプレートに作成された名前同士が衝突してしまうので、
 					// 重複名のリネームを行う
 					String uniqueName = "__NAME_Modify__";
-					Name name = workbook.Names.Item(n);
-					uniqueName += n.ToString();
+					Name name = workbook.Names.Item(nameIndex);
+					uniqueName += nameIndex.ToString();
 					name.RefersToR1C1 = "=R1";
 					name.NameValue = uniqueName;
 					name.Delete();
@@ -892,8 +892,8 @@ namespace JalvoRia.VBReport8
 		FINALY:
 			if (books != null)
 			{
-				Int32 n = books.Length;
-				for (Int32 i = 0; i < n; i++)
+				Int32 bookCount = books.Length;
+				for (Int32 i = 0; i < bookCount; i++)
 				{
 					if (books[i] != null)
 					{
@@ -952,7 +952,7 @@ namespace JalvoRia.VBReport8
 				return ErrorNo.ExcelObjectVersionIsInvalid;
 			}
 			bool isStop = false;
-			int n;
+			int reportIndex;
 			int firstPageNumber = 1;
 			int pageNo = 1;
 			int from = 1;
@@ -970,17 +970,17 @@ namespace JalvoRia.VBReport8
 			FromTo fromTo = new FromTo(printPageInfo);
 			// Counts only the pages the range selects, so progress runs from 1 to printAllCount
 			// and not over the whole document.
-			for (int cnt = 0; cnt < document.AllPage; cnt++)
+			for (int pageIndex = 0; pageIndex < document.AllPage; pageIndex++)
 			{
-				if (fromTo.Check(cnt + 1))
+				if (fromTo.Check(pageIndex + 1))
 				{
 					printAllCount++;
 				}
 			}
-			for (n = 0; n < reportInfo.Count; n++)
+			for (reportIndex = 0; reportIndex < reportInfo.Count; reportIndex++)
 			{
 				pageNo = total + 1;
-				ReportInfo info = reportInfo[n];
+				ReportInfo info = reportInfo[reportIndex];
 				AutomationProgressEventArgs printExcelEventResult = new AutomationProgressEventArgs(ProgressType.Print, printCount, printAllCount, isStop);
 				this.OnAutomationProgress(printExcelEventResult);
 				isStop = printExcelEventResult.Stop;
@@ -993,15 +993,15 @@ namespace JalvoRia.VBReport8
 				// First checks whether this report has any selected page at all. A report with
 				// none is never opened, and its pages are still added to total so later reports
 				// keep their global offsets.
-				if (!GetPrintPage(n, ref pageNo, ref firstPageNumber, ref from, ref to, total, printPageInfo, document.AllPage))
+				if (!GetPrintPage(reportIndex, ref pageNo, ref firstPageNumber, ref from, ref to, total, printPageInfo, document.AllPage))
 				{
 					total += info.realPageCount;
 					continue;
 				}
 				if (info.fileName == "")
 				{
-					document.Save(n);
-					info = reportInfo[n];
+					document.Save(reportIndex);
+					info = reportInfo[reportIndex];
 				}
 				workbook = workbooks.Open(info.fileName);
 				if (workbook == null)
@@ -1022,7 +1022,7 @@ namespace JalvoRia.VBReport8
 				}
 				// Prints one page per pass. GetPrintPage moves pageNo to the next selected page;
 				// the increment below steps past the page just printed.
-				while (GetPrintPage(n, ref pageNo, ref firstPageNumber, ref from, ref to, total, printPageInfo, document.AllPage))
+				while (GetPrintPage(reportIndex, ref pageNo, ref firstPageNumber, ref from, ref to, total, printPageInfo, document.AllPage))
 				{
 					pageNo = pageNo + 1;
 					// 印刷中の表示の処理を行う
@@ -1102,12 +1102,12 @@ namespace JalvoRia.VBReport8
 			}
 			if (isPrint)
 			{
-				// s is the page's position inside this report, counted from 1. The loop finds the
-				// s-th sheet page that this report's own pageInfo selects, so hidden or skipped
-				// sheet pages are not counted. Example: pageInfo "1,3-5" with s=2 gives from=3. If
-				// pageInfo never selects s pages, this loop never ends.
-				Int32 s = pageNo;
-				s -= total;
+				// pageInReport is the page's position inside this report, counted from 1. The loop finds the
+				// pageInReport-th sheet page that this report's own pageInfo selects, so hidden or skipped
+				// sheet pages are not counted. Example: pageInfo "1,3-5" with pageInReport=2 gives from=3. If
+				// pageInfo never selects pageInReport pages, this loop never ends.
+				Int32 pageInReport = pageNo;
+				pageInReport -= total;
 				FromTo fromTo = new FromTo(document.ReportInfo[reportIndex].pageInfo);
 				int selectedCount = 0;
 				from = 1;
@@ -1117,7 +1117,7 @@ namespace JalvoRia.VBReport8
 					{
 						selectedCount++;
 					}
-					if (selectedCount == s)
+					if (selectedCount == pageInReport)
 					{
 						break;
 					}
@@ -1169,9 +1169,9 @@ namespace JalvoRia.VBReport8
 			Point p = new Point(0, 0);
 			// 文字列をコピー
 			String str = cell.ToUpper().Trim();
-			Int32[] chFlag = new Int32[3];
-			chFlag[1] = 'Y' - 'A';
-			chFlag[2] = 'Z' - 'A';
+			Int32[] letters = new Int32[3];
+			letters[1] = 'Y' - 'A';
+			letters[2] = 'Z' - 'A';
 			Int32 i = 0;
 			// At most three letters are read as the column. Any letter after the third is left to
 			// the row parse, which then fails.
@@ -1185,29 +1185,29 @@ namespace JalvoRia.VBReport8
 				{
 					break;
 				}
-				chFlag[0] = chFlag[1];
-				chFlag[1] = chFlag[2];
-				chFlag[2] = ((Int32)str[i] - (Int32)'A');
+				letters[0] = letters[1];
+				letters[1] = letters[2];
+				letters[2] = ((Int32)str[i] - (Int32)'A');
 				i++;
 			}
 			// 列位置の計算
 			if (0 < i)
 			{
 				// Column letters become a 1-based column number. Each unused leading slot of
-				// chFlag counts as -1 (slot 1 starts at 'Y'-'A' and slot 2 at 'Z'-'A', and the
+				// letters counts as -1 (slot 1 starts at 'Y'-'A' and slot 2 at 'Z'-'A', and the
 				// +703 and modulo 17576 cancel the offset). Worked example: "B3" gives slots (24,
 				// 25, 1) → (16224+650+1+703) % 17576 = 2, which is column B.
-				Int32 k = (chFlag[0] * 676 + chFlag[1] * 26 + chFlag[2] + 703) % 17576;
-				Int32 r = 0;
+				Int32 column = (letters[0] * 676 + letters[1] * 26 + letters[2] + 703) % 17576;
+				Int32 row = 0;
 				Int32 cnt = 1;
 				try
 				{
-					r = Int32.Parse(str.Substring(i));
+					row = Int32.Parse(str.Substring(i));
 					// Both row and column are turned into 0-based values here; callers add 1
 					// before passing them to Cells. If the text after the letters is not an
 					// integer, the point stays (0,0), which means A1.
-					p.Y = r - cnt;
-					p.X = k - cnt;
+					p.Y = row - cnt;
+					p.X = column - cnt;
 				}
 				catch
 				{
@@ -1223,20 +1223,20 @@ namespace JalvoRia.VBReport8
 		/// <returns>重複のない新しいシート名</returns>
 		private String GetCopySheetName(String sheetName, Int32 index)
 		{
-			String strbuf = sheetName;
-			String numbuf = string.Format(" ({0})", index);
+			String newName = sheetName;
+			String suffix = string.Format(" ({0})", index);
 			// Sheet names are limited to 31 characters, so the base name is shortened so the "
 			// (n)" suffix always fits. Example: a 30-character name with " (2)" is cut to 27
 			// characters.
-			if (strbuf.Length + numbuf.Length > 31)
+			if (newName.Length + suffix.Length > 31)
 			{
 				// 31文字以上にならないように切る
-				strbuf = strbuf.Substring(0, 31 - numbuf.Length);
+				newName = newName.Substring(0, 31 - suffix.Length);
 			}
-			strbuf += numbuf;
+			newName += suffix;
 			// 参照渡しではなく値渡しにしないと、
 			// 戻り値をそのまま使ってはいけないので
-			return (String)strbuf.Clone();
+			return (String)newName.Clone();
 		}
 		void FormatHeaderFooter(string headerFooter, out String left, out String center, out String right, int allPage)
 		{
@@ -1278,19 +1278,19 @@ namespace JalvoRia.VBReport8
 		{
 			int nLength;
 			string token;
-			int n = 0;
+			int tokenPos = 0;
 			int i;
-			String buff = "";
+			String tokenText = "";
 			// トーケンを検索
-			n = sourceString.IndexOf(tokenString);
-			if (n >= 0)
+			tokenPos = sourceString.IndexOf(tokenString);
+			if (tokenPos >= 0)
 			{
 				nLength = sourceString.Length;
 				// トーケンを発見した個所が文字列の最初でない場合
-				if (n != 0)
+				if (tokenPos != 0)
 				{
 					// 検索終了位置までをトーケンを検索していく
-					for (i = 0; i < n; i++)
+					for (i = 0; i < tokenPos; i++)
 					{
 						// 0から順にトーケンを検索していく
 						i = sourceString.IndexOf("&", i);
@@ -1300,11 +1300,11 @@ namespace JalvoRia.VBReport8
 						if (token == "&L" || token == "&C" || token == "&R")
 						{
 							// 見つけたトーケンが今発見個所よりも前にある場合
-							if (i != n)
+							if (i != tokenPos)
 							{
 								break;
 							}
-							buff += sourceString.Substring(0, n);
+							tokenText += sourceString.Substring(0, tokenPos);
 							break;
 						}
 					}
@@ -1312,16 +1312,16 @@ namespace JalvoRia.VBReport8
 				// Gathers the text after this token up to the next section code. When it meets a
 				// different code, the search jumps to the next place where this same token
 				// appears, so repeated sections are joined together.
-				n = n + 2;
+				tokenPos = tokenPos + 2;
 				// トーケンの次の位置から文字列の最後まで
-				for (i = n; i < nLength; i++)
+				for (i = tokenPos; i < nLength; i++)
 				{
 					// 最後の文字
 					if (i == nLength - 1)
 					{
 						// The last character is added on its own because Substring(i, 2) would go
 						// past the end of the string.
-						buff += sourceString[i];
+						tokenText += sourceString[i];
 						break;
 					}
 					// 指定したトーケンを取得
@@ -1343,11 +1343,11 @@ namespace JalvoRia.VBReport8
 					}
 					else
 					{
-						buff += sourceString[i];
+						tokenText += sourceString[i];
 					}
 				}
 			}
-			return buff;
+			return tokenText;
 		}
 		/// <summary>
 		/// Excelがインストールされているかを判定する
