@@ -101,18 +101,18 @@ namespace JalvoRia.VBReport8
             this.workBooks = new Workbooks(this.excelApplication, this.excelInstance);
             if (this.excelApplication != null && this.excelInstance != null)
             {
-                Object o;
+                Object versionValue;
                 //get Excel version
-                o = this.excelApplication.InvokeMember("Version",
+                versionValue = this.excelApplication.InvokeMember("Version",
                     BindingFlags.GetProperty, null, this.excelInstance, null);
                 string versionDigits = "";
-                string versionText = o.ToString();
+                string versionText = versionValue.ToString();
                 for (int index = 0; index < versionText.Length; index++)
                 {
-                    Char rc = versionText[index];
-                    if (Char.IsDigit(rc) || rc == '.')
+                    Char versionChar = versionText[index];
+                    if (Char.IsDigit(versionChar) || versionChar == '.')
                     {
-                        versionDigits += rc.ToString();
+                        versionDigits += versionChar.ToString();
                     }
                 }
                 if (versionDigits.Length > 0)
@@ -477,14 +477,14 @@ namespace JalvoRia.VBReport8
                     {
                         return zoom;
                     }
-                    Object o = this.typeActiveWindow.InvokeMember("Zoom",
+                    Object zoomValue = this.typeActiveWindow.InvokeMember("Zoom",
                         BindingFlags.GetProperty, null, this.activeWindow, null);
-                    if (o == null)
+                    if (zoomValue == null)
                     {
                         return zoom;
                     }
                     // The cast fails for a non-double result. The catch then returns -1.
-                    zoom = (double)o;
+                    zoom = (double)zoomValue;
                 }
                 catch
                 {
@@ -563,13 +563,13 @@ namespace JalvoRia.VBReport8
                     {
                         return column;
                     }
-                    Object o = this.typeActiveCell.InvokeMember("Column",
+                    Object columnValue = this.typeActiveCell.InvokeMember("Column",
 						BindingFlags.GetProperty, null, this.activeCell, null);
-                    if (o == null)
+                    if (columnValue == null)
                     {
                         return column;
                     }
-                    column = (int)o;
+                    column = (int)columnValue;
                 }
                 catch
                 {
@@ -589,13 +589,13 @@ namespace JalvoRia.VBReport8
                     {
                         return row;
                     }
-                    Object o = this.typeActiveCell.InvokeMember("Row",
+                    Object rowValue = this.typeActiveCell.InvokeMember("Row",
 						BindingFlags.GetProperty, null, this.activeCell, null);
-                    if (o == null)
+                    if (rowValue == null)
                     {
                         return row;
                     }
-                    row = (int)o;
+                    row = (int)rowValue;
                 }
                 catch
                 {
