@@ -71,20 +71,20 @@ namespace JalvoRia.VBReport8
             }
             if (sheets != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
                     // ReleaseComObject returns the runtime callable wrapper's remaining reference
                     // count; the field is cleared only when that count reaches zero, so a wrapper
                     // still held elsewhere keeps its reference for a later Release call. An
-                    // exception from an already detached object is swallowed and leaves n at 0,
+                    // exception from an already detached object is swallowed and leaves refCount at 0,
                     // which also clears the field.
-                    n = Marshal.ReleaseComObject(sheets);
+                    refCount = Marshal.ReleaseComObject(sheets);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     sheets = null;
                 }
@@ -392,15 +392,15 @@ namespace JalvoRia.VBReport8
             }
             if (worksheet != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
-                    n = Marshal.ReleaseComObject(worksheet);
+                    refCount = Marshal.ReleaseComObject(worksheet);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     worksheet = null;
                 }
@@ -638,15 +638,15 @@ namespace JalvoRia.VBReport8
         {
             if (styles != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
-                    n = Marshal.ReleaseComObject(styles);
+                    refCount = Marshal.ReleaseComObject(styles);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     styles = null;
                 }
@@ -738,15 +738,15 @@ namespace JalvoRia.VBReport8
             }
             if (shapes != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
-                    n = Marshal.ReleaseComObject(shapes);
+                    refCount = Marshal.ReleaseComObject(shapes);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     shapes = null;
                 }
@@ -917,15 +917,15 @@ namespace JalvoRia.VBReport8
         {
             if (shape != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
-                    n = Marshal.ReleaseComObject(shape);
+                    refCount = Marshal.ReleaseComObject(shape);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     shape = null;
                 }
@@ -1018,15 +1018,15 @@ namespace JalvoRia.VBReport8
         {
             if (range != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
-                    n = Marshal.ReleaseComObject(range);
+                    refCount = Marshal.ReleaseComObject(range);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     range = null;
                 }
@@ -1300,15 +1300,15 @@ namespace JalvoRia.VBReport8
         {
             if (pageSetup != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
-                    n = Marshal.ReleaseComObject(pageSetup);
+                    refCount = Marshal.ReleaseComObject(pageSetup);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     pageSetup = null;
                 }
@@ -1371,15 +1371,15 @@ namespace JalvoRia.VBReport8
             }
             if (names != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
-                    n = Marshal.ReleaseComObject(names);
+                    refCount = Marshal.ReleaseComObject(names);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     names = null;
                 }
@@ -1519,15 +1519,15 @@ namespace JalvoRia.VBReport8
         {
             if (name != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
-                    n = Marshal.ReleaseComObject(name);
+                    refCount = Marshal.ReleaseComObject(name);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     name = null;
                 }
@@ -1589,15 +1589,15 @@ namespace JalvoRia.VBReport8
         {
             if (chartObjects != null)
             {
-                int n = 0;
+                int refCount = 0;
                 try
                 {
-                    n = Marshal.ReleaseComObject(chartObjects);
+                    refCount = Marshal.ReleaseComObject(chartObjects);
                 }
                 catch 
                 { 
                 }
-                if (n <= 0)
+                if (refCount <= 0)
                 {
                     chartObjects = null;
                 }
