@@ -157,8 +157,8 @@ namespace JalvoRia.VBReport8 {
 		/// </summary>
 		private Rectangle MergeOf(CellData cell) {
 			Point p = cell.start.Location;
-			foreach (Rectangle m in view.mergeRectArray ?? new Rectangle[0]) {
-				if (p.X >= m.X && p.X <= m.Width && p.Y >= m.Y && p.Y <= m.Height && p != m.Location) { return m; }
+			foreach (Rectangle merge in view.mergeRectArray ?? new Rectangle[0]) {
+				if (p.X >= merge.X && p.X <= merge.Width && p.Y >= merge.Y && p.Y <= merge.Height && p != merge.Location) { return merge; }
 			}
 			return Rectangle.Empty;
 		}
@@ -168,13 +168,13 @@ namespace JalvoRia.VBReport8 {
 		/// </summary>
 		private void DrawBorders(CellData cell) {
 			CellAttrInfo attr = AttrOf(XfOf(cell));
-			Rectangle r = cell.end, m = MergeOf(cell);
-			bool inside = m != Rectangle.Empty;
+			Rectangle r = cell.end, merge = MergeOf(cell);
+			bool inside = merge != Rectangle.Empty;
 			Point p = cell.start.Location;
-			if (!inside || p.Y == m.Y) { DrawBorder(attr.dgTop, attr.icvTop, new PointF(r.Left, r.Top), new PointF(r.Right, r.Top)); }
-			if (!inside || p.Y == m.Height) { DrawBorder(attr.dgBottom, attr.icvBottom, new PointF(r.Left, r.Bottom), new PointF(r.Right, r.Bottom)); }
-			if (!inside || p.X == m.X) { DrawBorder(attr.dgLeft, attr.icvLeft, new PointF(r.Left, r.Top), new PointF(r.Left, r.Bottom)); }
-			if (!inside || p.X == m.Width) { DrawBorder(attr.dgRight, attr.icvRight, new PointF(r.Right, r.Top), new PointF(r.Right, r.Bottom)); }
+			if (!inside || p.Y == merge.Y) { DrawBorder(attr.dgTop, attr.icvTop, new PointF(r.Left, r.Top), new PointF(r.Right, r.Top)); }
+			if (!inside || p.Y == merge.Height) { DrawBorder(attr.dgBottom, attr.icvBottom, new PointF(r.Left, r.Bottom), new PointF(r.Right, r.Bottom)); }
+			if (!inside || p.X == merge.X) { DrawBorder(attr.dgLeft, attr.icvLeft, new PointF(r.Left, r.Top), new PointF(r.Left, r.Bottom)); }
+			if (!inside || p.X == merge.Width) { DrawBorder(attr.dgRight, attr.icvRight, new PointF(r.Right, r.Top), new PointF(r.Right, r.Bottom)); }
 			if (inside) { return; }
 			if ((attr.grbitDiag & 1) != 0) { DrawBorder(attr.dgDiag, attr.icvDiag, new PointF(r.Left, r.Top), new PointF(r.Right, r.Bottom)); }
 			if ((attr.grbitDiag & 2) != 0) { DrawBorder(attr.dgDiag, attr.icvDiag, new PointF(r.Left, r.Bottom), new PointF(r.Right, r.Top)); }
@@ -362,14 +362,14 @@ namespace JalvoRia.VBReport8 {
 			if (style <= 0) { return; }
 			float dx = tip.X - tail.X, dy = tip.Y - tail.Y, length = (float)Math.Sqrt(dx * dx + dy * dy);
 			if (length == 0) { return; }
-			float l = Math.Max(pen.Width, 25) * (3 + (size % 3));
-			float ux = dx / length * l, uy = dy / length * l, nx = -uy / 2, ny = ux / 2;
+			float headLength = Math.Max(pen.Width, 25) * (3 + (size % 3));
+			float ux = dx / length * headLength, uy = dy / length * headLength, nx = -uy / 2, ny = ux / 2;
 			PointF back = new PointF(tip.X - ux, tip.Y - uy);
 			PointF[] head;
 			switch (style) {
 				case 2: head = new[] { tip, new PointF(back.X + nx, back.Y + ny), new PointF(tip.X - ux * 0.6f, tip.Y - uy * 0.6f), new PointF(back.X - nx, back.Y - ny) }; break;
 				case 3: head = new[] { new PointF(tip.X + ux / 2, tip.Y + uy / 2), new PointF(tip.X + nx, tip.Y + ny), new PointF(tip.X - ux / 2, tip.Y - uy / 2), new PointF(tip.X - nx, tip.Y - ny) }; break;
-				case 4: head = Ellipse(new RectangleF(tip.X - l / 2, tip.Y - l / 2, l, l)); break;
+				case 4: head = Ellipse(new RectangleF(tip.X - headLength / 2, tip.Y - headLength / 2, headLength, headLength)); break;
 				case 5:
 					g.DrawLine(pen, tip, new PointF(back.X + nx, back.Y + ny));
 					g.DrawLine(pen, tip, new PointF(back.X - nx, back.Y - ny));
@@ -382,8 +382,8 @@ namespace JalvoRia.VBReport8 {
 		private static PointF[] Ellipse(RectangleF r) {
 			PointF[] points = new PointF[72];
 			for (int i = 0; i < points.Length; i++) {
-				double a = Math.PI * 2 * i / points.Length;
-				points[i] = new PointF(r.X + r.Width / 2 * (float)(1 + Math.Cos(a)), r.Y + r.Height / 2 * (float)(1 + Math.Sin(a)));
+				double angle = Math.PI * 2 * i / points.Length;
+				points[i] = new PointF(r.X + r.Width / 2 * (float)(1 + Math.Cos(angle)), r.Y + r.Height / 2 * (float)(1 + Math.Sin(angle)));
 			}
 			return points;
 		}
@@ -412,8 +412,8 @@ namespace JalvoRia.VBReport8 {
 		private void DrawShapeText(ShapeInfo shape) {
 			if (shape.shapeText.pos < 0 || shape.shapeText.pos >= view.shapeTextInfoList.Count) { return; }
 			TextInfo text = view.shapeTextInfoList[(int)shape.shapeText.pos].textInfoList[0];
-			Rectangle m = shape.shapeText.margin, r = shape.rect;
-			RectangleF rect = RectangleF.FromLTRB(r.Left + m.X, r.Top + m.Y, r.Right - m.Width, r.Bottom - m.Height);
+			Rectangle textMargin = shape.shapeText.margin, r = shape.rect;
+			RectangleF rect = RectangleF.FromLTRB(r.Left + textMargin.X, r.Top + textMargin.Y, r.Right - textMargin.Width, r.Bottom - textMargin.Height);
 			using (StringFormat format = new StringFormat())
 			using (Font font = FontOf(text.fontNo, 1))
 			using (SolidBrush brush = new SolidBrush(ColorOf(text))) {
@@ -439,9 +439,9 @@ namespace JalvoRia.VBReport8 {
 				// Rings from the outside in, each a step of the colour.
 				float cx = rc.X + rc.Width / 2f, cy = rc.Y + rc.Height / 2f, rx = rc.Width * 0.71f, ry = rc.Height * 0.71f;
 				for (int per = per2; per >= per1; per--) {
-					float f = per / 100f, t = (float)(per - per1) / (per2 - per1);
+					float ringScale = per / 100f, t = (float)(per - per1) / (per2 - per1);
 					using (SolidBrush brush = new SolidBrush(Blend(c1, c2, t))) {
-						g.FillPolygon(brush, Ellipse(new RectangleF(cx - rx * f, cy - ry * f, rx * f * 2, ry * f * 2)));
+						g.FillPolygon(brush, Ellipse(new RectangleF(cx - rx * ringScale, cy - ry * ringScale, rx * ringScale * 2, ry * ringScale * 2)));
 					}
 				}
 			} else {
@@ -449,12 +449,12 @@ namespace JalvoRia.VBReport8 {
 				PointF way = kind == 1 ? new PointF(0, rc.Height) : kind == 3 ? new PointF(rc.Width, 0) : kind == 4 ? new PointF(-rc.Width, rc.Height) : new PointF(rc.Width, rc.Height);
 				// Along way, the band runs from per1 to per2; across it, far enough to cover rc.
 				float across = (float)(rc.Width + rc.Height) / (float)Math.Sqrt(way.X * way.X + way.Y * way.Y);
-				PointF n = new PointF(-way.Y * across, way.X * across);
+				PointF normal = new PointF(-way.Y * across, way.X * across);
 				PointF p1 = new PointF(start.X + way.X * per1 / 100f, start.Y + way.Y * per1 / 100f);
 				PointF p2 = new PointF(start.X + way.X * per2 / 100f, start.Y + way.Y * per2 / 100f);
-				PointF[] band = { new PointF(p1.X - n.X, p1.Y - n.Y), new PointF(p1.X + n.X, p1.Y + n.Y), new PointF(p2.X + n.X, p2.Y + n.Y), new PointF(p2.X - n.X, p2.Y - n.Y) };
-				PointF e2 = new PointF(p2.X + (p2.X - p1.X) * 0.001f, p2.Y + (p2.Y - p1.Y) * 0.001f);
-				using (LinearGradientBrush brush = new LinearGradientBrush(p1, e2, c1, c2)) { g.FillPolygon(brush, band); }
+				PointF[] band = { new PointF(p1.X - normal.X, p1.Y - normal.Y), new PointF(p1.X + normal.X, p1.Y + normal.Y), new PointF(p2.X + normal.X, p2.Y + normal.Y), new PointF(p2.X - normal.X, p2.Y - normal.Y) };
+				PointF gradientEnd = new PointF(p2.X + (p2.X - p1.X) * 0.001f, p2.Y + (p2.Y - p1.Y) * 0.001f);
+				using (LinearGradientBrush brush = new LinearGradientBrush(p1, gradientEnd, c1, c2)) { g.FillPolygon(brush, band); }
 			}
 			if (pt != null) { g.ResetClip(new Region(), CombineMode.Replace); }
 		}
