@@ -1350,8 +1350,8 @@ namespace JalvoRia.VBReport8 {
             // regions are still disposed.
             RectangleF ret = regions[0].GetBounds(viewGraphics);
 
-            foreach (Region r in regions) {
-                r.Dispose();
+            foreach (Region region in regions) {
+                region.Dispose();
             }
 
             return ret;
