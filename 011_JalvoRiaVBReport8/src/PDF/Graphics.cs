@@ -38,8 +38,8 @@ namespace JalvoRia.PDF.Drawing {
 			xg.Save();
 			saved = true;
 			foreach (GraphicsPath path in clip) { xg.IntersectClip(ToXPath(path)); }
-			float[] e = transform.Elements;
-			xg.MultiplyTransform(new XMatrix(e[0], e[1], e[2], e[3], e[4], e[5]));
+			float[] elements = transform.Elements;
+			xg.MultiplyTransform(new XMatrix(elements[0], elements[1], elements[2], elements[3], elements[4], elements[5]));
 			applied = true;
 		}
 
@@ -77,15 +77,15 @@ namespace JalvoRia.PDF.Drawing {
 				xg.DrawPath(new XSolidBrush(ToXColor(((SolidBrush)brush).Color)), xpath);
 			} else if (brush is LinearGradientBrush) {
 				LinearGradientBrush gradient = (LinearGradientBrush)brush;
-				RectangleF r = gradient.Rectangle;
-				PointF[] ends = { new PointF(r.Left, r.Top), new PointF(r.Right, r.Top) };
+				RectangleF gradientRect = gradient.Rectangle;
+				PointF[] ends = { new PointF(gradientRect.Left, gradientRect.Top), new PointF(gradientRect.Right, gradientRect.Top) };
 				gradient.Transform.TransformPoints(ends);
 				xg.DrawPath(new XLinearGradientBrush(new XPoint(ends[0].X, ends[0].Y), new XPoint(ends[1].X, ends[1].Y),
 					ToXColor(gradient.LinearColors[0]), ToXColor(gradient.LinearColors[1])), xpath);
 			} else {
 				RectangleF bounds = path.GetBounds();
-				float[] e = transform.Elements;
-				double scale = Math.Sqrt(Math.Abs(e[0] * e[3] - e[1] * e[2])) * Math.Max(1, document.Resources.PatternQuality / 25.0);
+				float[] elements = transform.Elements;
+				double scale = Math.Sqrt(Math.Abs(elements[0] * elements[3] - elements[1] * elements[2])) * Math.Max(1, document.Resources.PatternQuality / 25.0);
 				int width = Math.Max(1, (int)Math.Ceiling(bounds.Width * scale)), height = Math.Max(1, (int)Math.Ceiling(bounds.Height * scale));
 				if ((long)width * height > 16000000) { return; }
 				using (Bitmap bitmap = new Bitmap(width, height))
@@ -265,7 +265,7 @@ namespace JalvoRia.PDF.Drawing {
 			using (var identity = new System.Drawing.Drawing2D.Matrix()) {
 				GraphicsPath path = new GraphicsPath();
 				path.AddRectangle(RectangleF.Empty);
-				foreach (RectangleF r in combined.GetRegionScans(identity)) { path.AddRectangle(r); }
+				foreach (RectangleF scan in combined.GetRegionScans(identity)) { path.AddRectangle(scan); }
 				if (!combined.IsInfinite(measure)) { clip.Add(path); }
 			}
 			combined.Dispose();
