@@ -298,17 +298,17 @@ namespace JalvoRia.VBReport8 {
       }
       SizeF page = this.PagePixels();
       int bar = this.preview.GetScrollBarSize.Width;
-      float w = (this.preview.Width - 2 * pageMargin - (this.fit == 1 ? 0 : bar)) * 100f / page.Width;
-      float h = (this.preview.Height - 2 * pageMargin - (this.fit == 1 ? 0 : bar)) * 100f / page.Height;
-      int z = (int)(this.fit == 1 ? Math.Min(w, h) : this.fit == 2 ? w : h);
-      return Math.Max(10, z);
+      float widthZoom = (this.preview.Width - 2 * pageMargin - (this.fit == 1 ? 0 : bar)) * 100f / page.Width;
+      float heightZoom = (this.preview.Height - 2 * pageMargin - (this.fit == 1 ? 0 : bar)) * 100f / page.Height;
+      int fitZoom = (int)(this.fit == 1 ? Math.Min(widthZoom, heightZoom) : this.fit == 2 ? widthZoom : heightZoom);
+      return Math.Max(10, fitZoom);
     }
 
     /// <summary>ページのピクセルでの位置と大きさ (スクロールを含む)</summary>
     private Rectangle PageBounds() {
       SizeF page = this.PagePixels();
-      float z = this.ViewZoom / 100f;
-      Size size = new Size((int)(page.Width * z), (int)(page.Height * z));
+      float scale = this.ViewZoom / 100f;
+      Size size = new Size((int)(page.Width * scale), (int)(page.Height * scale));
       Rectangle view = this.preview.ViewBounds;
       Point scroll = this.preview.ScrollPosition;
       int x = view.Width > size.Width + 2 * pageMargin ? (view.Width - size.Width) / 2 : pageMargin - scroll.X;
