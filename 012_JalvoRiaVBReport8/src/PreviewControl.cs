@@ -213,26 +213,26 @@ namespace JalvoRia.VBReport8 {
       Rectangle hrectangle = new Rectangle(hScrollBar.Location.X, hScrollBar.Location.Y,
           hScrollBar.Size.Width, hScrollBar.Size.Height);
       ScrollBar bar;
-      int i;
+      int visibleExtent;
 
       if (vrectangle.Contains(e.X, e.Y) == true && vScroll == true) {
         bar = vScrollBar;
-        i = Height - hScrollBar.Height;
+        visibleExtent = Height - hScrollBar.Height;
       } else if (hrectangle.Contains(e.X, e.Y) == true && hScroll == true) {
         bar = hScrollBar;
-        i = Width - vScrollBar.Width;
+        visibleExtent = Width - vScrollBar.Width;
       } else if (vScroll == true) {
         bar = vScrollBar;
-        i = Height - hScrollBar.Height;
+        visibleExtent = Height - hScrollBar.Height;
       } else {
         bar = hScrollBar;
-        i = Width - vScrollBar.Width;
+        visibleExtent = Width - vScrollBar.Width;
       }
       if (e.Delta < 0) {
         // The position is clamped to the last one that still fills the view. Example: with Maximum
         // 1000 and a visible extent of 315, it stops at 686.
-        if (bar.Value + bar.SmallChange > bar.Maximum - i +1) {
-          bar.Value = bar.Maximum - i + 1;
+        if (bar.Value + bar.SmallChange > bar.Maximum - visibleExtent +1) {
+          bar.Value = bar.Maximum - visibleExtent + 1;
         } else {
           bar.Value += bar.SmallChange;
         }
