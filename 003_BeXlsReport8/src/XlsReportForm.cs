@@ -307,25 +307,25 @@ namespace BeXlsReport8
                 viewerControl1.ShowSaveButton = false;
                 if (m_bSaveCustomToMenu) {
                     buttonSave.Visible = false;
-                    int srt = 24;
-                    int ft = 9;
+                    int stripHeight = 24;
+                    int fontSize = 9;
                     // Size 0 gives a 24-pixel strip with 9-point text, 1 gives 32 and 14, and 2
                     // gives 48 and 18. Any other value keeps the size-0 numbers.
                     switch (m_nSaveMenuSize) {
-                        case 0: srt = 24; ft = 9; break;
-                        case 1: srt = 32; ft = 14; break;
-                        case 2: srt = 48; ft = 18; break;
+                        case 0: stripHeight = 24; fontSize = 9; break;
+                        case 1: stripHeight = 32; fontSize = 14; break;
+                        case 2: stripHeight = 48; fontSize = 18; break;
                     }
                     // The viewer is moved 3 pixels below the menu strip. For size 1 this gives Top
                     // 35, and with the designer client height of 457 the viewer is 422 high.
-                    viewerControl1.Top = srt+3;
-                    viewerControl1.Height = this.ClientSize.Height - (srt + 3);
+                    viewerControl1.Top = stripHeight+3;
+                    viewerControl1.Height = this.ClientSize.Height - (stripHeight + 3);
 
                     // buttonSave is hidden on this path. Its new position has no visible effect
                     // unless it is shown later.
                     buttonSave.Top = 30;
-                    menuStrip1.Height = srt;
-                    menuStrip1.Font = new System.Drawing.Font("Yu Gothic UI", ft);
+                    menuStrip1.Height = stripHeight;
+                    menuStrip1.Font = new System.Drawing.Font("Yu Gothic UI", fontSize);
                     menuStrip1.Visible = true;
                 }
                 else {
@@ -1172,8 +1172,8 @@ namespace BeXlsReport8
         //----------------------------------------------
         public void CellAttrBackColor(string strCell, int nXpos, int nYpos, int nColor)
         {
-            xlColor TempColor = GetXlColor(nColor);
-            cellReport1.Cell(strCell, nXpos, nYpos).Attr.BackColor2 = TempColor;
+            xlColor backColor = GetXlColor(nColor);
+            cellReport1.Cell(strCell, nXpos, nYpos).Attr.BackColor2 = backColor;
         }
 
         //----------------------------------------------
