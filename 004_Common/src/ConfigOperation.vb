@@ -27,11 +27,11 @@ Public Class ConfigOperation
         End If
         Dim inSection As Boolean = False
         For Each line As String In File.ReadAllLines(path, Encoding.Default)
-            Dim s As String = line.Trim()
-            If s.StartsWith("[") AndAlso s.EndsWith("]") Then
-                inSection = String.Compare(s.Substring(1, s.Length - 2).Trim(), section, True) = 0
-            ElseIf inSection AndAlso s.IndexOf("="c) > 0 AndAlso String.Compare(s.Substring(0, s.IndexOf("="c)).Trim(), key, True) = 0 Then
-                Return s.Substring(s.IndexOf("="c) + 1).Trim()
+            Dim trimmedLine As String = line.Trim()
+            If trimmedLine.StartsWith("[") AndAlso trimmedLine.EndsWith("]") Then
+                inSection = String.Compare(trimmedLine.Substring(1, trimmedLine.Length - 2).Trim(), section, True) = 0
+            ElseIf inSection AndAlso trimmedLine.IndexOf("="c) > 0 AndAlso String.Compare(trimmedLine.Substring(0, trimmedLine.IndexOf("="c)).Trim(), key, True) = 0 Then
+                Return trimmedLine.Substring(trimmedLine.IndexOf("="c) + 1).Trim()
             End If
         Next
         Return ""
@@ -51,16 +51,16 @@ Public Class ConfigOperation
         End If
         Dim insertIdx As Integer = -1
         For i As Integer = 0 To lines.Count - 1
-            Dim s As String = lines(i).Trim()
-            If s.StartsWith("[") AndAlso s.EndsWith("]") Then
+            Dim trimmedLine As String = lines(i).Trim()
+            If trimmedLine.StartsWith("[") AndAlso trimmedLine.EndsWith("]") Then
                 If insertIdx >= 0 Then
                     Exit For
                 End If
-                If String.Compare(s.Substring(1, s.Length - 2).Trim(), section, True) = 0 Then
+                If String.Compare(trimmedLine.Substring(1, trimmedLine.Length - 2).Trim(), section, True) = 0 Then
                     insertIdx = i + 1
                 End If
-            ElseIf insertIdx >= 0 AndAlso s.Length > 0 Then
-                If s.IndexOf("="c) > 0 AndAlso String.Compare(s.Substring(0, s.IndexOf("="c)).Trim(), key, True) = 0 Then
+            ElseIf insertIdx >= 0 AndAlso trimmedLine.Length > 0 Then
+                If trimmedLine.IndexOf("="c) > 0 AndAlso String.Compare(trimmedLine.Substring(0, trimmedLine.IndexOf("="c)).Trim(), key, True) = 0 Then
                     lines(i) = key & "=" & value
                     File.WriteAllLines(path, lines, Encoding.Default)
                     Return
