@@ -263,37 +263,37 @@ Public Module SpdUtility
     Public Function Jump(spd As FpSpread, col As Integer, row As Integer, str As String) As Jump_Return
         Dim spdSheet As SheetView = spd.ActiveSheet
         Dim i As Integer
-        Dim s As Integer, e As Integer
+        Dim searchRow As Integer, lastRow As Integer
         Dim str_search As String
 
         ' Scanning starts on the row after the current one and wraps to row 0, checking
         ' RowCount rows in all. With 5 rows and row = 1, the order is 2, 3, 4, 0, 1. With no
-        ' rows, e is -1 and the loop never runs, so the result is NotFound.
-        s = row + 1
-        e = spdSheet.RowCount - 1
+        ' rows, lastRow is -1 and the loop never runs, so the result is NotFound.
+        searchRow = row + 1
+        lastRow = spdSheet.RowCount - 1
         str_search = "*" & StrConv(str, VbStrConv.Uppercase) & "*"
 
-        If s > e Then
-            s = 0
+        If searchRow > lastRow Then
+            searchRow = 0
         End If
-        For i = 0 To e
+        For i = 0 To lastRow
             ' Like treats ?, #, * and [ in the search text as pattern characters, not as
             ' literals. The pattern is wrapped in * so the text may appear anywhere in the
             ' cell.
-            If spdSheet.Cells(s, col).Value Like str_search Then
-                SetAndShowActiveCell(spd, s, col)
+            If spdSheet.Cells(searchRow, col).Value Like str_search Then
+                SetAndShowActiveCell(spd, searchRow, col)
                 ' The starting row is checked last, so SamePlace means no other row matched
                 ' before the scan came back to it.
-                If s = row Then
+                If searchRow = row Then
                     Return Jump_Return.SamePlace
                 End If
                 Return Jump_Return.OK
             End If
 
-            If s >= e Then
-                s = 0
+            If searchRow >= lastRow Then
+                searchRow = 0
             Else
-                s += 1
+                searchRow += 1
             End If
         Next
         Return Jump_Return.NotFound
@@ -588,41 +588,41 @@ Public Module SpdUtility
         Dim negPrefixValue As String = String.Empty
         If isShowNegativePrefix Then negPrefixValue = "-"
 
-        Dim fldNum0 As New GrapeCity.Win.Spread.InputMan.CellType.Fields.NumberSignDisplayFieldInfo
-        fldNum0.NegativePattern = negPrefixValue
-        Dim fldNum1 As New GrapeCity.Win.Spread.InputMan.CellType.Fields.NumberIntegerPartDisplayFieldInfo
-        Dim fldNum2 As New GrapeCity.Win.Spread.InputMan.CellType.Fields.NumberDecimalSeparatorDisplayFieldInfo
-        Dim fldNum3 As New GrapeCity.Win.Spread.InputMan.CellType.Fields.NumberDecimalPartDisplayFieldInfo
+        Dim signField As New GrapeCity.Win.Spread.InputMan.CellType.Fields.NumberSignDisplayFieldInfo
+        signField.NegativePattern = negPrefixValue
+        Dim integerField As New GrapeCity.Win.Spread.InputMan.CellType.Fields.NumberIntegerPartDisplayFieldInfo
+        Dim separatorField As New GrapeCity.Win.Spread.InputMan.CellType.Fields.NumberDecimalSeparatorDisplayFieldInfo
+        Dim decimalField As New GrapeCity.Win.Spread.InputMan.CellType.Fields.NumberDecimalPartDisplayFieldInfo
         ' With an empty or Nothing display format, the four display fields keep their own
         ' defaults.
         If String.IsNullOrEmpty(displayFormat) = False Then
-            Dim s() As String = displayFormat.Split(CChar("."))
-            Dim dat1 As String = String.Empty
-            Dim dat2 As String = String.Empty
-            For i As Integer = 0 To s.Length - 1
+            Dim formatParts() As String = displayFormat.Split(CChar("."))
+            Dim integerFormat As String = String.Empty
+            Dim decimalFormat As String = String.Empty
+            For i As Integer = 0 To formatParts.Length - 1
                 If i = 0 Then
-                    dat1 = s(i)
+                    integerFormat = formatParts(i)
                 Else
-                    dat2 = s(i)
+                    decimalFormat = formatParts(i)
                 End If
             Next
             Dim sepChar As Char = ChrW(0)
             ' The integer part uses a comma group separator only when that part of the display
             ' format contains one.
-            If dat1.Contains(",") Then sepChar = CChar(",")
-            fldNum1.GroupSeparator = sepChar
+            If integerFormat.Contains(",") Then sepChar = CChar(",")
+            integerField.GroupSeparator = sepChar
             ' MinDigits counts the '0' characters on each side of the point. For "#,##0.00"
             ' that is 1 integer digit and 2 decimal digits. If the format has more than one
-            ' ".", dat2 is the last piece.
-            fldNum1.MinDigits = dat1.Length - (dat1.Replace("0", String.Empty)).Length
-            fldNum3.MinDigits = dat2.Length - (dat2.Replace("0", String.Empty)).Length
+            ' ".", decimalFormat is the last piece.
+            integerField.MinDigits = integerFormat.Length - (integerFormat.Replace("0", String.Empty)).Length
+            decimalField.MinDigits = decimalFormat.Length - (decimalFormat.Replace("0", String.Empty)).Length
         End If
 
         cellType.DisplayFields.Clear()
-        cellType.DisplayFields.Add(fldNum0)
-        cellType.DisplayFields.Add(fldNum1)
-        cellType.DisplayFields.Add(fldNum2)
-        cellType.DisplayFields.Add(fldNum3)
+        cellType.DisplayFields.Add(signField)
+        cellType.DisplayFields.Add(integerField)
+        cellType.DisplayFields.Add(separatorField)
+        cellType.DisplayFields.Add(decimalField)
 
         ' The same negative prefix is given to the input fields and the sign display field, so
         ' editing and display agree.
