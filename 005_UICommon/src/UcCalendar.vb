@@ -632,20 +632,20 @@ Public Class UcCalendar
                 ' The date is rebuilt from the displayed year and month plus the button's day
                 ' number, so the button text must stay the bare day. Only cells of the displayed
                 ' month are enabled, which keeps the month part right.
-                Dim dt1 As String = _displayDate.ToString(yearMonthFormat) & btn.Text
-                If IsDate(dt1) Then
+                Dim clickedDateText As String = _displayDate.ToString(yearMonthFormat) & btn.Text
+                If IsDate(clickedDateText) Then
                     ' A double click needs two counted presses within the double-click time on the
                     ' same day. The first click of the pair has already raised DayClick, so a
                     ' double click gives DayClick and then DayDoubleClick. Clearing the count
                     ' makes a third press start over.
-                    If (_numClicks >= 2 AndAlso _clickDate = dt1) Then
+                    If (_numClicks >= 2 AndAlso _clickDate = clickedDateText) Then
                         _numClicks = 0
                         isDoubleClick = True
                     End If
-                    _clickDate = dt1
+                    _clickDate = clickedDateText
                     ' SelectedDateChanged is raised inside this call, before DayClick or
                     ' DayDoubleClick.
-                    SetSelectedDate(dt1)
+                    SetSelectedDate(clickedDateText)
                 End If
             End If
             If isDoubleClick Then
