@@ -26,14 +26,14 @@ Public Class FrmPrintExcel
     Private Sub FrmPrintPreview_Load(sender As Object, e As EventArgs) Handles Me.Shown
         Try
 
-            Dim fl As Boolean = False
+            Dim isSavedWhileWaiting As Boolean = False
             'ビューアーコントロールに印刷設定する資料をセット
             ViewerControl1.Clear()
             ViewerControl1.Document = _doc
 
             ViewerControl1.SaveAs(_filenm, ExcelVersion.Excel2000)
-            ' fl never changes, so this spins until IsSaved becomes True.
-            While fl = ViewerControl1.IsSaved
+            ' isSavedWhileWaiting never changes, so this spins until IsSaved becomes True.
+            While isSavedWhileWaiting = ViewerControl1.IsSaved
 
             End While
             'Me.Hide()を連続rで行うと白画面が残ることがある。
@@ -41,7 +41,7 @@ Public Class FrmPrintExcel
             'スレッドを追加しても無理だった。Me.Shown（FORM表示後に実行）にてMe.Hideから Me.Disposeに変更して解消した。
             Me.Dispose()
         Catch ex As Exception
-            Dim rtn = MessageBox.Show("エラー" & ex.Message)
+            Dim answer = MessageBox.Show("エラー" & ex.Message)
             Me.Dispose()
         End Try
     End Sub
