@@ -44,7 +44,7 @@ Public Class FrmPrintPreview
             ViewerControl1.Document = _doc
             ViewerControl1.ShowSaveButton = _showSaveBtn
         Catch ex As Exception
-            Dim rtn = MessageBox.Show("エラー" & ex.Message)
+            Dim answer = MessageBox.Show("エラー" & ex.Message)
             ' On failure the form disposes itself during Load.
             Me.Dispose()
         End Try
