@@ -42,13 +42,13 @@ Public Module Utilitys
             Return 0
         End If
 
-        Dim d As DateTime
+        Dim firstDay As DateTime
         ' For example, 202402 is formatted as "2024/02" and parsed as 2024/02/01, which gives
         ' 29 days. A month outside 01–12 fails to parse and returns 0.
-        If DateTime.TryParse(ym.ToString("0000/00") & "/01", d) = False Then
+        If DateTime.TryParse(ym.ToString("0000/00") & "/01", firstDay) = False Then
             Return 0
         End If
 
-        Return DateTime.DaysInMonth(d.Year, d.Month)
+        Return DateTime.DaysInMonth(firstDay.Year, firstDay.Month)
     End Function
 End Module
