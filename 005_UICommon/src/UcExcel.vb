@@ -258,14 +258,14 @@ Public Class UcExcel
                         ' 全セルを走査して日付タイプのセルタイプを解除する
                         If TypeOf sheetTmp.GetStyleInfo(j, i).CellType Is GrapeCity.Win.Spread.InputMan.CellType.GcDateTimeCellType Then
                             ' 日付の場合は、保存時にテキストタイプにする必要がある。日付タイプではそのセルの書式に準拠するため、0001なども0000に改変されてしまう
-                            Dim gtType As New TextCellType()
+                            Dim plainTextType As New TextCellType()
                             ' 値が存在する場合、表示されているテキストを取得
-                            Dim val As String = Trim(sheetTmp.Cells(j, i).Text & "")
+                            Dim displayedText As String = Trim(sheetTmp.Cells(j, i).Text & "")
                             ' シートにデータとしてセットすると設定されているセルタイプに応じた値に変換されてしまう為、セット前にセルタイプを変換する
-                            sheetTmp.Cells(j, i).CellType = gtType
+                            sheetTmp.Cells(j, i).CellType = plainTextType
                             ' The text is read before the cell type changes, and the cell type is
                             ' set before the value, so the displayed text is kept as plain text.
-                            sheetTmp.Cells(j, i).Value = val
+                            sheetTmp.Cells(j, i).Value = displayedText
 
                         End If
                     Next
