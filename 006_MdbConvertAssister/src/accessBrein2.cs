@@ -97,22 +97,22 @@ namespace MdbConvertAssister
         /// </summary>
         private string GetConnectionString()
         {
-            String dbs = "";
+            String connectionString = "";
             // The ACE 12.0 OLE DB provider opens the Access file at m_SourceDBPath.
             if (this.m_DBType == DBTYPE_JET)
             {
-                dbs = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + this.m_SourceDBPath;
+                connectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + this.m_SourceDBPath;
             }
             else if (this.m_DBType == DBTYPE_SQLSERVER2005)
             {
-                dbs = "!まだ";
+                connectionString = "!まだ";
             }
             else if (this.m_DBType == DBTYPE_POSTGRESQL)
             {
-                dbs = "!まだ";
+                connectionString = "!まだ";
             }
 
-            return dbs;
+            return connectionString;
         }
 
         /// <summary>
@@ -140,8 +140,8 @@ namespace MdbConvertAssister
             try
             {
                 // Removes every row from the configured table with no filter.
-                OleDbCommand oleDbCommand2 = new OleDbCommand("delete from " + this.m_TableName, connection); /* */
-                oleDbCommand2.ExecuteNonQuery();
+                OleDbCommand deleteCommand = new OleDbCommand("delete from " + this.m_TableName, connection); /* */
+                deleteCommand.ExecuteNonQuery();
             }
             catch (Exception e)
             {
@@ -1214,7 +1214,7 @@ namespace MdbConvertAssister
             //---トランザクションの開始
             OleDbTransaction tran = connection.BeginTransaction();//トランザクションの開始
             int j, k;
-            int all = 0;
+            int recordCount = 0;
 
             try
             {
@@ -1270,9 +1270,9 @@ namespace MdbConvertAssister
                 // rolls back every row in the batch.
                 oleDbCommand.Transaction = tran;
 
-                all = pAllRecords.Count;
+                recordCount = pAllRecords.Count;
 
-                for (j = 0; j < all; j++)
+                for (j = 0; j < recordCount; j++)
                 {
                     CSAssistOneLineWrite pRecord = pAllRecords[j];
 
@@ -1297,7 +1297,7 @@ namespace MdbConvertAssister
                         {
                             /* 地番を取得 */
                             Int32 fieldIndex;
-                            String ch = "";
+                            String lotNumber = "";
 
                             int fieldCount = pAssistMDBAlls.Count;
                             // The 地番 value is found by its position in pAssistMDBAlls. If the
@@ -1306,12 +1306,12 @@ namespace MdbConvertAssister
                             {
                                 if (pAssistMDBAlls[fieldIndex].m_FldName == "地番")
                                 {
-                                    ch = pRecord.m_datas[fieldIndex].ToString();
+                                    lotNumber = pRecord.m_datas[fieldIndex].ToString();
                                     break;
                                 }
                             }
-                            String mm = ch + "\r\n";
-                            error_mes = error_mes + mm;
+                            String messageLine = lotNumber + "\r\n";
+                            error_mes = error_mes + messageLine;
                         }
                         err_code = -5;
                     }
@@ -1371,90 +1371,90 @@ namespace MdbConvertAssister
 
                 Boolean bExistKey = false;
                 // One field index per key, addressed by the AST_EXT constants.
-                Int32[] ary = new Int32[AST_EXT_TOTAL];
+                Int32[] keyFieldIndexes = new Int32[AST_EXT_TOTAL];
 
                 // カラムの数を取得。
                 bExistKey = false;
-                String error_mes2 = "SELECT COUNT(*) FROM " + m_TableName;
-                String error_mes3 = " WHERE ";
+                String countSql = "SELECT COUNT(*) FROM " + m_TableName;
+                String whereClause = " WHERE ";
                 // Every key placeholder in this WHERE text is bound by position, so the order here
                 // must match the order the key parameters are added further down: 林班, 小班群, 小班, 枝班,
                 // 大字, 字, 地番. The same WHERE text is reused for the UPDATE after its SET
                 // placeholders.
                 if (pKey.m_bKey[AST_EXT_RINHAN] == true)
                 {
-                    error_mes3 = error_mes3 + "(StrComp(林班, ?, 0) = 0)";
+                    whereClause = whereClause + "(StrComp(林班, ?, 0) = 0)";
                     bExistKey = true;
                 }
                 if (pKey.m_bKey[AST_EXT_SYOUHANGUN] == true)
                 {
                     if (bExistKey == true)
                     {
-                        error_mes3 = error_mes3 + " AND ";
+                        whereClause = whereClause + " AND ";
                     }
-                    error_mes3 = error_mes3 + "(StrComp(小班群, ?, 0) = 0)";
+                    whereClause = whereClause + "(StrComp(小班群, ?, 0) = 0)";
                     bExistKey = true;
                 }
                 if (pKey.m_bKey[AST_EXT_SYOUHAN] == true)
                 {
                     if (bExistKey == true)
                     {
-                        error_mes3 = error_mes3 + " AND ";
+                        whereClause = whereClause + " AND ";
                     }
-                    error_mes3 = error_mes3 + "(StrComp(小班, ?, 0) = 0)";
+                    whereClause = whereClause + "(StrComp(小班, ?, 0) = 0)";
                     bExistKey = true;
                 }
                 if (pKey.m_bKey[AST_EXT_EDAHAN] == true)
                 {
                     if (bExistKey == true)
                     {
-                        error_mes3 = error_mes3 + " AND ";
+                        whereClause = whereClause + " AND ";
                     }
-                    error_mes3 = error_mes3 + "(StrComp(枝班, ?, 0) = 0)";
+                    whereClause = whereClause + "(StrComp(枝班, ?, 0) = 0)";
                     bExistKey = true;
                 }
                 if (pKey.m_bKey[AST_EXT_OOAZA] == true)
                 {
                     if (bExistKey == true)
                     {
-                        error_mes3 = error_mes3 + " AND ";
+                        whereClause = whereClause + " AND ";
                     }
-                    error_mes3 = error_mes3 + "(StrComp(大字, ?, 0) = 0)";
+                    whereClause = whereClause + "(StrComp(大字, ?, 0) = 0)";
                     bExistKey = true;
                 }
                 if (pKey.m_bKey[AST_EXT_AZA] == true)
                 {
                     if (bExistKey == true)
                     {
-                        error_mes3 = error_mes3 + " AND ";
+                        whereClause = whereClause + " AND ";
                     }
-                    error_mes3 = error_mes3 + "(StrComp(字, ?, 0) = 0)";
+                    whereClause = whereClause + "(StrComp(字, ?, 0) = 0)";
                     bExistKey = true;
                 }
                 if (pKey.m_bKey[AST_EXT_CHIBAN] == true)
                 {
                     if (bExistKey == true)
                     {
-                        error_mes3 = error_mes3 + " AND ";
+                        whereClause = whereClause + " AND ";
                     }
-                    error_mes3 = error_mes3 + "(StrComp(地番, ?, 0) = 0)";
+                    whereClause = whereClause + "(StrComp(地番, ?, 0) = 0)";
                     bExistKey = true;
                 }
-                String error_mes4 = error_mes2 + error_mes3;
+                String countQuery = countSql + whereClause;
 
-                oleDbCommand = new OleDbCommand(error_mes4, connection);
+                oleDbCommand = new OleDbCommand(countQuery, connection);
 
                 // GetFieldIndex returns m_FldOutIndex, not the list position, yet the result
                 // indexes both sType and pRecord.m_datas. Each key field's m_FldOutIndex must
                 // therefore equal its position in pAssistMDBAlls. A key field missing from the
                 // list gives -1.
-                ary[AST_EXT_RINHAN] = GetFieldIndex(pAssistMDBAlls, "林班");
-                ary[AST_EXT_SYOUHANGUN] = GetFieldIndex(pAssistMDBAlls, "小班群");
-                ary[AST_EXT_SYOUHAN] = GetFieldIndex(pAssistMDBAlls, "小班");
-                ary[AST_EXT_EDAHAN] = GetFieldIndex(pAssistMDBAlls, "枝班");
-                ary[AST_EXT_OOAZA] = GetFieldIndex(pAssistMDBAlls, "大字");
-                ary[AST_EXT_AZA] = GetFieldIndex(pAssistMDBAlls, "字");
-                ary[AST_EXT_CHIBAN] = GetFieldIndex(pAssistMDBAlls, "地番");
+                keyFieldIndexes[AST_EXT_RINHAN] = GetFieldIndex(pAssistMDBAlls, "林班");
+                keyFieldIndexes[AST_EXT_SYOUHANGUN] = GetFieldIndex(pAssistMDBAlls, "小班群");
+                keyFieldIndexes[AST_EXT_SYOUHAN] = GetFieldIndex(pAssistMDBAlls, "小班");
+                keyFieldIndexes[AST_EXT_EDAHAN] = GetFieldIndex(pAssistMDBAlls, "枝班");
+                keyFieldIndexes[AST_EXT_OOAZA] = GetFieldIndex(pAssistMDBAlls, "大字");
+                keyFieldIndexes[AST_EXT_AZA] = GetFieldIndex(pAssistMDBAlls, "字");
+                keyFieldIndexes[AST_EXT_CHIBAN] = GetFieldIndex(pAssistMDBAlls, "地番");
 
                 int i;
                 // カラムの数を取得。
@@ -1503,7 +1503,7 @@ namespace MdbConvertAssister
                 // The UPDATE gets the same WHERE as the count query. Its placeholders are the SET
                 // values first, in pAssistMDBAlls order, then the key values in the fixed key
                 // order.
-                strSQL = strSQL + error_mes3;
+                strSQL = strSQL + whereClause;
                 OleDbCommand updateCommand = null;
                 updateCommand = new OleDbCommand(strSQL, connection);      // UPDATE CMD
 
@@ -1511,7 +1511,7 @@ namespace MdbConvertAssister
                 updateCommand.Transaction = tran;
                 oleDbCommand.Transaction = tran;
 
-                int all = pAllRecords.Count;
+                int recordCount = pAllRecords.Count;
 
                 Int32 dispDef = 100;
                 Boolean dispFlag = false;
@@ -1519,12 +1519,12 @@ namespace MdbConvertAssister
                 AssAccDriveCS.ProgressForm pProgressForm = null;
                 // The progress form appears only for more than 1000 rows. Below that, dispFlag
                 // stays false and pProgressForm is never touched.
-                if (all > 1000)
+                if (recordCount > 1000)
                 {
                     dispFlag = true;
                     /* プログレスバー表示 */
                     pProgressForm = new AssAccDriveCS.ProgressForm();
-                    pProgressForm.ProgressMax = all;
+                    pProgressForm.ProgressMax = recordCount;
                     pProgressForm.ProgressMin = 0;
                     pProgressForm.ProgressStep = 1;
                     pProgressForm.ProgressValue = 0;
@@ -1532,15 +1532,15 @@ namespace MdbConvertAssister
                     pProgressForm.Show();
                 }
 
-                for (j = 0; j < all; j++)
+                for (j = 0; j < recordCount; j++)
                 {
                     if (dispFlag == true)
                     {
                         /* プログレスバー表示 */
                         if (j % dispDef == 0)
                         {
-                            String str = j.ToString() + " / " + all.ToString();
-                            pProgressForm.stringCount = str;
+                            String progressText = j.ToString() + " / " + recordCount.ToString();
+                            pProgressForm.stringCount = progressText;
                         }
                         pProgressForm.PerformStep();
                     }
@@ -1551,31 +1551,31 @@ namespace MdbConvertAssister
                     {
                         // Key values come from the record being written, so each row is matched
                         // against the table by its own key columns.
-                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_RINHAN]], pRecord.m_datas[ary[AST_EXT_RINHAN]]));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_RINHAN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_RINHAN]]));
                     }
                     if (pKey.m_bKey[AST_EXT_SYOUHANGUN] == true)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_SYOUHANGUN]], pRecord.m_datas[ary[AST_EXT_SYOUHANGUN]]));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_SYOUHANGUN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_SYOUHANGUN]]));
                     }
                     if (pKey.m_bKey[AST_EXT_SYOUHAN] == true)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_SYOUHAN]], pRecord.m_datas[ary[AST_EXT_SYOUHAN]]));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_SYOUHAN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_SYOUHAN]]));
                     }
                     if (pKey.m_bKey[AST_EXT_EDAHAN] == true)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_EDAHAN]], pRecord.m_datas[ary[AST_EXT_EDAHAN]]));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_EDAHAN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_EDAHAN]]));
                     }
                     if (pKey.m_bKey[AST_EXT_OOAZA] == true)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_OOAZA]], pRecord.m_datas[ary[AST_EXT_OOAZA]]));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_OOAZA]], pRecord.m_datas[keyFieldIndexes[AST_EXT_OOAZA]]));
                     }
                     if (pKey.m_bKey[AST_EXT_AZA] == true)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_AZA]], pRecord.m_datas[ary[AST_EXT_AZA]]));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_AZA]], pRecord.m_datas[keyFieldIndexes[AST_EXT_AZA]]));
                     }
                     if (pKey.m_bKey[AST_EXT_CHIBAN] == true)
                     {
-                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_CHIBAN]], pRecord.m_datas[ary[AST_EXT_CHIBAN]]));
+                        oleDbCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_CHIBAN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_CHIBAN]]));
                     }
                     // The count query decides what happens to this row. More than one match stops
                     // the batch. Zero or one match goes on to the UPDATE, and with zero matches
@@ -1598,31 +1598,31 @@ namespace MdbConvertAssister
                         error_mes = error_mes + "重複ｷｰ\n";
                         if (pKey.m_bKey[AST_EXT_RINHAN] == true)
                         {
-                            error_mes = error_mes + "林班：\"" + pRecord.m_datas[ary[AST_EXT_RINHAN]] + "\"\n";
+                            error_mes = error_mes + "林班：\"" + pRecord.m_datas[keyFieldIndexes[AST_EXT_RINHAN]] + "\"\n";
                         }
                         if (pKey.m_bKey[AST_EXT_SYOUHANGUN] == true)
                         {
-                            error_mes = error_mes + "小班群：\"" + pRecord.m_datas[ary[AST_EXT_SYOUHANGUN]] + "\"\n";
+                            error_mes = error_mes + "小班群：\"" + pRecord.m_datas[keyFieldIndexes[AST_EXT_SYOUHANGUN]] + "\"\n";
                         }
                         if (pKey.m_bKey[AST_EXT_SYOUHAN] == true)
                         {
-                            error_mes = error_mes + "小班：\"" + pRecord.m_datas[ary[AST_EXT_SYOUHAN]] + "\"\n";
+                            error_mes = error_mes + "小班：\"" + pRecord.m_datas[keyFieldIndexes[AST_EXT_SYOUHAN]] + "\"\n";
                         }
                         if (pKey.m_bKey[AST_EXT_EDAHAN] == true)
                         {
-                            error_mes = error_mes + "枝班：\"" + pRecord.m_datas[ary[AST_EXT_EDAHAN]] + "\"\n";
+                            error_mes = error_mes + "枝班：\"" + pRecord.m_datas[keyFieldIndexes[AST_EXT_EDAHAN]] + "\"\n";
                         }
                         if (pKey.m_bKey[AST_EXT_OOAZA] == true)
                         {
-                            error_mes = error_mes + "大字：\"" + pRecord.m_datas[ary[AST_EXT_OOAZA]] + "\"\n";
+                            error_mes = error_mes + "大字：\"" + pRecord.m_datas[keyFieldIndexes[AST_EXT_OOAZA]] + "\"\n";
                         }
                         if (pKey.m_bKey[AST_EXT_AZA] == true)
                         {
-                            error_mes = error_mes + "字：\"" + pRecord.m_datas[ary[AST_EXT_AZA]] + "\"\n";
+                            error_mes = error_mes + "字：\"" + pRecord.m_datas[keyFieldIndexes[AST_EXT_AZA]] + "\"\n";
                         }
                         if (pKey.m_bKey[AST_EXT_CHIBAN] == true)
                         {
-                            error_mes = error_mes + "地番：\"" + pRecord.m_datas[ary[AST_EXT_CHIBAN]] + "\"\n";
+                            error_mes = error_mes + "地番：\"" + pRecord.m_datas[keyFieldIndexes[AST_EXT_CHIBAN]] + "\"\n";
                         }
 
                         err_code = -1;
@@ -1660,31 +1660,31 @@ namespace MdbConvertAssister
                         // 一件新規のキー値で該当があるか
                         if (pKey.m_bKey[AST_EXT_RINHAN] == true)
                         {
-                            updateCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_RINHAN]], pRecord.m_datas[ary[AST_EXT_RINHAN]]));
+                            updateCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_RINHAN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_RINHAN]]));
                         }
                         if (pKey.m_bKey[AST_EXT_SYOUHANGUN] == true)
                         {
-                            updateCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_SYOUHANGUN]], pRecord.m_datas[ary[AST_EXT_SYOUHANGUN]]));
+                            updateCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_SYOUHANGUN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_SYOUHANGUN]]));
                         }
                         if (pKey.m_bKey[AST_EXT_SYOUHAN] == true)
                         {
-                            updateCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_SYOUHAN]], pRecord.m_datas[ary[AST_EXT_SYOUHAN]]));
+                            updateCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_SYOUHAN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_SYOUHAN]]));
                         }
                         if (pKey.m_bKey[AST_EXT_EDAHAN] == true)
                         {
-                            updateCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_EDAHAN]], pRecord.m_datas[ary[AST_EXT_EDAHAN]]));
+                            updateCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_EDAHAN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_EDAHAN]]));
                         }
                         if (pKey.m_bKey[AST_EXT_OOAZA] == true)
                         {
-                            updateCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_OOAZA]], pRecord.m_datas[ary[AST_EXT_OOAZA]]));
+                            updateCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_OOAZA]], pRecord.m_datas[keyFieldIndexes[AST_EXT_OOAZA]]));
                         }
                         if (pKey.m_bKey[AST_EXT_AZA] == true)
                         {
-                            updateCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_AZA]], pRecord.m_datas[ary[AST_EXT_AZA]]));
+                            updateCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_AZA]], pRecord.m_datas[keyFieldIndexes[AST_EXT_AZA]]));
                         }
                         if (pKey.m_bKey[AST_EXT_CHIBAN] == true)
                         {
-                            updateCommand.Parameters.Add(new OleDbParameter(sType[ary[AST_EXT_CHIBAN]], pRecord.m_datas[ary[AST_EXT_CHIBAN]]));
+                            updateCommand.Parameters.Add(new OleDbParameter(sType[keyFieldIndexes[AST_EXT_CHIBAN]], pRecord.m_datas[keyFieldIndexes[AST_EXT_CHIBAN]]));
                         }
                         try
                         {
@@ -1698,19 +1698,19 @@ namespace MdbConvertAssister
                             {
                                 /* 地番を取得 */
                                 Int32 fieldIndex;
-                                String ch = "";
+                                String lotNumber = "";
 
-                                int total2 = pAssistMDBAlls.Count;
-                                for (fieldIndex = 0; fieldIndex < total2; fieldIndex++)
+                                int fieldCount = pAssistMDBAlls.Count;
+                                for (fieldIndex = 0; fieldIndex < fieldCount; fieldIndex++)
                                 {
                                     if (pAssistMDBAlls[fieldIndex].m_FldName == "地番")
                                     {
-                                        ch = pAllRecords[j].m_datas[fieldIndex].ToString();
+                                        lotNumber = pAllRecords[j].m_datas[fieldIndex].ToString();
                                         break;
                                     }
                                 }
-                                String mm = ch + "\r\n";
-                                error_mes = error_mes + mm;
+                                String messageLine = lotNumber + "\r\n";
+                                error_mes = error_mes + messageLine;
                             }
                             err_code = -5;
                         }
@@ -1887,8 +1887,8 @@ namespace MdbConvertAssister
                     {
                         if (k % 100 == 0)
                         {
-                            String str = k.ToString() + " / " + total.ToString();
-                            pProgressForm.stringCount = str;
+                            String progressText = k.ToString() + " / " + total.ToString();
+                            pProgressForm.stringCount = progressText;
                         }
                         pProgressForm.PerformStep();
                     }
@@ -1986,8 +1986,8 @@ namespace MdbConvertAssister
                             }
                             delete_key = delete_key + pOneRecLoop.m_strData[AST_EXT_CHIBAN];
                         }
-                        String mm = delete_key + "\r\n";
-                        error_mes = error_mes + mm;
+                        String messageLine = delete_key + "\r\n";
+                        error_mes = error_mes + messageLine;
                         err_code = -5;
                     }
                     oleDbCommand.Parameters.Clear();
@@ -1998,8 +1998,8 @@ namespace MdbConvertAssister
                 {
                     // The header line is put in front only when at least one key failed, so an
                     // empty return still means full success.
-                    String mm = "削除出来ませんでした。\r\n";
-                    error_mes = error_mes.Insert(0, mm);
+                    String headerLine = "削除出来ませんでした。\r\n";
+                    error_mes = error_mes.Insert(0, headerLine);
                 }
             }
             catch (Exception e)
