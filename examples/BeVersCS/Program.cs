@@ -13,28 +13,28 @@ static class Program
     static int Main(string[] args)
     {
         bool async = args.Contains("async") || args.Contains("--async");
-        var a = args.Where(x => x != "async" && x != "--async").ToArray();
+        var commandArgs = args.Where(x => x != "async" && x != "--async").ToArray();
         var done = new ManualResetEvent(false);
         bool result = false;
         Action<bool> finished = ok => { result = ok; done.Set(); };
         bool started;
-        switch (a.Length > 0 ? a[0] : "")
+        switch (commandArgs.Length > 0 ? commandArgs[0] : "")
         {
             case "zip":
                 var zip = new BeZip { OnCompressionFinished = ok => finished(ok) };
-                started = zip.ZipCompression(a[1], a[2], 0, false, async);
+                started = zip.ZipCompression(commandArgs[1], commandArgs[2], 0, false, async);
                 break;
             case "unzip":
                 var unzip = new BeZip { OnDecompressionFinished = ok => finished(ok) };
-                started = unzip.ZipDecompression(a[1], a[2], async);
+                started = unzip.ZipDecompression(commandArgs[1], commandArgs[2], async);
                 break;
             case "upload":
                 var up = new BeFtp { OnUploadFinished = ok => finished(ok) };
-                started = up.FtpUpload(new List<string>(a.Skip(4)), a[1], a[2], a[3], true, async, true);
+                started = up.FtpUpload(new List<string>(commandArgs.Skip(4)), commandArgs[1], commandArgs[2], commandArgs[3], true, async, true);
                 break;
             case "download":
                 var down = new BeFtp { OnDownloadFinished = ok => finished(ok) };
-                started = down.FtpDownload(a[4], new List<string>(a.Skip(5)), a[1], a[2], a[3], true, async);
+                started = down.FtpDownload(commandArgs[4], new List<string>(commandArgs.Skip(5)), commandArgs[1], commandArgs[2], commandArgs[3], true, async);
                 break;
             default:
                 Console.Error.WriteLine("usage: zip|unzip|upload|download ... (see Program.cs)");
