@@ -150,7 +150,7 @@ class CallerForm : Form
             report.PageAttrHeader("", "&A", "");
             report.PageAttrFooter("", "&P / &N", "BeXlsReport8");
             report.PageAttrCenter(true, false);
-            int n = parts.Length - 1;
+            int itemCount = parts.Length - 1;
             // A blank row after the title, two blank rows out, the memo column out, a tax column copied
             // from the amount column, and one item row copied for each further item.
             report.RowInsert(1);
@@ -159,12 +159,12 @@ class CallerForm : Form
             report.ColumnCopy(3);
             report.ColumnInsertCopied(4);
             report.RowCopy(5);
-            report.RowInsertCopied(6, n - 1);
+            report.RowInsertCopied(6, itemCount - 1);
             report.SetCellValue("**customer", 0, 0, parts[0] + " 様");
             report.SetCellValue("**date", 0, 0, date);
             report.CellAttrFormat("**date", 0, 0, "yyyy/mm/dd");
             report.SetCellValue("E5", 0, 0, "税込");
-            for (int j = 0; j < n; j++)
+            for (int j = 0; j < itemCount; j++)
             {
                 string[] item = parts[j + 1].Split(':');
                 int row = 6 + j;
@@ -174,9 +174,9 @@ class CallerForm : Form
                 report.SetCellFunc("D6", 0, j, "B" + row + "*C" + row);
                 report.SetCellFunc("E6", 0, j, "ROUND(D" + row + "*1.1,0)");
             }
-            string total = (6 + n).ToString();
-            report.SetCellFunc("D" + total, 0, 0, "SUM(D6:D" + (5 + n) + ")");
-            report.SetCellFunc("E" + total, 0, 0, "SUM(E6:E" + (5 + n) + ")");
+            string total = (6 + itemCount).ToString();
+            report.SetCellFunc("D" + total, 0, 0, "SUM(D6:D" + (5 + itemCount) + ")");
+            report.SetCellFunc("E" + total, 0, 0, "SUM(E6:E" + (5 + itemCount) + ")");
             report.CellAttrFormat("C6:E" + total, 0, 0, "#,##0");
             report.CellAttrLineTop("A5:E" + total, 0, 0, 1, 1);
             report.CellAttrLineLeft("A5:E" + total, 0, 0, 1, 1);
@@ -186,7 +186,7 @@ class CallerForm : Form
             report.CellAttrLineLeftUp("A4", 0, 0, 0, 1);
             report.CellPosHorz("A5:E5", 0, 0, 2);
             report.CellPosVert("A5:E5", 0, 0, 1);
-            report.CellAttrFit("A6:A" + (5 + n), 0, 0, true);
+            report.CellAttrFit("A6:A" + (5 + itemCount), 0, 0, true);
             report.CellAttrFontName("A1", 0, 0, "IPAGothic");
             report.CellAttrFontPoint("A1", 0, 0, 20);
             report.CellAttrJoint("A1:C1", 0, 0, true);
@@ -194,7 +194,7 @@ class CallerForm : Form
             report.CellAttrBackColor("D" + total + ":E" + total, 0, 0, 6);
             report.CellColWidth("A1", 0, 0, 24);
             report.CellRowHeight("A1", 0, 0, 30);
-            report.CellBreak("A" + (7 + n), 0, 0, false);
+            report.CellBreak("A" + (7 + itemCount), 0, 0, false);
             report.CellDraw("D1", 0, 0, image, 0, 0, 40, 20);
             Check("invoice " + parts[0]);
         }
