@@ -66,10 +66,10 @@ static class Program
 
 	static int Count(CellInfo info)
 	{
-		int n = 1;
+		int count = 1;
 		foreach (CellInfo child in info.CellInfoes)
-			n += Count(child);
-		return n;
+			count += Count(child);
+		return count;
 	}
 
 	/// <summary>
@@ -244,10 +244,10 @@ class DesignerWindow : Form
 
 	private static int Column(string letters)
 	{
-		int n = 0;
+		int column = 0;
 		foreach (char c in letters)
-			n = n * 26 + c - 'A' + 1;
-		return n;
+			column = column * 26 + c - 'A' + 1;
+		return column;
 	}
 
 	/// <summary>
