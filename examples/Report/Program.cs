@@ -192,10 +192,10 @@ static class Program
         report.Page.Start("売上", "1");
         report.Cell("A1").Value = "月";
         report.Cell("B1").Value = "売上";
-        for (int m = 1; m <= 3; m++)
+        for (int month = 1; month <= 3; month++)
         {
-            report.Pos(0, m).Value = m + "月";
-            report.Pos(1, m).Value = m * 1000;
+            report.Pos(0, month).Value = month + "月";
+            report.Pos(1, month).Value = month * 1000;
         }
         report.Cell("B5").Func("SUM(B2:B4)", null);
         report.Cell("A1:B1").Attr.FontStyle = FontStyle.Bold;
