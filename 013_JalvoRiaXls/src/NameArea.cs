@@ -211,7 +211,7 @@ namespace JalvoRia.Xls {
 
 			// 基本情報なのでまずはコピーする。
 
-			Array.Copy( (Array)this.nowNode.data, 0, (Array)newRecord, 0, listIndex );
+			Array.Copy( this.nowNode.data, 0, newRecord, 0, listIndex );
 			Byte[] tmpb = null;
 
 			// ...だけど、複数ある時だけは区切りを挿入される必要があるがな・・・
@@ -222,7 +222,7 @@ namespace JalvoRia.Xls {
 				// The prefix carries the size of the area tokens that follow it, not counting the
 				// prefix itself.
 				tmpb = BitConverter.GetBytes( (short)oneNameAreaRecordSize );
-				tmpb.CopyTo( (Array)newRecord, listIndex + 1 );
+				tmpb.CopyTo( newRecord, listIndex + 1 );
 
 				listIndex += 3;
 				// From here on the count includes the prefix, since it is later written as the
@@ -238,16 +238,16 @@ namespace JalvoRia.Xls {
 
 				// SheetID
 				tmpb = BitConverter.GetBytes( oneNameArea.sheetNo );
-				tmpb.CopyTo( (Array)newRecord, listIndex + 1 );
+				tmpb.CopyTo( newRecord, listIndex + 1 );
 
 				if( oneNameArea.nameType == 0x3a ||
 					oneNameArea.nameType == 0x3c ) {
 					// 	左上 Upper-left
 					tmpb = BitConverter.GetBytes( (short)( oneNameArea.sy ) );
-					tmpb.CopyTo( (Array)newRecord, listIndex + 3 ); // yy
+					tmpb.CopyTo( newRecord, listIndex + 3 ); // yy
 
 					tmpb = BitConverter.GetBytes( oneNameArea.sx );
-					tmpb.CopyTo( (Array)newRecord, listIndex + 5 ); // x
+					tmpb.CopyTo( newRecord, listIndex + 5 ); // x
 
 					listIndex += 7;
 				} // if
@@ -266,18 +266,18 @@ namespace JalvoRia.Xls {
 
 					// 左上 Upper-left
 					tmpb = BitConverter.GetBytes( (short)( oneNameArea.sy ) );
-					tmpb.CopyTo( (Array)newRecord, listIndex + 3 ); // yy
+					tmpb.CopyTo( newRecord, listIndex + 3 ); // yy
 
 					// 右下 Lower-right
 					tmpb = BitConverter.GetBytes( (short)( oneNameArea.ey ) );
-					tmpb.CopyTo( (Array)newRecord, listIndex + 5 ); // yy
+					tmpb.CopyTo( newRecord, listIndex + 5 ); // yy
 
 					//--
 					// Tbl
 					tmpb = BitConverter.GetBytes( oneNameArea.sx );
-					tmpb.CopyTo( (Array)newRecord, listIndex + 7 ); // xx
+					tmpb.CopyTo( newRecord, listIndex + 7 ); // xx
 					tmpb = BitConverter.GetBytes( oneNameArea.ex );
-					tmpb.CopyTo( (Array)newRecord, listIndex + 9 ); // xx
+					tmpb.CopyTo( newRecord, listIndex + 9 ); // xx
 
 					listIndex += 11;
 				}
@@ -292,7 +292,7 @@ namespace JalvoRia.Xls {
 			// stay as they are.
 			if( recordLength == this.recordLength ) {
 				// レコードサイズが同一の場合は、NodeのDataだけ更新する。
-				Array.Copy( (Array)newRecord, (Array)this.nowNode.data, recordLength );
+				Array.Copy( newRecord, this.nowNode.data, recordLength );
 				return true;
 			} // if
 
@@ -307,11 +307,11 @@ namespace JalvoRia.Xls {
 			tmpb = new byte[recordLength];
 			// The node data must be exactly recordLength long, so the slice is cut from the
 			// oversized buffer.
-			Array.Copy( (Array)newRecord, 0, tmpb, 0, recordLength ); // 新規領域に確定保存できれば良い(必要以上のサイズは不要)
+			Array.Copy( newRecord, 0, tmpb, 0, recordLength ); // 新規領域に確定保存できれば良い(必要以上のサイズは不要)
 
 			// nameのユニオンの区切りを更新
-			Array.Copy( (Array)BitConverter.GetBytes( (short)oneNameAreaRecordSize ),
-				0, (Array)tmpb, 4, 2 ); // 2バイト
+			Array.Copy( BitConverter.GetBytes( (short)oneNameAreaRecordSize ),
+				0, tmpb, 4, 2 ); // 2バイト
 
 			// ノードの生成・・・
 			XlsListNode newNode = new XlsListNode( tmpb );
