@@ -142,11 +142,11 @@ namespace BeVersCS
                     ftpReq.UseBinary = true;
                     ftpReq.UsePassive = PassiveMode;
 
-                    // The data connection is opened before the local file, so a missing local file
-                    // fails only after the remote request has begun.
-                    UploadStream = ftpReq.GetRequestStream();
-
+                    // The local file is opened before the data connection, so a missing local file
+                    // fails before the remote file is touched.
                     fileStream = new FileStream(UploadFilePath[nLoop], FileMode.Open, FileAccess.Read);
+
+                    UploadStream = ftpReq.GetRequestStream();
 
                     // A 2 MB buffer is used for each file; a read of 0 bytes marks end of file.
                     byte[] buffer = new byte[2097152];

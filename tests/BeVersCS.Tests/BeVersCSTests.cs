@@ -85,6 +85,8 @@ public class BeVersCSTests : IDisposable
                 var files = new List<string> { P("src", "ファイル.txt"), P("src", "サブ", "b.txt") };
                 Assert.True(ftp.FtpUpload(files, url, "user", "pass", true, false, true));
                 Assert.Equal("hello", File.ReadAllText(P("ftproot", "a", "b", "b.txt")));
+                Assert.False(ftp.FtpUpload(new List<string> { P("nothere", "b.txt") }, url, "user", "pass", true, false, true));
+                Assert.Equal("hello", File.ReadAllText(P("ftproot", "a", "b", "b.txt")));
 
                 Directory.CreateDirectory(P("dl"));
                 Assert.True(ftp.FtpDownload(P("dl"), new List<string> { "ファイル.txt" }, url, "user", "pass", true, false));
