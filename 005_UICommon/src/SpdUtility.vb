@@ -110,8 +110,8 @@ Public Module SpdUtility
     End Sub
 
     Public Sub SetFocusRowBackColorNothingOnly(sheet As SheetView, rowIndex As Integer)
-        ' Returns without change when the sheet has no rows or rowIndex is 0 or below.
-        If sheet.RowCount > 0 = False OrElse rowIndex <= 0 OrElse rowIndex > sheet.RowCount Then Exit Sub
+        ' Returns without change when the sheet has no rows or rowIndex is below 0.
+        If sheet.RowCount > 0 = False OrElse rowIndex < 0 OrElse rowIndex > sheet.RowCount Then Exit Sub
 
         Dim isSetting = False
         ' A colour set on the row itself, or on any single cell of it, counts. In that case

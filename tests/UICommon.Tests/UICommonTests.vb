@@ -191,6 +191,12 @@ Public Class UICommonTests
             Assert.Equal({Color.SkyBlue, Color.White, Color.FromArgb(&HB5, &HFF, &HB5)}, {sheet.SelectionBackColor, sheet.AlternatingRows(0).BackColor, sheet.AlternatingRows(1).BackColor})
             Assert.False(Press(spd, Keys.F2).Handled)
             Assert.Empty(spd.Controls)
+            ' A row with a coloured cell clears the selection colour; a plain row, the first too, gets it back.
+            sheet.Cells(1, 2).BackColor = Color.Yellow
+            SetFocusRowBackColorNothingOnly(sheet, 1)
+            Assert.Equal(Color.Empty, sheet.SelectionBackColor)
+            SetFocusRowBackColorNothingOnly(sheet, 0)
+            Assert.Equal(Color.SkyBlue, sheet.SelectionBackColor)
 
             ' Jump looks from the row after the current one, wrapping round to it last.
             Assert.Equal(Jump_Return.OK, Jump(spd, 1, 0, "山"))
