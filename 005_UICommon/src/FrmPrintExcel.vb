@@ -36,6 +36,10 @@ Public Class FrmPrintExcel
             While isSavedWhileWaiting = ViewerControl1.IsSaved
 
             End While
+            ' SaveAs reports failure through ErrorNo, not an exception.
+            If ViewerControl1.ErrorNo <> ExceptionErrorCode.Success Then
+                MessageBox.Show("エラー" & ViewerControl1.ErrorMessage)
+            End If
             'Me.Hide()を連続rで行うと白画面が残ることがある。
             'UpdateとRefreshは、白画面前に表示しているFORMにてpagGd_GotFocusにて実行しているが、UpdateとRefreshを入れても白画面は消えない。
             'スレッドを追加しても無理だった。Me.Shown（FORM表示後に実行）にてMe.Hideから Me.Disposeに変更して解消した。

@@ -111,6 +111,14 @@ Public Class ReportFormsTests
         form.Show()
         Application.DoEvents()
         Assert.True(form.IsDisposed)
+        ' A save that fails shows its error.
+        Dim shownMessages As New List(Of String)
+        UICommonTests.Answer(UICommonTests.Message(shownMessages))
+        form = New FrmPrintExcel(doc, Path.Combine(dir, "no", "such", "dir.xls"))
+        form.Show()
+        Application.DoEvents()
+        Assert.True(form.IsDisposed)
+        Assert.Contains("dir.xls", shownMessages.Single())
 
         Dim lo As Process = Process.Start(New ProcessStartInfo("libreoffice", "-env:UserInstallation=file://" & dir & "/lo --headless --convert-to csv --outdir """ & dir & """ """ & file & """ """ & shown & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         lo.StandardOutput.ReadToEnd()

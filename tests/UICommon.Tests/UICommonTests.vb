@@ -19,7 +19,7 @@ Public Class UICommonTests
     End Sub
 
     ''' <summary>Answers the modal windows that open next, in order.</summary>
-    Private Shared Sub Answer(ParamArray answers As Action(Of Form)())
+    Friend Shared Sub Answer(ParamArray answers As Action(Of Form)())
         Dim queue As New Queue(Of Action(Of Form))(answers)
         Dim handled As Form = Nothing
         Dim t As New Timer With {.Interval = 100}
@@ -48,7 +48,7 @@ Public Class UICommonTests
         Return CType(ctrl.GetType().GetProperty("svDialog", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ctrl), SaveFileDialog)
     End Function
 
-    Private Shared Function Message(shown As List(Of String)) As Action(Of Form)
+    Friend Shared Function Message(shown As List(Of String)) As Action(Of Form)
         Return Sub(dlg)
                    shown.Add(dlg.Text & ": " & CStr(dlg.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dlg)))
                    dlg.Close()
