@@ -722,11 +722,11 @@ namespace JalvoRia.VBReport8
 			else
 				cellInfo.ID = "レポートフッタ";
 
-			// Kind 3 gives row 3 - 3 = 0, kind 2 gives 2 - 1 = 1, and kind 4 gives 4 - 3 = 1.
-			// Columns always span 0 to 1.
-			cellInfo.CellPosition.StartRowIndex = kind == 2 ? kind - 1 : kind - 3;
+			// Kind 3 gives row 3 - 3 = 0, kind 2 gives 2 - 1 = 1, and kind 4 gives (4 - 3) * 2 = 2,
+			// the rows Clear gives them. Columns always span 0 to 1.
+			cellInfo.CellPosition.StartRowIndex = kind == 2 ? kind - 1 : (kind - 3) * 2;
 			cellInfo.CellPosition.StartColumnIndex = 0;
-			cellInfo.CellPosition.EndRowIndex = kind == 2 ? kind - 1 : kind - 3;
+			cellInfo.CellPosition.EndRowIndex = kind == 2 ? kind - 1 : (kind - 3) * 2;
 			cellInfo.CellPosition.EndColumnIndex = 1;
 			cellInfo.CellPosition.RangeCell = true;
 			cellInfo.InfoKind = kind;

@@ -129,6 +129,20 @@ namespace JalvoRia.VBReport8.Tests
 			Assert.Equal("total", ((CellInfo)sheet.Nodes[0].Tag).ID);
 		}
 
+		[Fact]
+		public void SectionAddedAgainTakesTheRowsOfANewSectionReport()
+		{
+			form.Cells = new Cells { ReportType = ReportType.SectionReport, DataSource = cells.DataSource };
+			TreeNode sheet = tree.Nodes[0].Nodes[0];
+			tree.SelectedNode = sheet.Nodes[2];
+			Click("項目を削除");
+			tree.SelectedNode = sheet;
+			Click("子に追加");
+			CellInfo footer = (CellInfo)sheet.Nodes[2].Tag;
+			Assert.Equal("レポートフッタ", footer.ID);
+			Assert.Equal(new[] { 2, 2 }, new[] { footer.CellPosition.StartRowIndex, footer.CellPosition.EndRowIndex });
+		}
+
 		private void Drop(ExcelData data, TreeNode node, int keyState, int count)
 		{
 			data.DropOn(tree, node, keyState);
