@@ -866,7 +866,7 @@ namespace JalvoRia.VBReport8
 			// Snapshot of the selected item, used as the old state by the next ModifyProperty.
 			this.oldCellInfo = selectNode == null ? null : (CellInfo)((CellInfo)selectNode.Tag).Clone();
 
-			int kind = ((CellInfo)selectNode.Tag).InfoKind;
+			int kind = selectNode == null ? 0 : ((CellInfo)selectNode.Tag).InfoKind;
 			this.addChildButton.Enabled = selectNode != null && selectNode.Parent != null && !(kind > 3);
 			// Moving is allowed when there is a sibling in that direction, or when the node is at
 			// least three levels down and can step out of its parent.
