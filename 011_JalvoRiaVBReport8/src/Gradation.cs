@@ -75,15 +75,15 @@ namespace JalvoRia.VBReport8 {
 					break;
 				case DirectionCenterOut:
 					for(i=1; i<itemCount; i++)
-						draw.DrawGradation2(rc, pt, GradH, 50+perArray[i-1]/2, 50+perArray[i]/2, colorArray[i-1], colorArray[i]);
-					for(i=1; i<itemCount; i++)
-						draw.DrawGradation2(rc, pt, GradH, 50-perArray[i]/2, 50-perArray[i-1]/2, colorArray[i], colorArray[i-1]);
-					break;
-				case DirectionCenterIn:
-					for(i=1; i<itemCount; i++)
 						draw.DrawGradation2(rc, pt, GradH, 100-perArray[i]/2, 100-perArray[i-1]/2, colorArray[i], colorArray[i-1]);
 					for(i=1; i<itemCount; i++)
 						draw.DrawGradation2(rc, pt, GradH, perArray[i-1]/2, perArray[i]/2, colorArray[i-1], colorArray[i]);
+					break;
+				case DirectionCenterIn:
+					for(i=1; i<itemCount; i++)
+						draw.DrawGradation2(rc, pt, GradH, 50+perArray[i-1]/2, 50+perArray[i]/2, colorArray[i-1], colorArray[i]);
+					for(i=1; i<itemCount; i++)
+						draw.DrawGradation2(rc, pt, GradH, 50-perArray[i]/2, 50-perArray[i-1]/2, colorArray[i], colorArray[i-1]);
 					break;
 				}
 				break;

@@ -118,6 +118,30 @@ namespace JalvoRia.VBReport8.Tests
             }
         }
 
+        /// <summary>Whether the gradation red to blue of the type is redder than blue near one edge, the centre and the other edge of its way.</summary>
+        private static bool[] Reds(int type)
+        {
+            using (Bitmap bitmap = new Bitmap(100, 100))
+            using (Graphics g = Graphics.FromImage(bitmap))
+            {
+                Gradation gradation = new Gradation();
+                gradation.Add(0, Color.Red);
+                gradation.Add(100, Color.Blue);
+                gradation.SetType(type);
+                gradation.Draw(new Draw(new ViewGraphics(g, GraphicsMode.Graphics)), new Rectangle(0, 0, 100, 100), null);
+                return new[] { 3, 48, 96 }.Select(p => (type & 0xE0) == 0x20 ? bitmap.GetPixel(50, p) : bitmap.GetPixel(p, 50)).Select(c => c.R > c.B).ToArray();
+            }
+        }
+
+        [Fact]
+        public void HorizontalGradationFromOrToTheCentreRunsAsTheVerticalOne()
+        {
+            Assert.Equal(new[] { true, false, true }, Reds(0x60 | 0x200000));
+            Assert.Equal(new[] { false, true, false }, Reds(0x60 | 0x300000));
+            Assert.Equal(Reds(0x60 | 0x200000), Reds(0x20 | 0x200000));
+            Assert.Equal(Reds(0x60 | 0x300000), Reds(0x20 | 0x300000));
+        }
+
         /// <summary>MSODRAWINGGROUP and its CONTINUE records joined.</summary>
         private static byte[] DrawingGroup(byte[] workbook)
         {
