@@ -839,7 +839,7 @@ namespace JalvoRia.VBReport8
                             case DataType.Int: // integer型
                                 if (IsNumeric(value))
                                 {
-                                    value = Convert.ToInt32(value);
+                                    value = int.Parse(value.ToString(), System.Globalization.NumberStyles.Any);
                                 }
                                 else
                                 {
@@ -876,12 +876,12 @@ namespace JalvoRia.VBReport8
                     // and then to double. Only non-numeric text is written as a string.
                     if (IsNumeric(value)) // valueが数値かどうか
                     {
-                        value = Convert.ToInt32(value);
+                        value = int.Parse(value.ToString(), System.Globalization.NumberStyles.Any);
                     }
 
                     if (IsDouble(value)) // valueが小数かどうか
                     {
-                        value = Convert.ToDouble(value); 
+                        value = double.Parse(value.ToString(), System.Globalization.NumberStyles.Any); 
                     }
 
                     cell.Value = value;

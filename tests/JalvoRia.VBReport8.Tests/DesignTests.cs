@@ -143,6 +143,21 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
+        public void NumbersWithSeparatorsAreWritten()
+        {
+            DataSet dataSet = Data(1);
+            dataSet.Tables[0].Columns.Add("数量");
+            dataSet.Tables[0].Rows[0]["数量"] = "1,200";
+            CellInfo fixedNumber = Node(InfoKind.Cell, "A8", "A8", "", DataType.FixedValue);
+            fixedNumber.CellValue.Comment = "1,000";
+            CellInfo fixedNegative = Node(InfoKind.Cell, "C8", "C8", "", DataType.FixedValue);
+            fixedNegative.CellValue.Comment = "(1.5)";
+            XlsCore book = Run(Book(InfoKind.ReportInfo, dataSet, fixedNumber, fixedNegative, Node(InfoKind.Cell, "B8", "B8", "数量", DataType.Int)), "Invoice", "numbers.xls");
+            Assert.Equal(new object[] { 1000.0, -1.5, 1200 }, Values(book, 0, "A8", "C8", "B8"));
+            book.CloseBook(false);
+        }
+
+        [Fact]
         public void DesignWithoutDataSourceGivesNullReferenceError()
         {
             Assert.Equal(ErrorNo.NullReferenceException, report.Run(GridDesign(null), Template, "Invoice", ExcelVersion.Ver2003, "1"));
