@@ -213,7 +213,7 @@ namespace JalvoRia.VBReport8
                 {
                     cellReport.Section.End();  // セーブして終了
                     cellReport.Report.End(); // レポート終了
-                    return errorNo;
+                    return ErrorNo.InvalidData;
                 }
 
             }
@@ -294,7 +294,7 @@ namespace JalvoRia.VBReport8
                 {
                     cellReport.Page.End();  // セーブして終了する
                     cellReport.Report.End(); // レポート終了
-                    return errorNo;
+                    return ErrorNo.InvalidData;
                 }
 
                 cellReport.Page.End();  // セーブして終了する
