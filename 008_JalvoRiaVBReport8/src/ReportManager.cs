@@ -903,8 +903,12 @@ namespace JalvoRia.VBReport8
 
             if (cellInfo.FontInfo.Apply)
             {
-                cell.Attr.FontName = cellInfo.FontInfo.Font.Name; // 名前
-                cell.Attr.FontPoint = cellInfo.FontInfo.Font.Size; // サイズ
+                // A style or underline can be set without a font; the cell then keeps its name and size.
+                if (cellInfo.FontInfo.Font != null)
+                {
+                    cell.Attr.FontName = cellInfo.FontInfo.Font.Name; // 名前
+                    cell.Attr.FontPoint = cellInfo.FontInfo.Font.Size; // サイズ
+                }
                 // None leaves the template's existing style or underline in place rather than
                 // clearing it.
                 if (cellInfo.FontInfo.FontStyle != Design.FontStyle.None)

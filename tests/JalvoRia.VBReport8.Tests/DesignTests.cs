@@ -143,7 +143,7 @@ namespace JalvoRia.VBReport8.Tests
         }
 
         [Fact]
-        public void NumbersWithSeparatorsAreWrittenAndACellThatFailsEndsTheRunWithAnError()
+        public void NumbersWithSeparatorsAndAStyleWithoutAFontAreWritten()
         {
             DataSet dataSet = Data(1);
             dataSet.Tables[0].Columns.Add("数量");
@@ -156,13 +156,15 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal(new object[] { 1000.0, -1.5, 1200 }, Values(book, 0, "A8", "C8", "B8"));
             book.CloseBook(false);
 
-            // A font style set without a font fails on the first cell: the page and the section report stop with an error.
+            // A font style set without a font keeps the cell's font: the page and the section report run to the end.
             CellInfo bold = Node(InfoKind.Cell, "A4", "A4", "No", DataType.Int);
             bold.FontInfo.FontStyle = Design.FontStyle.Bold;
-            Assert.Equal(ErrorNo.InvalidData, report.Run(Book(InfoKind.ReportInfo, Data(3), bold), Template, "Invoice", ExcelVersion.Ver2003, "1"));
+            book = Run(Book(InfoKind.ReportInfo, Data(3), bold), "Invoice", "bold.xls");
+            Assert.Equal(new object[] { 3 }, Values(book, 2, "A4"));
+            book.CloseBook(false);
             CellInfo detail = Node(InfoKind.Cell, "明細", "A4:C4", "", DataType.MultiCell);
             detail.CellInfoes.Add(bold);
-            Assert.Equal(ErrorNo.InvalidData, report.Run(Book(InfoKind.Page, Data(3), detail), Template, "List", ExcelVersion.Ver2003, "1"));
+            Assert.Equal(ErrorNo.OK, report.Run(Book(InfoKind.Page, Data(3), detail), Template, "List", ExcelVersion.Ver2003, "1"));
         }
 
         [Fact]
