@@ -141,7 +141,7 @@ namespace JalvoRia.Xls
 		// byte値を数式文字列に変換
 		internal static string FormulaToString(short id, byte[] bytes, int index, int len, XlsBookData bookData)
 		{
-			return ParseFormula.FormulaToString(id, bytes, 22, -1, bookData, 0, 0);
+			return ParseFormula.FormulaToString(id, bytes, index, len, bookData, 0, 0);
 		}
 
 		// byte値を数式文字列に変換
@@ -157,10 +157,9 @@ namespace JalvoRia.Xls
 			FORMULALIST formulaData;
 
 
-			FORMULA formula = new FORMULA(bytes);
-
 			if (len == -1)
 			{
+				FORMULA formula = new FORMULA(bytes);
 				len = formula.cce;
 			}
 

@@ -2,6 +2,7 @@ using System;
 using System.Data;
 using System.Drawing;
 using System.IO;
+using System.Reflection;
 using JalvoRia.VBReport8;
 using JalvoRia.VBReport8.Xls;
 using NPOI.HSSF.UserModel;
@@ -288,6 +289,35 @@ namespace JalvoRia.VBReport8.Tests
             }
             core.CloseBook(false);
             Assert.False(File.Exists(Out("formula.xls")));
+        }
+
+        /// <summary>The formula parser and writer as the book code calls them, on their own.</summary>
+        [Fact]
+        public void ParserReadsAndWritesTheGivenBytes()
+        {
+            Type parser = typeof(XlsCore).Assembly.GetType("JalvoRia.Xls.ParseFormula");
+            MethodInfo toText = parser.GetMethod("FormulaToString", BindingFlags.NonPublic | BindingFlags.Static, null,
+                new[] { typeof(short), typeof(byte[]), typeof(int), typeof(int), typeof(XlsCore).Assembly.GetType("JalvoRia.Xls.XlsBookData") }, null);
+            Func<byte[], int, int, object> toTextAt = (bytes, index, len) => toText.Invoke(null, new object[] { (short)6, bytes, index, len, null });
+            // The tokens at the given index and length of a short array.
+            Assert.Equal("5", toTextAt(new byte[] { 9, 9, 0x1E, 5, 0, 9 }, 2, 3));
+        }
+
+        [Fact]
+        public void ConditionalFormatReadsBack()
+        {
+            // A rule "equal to 5" with only a fill makes a CF record shorter than a FORMULA record.
+            string template = Out("cf.xls");
+            HSSFWorkbook xls = new HSSFWorkbook();
+            ISheetConditionalFormatting formats = xls.CreateSheet("Sheet1").SheetConditionalFormatting;
+            IConditionalFormattingRule rule = formats.CreateConditionalFormattingRule(ComparisonOperator.Equal, "5");
+            rule.CreatePatternFormatting().FillBackgroundColor = 10;
+            formats.AddConditionalFormatting(new[] { NPOI.SS.Util.CellRangeAddress.ValueOf("A1:A3") }, rule);
+            using (FileStream stream = File.Create(template)) { xls.Write(stream); }
+            XlsCore core = new XlsCore(ComponentKey);
+            Assert.Equal(0, core.OpenBook(Out("cf-out.xls"), template));
+            Assert.Equal("5", core.GetConditionalFormatting(0).cfRules[0].formula[0]);
+            core.CloseBook(false);
         }
     }
 }
