@@ -335,7 +335,7 @@ namespace JalvoRia.Xls
 								}
 
 								string args = "";
-								if (stack.Count > 0)
+								if (stack.Count > 0 && formulaData.max > 0)
 								{
 									args = stack.Pop();
 								}
@@ -372,7 +372,7 @@ namespace JalvoRia.Xls
 								}
 
 								string marge = "";
-								if (stack.Count > 0)
+								if (stack.Count > 0 && num > 0)
 								{
 									marge = stack.Pop();
 								}

@@ -281,7 +281,7 @@ namespace JalvoRia.VBReport8.Tests
         {
             XlsCore core = new XlsCore(ComponentKey);
             core.CreateBook(Out("formula.xls"), 1, (xlsVersion)0);
-            foreach (string formula in new[] { "B1*-A1", "SUM(A1:A3)*100%", "SUM(1:3)", "IF(A1=0,#DIV/0!,1)" })
+            foreach (string formula in new[] { "B1*-A1", "SUM(A1:A3)*100%", "SUM(1:3)", "IF(A1=0,#DIV/0!,1)", "A1+NOW()" })
             {
                 core.Cell("D1").Func = formula;
                 Assert.Equal(ErrorNo.NoError, core.ErrorNo);
@@ -301,6 +301,8 @@ namespace JalvoRia.VBReport8.Tests
             Func<byte[], int, int, object> toTextAt = (bytes, index, len) => toText.Invoke(null, new object[] { (short)6, bytes, index, len, null });
             // The tokens at the given index and length of a short array.
             Assert.Equal("5", toTextAt(new byte[] { 9, 9, 0x1E, 5, 0, 9 }, 2, 3));
+            // A1+NOW() with NOW as a fixed-argument call.
+            Assert.Equal("A1+NOW()", toTextAt(new byte[] { 0x44, 0, 0, 0, 0xC0, 0x41, 74, 0, 3 }, 0, 9));
         }
 
         [Fact]
