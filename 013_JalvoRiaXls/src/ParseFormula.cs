@@ -982,9 +982,9 @@ namespace JalvoRia.Xls
 					// 行指定なし（列全体）
 					if ((this.formulaDataList[en].y1 & 0x00800000) != 0)
 					{
-						a &= ~0x00008000;
-						b &= ~0x00008000;
-						b |= 0x3fff;
+						c &= ~0x00008000;
+						d &= ~0x00008000;
+						b |= 0xffff;
 					}
 
 					this.formulaDataList[en].y1 = unchecked((int)a);

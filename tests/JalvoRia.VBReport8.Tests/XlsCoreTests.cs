@@ -67,9 +67,16 @@ namespace JalvoRia.VBReport8.Tests
             core.SheetNo = 0;
             core.RefSheet = "Sheet2";
             core.Cell("C4").Func = "Sheet2!A1*2";
+            core.Cell("C5").Func = "SUM(A:A)";
             Assert.Equal(ErrorNo.NoError, core.ErrorNo);
             core.CloseBook(true);
             Assert.Equal(ErrorNo.NoError, core.ErrorNo);
+            using (FileStream stream = File.OpenRead(Out("new.xls")))
+            {
+                ISheet sheet = new HSSFWorkbook(stream).GetSheetAt(0);
+                Assert.Equal(new[] { "SUM(A:A)" },
+                    Array.ConvertAll(new[] { 4 }, row => sheet.GetRow(row).GetCell(2).CellFormula));
+            }
 
             XlsCore book = Open(Out("new.xls"));
             Assert.Equal("日本語テキスト", book.Cell("A1").Str);
@@ -281,7 +288,7 @@ namespace JalvoRia.VBReport8.Tests
         {
             XlsCore core = new XlsCore(ComponentKey);
             core.CreateBook(Out("formula.xls"), 1, (xlsVersion)0);
-            foreach (string formula in new[] { "B1*-A1", "SUM(A1:A3)*100%", "SUM(1:3)", "IF(A1=0,#DIV/0!,1)", "A1+NOW()" })
+            foreach (string formula in new[] { "B1*-A1", "SUM(A1:A3)*100%", "SUM(1:3)", "IF(A1=0,#DIV/0!,1)", "SUM(A:A)", "A1+NOW()" })
             {
                 core.Cell("D1").Func = formula;
                 Assert.Equal(ErrorNo.NoError, core.ErrorNo);
