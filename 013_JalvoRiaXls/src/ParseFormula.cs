@@ -1379,12 +1379,11 @@ namespace JalvoRia.Xls
 								if (this.formulaDataList[en].data[0] == 0x4A)
 								{
 									// The error constant for #REF! is written as a ptgRefErrV
-									// token. pos-- steps back over the ptgErr byte already written
-									// so that it is overwritten.
-									pos--;	// 前につける！
-									this.buffer[pos] = ptgRefErrV;
-									XlsShared.Fill<byte>(ref this.buffer, 0x00, 1, 3);
-									tokenSize = 1 + 3;
+									// token. It overwrites the ptgErr byte already written at
+									// pos - 1, and its 4 unused bytes follow.
+									this.buffer[pos - 1] = ptgRefErrV;	// 前につける！
+									XlsShared.Fill<byte>(ref this.buffer, 0x00, pos, 4);
+									tokenSize = 4;
 								}
 								else
 								{
