@@ -1602,7 +1602,7 @@ namespace JalvoRia.Xls
 				return -1;
 			}
 
-			if (data != null && data.Length > this.buffer.Length - copyPos)
+			if (data != null && data.Length >= copyPos + codeSize)
 			{
 				System.Array.Copy(this.buffer, 0, data, copyPos, codeSize);
 			}

@@ -311,6 +311,17 @@ namespace JalvoRia.VBReport8.Tests
             Assert.Equal("5", toTextAt(new byte[] { 9, 9, 0x1E, 5, 0, 9 }, 2, 3));
             // A1+NOW() with NOW as a fixed-argument call.
             Assert.Equal("A1+NOW()", toTextAt(new byte[] { 0x44, 0, 0, 0, 0xC0, 0x41, 74, 0, 3 }, 0, 9));
+            Func<object, string, byte[]> toBytes = (conv, formula) =>
+            {
+                byte[] data = new byte[32];
+                object[] args = { formula, data, 0, data.Length, null, null, new int[1], new int[1], 0, null, null };
+                int size = (int)parser.GetMethod("StringToFormula", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(conv, args);
+                Array.Resize(ref data, size);
+                return data;
+            };
+            // An output array smaller than the parser's work buffer gets the bytes.
+            object reused = Activator.CreateInstance(parser, true);
+            Assert.Equal(new byte[] { 0x1E, 1, 0, 0x1E, 2, 0, 3 }, toBytes(reused, "1+2"));
         }
 
         [Fact]
