@@ -2006,6 +2006,7 @@ namespace JalvoRia.Xls
 									IsSign(result.type);
 
 								this.commaData[this.operatorCount] = 0;
+								this.inFormula[this.operatorCount] = 0;
 
 								// OFFSET, INDEX, INDIRECT
 								if (ParseFormula.formulaList[num].cd == 78 ||

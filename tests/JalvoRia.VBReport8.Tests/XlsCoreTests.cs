@@ -322,6 +322,9 @@ namespace JalvoRia.VBReport8.Tests
             // An output array smaller than the parser's work buffer gets the bytes.
             object reused = Activator.CreateInstance(parser, true);
             Assert.Equal(new byte[] { 0x1E, 1, 0, 0x1E, 2, 0, 3 }, toBytes(reused, "1+2"));
+            // A parser used before for a nested ROW writes a later ROW as a new one does.
+            toBytes(reused, "SUM(ROW(A1))");
+            Assert.Equal(toBytes(Activator.CreateInstance(parser, true), "1+(ROW(A1))"), toBytes(reused, "1+(ROW(A1))"));
         }
 
         [Fact]
