@@ -1514,15 +1514,15 @@ namespace JalvoRia.Xls
 								this.formulaDataList[en].x1--;
 								this.formulaDataList[en].y1--;
 
-								this.buffer[0] = (byte)this.formulaDataList[en].x1;
+								this.buffer[pos] = (byte)this.formulaDataList[en].x1;
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].y1), 0, this.buffer, pos + 1, 2);
 
-								XlsShared.Fill<byte>(ref this.buffer, 0x00, 3, 4);
+								XlsShared.Fill<byte>(ref this.buffer, 0x00, pos + 3, 4);
 								tokenSize = 7;
 								break;
 
 							case ptgAttr:
-								this.buffer[0] = ((byte)this.formulaDataList[en].x1);
+								this.buffer[pos] = ((byte)this.formulaDataList[en].x1);
 								System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].dataCount), 0, this.buffer, pos + 1, 2);
 								tokenSize = 3;
 								break;
@@ -1544,8 +1544,8 @@ namespace JalvoRia.Xls
 
 				if (IsType(this.formulaDataList[en].type) == ptgArrayA)
 				{
-					this.buffer[0] = ((byte)this.formulaDataList[en].x1);
-					System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].y1), 0, this.buffer, 1, 2);
+					this.buffer[pos] = ((byte)this.formulaDataList[en].x1);
+					System.Array.Copy(System.BitConverter.GetBytes(this.formulaDataList[en].y1), 0, this.buffer, pos + 1, 2);
 					tokenSize = 1 + 2;
 
 					codeSize += tokenSize;
@@ -1558,7 +1558,7 @@ namespace JalvoRia.Xls
 					// type byte followed by its value.
 					for (int cnt = 0; cnt < (this.formulaDataList[en].x1 * this.formulaDataList[en].y1); codeSize += tokenSize, pos += tokenSize, cnt++, this.tableCount++)
 					{
-						this.buffer[0] = this.tableDataList[this.tableCount].type;
+						this.buffer[pos] = this.tableDataList[this.tableCount].type;
 						codeSize++;
 						pos++;
 						switch ((TableType)this.tableDataList[this.tableCount].type)
@@ -1570,17 +1570,17 @@ namespace JalvoRia.Xls
 
 							case TableType.String:
 								BiffString bstr = new BiffString();
-								byte[] tempString = XlsShared.SetString(new string(this.tableDataList[this.tableCount].data), ref bstr);
+								byte[] tempString = XlsShared.SetString(new string(this.tableDataList[this.tableCount].data).TrimEnd('\0'), ref bstr);
 
-								System.Array.Copy(System.BitConverter.GetBytes(bstr.cch), 0, this.buffer, 0, 2);
-								this.buffer[2] = bstr.grbit;	//grbit
-								System.Array.Copy(tempString, 0, this.buffer, 3, (int)bstr.cch);
-								tokenSize += (int)bstr.cch + 1 + 2;
+								System.Array.Copy(System.BitConverter.GetBytes(bstr.cch), 0, this.buffer, pos, 2);
+								this.buffer[pos + 2] = bstr.grbit;	//grbit
+								System.Array.Copy(tempString, 0, this.buffer, pos + 3, tempString.Length);
+								tokenSize = tempString.Length + 1 + 2;
 								break;
 
 							case TableType.Bool:
-								this.buffer[0] = ((byte)this.tableDataList[this.tableCount].data[0]);
-								XlsShared.Fill<byte>(ref this.buffer, 0x00, 1, 7);
+								this.buffer[pos] = ((byte)this.tableDataList[this.tableCount].data[0]);
+								XlsShared.Fill<byte>(ref this.buffer, 0x00, pos + 1, 7);
 								tokenSize = 8;
 								break;
 						}
@@ -1617,6 +1617,7 @@ namespace JalvoRia.Xls
 		{
 			this.formulaDataList.Clear();
 			this.tableDataList.Clear();
+			this.tableMax = max - 1;
 
 			for (int num = 0; num < max; num++)
 			{
@@ -2658,8 +2659,10 @@ namespace JalvoRia.Xls
 						switch (IsType(result.type))
 						{
 							case ptgInt:
+								// An integer's one char holds its value; the element takes it as
+								// an 8-byte double.
 								this.tableDataList[this.tableCount].type = (byte)TableType.Number;
-								this.tableDataList[this.tableCount].data = result.data;
+								this.tableDataList[this.tableCount].data = ParseFormula.ConvertBytesToChars(System.BitConverter.GetBytes((double)result.data[0]));
 								break;
 
 							case ptgNum:
