@@ -1533,12 +1533,14 @@ namespace JalvoRia.Xls
             data.grbit = 0x03;
             data.chn = 0;
             data.cce = (Int16)conv.formulaSize;
-            data.rgce = new Byte[conv.formulaSize];
-            Array.Copy(xlsBookData.buffer, 22, data.rgce, 0, conv.formulaSize);
+            // rgce also takes the array constant values that follow the tokens; cce counts the
+            // tokens alone.
+            data.rgce = new Byte[count];
+            Array.Copy(xlsBookData.buffer, 22, data.rgce, 0, count);
 
-            // count now covers the whole FORMULA body, the 22 fixed bytes plus the tokens. A
-            // STRING record for a cached text answer is placed in the buffer starting at this
-            // offset.
+            // count now covers the whole FORMULA body, the 22 fixed bytes plus the tokens and
+            // their array constant values. A STRING record for a cached text answer is placed in
+            // the buffer starting at this offset.
             count += 22;
             if (formulaAnswer == null)
             {
