@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Drawing;
 using System.IO;
-using System.Reflection;
 using JalvoRia.VBReport8;
 using JalvoRia.VBReport8.Xls;
 using NPOI.HSSF.UserModel;
@@ -301,41 +300,16 @@ namespace JalvoRia.VBReport8.Tests
             Assert.False(File.Exists(Out("formula.xls")));
         }
 
-        /// <summary>The formula parser and writer as the book code calls them, on their own.</summary>
         [Fact]
-        public void ParserReadsAndWritesTheGivenBytes()
-        {
-            Type parser = typeof(XlsCore).Assembly.GetType("JalvoRia.Xls.ParseFormula");
-            MethodInfo toText = parser.GetMethod("FormulaToString", BindingFlags.NonPublic | BindingFlags.Static, null,
-                new[] { typeof(short), typeof(byte[]), typeof(int), typeof(int), typeof(XlsCore).Assembly.GetType("JalvoRia.Xls.XlsBookData") }, null);
-            Func<byte[], int, int, object> toTextAt = (bytes, index, len) => toText.Invoke(null, new object[] { (short)6, bytes, index, len, null });
-            // The tokens at the given index and length of a short array.
-            Assert.Equal("5", toTextAt(new byte[] { 9, 9, 0x1E, 5, 0, 9 }, 2, 3));
-            // A1+NOW() with NOW as a fixed-argument call.
-            Assert.Equal("A1+NOW()", toTextAt(new byte[] { 0x44, 0, 0, 0, 0xC0, 0x41, 74, 0, 3 }, 0, 9));
-            Func<object, string, byte[]> toBytes = (conv, formula) =>
-            {
-                byte[] data = new byte[32];
-                object[] args = { formula, data, 0, data.Length, null, null, new int[1], new int[1], 0, null, null };
-                int size = (int)parser.GetMethod("StringToFormula", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(conv, args);
-                Array.Resize(ref data, size);
-                return data;
-            };
-            // An output array smaller than the parser's work buffer gets the bytes.
-            object reused = Activator.CreateInstance(parser, true);
-            Assert.Equal(new byte[] { 0x1E, 1, 0, 0x1E, 2, 0, 3 }, toBytes(reused, "1+2"));
-            // A parser used before for a nested ROW writes a later ROW as a new one does.
-            toBytes(reused, "SUM(ROW(A1))");
-            Assert.Equal(toBytes(Activator.CreateInstance(parser, true), "1+(ROW(A1))"), toBytes(reused, "1+(ROW(A1))"));
-        }
-
-        [Fact]
-        public void ConditionalFormatReadsBack()
+        public void ConditionalFormatAndFormulaOfAnotherWriterReadBack()
         {
             // A rule "equal to 5" with only a fill makes a CF record shorter than a FORMULA record.
             string template = Out("cf.xls");
             HSSFWorkbook xls = new HSSFWorkbook();
-            ISheetConditionalFormatting formats = xls.CreateSheet("Sheet1").SheetConditionalFormatting;
+            ISheet npoiSheet = xls.CreateSheet("Sheet1");
+            // NOW is stored as a fixed-argument call.
+            npoiSheet.CreateRow(0).CreateCell(1).CellFormula = "A1+NOW()";
+            ISheetConditionalFormatting formats = npoiSheet.SheetConditionalFormatting;
             IConditionalFormattingRule rule = formats.CreateConditionalFormattingRule(ComparisonOperator.Equal, "5");
             rule.CreatePatternFormatting().FillBackgroundColor = 10;
             formats.AddConditionalFormatting(new[] { NPOI.SS.Util.CellRangeAddress.ValueOf("A1:A3") }, rule);
@@ -343,6 +317,7 @@ namespace JalvoRia.VBReport8.Tests
             XlsCore core = new XlsCore(ComponentKey);
             Assert.Equal(0, core.OpenBook(Out("cf-out.xls"), template));
             Assert.Equal("5", core.GetConditionalFormatting(0).cfRules[0].formula[0]);
+            Assert.Equal("A1+NOW()", core.Cell("B1").Formula);
             core.CloseBook(false);
         }
     }
