@@ -304,9 +304,9 @@ namespace JalvoRia.Xls
 								}
 
 								// Parentheses are added only when the argument text is not already
-								// enclosed, so "(A1:B2)" stays as it is.
+								// enclosed, so "(A1:B2)" stays as it is and "(A1)+(B1)" gets them.
 								string arg = stack.Pop();
-								if (arg[0] != '(' || arg[arg.Length - 1] != ')')
+								if (arg[0] != '(' || arg.IndexOf(')') != arg.Length - 1)
 								{
 									arg = "(" + arg + ")";
 								}
@@ -348,7 +348,7 @@ namespace JalvoRia.Xls
 									args = stack.Pop() + "," + args;
 								}
 
-								if (args.Length == 0 || args[0] != '(' || args[args.Length - 1] != ')')
+								if (args.Length == 0 || args[0] != '(' || args.IndexOf(')') != args.Length - 1)
 								{
 									args = "(" + args + ")";
 								}
@@ -382,7 +382,7 @@ namespace JalvoRia.Xls
 									marge = stack.Pop() + "," + marge;
 								}
 
-								if (marge.Length == 0 || marge[0] != '(' || marge[marge.Length - 1] != ')')
+								if (marge.Length == 0 || marge[0] != '(' || marge.IndexOf(')') != marge.Length - 1)
 								{
 									marge = "(" + marge + ")";
 								}

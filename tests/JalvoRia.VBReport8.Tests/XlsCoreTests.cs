@@ -290,7 +290,7 @@ namespace JalvoRia.VBReport8.Tests
         {
             XlsCore core = new XlsCore(ComponentKey);
             core.CreateBook(Out("formula.xls"), 1, (xlsVersion)0);
-            foreach (string formula in new[] { "B1*-A1", "SUM(A1:A3)*100%", "SUM(1:3)", "IF(A1=0,#DIV/0!,1)", "SUM(A:A)", "A1+NOW()" })
+            foreach (string formula in new[] { "B1*-A1", "SUM(A1:A3)*100%", "SUM(1:3)", "IF(A1=0,#DIV/0!,1)", "SUM(A:A)", "A1+NOW()", "IF((A1>0),1,SUM(B1:B3))", "ABS((A1)+(B1))" })
             {
                 core.Cell("D1").Func = formula;
                 Assert.Equal(ErrorNo.NoError, core.ErrorNo);
