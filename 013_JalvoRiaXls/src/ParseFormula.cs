@@ -973,10 +973,9 @@ namespace JalvoRia.Xls
 					// 列指定なし（行全体）
 					if ((this.formulaDataList[en].x1 & 0x00400000) != 0)
 					{
-						a &= ~0x00004000;
-						b &= ~0x00004000;
-						c = 0;
-						d = 0xff;
+						c &= 0x00008000;
+						d &= 0x00008000;
+						d |= 0xff;
 					}
 
 					// 行指定なし（列全体）

@@ -70,14 +70,16 @@ namespace JalvoRia.VBReport8.Tests
             core.Cell("C6").Func = "B2+#REF!";
             core.Cell("C7").Func2("B2+COUNTA({\"ab\",1;TRUE,\"日本\"})", 6.0);
             core.Cell("C8").Func = "B2+COUNTA({\"ab\",1;TRUE,\"日本\"})";
+            core.Cell("C9").Func = "SUM(2:3)+SUM(20000:20001)";
             Assert.Equal(ErrorNo.NoError, core.ErrorNo);
             core.CloseBook(true);
             Assert.Equal(ErrorNo.NoError, core.ErrorNo);
+            // NPOI shows whole rows as it writes them itself, $A2:$IV3 for 2:3.
             using (FileStream stream = File.OpenRead(Out("new.xls")))
             {
                 ISheet sheet = new HSSFWorkbook(stream).GetSheetAt(0);
-                Assert.Equal(new[] { "SUM(A:A)", "B2+#REF!", "B2+COUNTA({\"ab\",1;TRUE,\"日本\"})", "B2+COUNTA({\"ab\",1;TRUE,\"日本\"})" },
-                    Array.ConvertAll(new[] { 4, 5, 6, 7 }, row => sheet.GetRow(row).GetCell(2).CellFormula));
+                Assert.Equal(new[] { "SUM(A:A)", "B2+#REF!", "B2+COUNTA({\"ab\",1;TRUE,\"日本\"})", "B2+COUNTA({\"ab\",1;TRUE,\"日本\"})", "SUM($A2:$IV3)+SUM($A20000:$IV20001)" },
+                    Array.ConvertAll(new[] { 4, 5, 6, 7, 8 }, row => sheet.GetRow(row).GetCell(2).CellFormula));
             }
 
             XlsCore book = Open(Out("new.xls"));
